@@ -1,0 +1,23 @@
+using OSGeo.MapGuide;
+using Autodesk.Map.Platform;
+
+using Autodesk.AutoCAD.DynamoNodes;
+using Autodesk.AutoCAD.Geometry;
+using Autodesk.AutoCAD.DatabaseServices;
+using Autodesk.DesignScript.Runtime;
+using Autodesk.Aec.Geometry;
+using Autodesk.Aec;
+using Autodesk.Consulting;
+
+namespace Autodesk.Civil.DynamoNodes.GIS
+{
+    /// <summary>
+    /// Kinds of map property: geometry, attribute data or raster.
+    /// </summary>
+    internal enum MapPropertyType
+    {
+        Geometric,
+        Data,
+        Raster,
+    }
+}

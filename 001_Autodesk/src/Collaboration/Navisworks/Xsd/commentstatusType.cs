@@ -1,0 +1,16 @@
+using System;
+using System.Xml.Serialization;
+
+namespace Collaboration.Navisworks.Xsd
+{
+    [System.Serializable]
+    [System.CodeDom.Compiler.GeneratedCodeAttribute("xsd", "4.8.3928.0")]
+    [Autodesk.DesignScript.Runtime.SupressImportIntoVM]
+    public enum commentstatusType
+    {
+        @new,
+        active,
+        approved,
+        resolved,
+    }
+}
