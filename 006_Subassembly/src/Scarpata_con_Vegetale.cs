@@ -69,8 +69,8 @@ namespace Subassembly
                 CompileCodes(sourceCodes, assembliesReferenced, dllFile);
             }
 
-            // Runs even when compilation was skipped or failed, so a stale dll from earlier is
-            // still loaded.
+            // Runs when compilation was skipped too, so a stale dll from earlier is still loaded
+            // when the template is missing.
             InitializeMethods(dllFile);
         }
 
@@ -111,7 +111,7 @@ namespace Subassembly
             {
                 System.CodeDom.Compiler.CompilerResults results = codeProvider.CompileAssemblyFromSource(compilerParams, sourceCodes);
                 if(results.Errors.HasErrors)
-                    throw new System.ApplicationException("Failed to compile assembly from source!" + results.Errors.ToString());
+                    throw new System.ApplicationException("Failed to compile assembly from source!" + string.Join(System.Environment.NewLine, System.Linq.Enumerable.Cast<object>(results.Errors)));
             }
         }
 

@@ -115,7 +115,7 @@ namespace Subassembly
 
         static void CompileCodes(string sourceCodes, string[] assembliesReferenced, string outputDLLPath)
         {
-            // The third argument keeps the compiled assembly in memory as well as writing it to
+            // The third argument turns on debug information; the assembly is written to
             // outputDLLPath.
             CompilerParameters compileParams = new CompilerParameters(assembliesReferenced, outputDLLPath, true);
             compileParams.GenerateExecutable = false;
@@ -127,7 +127,7 @@ namespace Subassembly
                 {
                     // Thrown inside the static constructor, so callers see it wrapped in
                     // TypeInitializationException.
-                    throw new ApplicationException("Failed to compile assembly from source!" + compileResult.Errors.ToString());
+                    throw new ApplicationException("Failed to compile assembly from source!" + string.Join(System.Environment.NewLine, System.Linq.Enumerable.Cast<object>(compileResult.Errors)));
                 }
             }
         }

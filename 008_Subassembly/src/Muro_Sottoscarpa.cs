@@ -135,7 +135,7 @@ namespace Subassembly
                     // Thrown from the static constructor, this surfaces as
                     // TypeInitializationException and the class stays unusable for the rest of the
                     // AppDomain.
-                    throw new ApplicationException("Failed to compile assembly from source!" + results.Errors.ToString());
+                    throw new ApplicationException("Failed to compile assembly from source!" + string.Join(System.Environment.NewLine, System.Linq.Enumerable.Cast<object>(results.Errors)));
                 }
             }
         }

@@ -112,7 +112,7 @@ namespace Subassembly
         /// <param name="outputDLLPath">The output DLL path.</param>
         private static void CompileCodes(string sourceCodes, string[] assembliesReferenced, string outputDLLPath)
         {
-            // The third argument true keeps the compiled assembly in memory as well as writing it
+            // The third argument true turns on debug information; the assembly is written
             // to outputDLLPath.
             CompilerParameters compile_params = new CompilerParameters(assembliesReferenced, outputDLLPath, true);
             compile_params.GenerateExecutable = false;
@@ -122,7 +122,7 @@ namespace Subassembly
                 if ( result.Errors.HasErrors )
                 {
                     // Failed to compile the proxy dll
-                    throw new ApplicationException("Failed to compile assembly from source!" + result.Errors.ToString());
+                    throw new ApplicationException("Failed to compile assembly from source!" + string.Join(System.Environment.NewLine, System.Linq.Enumerable.Cast<object>(result.Errors)));
                 }
             }
         }

@@ -101,7 +101,7 @@ namespace Subassembly
 			{
 				CompilerResults result = provider.CompileAssemblyFromSource(Paras, sourceCodes);
 				if(result.Errors.HasErrors)
-					throw new System.ApplicationException("Failed to compile assembly from source!" + result.Errors.ToString());
+					throw new System.ApplicationException("Failed to compile assembly from source!" + string.Join(System.Environment.NewLine, System.Linq.Enumerable.Cast<object>(result.Errors)));
 			}
 		}
 		#endregion
