@@ -63,7 +63,7 @@ Partial Public Class mirafen
             nodo = nodo.Parent
 
             Dim n = 0
-            For Each ranghi In nomiRanghi
+            For Each ranghi As String In nomiRanghi
                 nodo = nodo.Nodes.Add("Rango " & ranghi)
                 writer.WriteLine("Rango " & ranghi)
                 Dim valmax = CDbl(vparti(n))

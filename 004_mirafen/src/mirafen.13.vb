@@ -535,7 +535,6 @@ Partial Public Class mirafen
 
                 nodoClotoide = nodoClotoide.Parent
                 nodoClotoide = nodoClotoide.Parent
-                nodoClotoide = nodoClotoide.Parent
 
                 j = j + 1
 
@@ -559,8 +558,8 @@ Partial Public Class mirafen
 
             ' IndexOf > 0 means a tag that starts with "." is taken whole. With more than one dot,
             ' only the first and last parts are used. Example: "3.2" gives entity 3, sub-entity 2.
-            tagElemento = If(oTag.IndexOf(".") > 0, oTag.Split(".", StringSplitOptions.None).First, oTag)
-            tagSubElemento = If(oTag.IndexOf(".") > 0, oTag.Split(".", StringSplitOptions.None).Last, "")
+            tagElemento = If(oTag.IndexOf(".") > 0, oTag.Split({"."}, StringSplitOptions.None).First, oTag)
+            tagSubElemento = If(oTag.IndexOf(".") > 0, oTag.Split({"."}, StringSplitOptions.None).Last, "")
 
             Dim oE As AlignmentEntity
 
@@ -675,8 +674,8 @@ Partial Public Class mirafen
             Dim tagElemento As String
             Dim tagSubElemento As String
 
-            tagElemento = If(oTag.IndexOf(".") > 0, oTag.Split(".", StringSplitOptions.None).First, oTag)
-            tagSubElemento = If(oTag.IndexOf(".") > 0, oTag.Split(".", StringSplitOptions.None).Last, "")
+            tagElemento = If(oTag.IndexOf(".") > 0, oTag.Split({"."}, StringSplitOptions.None).First, oTag)
+            tagSubElemento = If(oTag.IndexOf(".") > 0, oTag.Split({"."}, StringSplitOptions.None).Last, "")
 
             Dim oE As AlignmentEntity
 

@@ -15,7 +15,7 @@ Partial Public Class mirafen
             Dim val As String = Nothing
             ' Only the part before the first dot is used, so "3.2" selects the profile entity at
             ' index 2. A leading dot leaves the tag whole.
-            Dim tag As String = If(oTag.IndexOf(".") > 0, oTag.Split(".", StringSplitOptions.None).First, oTag)
+            Dim tag As String = If(oTag.IndexOf(".") > 0, oTag.Split({"."}, StringSplitOptions.None).First, oTag)
             Dim newVal As String
             ' The tag is one-based. A non-numeric tag, or an entity that is not a tangent, throws
             ' and is swallowed by the Catch.

@@ -69,7 +69,7 @@ Partial Public Class mirafen
 
 
             Dim idx As Integer = 0
-            For Each ranghi In nomiRanghi
+            For Each ranghi As String In nomiRanghi
 
                 Node = Node.Nodes.Add("Rango " & ranghi)
 

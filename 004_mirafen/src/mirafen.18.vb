@@ -89,7 +89,7 @@ Partial Public Class mirafen
                 ' On failure a child node repeats the message and node returns to the check node,
                 ' so the next node.Parent lands on the "Verifica Normativa" group again.
                 IconaNodoErrore(node, "STOP")
-                node = node.Nodes.Add("Lunghezza MIN della livelletta NON verificata (minore di " & lunghezzaMin & "m)")
+                node = node.Nodes.Add("Lunghezza MIN del raccordo altimetrico parabolico NON verificata (minore di " & lunghezzaMin & "m)")
                 IconaNodoErrore(node, "STOP")
                 node = node.Parent
             End If
@@ -208,7 +208,7 @@ Partial Public Class mirafen
             Else
                 writer.WriteLine("       > Lunghezza MIN del raccordo altimetrico parabolico NON verificata (minore di " & lunghezzaMin & "m)")
                 IconaNodoErrore(node, "STOP")
-                node = node.Nodes.Add("Lunghezza MIN della livelletta NON verificata (minore di " & lunghezzaMin & "m)")
+                node = node.Nodes.Add("Lunghezza MIN del raccordo altimetrico parabolico NON verificata (minore di " & lunghezzaMin & "m)")
                 IconaNodoErrore(node, "STOP")
                 node = node.Parent
             End If

@@ -54,7 +54,7 @@ Partial Public Class mirafen
                 Dim f_out As IO.StreamWriter
                 Try
                     f_out = New System.IO.StreamWriter(fs)
-                Catch ex As Exception
+                Catch ex As System.Exception
                     ' If the file cannot be created, the routine leaves before the palette is
                     ' prepared. The Using block then disposes the transaction without committing
                     ' it.
@@ -152,7 +152,7 @@ Partial Public Class mirafen
                                 ' are skipped and the "no section data" message is shown instead.
                                 isSingleSpeed = True
                             End If
-                        Catch ex As Exception
+                        Catch ex As System.Exception
                         End Try
 
                     Next
@@ -299,10 +299,10 @@ Partial Public Class mirafen
                                             n = myPalette.TreeView1.Nodes(myPalette.TreeView1.Nodes.IndexOfKey("t" & MinSpeed.ToString))
                                             Dim tratta As String = ReadObjectXDATA("Tratta" & nSpeed.ToString)
                                             'la prima clotoide che incontro in questa tratta non è legata a curve precedenti
-                                            If Not (i > 0 AndAlso i < LastItem - 1 AndAlso m_Alignment.Entities(i - 1).EntityType = 258 AndAlso m_Alignment.Entities(i + 1).EntityType = 258) Then
+                                            If Not (i > 0 AndAlso i < LastItem AndAlso m_Alignment.Entities(i - 1).EntityType = 258 AndAlso m_Alignment.Entities(i + 1).EntityType = 258) Then
                                                 If i > 0 AndAlso m_Alignment.Entities(i - 1).EntityType = 258 Then
                                                     verificaRanghiClotoide(i, "f", eSpi, myPalette.TreeView1.Nodes, f_out, tratta)
-                                                ElseIf i < LastItem - 1 AndAlso m_Alignment.Entities(i + 1).EntityType = 258 Then
+                                                ElseIf i < LastItem AndAlso m_Alignment.Entities(i + 1).EntityType = 258 Then
                                                     verificaRanghiClotoide(i, "i", eSpi, myPalette.TreeView1.Nodes, f_out, tratta)
                                                 End If
                                             End If
@@ -569,7 +569,7 @@ Partial Public Class mirafen
 
                     FormRisultatiAnalisi_Mostra()
 
-                Catch ex As Exception
+                Catch ex As System.Exception
                     Dim errsys As String = "Errore di sistema - " & ex.Message
                     ' i is 0-based and shows the entity being processed when the error occurred.
                     ' On this path the combo is not updated, and the Using block disposes the

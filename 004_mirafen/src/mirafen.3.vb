@@ -341,7 +341,7 @@ Partial Public Class mirafen
         ' dati must hold at least four comma-separated numbers. CDbl parses them with the current
         ' culture. With fewer fields or a non-number this throws, and the caller's catch handles
         ' it. Only the third field is used below.
-        Dim datiXdata() As String = dati.Split(",", StringSplitOptions.None)
+        Dim datiXdata() As String = dati.Split({","}, StringSplitOptions.None)
 
         Dim Dist_EN50126 As Double = CDbl(datiXdata(0))
         Dim class_EN50126 As Double = CDbl(datiXdata(1))

@@ -170,7 +170,7 @@ Partial Public Class mirafen
                                 End Try
 
                                 ' verifica se è una clotoide particolare di raccordo all'arco vicino senza rettifilo
-                                If idx > 0 AndAlso idx < c - 1 AndAlso
+                                If idx > 0 AndAlso idx < c AndAlso
                                 m_Alignment.Entities(idx - 1).EntityType = AlignmentEntityType.Arc AndAlso
                                 m_Alignment.Entities(idx + 1).EntityType = AlignmentEntityType.Arc Then
                                     'Non fa nulla
@@ -178,7 +178,7 @@ Partial Public Class mirafen
                                     ' se la precedente è un ARCO allora questa clotoide è finale
                                     ' fetta per visualizzare nell'albero il risultato dell'analisi
                                     verificaClotoide(idx, "f", clotoide, myPalette.TreeView1.Nodes, writer, Vmax, Vmin)
-                                ElseIf idx < c - 1 AndAlso m_Alignment.Entities(idx + 1).EntityType = AlignmentEntityType.Arc Then
+                                ElseIf idx < c AndAlso m_Alignment.Entities(idx + 1).EntityType = AlignmentEntityType.Arc Then
                                     ' se la successiva è un ARCO allora questa clotoide è iniziale
                                     ' fetta per visualizzare nell'albero il risultato dell'analisi
                                     verificaClotoide(idx, "i", clotoide, myPalette.TreeView1.Nodes, writer, Vmax, Vmin)

@@ -367,7 +367,7 @@ Partial Public Class mirafen
 
                     nTotalePendenze = m_Profile.Entities.Count - 1
 
-                    Dim mySpeeds As DoubleCollection
+                    Dim mySpeeds As DesignSpeedCollection
 
                     mySpeeds = m_Alignment.DesignSpeeds
 
@@ -395,7 +395,7 @@ Partial Public Class mirafen
                     Dim rettifiloSection As TreeNode = myNodeRoot.Parent
                     Dim myNodeRettifilo As TreeNode = rettifiloSection.Nodes.Add("Parametri Geometrici")
 
-                    myNodeRettifilo.Nodes.Add("Lunghezza = " & Math.Round(pl, 3) & "m")
+                    myNodeRettifilo.Nodes.Add("Lunghezza = " & Math.Round(m_Alignment.EndingStation - m_Alignment.StartingStation, 3) & "m")
 
                     Dim myNodeCirc As TreeNode = myNodeRettifilo.Parent
                     Dim myNodeTipoTraffico As TreeNode = myNodeCirc.Nodes.Add("Parametri Tipologici")

@@ -2,12 +2,19 @@
 // its command line as NETLOAD does (registers their [CommandMethod]s, calls
 // IExtensionApplication.Initialize), then reads typed commands from its input and runs them until
 // the input ends. Host commands of its own (HELP, SUBASSEMBLY, ...) stand beside the plug-ins'.
+// A .json file on the command line is the drawing it opens (see Drawing.cs); LIST prints its
+// objects, SAVE writes it back, VIEW prints the current view, PALETTE acts on the palette shown.
+// Prompts and dialogs take their answers from the lines after the command (see CadHost.HostInput).
 using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Reflection;
+using System.Text;
+using Autodesk.AutoCAD.DatabaseServices;
 using Autodesk.AutoCAD.Runtime;
+using CadHost;
+using AcadApp = Autodesk.AutoCAD.ApplicationServices.Application;
 
 namespace Host
 {
@@ -21,24 +28,42 @@ namespace Host
             ["HELP"] = _ => Help(),
             ["NETLOAD"] = arg => NetLoad(arg),
             ["SUBASSEMBLY"] = arg => Subassembly.BuildCorridor(Plugins, arg),
+            ["LIST"] = arg => Drawing.List(AcadApp.DocumentManager.MdiActiveDocument.Database, arg),
+            ["SAVE"] = arg => Drawing.Save(AcadApp.DocumentManager.MdiActiveDocument.Database, arg),
+            ["VIEW"] = _ => PrintView(),
+            ["PALETTE"] = arg => HostInput.PaletteCommand(arg),
         };
 
         [STAThread]
         public static int Main(string[] args)
         {
-            foreach (string arg in args)
+            Console.OutputEncoding = new UTF8Encoding(false);
+            string drawing = args.LastOrDefault(a => a.EndsWith(".json", StringComparison.OrdinalIgnoreCase));
+            try
+            {
+                AcadApp.DocumentManager.Add(drawing == null ? new Database() : Drawing.Load(drawing), drawing ?? "Drawing1");
+            }
+            catch (System.Exception ex)
+            {
+                Console.WriteLine("Cannot open " + drawing + ": " + ex.Message);
+                return 2;
+            }
+            HostInput.WatchDialogs();
+            AppDomain.CurrentDomain.AssemblyResolve += ResolveDependency;
+            foreach (string arg in args.Where(a => a != drawing))
             {
                 if (!NetLoad(arg))
                     return 2;
             }
             string line;
-            while ((line = Console.ReadLine()) != null)
+            while ((line = HostInput.ReadLine()) != null)
             {
-                line = line.Trim();
-                if (line.Length == 0 || line.StartsWith("#"))
+                if (line.Length == 0)
                     continue;
+                HostInput.NewLine();
                 Console.WriteLine("Command: " + line);
                 RunCommand(line);
+                System.Windows.Forms.Application.DoEvents();
             }
             return 0;
         }
@@ -75,6 +100,19 @@ namespace Host
             }
             Console.WriteLine("Loaded " + assembly.GetName().Name);
             return true;
+        }
+
+        /// <summary>
+        /// A plug-in's dependency the runtime cannot bind by its full name (such as the resource
+        /// reader its resources name at another version): an assembly already loaded with that
+        /// simple name, else the file of that name beside a loaded plug-in.
+        /// </summary>
+        private static Assembly ResolveDependency(object sender, ResolveEventArgs e)
+        {
+            string name = new AssemblyName(e.Name).Name;
+            Assembly loaded = AppDomain.CurrentDomain.GetAssemblies().FirstOrDefault(a => a.GetName().Name == name);
+            string path = Plugins.Select(p => Path.Combine(Path.GetDirectoryName(p.Location), name + ".dll")).FirstOrDefault(File.Exists);
+            return loaded ?? (path == null ? null : Assembly.LoadFrom(path));
         }
 
         /// <summary>Runs one typed command line: a host command or a plug-in's command.</summary>
@@ -125,6 +163,12 @@ namespace Host
                 messages.Add(e.GetType().Name + ": " + e.Message);
             }
             return string.Join(" <- ", messages);
+        }
+
+        private static void PrintView()
+        {
+            ViewTableRecord view = AcadApp.DocumentManager.MdiActiveDocument.Editor.GetCurrentView();
+            Console.WriteLine(FormattableString.Invariant($"View: center {view.CenterPoint}, width {view.Width:0.###}, height {view.Height:0.###}"));
         }
 
         private static void Help()

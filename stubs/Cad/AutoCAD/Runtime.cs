@@ -72,6 +72,8 @@ namespace Autodesk.AutoCAD.Runtime
         KeyNotFound,
         NullObjectId,
         WasErased,
-        UserBreak
+        UserBreak,
+        DuplicateRecordName,
+        RegisteredApplicationIdNotFound
     }
 }

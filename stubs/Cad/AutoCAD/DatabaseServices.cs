@@ -1,0 +1,356 @@
+// Stand-in for Autodesk.AutoCAD.DatabaseServices: the drawing database as a plain list of objects
+// that know their owner, object ids that point at them, transactions (nested; an aborted one
+// erases the objects it made; the TopTransaction handed to helpers ends only with its owner),
+// XData kept per registered application, symbol tables, dictionaries and the view record.
+// Changes made to existing objects stay even when a transaction aborts.
+using System;
+using System.Collections;
+using System.Collections.Generic;
+using System.Linq;
+using Autodesk.AutoCAD.Geometry;
+using Autodesk.AutoCAD.Runtime;
+
+namespace Autodesk.AutoCAD.DatabaseServices
+{
+    public enum OpenMode { ForRead = 0, ForWrite = 1, ForNotify = 2 }
+
+    public enum DxfCode { ExtendedDataAsciiString = 1000, ExtendedDataRegAppName = 1001 }
+
+    public struct Handle
+    {
+        public Handle(long value) { Value = value; }
+        public long Value { get; }
+        public override string ToString() => Value.ToString("X");
+    }
+
+    public struct ObjectId : IEquatable<ObjectId>
+    {
+        internal ObjectId(DBObject obj) { Object = obj; }
+        internal DBObject Object { get; }
+        public static ObjectId Null => default(ObjectId);
+        public bool IsNull => Object == null;
+        public bool IsErased => Object != null && Object.IsErased;
+        public bool IsValid => Object != null && !Object.IsErased;
+        public Handle Handle => Object?.Handle ?? default(Handle);
+        public Database Database => Object?.Database;
+        public bool Equals(ObjectId other) => ReferenceEquals(Object, other.Object);
+        public override bool Equals(object obj) => obj is ObjectId id && Equals(id);
+        public override int GetHashCode() => Object == null ? 0 : Object.GetHashCode();
+        public static bool operator ==(ObjectId a, ObjectId b) => a.Equals(b);
+        public static bool operator !=(ObjectId a, ObjectId b) => !a.Equals(b);
+        public override string ToString() => "(" + Handle + ")";
+    }
+
+    public class ObjectIdCollection : IEnumerable<ObjectId>
+    {
+        private readonly List<ObjectId> ids = new List<ObjectId>();
+        public ObjectIdCollection() { }
+        public ObjectIdCollection(ObjectId[] ids) { this.ids.AddRange(ids); }
+        public int Count => ids.Count;
+        public ObjectId this[int index] { get => ids[index]; set => ids[index] = value; }
+        public int Add(ObjectId id) { ids.Add(id); return ids.Count - 1; }
+        public bool Contains(ObjectId id) => ids.Contains(id);
+        public IEnumerator<ObjectId> GetEnumerator() => ids.GetEnumerator();
+        IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
+    }
+
+    public struct TypedValue
+    {
+        public TypedValue(int typeCode, object value) { TypeCode = (short)typeCode; Value = value; }
+        public short TypeCode { get; }
+        public object Value { get; }
+        public override string ToString() => "(" + TypeCode + "," + Value + ")";
+    }
+
+    public class ResultBuffer : IEnumerable<TypedValue>, IDisposable
+    {
+        private readonly List<TypedValue> values = new List<TypedValue>();
+        public ResultBuffer() { }
+        public ResultBuffer(params TypedValue[] values) { this.values.AddRange(values); }
+        public void Add(TypedValue value) => values.Add(value);
+        public TypedValue[] AsArray() => values.ToArray();
+        public IEnumerator<TypedValue> GetEnumerator() => values.GetEnumerator();
+        IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
+        public void Dispose() { }
+    }
+
+    /// <summary>An object of the drawing. Reads and writes go straight to it, open or not.</summary>
+    public abstract class DBObject : IDisposable
+    {
+        // XData by application name, in the order the groups were attached.
+        internal readonly List<KeyValuePair<string, List<TypedValue>>> XDataGroups = new List<KeyValuePair<string, List<TypedValue>>>();
+
+        public Database Database { get; internal set; }
+        public Handle Handle { get; internal set; }
+        public ObjectId ObjectId => Database == null ? ObjectId.Null : new ObjectId(this);
+        public ObjectId Id => ObjectId;
+        public ObjectId OwnerId { get; internal set; }
+        public bool IsErased { get; internal set; }
+
+        public void Erase() => IsErased = true;
+
+        /// <summary>Every group: 1001 application name, then its values; Nothing when there is none.</summary>
+        public ResultBuffer XData
+        {
+            get
+            {
+                if (XDataGroups.Count == 0)
+                    return null;
+                var rb = new ResultBuffer();
+                foreach (var group in XDataGroups)
+                {
+                    rb.Add(new TypedValue((int)DxfCode.ExtendedDataRegAppName, group.Key));
+                    group.Value.ForEach(rb.Add);
+                }
+                return rb;
+            }
+            set
+            {
+                // Each group named in the buffer replaces that application's group; a name alone removes it.
+                string app = null;
+                var groups = new List<KeyValuePair<string, List<TypedValue>>>();
+                foreach (TypedValue tv in value ?? new ResultBuffer())
+                {
+                    if (tv.TypeCode == (int)DxfCode.ExtendedDataRegAppName)
+                    {
+                        app = tv.Value.ToString();
+                        if (Database != null && !Database.RegAppTable.Has(app))
+                            throw new Runtime.Exception(ErrorStatus.RegisteredApplicationIdNotFound, "eRegisteredApplicationIdNotFound: " + app);
+                        groups.Add(new KeyValuePair<string, List<TypedValue>>(app, new List<TypedValue>()));
+                    }
+                    else if (app == null)
+                        throw new Runtime.Exception(ErrorStatus.InvalidInput, "XData must begin with an application name");
+                    else
+                        groups[groups.Count - 1].Value.Add(tv);
+                }
+                foreach (var group in groups)
+                {
+                    int at = XDataGroups.FindIndex(g => g.Key == group.Key);
+                    if (at >= 0)
+                        XDataGroups.RemoveAt(at);
+                    if (group.Value.Count > 0)
+                        XDataGroups.Insert(at >= 0 ? at : XDataGroups.Count, group);
+                }
+            }
+        }
+
+        public ResultBuffer GetXDataForApplication(string applicationName)
+        {
+            var group = XDataGroups.FirstOrDefault(g => g.Key == applicationName);
+            if (group.Key == null)
+                return null;
+            var rb = new ResultBuffer(new TypedValue((int)DxfCode.ExtendedDataRegAppName, group.Key));
+            group.Value.ForEach(rb.Add);
+            return rb;
+        }
+
+        public void Dispose() { }
+
+        public static bool operator ==(DBObject a, DBObject b) => ReferenceEquals(a, b);
+        public static bool operator !=(DBObject a, DBObject b) => !ReferenceEquals(a, b);
+        public override bool Equals(object obj) => ReferenceEquals(this, obj);
+        public override int GetHashCode() => base.GetHashCode();
+    }
+
+    public class Entity : DBObject
+    {
+        public string Layer { get; set; } = "0";
+    }
+
+    public abstract class SymbolTableRecord : DBObject
+    {
+        public string Name { get; set; }
+    }
+
+    public class RegAppTableRecord : SymbolTableRecord { }
+
+    public class BlockTableRecord : SymbolTableRecord, IEnumerable<ObjectId>
+    {
+        public const string ModelSpace = "*Model_Space";
+
+        public ObjectId AppendEntity(Entity entity)
+        {
+            Database.Add(entity, this);
+            return entity.ObjectId;
+        }
+
+        public IEnumerator<ObjectId> GetEnumerator() => Database.OwnedBy(this).Select(o => o.ObjectId).GetEnumerator();
+        IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
+    }
+
+    /// <summary>A named table of records: the records are the database objects it owns.</summary>
+    public abstract class SymbolTable : DBObject, IEnumerable<ObjectId>
+    {
+        private IEnumerable<SymbolTableRecord> Records => Database.OwnedBy(this).OfType<SymbolTableRecord>();
+        public bool Has(string key) => Records.Any(r => string.Equals(r.Name, key, StringComparison.OrdinalIgnoreCase));
+        public ObjectId this[string key] => Records.FirstOrDefault(r => string.Equals(r.Name, key, StringComparison.OrdinalIgnoreCase))?.ObjectId
+            ?? throw new Runtime.Exception(ErrorStatus.KeyNotFound, "eKeyNotFound: " + key);
+
+        public ObjectId Add(SymbolTableRecord record)
+        {
+            if (Has(record.Name))
+                throw new Runtime.Exception(ErrorStatus.DuplicateRecordName, "eDuplicateRecordName: " + record.Name);
+            Database.Add(record, this);
+            return record.ObjectId;
+        }
+
+        public IEnumerator<ObjectId> GetEnumerator() => Records.Select(r => r.ObjectId).GetEnumerator();
+        IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
+    }
+
+    public class RegAppTable : SymbolTable { }
+
+    public class BlockTable : SymbolTable { }
+
+    /// <summary>A dictionary of named objects (the drawing's table styles).</summary>
+    public class DBDictionary : DBObject, IEnumerable<KeyValuePair<string, ObjectId>>
+    {
+        private IEnumerable<TableStyle> Entries => Database.OwnedBy(this).OfType<TableStyle>();
+        public bool Contains(string entryName) => Entries.Any(e => e.Name == entryName);
+        public ObjectId GetAt(string entryName) => Entries.FirstOrDefault(e => e.Name == entryName)?.ObjectId
+            ?? throw new Runtime.Exception(ErrorStatus.KeyNotFound, "eKeyNotFound: " + entryName);
+        public int Count => Entries.Count();
+        public IEnumerator<KeyValuePair<string, ObjectId>> GetEnumerator() => Entries.Select(e => new KeyValuePair<string, ObjectId>(e.Name, e.ObjectId)).GetEnumerator();
+        IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
+    }
+
+    public class ViewTableRecord : SymbolTableRecord
+    {
+        public Point3d Target { get; set; }
+        public Point2d CenterPoint { get; set; }
+        public double Width { get; set; }
+        public double Height { get; set; }
+    }
+
+    public static class HostApplicationServices
+    {
+        /// <summary>The database of the active document.</summary>
+        public static Database WorkingDatabase => ApplicationServices.Application.DocumentManager.MdiActiveDocument?.Database;
+    }
+
+    /// <summary>The drawing: its objects, the tables every drawing has, and its transactions.</summary>
+    public class Database : IDisposable
+    {
+        private readonly List<DBObject> objects = new List<DBObject>();
+        private long nextHandle = 1;
+
+        public Database()
+        {
+            TransactionManager = new TransactionManager(this);
+            RegAppTableId = Add(new RegAppTable(), null).ObjectId;
+            BlockTableId = Add(new BlockTable(), null).ObjectId;
+            TableStyleDictionaryId = Add(new DBDictionary(), null).ObjectId;
+            var modelSpace = new BlockTableRecord { Name = BlockTableRecord.ModelSpace };
+            CurrentSpaceId = Add(modelSpace, BlockTableId.Object).ObjectId;
+            Add(new TableStyle { Name = "Standard" }, TableStyleDictionaryId.Object);
+        }
+
+        public TransactionManager TransactionManager { get; }
+        public ObjectId RegAppTableId { get; }
+        public ObjectId BlockTableId { get; }
+        public ObjectId TableStyleDictionaryId { get; }
+        public ObjectId CurrentSpaceId { get; }
+        internal RegAppTable RegAppTable => (RegAppTable)RegAppTableId.Object;
+        internal BlockTableRecord ModelSpace => (BlockTableRecord)CurrentSpaceId.Object;
+
+        /// <summary>The objects of the drawing that are not erased, in the order they were added.</summary>
+        internal IEnumerable<DBObject> Objects => objects.Where(o => !o.IsErased);
+        internal IEnumerable<DBObject> OwnedBy(DBObject owner) => Objects.Where(o => o.OwnerId.Object == owner);
+
+        /// <summary>Adds an object under its owner; the transaction on top remembers it as made.</summary>
+        internal DBObject Add(DBObject obj, DBObject owner, long handle = 0)
+        {
+            if (obj.Database == this && !obj.IsErased)
+                return obj;
+            obj.Database = this;
+            obj.IsErased = false;
+            if (handle == 0)
+                handle = nextHandle;
+            nextHandle = Math.Max(nextHandle, handle + 1);
+            obj.Handle = new Handle(handle);
+            obj.OwnerId = owner == null ? ObjectId.Null : owner.ObjectId;
+            objects.Add(obj);
+            TransactionManager.Made(obj);
+            return obj;
+        }
+
+        public void Dispose() { }
+    }
+
+    public class TransactionManager
+    {
+        private readonly Database database;
+        private readonly List<Transaction> active = new List<Transaction>();
+
+        internal TransactionManager(Database database) { this.database = database; }
+
+        public Transaction StartTransaction()
+        {
+            var transaction = new Transaction(this);
+            active.Add(transaction);
+            return transaction;
+        }
+
+        public int NumberOfActiveTransactions => active.Count;
+
+        /// <summary>The innermost open transaction, handed out so that disposing it does not end it.</summary>
+        public Transaction TopTransaction => active.Count == 0 ? null : new Transaction(this) { target = active[active.Count - 1] };
+
+        internal void Made(DBObject obj)
+        {
+            if (active.Count > 0)
+                active[active.Count - 1].made.Add(obj);
+        }
+
+        internal void End(Transaction transaction, bool commit)
+        {
+            int at = active.IndexOf(transaction);
+            if (at < 0)
+                return;
+            // Transactions opened inside this one end with it.
+            for (int i = active.Count - 1; i > at; i--)
+                End(active[i], commit);
+            active.RemoveAt(at);
+            if (!commit)
+                transaction.made.ForEach(o => o.IsErased = true);
+            else if (at > 0)
+                active[at - 1].made.AddRange(transaction.made);
+        }
+    }
+
+    public class Transaction : IDisposable
+    {
+        private readonly TransactionManager manager;
+        internal Transaction target;
+        internal readonly List<DBObject> made = new List<DBObject>();
+
+        internal Transaction(TransactionManager manager) { this.manager = manager; }
+
+        public DBObject GetObject(ObjectId id, OpenMode mode) => GetObject(id, mode, false);
+
+        public DBObject GetObject(ObjectId id, OpenMode mode, bool openErased)
+        {
+            if (id.IsNull)
+                throw new Runtime.Exception(ErrorStatus.NullObjectId, "eNullObjectId");
+            if (id.IsErased && !openErased)
+                throw new Runtime.Exception(ErrorStatus.WasErased, "eWasErased");
+            return id.Object;
+        }
+
+        public void AddNewlyCreatedDBObject(DBObject obj, bool add)
+        {
+            if (!add)
+                obj.IsErased = true;
+        }
+
+        public void Commit() => manager.End(target ?? this, true);
+        public void Abort() => manager.End(target ?? this, false);
+
+        /// <summary>Ends a transaction that was neither committed nor aborted as aborted; a handed-out TopTransaction stays open.</summary>
+        public void Dispose()
+        {
+            if (target == null)
+                manager.End(this, false);
+        }
+    }
+}

@@ -1,0 +1,84 @@
+// Stand-in for Autodesk.AutoCAD.Windows: a palette set shows the controls added to it in a real
+// modeless window once it is made visible; the host command PALETTE acts on that window.
+using System;
+using System.Collections.Generic;
+using System.Drawing;
+using System.Windows.Forms;
+
+namespace Autodesk.AutoCAD.Windows
+{
+    [Flags]
+    public enum DockSides { None = 0, Left = 1, Right = 2, Top = 4, Bottom = 8 }
+
+    [Flags]
+    public enum PaletteSetStyles { ShowPropertiesMenu = 1, ShowAutoHideButton = 2, ShowCloseButton = 4, NameEditable = 8, ShowTabForSingle = 16, Snappable = 32 }
+
+    public class Palette
+    {
+        internal Palette(string name, Control control) { Name = name; Control = control; }
+        public string Name { get; set; }
+        internal Control Control { get; }
+    }
+
+    public class PaletteSet
+    {
+        internal static readonly List<Form> Windows = new List<Form>();
+        private readonly List<Palette> palettes = new List<Palette>();
+        private Form window;
+        private bool visible;
+
+        public PaletteSet(string name) { Name = name; }
+        public PaletteSet(string name, Guid toolId) : this(name) { }
+
+        public string Name { get; set; }
+        public int Count => palettes.Count;
+        public Palette this[int index] => palettes[index];
+        public DockSides Dock { get; set; }
+        public DockSides DockEnabled { get; set; }
+        public PaletteSetStyles Style { get; set; }
+        public int Opacity { get; set; } = 100;
+        public Icon Icon { get; set; }
+        public Size Size { get; set; } = new Size(300, 400);
+        public Size MinimumSize { get; set; }
+        public Point Location { get; set; }
+
+        public Palette Add(string name, Control control)
+        {
+            var palette = new Palette(name, control);
+            palettes.Add(palette);
+            return palette;
+        }
+
+        /// <summary>Showing it opens the window with every palette's control in it.</summary>
+        public bool Visible
+        {
+            get => visible;
+            set
+            {
+                visible = value;
+                if (value)
+                {
+                    if (window == null || window.IsDisposed)
+                    {
+                        window = new Form { Text = Name, ShowInTaskbar = false, AutoScroll = true };
+                        Windows.Add(window);
+                    }
+                    window.Size = new Size(Math.Max(Size.Width, MinimumSize.Width), Math.Max(Size.Height, MinimumSize.Height));
+                    window.StartPosition = FormStartPosition.Manual;
+                    window.Location = Location;
+                    int top = 0;
+                    foreach (Palette palette in palettes)
+                    {
+                        if (palette.Control.Parent != window)
+                            window.Controls.Add(palette.Control);
+                        palette.Control.Top = top;
+                        top += palette.Control.Height;
+                    }
+                    window.Show();
+                }
+                else
+                    window?.Hide();
+            }
+        }
+    }
+}

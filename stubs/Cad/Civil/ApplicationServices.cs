@@ -1,0 +1,22 @@
+// Stand-in for Autodesk.Civil.ApplicationServices: the civil view of the active drawing.
+using System.Linq;
+using Autodesk.AutoCAD.DatabaseServices;
+using Autodesk.Civil.DatabaseServices;
+using AcadApplication = Autodesk.AutoCAD.ApplicationServices.Application;
+
+namespace Autodesk.Civil.ApplicationServices
+{
+    public static class CivilApplication
+    {
+        public static CivilDocument ActiveDocument => new CivilDocument(AcadApplication.DocumentManager.MdiActiveDocument.Database);
+    }
+
+    public class CivilDocument
+    {
+        private readonly Database database;
+        internal CivilDocument(Database database) { this.database = database; }
+
+        /// <summary>The alignments of the drawing, in the order they were added.</summary>
+        public ObjectIdCollection GetAlignmentIds() => new ObjectIdCollection(database.Objects.OfType<Alignment>().Select(a => a.ObjectId).ToArray());
+    }
+}

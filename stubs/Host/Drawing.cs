@@ -1,0 +1,298 @@
+// The drawing file of the host program: plain JSON read into the stand-in database, and written
+// back from it, so that what a command changed can be read. Objects: alignments (start station,
+// point and direction in degrees; entities with their sub-entities: lines by length, arcs by
+// radius and length, clothoids by length and radii, "clockwise" for right-hand curves; design
+// speeds; cant curves with critical stations; cross slopes [station, slope]; the design criteria
+// file, a path from the host program's folder; XData), profiles (points of vertical intersection
+// with optional vertical curves) and tables; "productVersion" is the host version the drawing
+// is opened with. The host command LIST prints every object with
+// what the stand-in computes for it.
+using System;
+using System.Collections;
+using System.Collections.Generic;
+using System.Globalization;
+using System.IO;
+using System.Linq;
+using System.Reflection;
+using Autodesk.AutoCAD.DatabaseServices;
+using Autodesk.AutoCAD.Geometry;
+using Autodesk.Civil.DatabaseServices;
+using Newtonsoft.Json;
+using Newtonsoft.Json.Linq;
+
+namespace Host
+{
+    internal static class Drawing
+    {
+        public static Database Load(string path)
+        {
+            var db = new Database();
+            JObject file = JObject.Parse(File.ReadAllText(path));
+            if (file["productVersion"] != null)
+                Autodesk.Aec.ProductInformation.VersionIdAsDouble = (double)file["productVersion"];
+            foreach (string app in file["regApps"]?.Values<string>() ?? Enumerable.Empty<string>())
+                db.RegAppTable.Add(new RegAppTableRecord { Name = app });
+            foreach (string style in file["tableStyles"]?.Values<string>() ?? Enumerable.Empty<string>())
+            {
+                var styles = (DBDictionary)db.TableStyleDictionaryId.Object;
+                if (!styles.Contains(style))
+                    db.Add(new TableStyle { Name = style }, styles);
+            }
+            foreach (JObject o in file["objects"] ?? new JArray())
+            {
+                Entity entity;
+                switch ((string)o["type"])
+                {
+                    case "Alignment": entity = LoadAlignment(o); break;
+                    case "Profile": entity = LoadProfile(o, db); break;
+                    case "Table": entity = LoadTable(o, db); break;
+                    default: throw new InvalidDataException("Unknown object type " + o["type"]);
+                }
+                entity.Layer = (string)o["layer"] ?? "0";
+                long handle = o["handle"] == null ? 0 : long.Parse((string)o["handle"], NumberStyles.HexNumber);
+                db.Add(entity, db.ModelSpace, handle);
+                foreach (JProperty group in ((JObject)o["xdata"] ?? new JObject()).Properties())
+                {
+                    if (!db.RegAppTable.Has(group.Name))
+                        db.RegAppTable.Add(new RegAppTableRecord { Name = group.Name });
+                    var values = new List<TypedValue> { new TypedValue((int)DxfCode.ExtendedDataRegAppName, group.Name) };
+                    values.AddRange(group.Value.Select(v => new TypedValue((int)v[0], ((JValue)v[1]).Value)));
+                    entity.XData = new ResultBuffer(values.ToArray());
+                }
+            }
+            return db;
+        }
+
+        private static double Num(JToken o, string name, double otherwise = 0) => o[name] == null ? otherwise : (double)o[name];
+
+        private static Alignment LoadAlignment(JObject o)
+        {
+            var alignment = new Alignment { Name = (string)o["name"], Description = (string)o["description"] };
+            double[] start = o["start"]?.ToObject<double[]>() ?? new double[2];
+            foreach (JObject e in o["entities"] ?? new JArray())
+            {
+                bool clockwise = (bool?)e["clockwise"] ?? false;
+                List<AlignmentSubEntity> subs = (e["subEntities"] ?? new JArray { e }).Select(s => LoadSubEntity((JObject)s, (bool?)s["clockwise"] ?? clockwise)).ToList();
+                switch ((string)e["type"])
+                {
+                    case "Line": alignment.AddEntity(new AlignmentLine((AlignmentSubEntityLine)subs[0])); break;
+                    case "Arc": alignment.AddEntity(new AlignmentArc((AlignmentSubEntityArc)subs[0])); break;
+                    case "Spiral": alignment.AddEntity(new AlignmentSpiral((AlignmentSubEntitySpiral)subs[0])); break;
+                    case "SpiralCurveSpiral": case "SpiralCurve": case "CurveSpiral": alignment.AddEntity(new AlignmentSCS(subs)); break;
+                    case "SpiralLineSpiral": case "SpiralLine": case "LineSpiral": alignment.AddEntity(new AlignmentSTS(subs)); break;
+                    case "SpiralCurveSpiralCurveSpiral": alignment.AddEntity(new AlignmentSCSCS(subs)); break;
+                    case "SpiralCurveSpiralSpiralCurveSpiral": alignment.AddEntity(new AlignmentSCSSCS(subs)); break;
+                    default: throw new InvalidDataException("Unknown alignment entity " + e["type"]);
+                }
+            }
+            alignment.SetStart(Num(o, "startStation"), new Point2d(start[0], start[1]), Num(o, "direction") * Math.PI / 180);
+            foreach (JObject s in o["designSpeeds"] ?? new JArray())
+                alignment.DesignSpeeds.Add(Num(s, "station"), Num(s, "value")).Comment = (string)s["comment"];
+            if (o["criteriaFileName"] != null)
+                alignment.CriteriaFileName = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, (string)o["criteriaFileName"]);
+            foreach (JArray c in o["crossSlopes"] ?? new JArray())
+                alignment.CrossSlopes[(double)c[0]] = (double)c[1];
+            foreach (JObject c in o["cantCurves"] ?? new JArray())
+            {
+                var curve = new CANTCurve { StartStation = Num(c, "startStation"), EndStation = Num(c, "endStation") };
+                foreach (JObject s in c["criticalStations"] ?? new JArray())
+                    curve.Stations.Add(new CANTCriticalStation { Station = Num(s, "station"), StationType = (CANTCriticalStationType)Enum.Parse(typeof(CANTCriticalStationType), (string)s["type"]), AppliedCANT = Num(s, "appliedCANT") });
+                alignment.CantCurveList.Add(curve);
+            }
+            return alignment;
+        }
+
+        private static AlignmentSubEntity LoadSubEntity(JObject s, bool clockwise)
+        {
+            switch ((string)s["type"])
+            {
+                case "Line": return new AlignmentSubEntityLine { Length = Num(s, "length") };
+                case "Arc": var arc = new AlignmentSubEntityArc { Clockwise = clockwise, Radius = Num(s, "radius") }; arc.Length = Num(s, "length"); return arc;
+                case "Spiral":
+                    return new AlignmentSubEntitySpiral
+                    {
+                        Clockwise = clockwise, Length = Num(s, "length"),
+                        RadiusIn = Num(s, "radiusIn", double.PositiveInfinity), RadiusOut = Num(s, "radiusOut", double.PositiveInfinity)
+                    };
+                default: throw new InvalidDataException("Unknown sub-entity " + s["type"]);
+            }
+        }
+
+        private static Profile LoadProfile(JObject o, Database db)
+        {
+            var profile = new Profile { Name = (string)o["name"] };
+            string alignment = (string)o["alignment"];
+            profile.AlignmentId = db.Objects.OfType<Alignment>().FirstOrDefault(a => a.Name == alignment)?.ObjectId ?? ObjectId.Null;
+            foreach (JObject p in o["pvis"] ?? new JArray())
+            {
+                profile.Pvis.Add(new ProfilePVI
+                {
+                    Station = Num(p, "station"), Elevation = Num(p, "elevation"),
+                    CurveType = p["curve"] == null ? (ProfileEntityType?)null : (ProfileEntityType)Enum.Parse(typeof(ProfileEntityType), (string)p["curve"]),
+                    Radius = Num(p, "radius"), Length1 = Num(p, "length", Num(p, "length1")), Length2 = Num(p, "length2")
+                });
+            }
+            profile.Layout();
+            return profile;
+        }
+
+        private static Table LoadTable(JObject o, Database db)
+        {
+            var table = new Table();
+            string[][] cells = o["cells"]?.ToObject<string[][]>() ?? new string[0][];
+            table.SetSize(cells.Length, cells.Length == 0 ? 0 : cells.Max(r => r.Length));
+            for (int r = 0; r < cells.Length; r++)
+                for (int c = 0; c < cells[r].Length; c++)
+                    table[r, c].TextString = cells[r][c];
+            double[] position = o["position"]?.ToObject<double[]>() ?? new double[3];
+            table.Position = new Point3d(position[0], position[1], position.Length > 2 ? position[2] : 0);
+            var styles = (DBDictionary)db.TableStyleDictionaryId.Object;
+            string style = (string)o["style"];
+            if (style != null && styles.Contains(style))
+                table.TableStyle = styles.GetAt(style);
+            return table;
+        }
+
+        public static void Save(Database db, string path)
+        {
+            var objects = new JArray();
+            foreach (Entity entity in db.Objects.OfType<Entity>())
+            {
+                JObject o = entity is Alignment a ? SaveAlignment(a) : entity is Profile p ? SaveProfile(p) : entity is Table t ? SaveTable(t) : null;
+                if (o == null)
+                    continue;
+                o.AddFirst(new JProperty("handle", entity.Handle.ToString()));
+                o["layer"] = entity.Layer;
+                if (entity.XDataGroups.Count > 0)
+                    o["xdata"] = new JObject(entity.XDataGroups.Select(g => new JProperty(g.Key, new JArray(g.Value.Select(v => new JArray(v.TypeCode, v.Value))))));
+                objects.Add(o);
+            }
+            var file = new JObject
+            {
+                ["regApps"] = new JArray(db.RegAppTable.Select(id => ((RegAppTableRecord)id.Object).Name)),
+                ["tableStyles"] = new JArray(((DBDictionary)db.TableStyleDictionaryId.Object).Select(s => s.Key)),
+                ["objects"] = objects
+            };
+            File.WriteAllText(path, file.ToString(Formatting.Indented));
+        }
+
+        private static JObject SaveAlignment(Alignment a)
+        {
+            var o = new JObject
+            {
+                ["type"] = "Alignment", ["name"] = a.Name, ["startStation"] = a.StartingStation,
+                ["start"] = new JArray(a.StartPointOfChain.X, a.StartPointOfChain.Y), ["direction"] = a.StartDirectionOfChain * 180 / Math.PI,
+                ["entities"] = new JArray(a.EntityList.Select(e => new JObject
+                {
+                    ["type"] = e.EntityType.ToString(),
+                    ["subEntities"] = new JArray(e.Subs.Select(SaveSubEntity))
+                })),
+                ["designSpeeds"] = new JArray(a.DesignSpeeds.Select(s => new JObject { ["station"] = s.Station, ["value"] = s.Value, ["comment"] = s.Comment })),
+                ["cantCurves"] = new JArray(a.CantCurveList.Select(c => new JObject
+                {
+                    ["startStation"] = c.StartStation, ["endStation"] = c.EndStation,
+                    ["criticalStations"] = new JArray(c.CANTCriticalStations.Select(s => new JObject { ["station"] = s.Station, ["type"] = s.StationType.ToString(), ["appliedCANT"] = s.AppliedCANT }))
+                }))
+            };
+            if (a.Description != null)
+                o["description"] = a.Description;
+            if (a.CriteriaFileName != null)
+                o["criteriaFileName"] = a.CriteriaFileName;
+            if (a.CrossSlopes.Count > 0)
+                o["crossSlopes"] = new JArray(a.CrossSlopes.Select(c => new JArray(c.Key, c.Value)));
+            return o;
+        }
+
+        private static JObject SaveSubEntity(AlignmentSubEntity s)
+        {
+            var o = new JObject { ["type"] = s.SubEntityType.ToString(), ["length"] = s.Length };
+            if (s is AlignmentSubEntityArc arc)
+            {
+                o["radius"] = arc.Radius;
+                o["clockwise"] = arc.Clockwise;
+            }
+            if (s is AlignmentSubEntitySpiral spiral)
+            {
+                if (!double.IsInfinity(spiral.RadiusIn)) o["radiusIn"] = spiral.RadiusIn;
+                if (!double.IsInfinity(spiral.RadiusOut)) o["radiusOut"] = spiral.RadiusOut;
+                o["clockwise"] = spiral.Clockwise;
+            }
+            return o;
+        }
+
+        private static JObject SaveProfile(Profile p) => new JObject
+        {
+            ["type"] = "Profile", ["name"] = p.Name, ["alignment"] = (p.AlignmentId.IsNull ? null : (p.AlignmentId.Object as Alignment)?.Name),
+            ["pvis"] = new JArray(p.Pvis.Select(v =>
+            {
+                var o = new JObject { ["station"] = v.Station, ["elevation"] = v.Elevation };
+                if (v.CurveType == ProfileEntityType.Circular) { o["curve"] = "Circular"; o["radius"] = v.Radius; }
+                if (v.CurveType == ProfileEntityType.ParabolaSymmetric) { o["curve"] = "ParabolaSymmetric"; o["length"] = v.Length1; }
+                if (v.CurveType == ProfileEntityType.ParabolaAsymmetric) { o["curve"] = "ParabolaAsymmetric"; o["length1"] = v.Length1; o["length2"] = v.Length2; }
+                return o;
+            }))
+        };
+
+        private static JObject SaveTable(Table t) => new JObject
+        {
+            ["type"] = "Table", ["style"] = (t.TableStyle.Object as TableStyle)?.Name,
+            ["position"] = new JArray(t.Position.X, t.Position.Y, t.Position.Z),
+            ["cells"] = new JArray(Enumerable.Range(0, t.Rows.Count).Select(r => new JArray(Enumerable.Range(0, t.Columns.Count).Select(c => t[r, c].TextString)))),
+            ["merged"] = new JArray(t.Merged.Select(m => new JArray(m.TopRow, m.LeftColumn, m.BottomRow, m.RightColumn)))
+        };
+
+        /// <summary>Prints every object of the drawing with its properties, what they hold and its XData.</summary>
+        public static void List(Database db, string filter)
+        {
+            foreach (Entity entity in db.Objects.OfType<Entity>())
+            {
+                string name = entity.GetType().GetProperty("Name")?.GetValue(entity) as string;
+                if (filter.Length > 0 && !string.Equals(filter, name, StringComparison.OrdinalIgnoreCase) && !string.Equals(filter, entity.GetType().Name, StringComparison.OrdinalIgnoreCase))
+                    continue;
+                Console.WriteLine(entity.GetType().Name + " handle " + entity.Handle);
+                Dump(entity, "  ");
+                foreach (var group in entity.XDataGroups)
+                    Console.WriteLine("  XData " + group.Key + ": " + string.Join(" | ", group.Value.Select(v => v.TypeCode + "=" + v.Value)));
+            }
+        }
+
+        private static readonly string[] Skipped = { "Database", "ObjectId", "Id", "OwnerId", "Handle", "IsErased", "XData", "Cells", "CANTCriticalStaitons", "Columns", "Rows" };
+
+        private static void Dump(object o, string indent)
+        {
+            foreach (PropertyInfo p in o.GetType().GetProperties(BindingFlags.Public | BindingFlags.Instance).Where(p => p.GetIndexParameters().Length == 0 && !Skipped.Contains(p.Name)))
+            {
+                object value = p.GetValue(o);
+                if (value is IEnumerable items && !(value is string))
+                {
+                    Console.WriteLine(indent + p.Name + ":");
+                    foreach (object item in items)
+                    {
+                        Console.WriteLine(indent + "  - " + item.GetType().Name);
+                        Dump(item, indent + "    ");
+                    }
+                }
+                else if (value != null && !(value is AlignmentSubEntity))
+                    Console.WriteLine(indent + p.Name + " = " + Format(value));
+            }
+            if (o is AlignmentEntity entity && entity.SubEntityCount > 1)
+            {
+                Console.WriteLine(indent + "SubEntities:");
+                foreach (AlignmentSubEntity sub in entity.Subs)
+                {
+                    Console.WriteLine(indent + "  - " + sub.GetType().Name);
+                    Dump(sub, indent + "    ");
+                }
+            }
+            if (o is Table table)
+                for (int r = 0; r < table.Rows.Count; r++)
+                    Console.WriteLine(indent + "Row " + r + ": " + string.Join(" | ", Enumerable.Range(0, table.Columns.Count).Select(c => table[r, c].TextString)));
+        }
+
+        private static string Format(object value) =>
+            value is double d ? d.ToString("0.######", CultureInfo.InvariantCulture)
+            : value is ObjectId id ? (id.IsNull ? "null" : id.Handle.ToString())
+            : value is Enum e ? e + " (" + Convert.ToInt32(e) + ")"
+            : Convert.ToString(value, CultureInfo.InvariantCulture);
+    }
+}
