@@ -271,7 +271,6 @@ Partial Public Class mirafen
 
                 nodo = nodo.Parent
                 nodo = nodo.Parent
-                nodo = nodo.Parent
                 indRanghi += 1
             Next
 

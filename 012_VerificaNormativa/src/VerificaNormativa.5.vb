@@ -37,7 +37,7 @@ Partial Public Class VerificaNormativa
         Dim testoBase = "Curva circolare non preceduta/seguita da una curva a raggio variabile ma di raggio maggiore di R'"
         Dim testoErrore = "Curva circolare non preceduta/seguita da una curva a raggio variabile"
 
-        Dim testoErrore2 As String
+        Dim testoErrore2 As String = testoErrore
 
         Try
             Entity1 = Alignment.GetEntityByOrder(i)
@@ -49,16 +49,18 @@ Partial Public Class VerificaNormativa
                 'sia i precedenti che i successivi
                 If CType(Entity1, AlignmentArc).Radius < m_RMax Then
 
-                    ' The first neighbour checked is the one at i + direction. One spiral on
-                    ' either side is enough to pass.
-                    EntityAdiacent = Alignment.GetEntityByOrder(i + direction)
+                    ' The first neighbour checked is the one at i + direction, when the arc is
+                    ' not the last entity. One spiral on either side is enough to pass.
+                    If i + direction < Alignment.Count Then
+                        EntityAdiacent = Alignment.GetEntityByOrder(i + direction)
 
-                    ' NextEntityIsASpiral returns -1 for errors and unsupported types, and 0
-                    ' for no spiral. Both count as a missing spiral here.
-                    If NextEntityIsASpiral(EntityAdiacent) < 1 Then
-                        testoErrore2 = testoErrore
-                    Else
-                        Return True
+                        ' NextEntityIsASpiral returns -1 for errors and unsupported types, and 0
+                        ' for no spiral. Both count as a missing spiral here.
+                        If NextEntityIsASpiral(EntityAdiacent) < 1 Then
+                            testoErrore2 = testoErrore
+                        Else
+                            Return True
+                        End If
                     End If
 
                     ' The opposite neighbour is not looked up when i is 0.

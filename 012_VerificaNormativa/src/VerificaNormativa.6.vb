@@ -22,7 +22,7 @@ Partial Public Class VerificaNormativa
         Dim sw As StreamWriter
         Try
             sw = New StreamWriter(fs)
-        Catch ex As Exception
+        Catch ex As System.Exception
             ' Without the report file nothing else runs.
             MsgBox("ERRORE: non riesco a creare il file di output '" + fs + "'", vbCritical, "ERRORE [111]")
             Exit Sub
@@ -130,13 +130,13 @@ Partial Public Class VerificaNormativa
                             End If
                         End If
                     Next
-                Catch ex As Exception
+                Catch ex As System.Exception
                     ' An XDATA error is reported but does not stop the analysis.
                     MsgBox("Lettura XDATA - " & ex.Message, vbInformation, "ERRORE [XD012]")
                 End Try
             End If
             'fine LETTURA XML 
-        Catch ex As Exception
+        Catch ex As System.Exception
             ' Any failure while reading the XML, including a missing or malformed criteria file,
             ' closes the report and ends the run.
             MsgBox("Lettura file XML - " + ex.Message, vbCritical, "ERRORE [222]")
@@ -156,7 +156,7 @@ Partial Public Class VerificaNormativa
                 sw.Close()
                 Exit Sub
             End If
-        Catch ex As Exception
+        Catch ex As System.Exception
             MsgBox(ex.Message, vbCritical, "ERRORE [FTS002]")
             sw.Close()
             Exit Sub
@@ -377,7 +377,7 @@ Partial Public Class VerificaNormativa
                                 MsgBox("ERRORE: il tracciato presenta interruzioni / non è continuo", vbCritical, "ERRORE [ST009]")
                                 sw.Close()
                                 Exit Sub
-                            Catch ex As Exception
+                            Catch ex As System.Exception
                                 ' This HResult is reported as the same alignment break. Any other
                                 ' exception is shown with its HResult, and both cases end the run.
                                 If ex.HResult = -2147024809 Then
@@ -754,7 +754,7 @@ Partial Public Class VerificaNormativa
                                 tmpProgMin = vel
 
                                 Trovato = True
-                            Catch ex As Exception
+                            Catch ex As System.Exception
                                 AlignSCS = AlignEnt
                                 AligSubEntitySpiralIn = AlignSCS.SpiralIn
                                 AlignSubEntitySpiralOut = AlignSCS.SpiralOut
@@ -823,7 +823,7 @@ Partial Public Class VerificaNormativa
                                 End Try
                                 velocizem = vel ' velocita media della curva composta
                                 Sts = True
-                            Catch ex As Exception
+                            Catch ex As System.Exception
                                 AlignSCS = AlignEnt
                                 AligSubEntitySpiralIn = AlignSCS.SpiralIn
                                 Dim numdue As Integer = AlignSCS.SubEntityCount
@@ -985,7 +985,7 @@ Partial Public Class VerificaNormativa
                                     MsgBox("ERRORE: il tracciato presenta interruzioni / non è continuo", vbCritical, "ERRORE [ST009]")
                                     sw.Close()
                                     Exit Sub
-                                Catch ex As Exception
+                                Catch ex As System.Exception
                                     If ex.HResult = -2147024809 Then
                                         'Alignment segment break detected
                                         MsgBox("ERRORE: il tracciato presenta interruzioni / non è continuo", vbCritical, "ERRORE [ST009]")
@@ -1075,7 +1075,7 @@ Partial Public Class VerificaNormativa
                 ' the drawing.
                 tr.Abort()
             End Using
-        Catch ex As Exception
+        Catch ex As System.Exception
             ' ex.Message is compared by exact text, so the literal must stay identical to the
             ' message the design-speed lookup throws. On a match the user is told to regenerate
             ' the speed diagram. segmento is the zero-based entity index, one less than the ID

@@ -26,6 +26,9 @@ namespace Autodesk.AutoCAD.DatabaseServices
     public struct ObjectId : IEquatable<ObjectId>
     {
         internal ObjectId(DBObject obj) { Object = obj; }
+        /// <summary>The id behind a pointer that OldIdPtr gave.</summary>
+        public ObjectId(IntPtr oldId) { Object = (DBObject)System.Runtime.InteropServices.GCHandle.FromIntPtr(oldId).Target; }
+        public IntPtr OldIdPtr => System.Runtime.InteropServices.GCHandle.ToIntPtr(System.Runtime.InteropServices.GCHandle.Alloc(Object, System.Runtime.InteropServices.GCHandleType.Weak));
         internal DBObject Object { get; }
         public static ObjectId Null => default(ObjectId);
         public bool IsNull => Object == null;
@@ -155,6 +158,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
     public class Entity : DBObject
     {
         public string Layer { get; set; } = "0";
+        public virtual void Explode(DBObjectCollection entitySet) => throw new Runtime.Exception(ErrorStatus.NotApplicable, "eNotApplicable");
     }
 
     public abstract class SymbolTableRecord : DBObject
@@ -256,6 +260,26 @@ namespace Autodesk.AutoCAD.DatabaseServices
         /// <summary>The objects of the drawing that are not erased, in the order they were added.</summary>
         internal IEnumerable<DBObject> Objects => objects.Where(o => !o.IsErased);
         internal IEnumerable<DBObject> OwnedBy(DBObject owner) => Objects.Where(o => o.OwnerId.Object == owner);
+
+        private ObjectId layerTableId;
+
+        /// <summary>The layer table, made with its layer "0" when first asked for.</summary>
+        public ObjectId LayerTableId
+        {
+            get
+            {
+                if (!layerTableId.IsValid)
+                {
+                    layerTableId = Add(new LayerTable(), null).ObjectId;
+                    Add(new LayerTableRecord { Name = "0" }, layerTableId.Object);
+                }
+                return layerTableId;
+            }
+        }
+
+        /// <summary>The id of the object with this handle; eUnknownHandle when there is none.</summary>
+        public ObjectId GetObjectId(bool createIfNotFound, Handle objHandle, int identifier) =>
+            Objects.FirstOrDefault(o => o.Handle.Value == objHandle.Value)?.ObjectId ?? throw new Runtime.Exception(ErrorStatus.KeyNotFound, "eUnknownHandle: " + objHandle);
 
         /// <summary>Adds an object under its owner; the transaction on top remembers it as made.</summary>
         internal DBObject Add(DBObject obj, DBObject owner, long handle = 0)

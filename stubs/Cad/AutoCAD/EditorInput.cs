@@ -31,7 +31,12 @@ namespace Autodesk.AutoCAD.EditorInput
         public void AddAllowedClass(Type type, bool match) => Allowed.Add(type);
     }
 
-    public class PromptPointOptions : PromptOptions
+    public class PromptCornerOptions : PromptOptions
+    {
+        public PromptCornerOptions(string message) : base(message) { }
+    }
+
+    public class PromptPointOptions : PromptCornerOptions
     {
         public PromptPointOptions(string message) : base(message) { }
     }

@@ -1,0 +1,288 @@
+// Stand-in for the drawing entities of Autodesk.AutoCAD.DatabaseServices that the node library
+// reads and makes: points, lines, arcs, circles and lightweight polylines compute their points,
+// segments, lengths and transformations for real; ellipses, helices, splines, 2d/3d polylines and
+// solids hold what is set on them (no solid modelling: ACIS output is refused).
+using System;
+using System.Collections;
+using System.Collections.Generic;
+using System.Linq;
+using Autodesk.AutoCAD.Geometry;
+
+namespace Autodesk.AutoCAD.DatabaseServices
+{
+    public class DBObjectCollection : IEnumerable, IDisposable
+    {
+        private readonly List<DBObject> items = new List<DBObject>();
+        public int Count => items.Count;
+        public DBObject this[int index] => items[index];
+        public int Add(DBObject value) { items.Add(value); return items.Count - 1; }
+        public IEnumerator GetEnumerator() => items.GetEnumerator();
+        public void Dispose() { }
+    }
+
+    public class DBPoint : Entity
+    {
+        public DBPoint() { }
+        public DBPoint(Point3d position) { Position = position; }
+        public Point3d Position { get; set; }
+    }
+
+    public abstract class Curve : Entity
+    {
+        public abstract Curve3d GetGeCurve();
+        public virtual Point3d StartPoint => GetGeCurve().StartPoint;
+        public virtual Point3d EndPoint => GetGeCurve().EndPoint;
+        public virtual bool Closed => StartPoint.DistanceTo(EndPoint) < 1e-9;
+        public virtual void TransformBy(Matrix3d transform) => throw new Runtime.Exception(Runtime.ErrorStatus.NotApplicable, "eNotApplicable");
+
+        /// <summary>The point at a distance along the curve from its start.</summary>
+        public virtual Point3d GetPointAtDist(double value)
+        {
+            Curve3d c = GetGeCurve();
+            Interval i = c.GetInterval();
+            double lo = i.LowerBound, hi = i.UpperBound;
+            for (int k = 0; k < 60; k++)
+            {
+                double m = (lo + hi) / 2;
+                if (c.GetLength(i.LowerBound, m, 0) < value) lo = m; else hi = m;
+            }
+            return c.EvaluatePoint((lo + hi) / 2);
+        }
+
+        /// <summary>Plane axes of an entity's normal (the arbitrary-axis rule).</summary>
+        internal static void Axes(Vector3d normal, out Vector3d x, out Vector3d y) => new Plane(Point3d.Origin, normal).Axes(out x, out y);
+    }
+
+    public class Line : Curve
+    {
+        public Line() { }
+        public Line(Point3d pointer1, Point3d pointer2) { StartPoint = pointer1; EndPoint = pointer2; }
+        public new Point3d StartPoint { get; set; }
+        public new Point3d EndPoint { get; set; }
+        public double Length => StartPoint.DistanceTo(EndPoint);
+        public override Curve3d GetGeCurve() => new LineSegment3d(StartPoint, EndPoint);
+        public override void TransformBy(Matrix3d transform) { StartPoint = StartPoint.TransformBy(transform); EndPoint = EndPoint.TransformBy(transform); }
+    }
+
+    /// <summary>An arc: centre, radius, normal, angles in radians from the normal's plane x axis, counter-clockwise.</summary>
+    public class Arc : Curve
+    {
+        public Arc() { }
+        public Arc(Point3d center, double radius, double startAngle, double endAngle) { Center = center; Radius = radius; StartAngle = startAngle; EndAngle = endAngle; }
+        public Arc(Point3d center, Vector3d normal, double radius, double startAngle, double endAngle) : this(center, radius, startAngle, endAngle) { Normal = normal; }
+        public Point3d Center { get; set; }
+        public double Radius { get; set; }
+        public Vector3d Normal { get; set; } = Vector3d.ZAxis;
+        public double StartAngle { get; set; }
+        public double EndAngle { get; set; }
+        public double TotalAngle { get { double a = (EndAngle - StartAngle) % (2 * Math.PI); return a <= 0 ? a + 2 * Math.PI : a; } }
+        public double Length => Radius * TotalAngle;
+
+        public override Curve3d GetGeCurve()
+        {
+            Axes(Normal, out Vector3d x, out Vector3d y);
+            return new CircularArc3d(Center, Normal, x * Math.Cos(StartAngle) + y * Math.Sin(StartAngle), Radius, 0, TotalAngle);
+        }
+
+        public override void TransformBy(Matrix3d transform)
+        {
+            Curve3d c = GetGeCurve();
+            var arc = new CircularArc3d(c.StartPoint.TransformBy(transform), c.EvaluatePoint(TotalAngle / 2).TransformBy(transform), c.EndPoint.TransformBy(transform));
+            Center = arc.Center; Radius = arc.Radius; Normal = arc.Normal;
+            Axes(Normal, out Vector3d x, out Vector3d y);
+            StartAngle = Math.Atan2(arc.ReferenceVector.DotProduct(y), arc.ReferenceVector.DotProduct(x));
+            EndAngle = StartAngle + arc.EndAngle;
+        }
+    }
+
+    public class Circle : Curve
+    {
+        public Circle() { }
+        public Circle(Point3d center, Vector3d normal, double radius) { Center = center; Normal = normal; Radius = radius; }
+        public Point3d Center { get; set; }
+        public double Radius { get; set; }
+        public Vector3d Normal { get; set; } = Vector3d.ZAxis;
+        public override Curve3d GetGeCurve() { Axes(Normal, out Vector3d x, out _); return new CircularArc3d(Center, Normal, x, Radius, 0, 2 * Math.PI); }
+    }
+
+    public class Ellipse : Curve
+    {
+        public Point3d Center { get; set; }
+        public Vector3d Normal { get; set; } = Vector3d.ZAxis;
+        public Vector3d MajorAxis { get; set; }
+        public double RadiusRatio { get; set; } = 1;
+        public double StartAngle { get; set; }
+        public double EndAngle { get; set; } = 2 * Math.PI;
+        public Vector3d MinorAxis => Normal.GetNormal().CrossProduct(MajorAxis) * RadiusRatio;
+        public double MajorRadius => MajorAxis.Length;
+        public double MinorRadius => MajorAxis.Length * RadiusRatio;
+        public override Curve3d GetGeCurve() => new EllipticalArc3d(Center, MajorAxis, MinorAxis, MajorRadius, MinorRadius, StartAngle, EndAngle);
+    }
+
+    public class Helix : Curve
+    {
+        public Point3d AxisPoint { get; set; }
+        public Vector3d AxisVector { get; set; } = Vector3d.ZAxis;
+        public Point3d StartPoint0 { get; set; }
+        public double TurnHeight { get; set; }
+        public double Turns { get; set; }
+        public override Point3d StartPoint => StartPoint0;
+        public Point3d GetAxisPoint() => AxisPoint;
+        public override Curve3d GetGeCurve() => throw new Runtime.Exception(Runtime.ErrorStatus.NotApplicable, "eNotApplicable");
+    }
+
+    public class Spline : Curve
+    {
+        internal readonly List<Point3d> ControlPoints = new List<Point3d>();
+        public int Degree { get; set; } = 3;
+        public int NumControlPoints => ControlPoints.Count;
+        public Point3d GetControlPointAt(int index) => ControlPoints[index];
+        public override Curve3d GetGeCurve() => new NurbCurve3d(new Point3dCollection(ControlPoints.ToArray()));
+    }
+
+    /// <summary>A lightweight polyline: 2d vertices with bulges in the plane of its normal, at its elevation.</summary>
+    public class Polyline : Curve
+    {
+        private readonly List<(Point2d point, double bulge, double startWidth, double endWidth)> vertices = new List<(Point2d, double, double, double)>();
+
+        public int NumberOfVertices => vertices.Count;
+        public new bool Closed { get; set; }
+        public double Elevation { get; set; }
+        public Vector3d Normal { get; set; } = Vector3d.ZAxis;
+
+        public void AddVertexAt(int index, Point2d pt, double bulge, double startWidth, double endWidth) => vertices.Insert(index, (pt, bulge, startWidth, endWidth));
+        public void RemoveVertexAt(int index) => vertices.RemoveAt(index);
+        public Point2d GetPoint2dAt(int index) => vertices[index].point;
+        public double GetBulgeAt(int index) => vertices[index].bulge;
+        public void SetBulgeAt(int index, double bulge) { var v = vertices[index]; vertices[index] = (v.point, bulge, v.startWidth, v.endWidth); }
+        public void SetPointAt(int index, Point2d pt) { var v = vertices[index]; vertices[index] = (pt, v.bulge, v.startWidth, v.endWidth); }
+
+        private Matrix3d ToWorld => Matrix3d.PlaneToWorld(new Plane(Point3d.Origin, Normal));
+        public Point3d GetPoint3dAt(int index) => new Point3d(vertices[index].point.X, vertices[index].point.Y, Elevation).TransformBy(ToWorld);
+
+        public LineSegment3d GetLineSegmentAt(int index) => new LineSegment3d(GetPoint3dAt(index), GetPoint3dAt((index + 1) % vertices.Count));
+
+        /// <summary>The arc of a segment with a bulge (tan of a quarter of its angle, positive counter-clockwise).</summary>
+        public CircularArc3d GetArcSegmentAt(int index)
+        {
+            Point2d p = vertices[index].point, q = vertices[(index + 1) % vertices.Count].point;
+            double b = vertices[index].bulge, dx = q.X - p.X, dy = q.Y - p.Y, c = Math.Sqrt(dx * dx + dy * dy);
+            if (b == 0 || c == 0)
+                return null;
+            double s = b * c / 2;
+            var mid = new Point3d((p.X + q.X) / 2 + dy / c * s, (p.Y + q.Y) / 2 - dx / c * s, Elevation);
+            return new CircularArc3d(GetPoint3dAt(index), mid.TransformBy(ToWorld), GetPoint3dAt((index + 1) % vertices.Count));
+        }
+
+        public double Length => Enumerable.Range(0, Closed ? vertices.Count : Math.Max(0, vertices.Count - 1)).Sum(i => vertices[i].bulge == 0 ? GetLineSegmentAt(i).Length : GetArcSegmentAt(i).GetLength(0, GetArcSegmentAt(i).EndAngle, 0));
+        public override Point3d StartPoint => GetPoint3dAt(0);
+        public override Point3d EndPoint => Closed ? GetPoint3dAt(0) : GetPoint3dAt(vertices.Count - 1);
+        public override Curve3d GetGeCurve() => throw new Runtime.Exception(Runtime.ErrorStatus.NotApplicable, "eNotApplicable");
+
+        public override void TransformBy(Matrix3d transform)
+        {
+            var world = Enumerable.Range(0, vertices.Count).Select(i => GetPoint3dAt(i).TransformBy(transform)).ToList();
+            Vector3d n = Normal.TransformBy(transform);
+            bool mirrored = Vector3d.XAxis.TransformBy(transform).CrossProduct(Vector3d.YAxis.TransformBy(transform)).DotProduct(Vector3d.ZAxis.TransformBy(transform)) < 0;
+            Normal = n.GetNormal();
+            Matrix3d toPlane = ToWorld.Inverse();
+            for (int i = 0; i < world.Count; i++)
+            {
+                Point3d local = world[i].TransformBy(toPlane);
+                Elevation = local.Z;
+                var v = vertices[i];
+                vertices[i] = (new Point2d(local.X, local.Y), mirrored ? -v.bulge : v.bulge, v.startWidth, v.endWidth);
+            }
+        }
+
+        /// <summary>The same vertices in the other order, each bulge moved to the segment it now starts and negated.</summary>
+        public void ReverseCurve()
+        {
+            int n = vertices.Count;
+            var old = vertices.ToList();
+            for (int i = 0; i < n; i++)
+            {
+                var v = old[n - 1 - i];
+                double bulge = n - 2 - i >= 0 ? -old[n - 2 - i].bulge : (Closed ? -old[n - 1].bulge : 0);
+                vertices[i] = (v.point, bulge, v.endWidth, v.startWidth);
+            }
+        }
+
+        /// <summary>Takes the vertices of a 2d polyline.</summary>
+        public void ConvertFrom(Entity entity, bool transferId)
+        {
+            var pl = (Polyline2d)entity;
+            vertices.Clear();
+            vertices.AddRange(pl.Vertices.Select(v => (new Point2d(v.Position.X, v.Position.Y), v.Bulge, 0.0, 0.0)));
+            Closed = pl.Closed;
+            Elevation = pl.Elevation;
+            Normal = pl.Normal;
+        }
+    }
+
+    public class Vertex2d : Entity
+    {
+        public Point3d Position { get; set; }
+        public double Bulge { get; set; }
+    }
+
+    public class Polyline2d : Curve
+    {
+        internal readonly List<Vertex2d> Vertices = new List<Vertex2d>();
+        public new bool Closed { get; set; }
+        public double Elevation { get; set; }
+        public Vector3d Normal { get; set; } = Vector3d.ZAxis;
+        public override Curve3d GetGeCurve() => throw new Runtime.Exception(Runtime.ErrorStatus.NotApplicable, "eNotApplicable");
+    }
+
+    public class PolylineVertex3d : Entity
+    {
+        public PolylineVertex3d() { }
+        public PolylineVertex3d(Point3d position) { Position = position; }
+        public Point3d Position { get; set; }
+    }
+
+    /// <summary>A 3d polyline: enumerating it gives the ids of its vertices.</summary>
+    public class Polyline3d : Curve, IEnumerable
+    {
+        internal readonly List<PolylineVertex3d> Vertices = new List<PolylineVertex3d>();
+        public new bool Closed { get; set; }
+
+        public ObjectId AppendVertex(PolylineVertex3d vertex)
+        {
+            Vertices.Add(vertex);
+            Database?.Add(vertex, this);
+            return vertex.ObjectId;
+        }
+
+        public IEnumerator GetEnumerator() => Vertices.Select(v => (object)v.ObjectId).GetEnumerator();
+        public override Point3d StartPoint => Vertices[0].Position;
+        public override Point3d EndPoint => Vertices[Vertices.Count - 1].Position;
+        public override Curve3d GetGeCurve() => throw new Runtime.Exception(Runtime.ErrorStatus.NotApplicable, "eNotApplicable");
+    }
+
+    public class Solid3d : Entity { }
+
+    public class Solid : Entity { }
+
+    public class Body : Entity
+    {
+        /// <summary>No solid modelling here: ACIS output is refused.</summary>
+        public static void AcisOut(string fileName, DBObjectCollection entities) => throw new Runtime.Exception(Runtime.ErrorStatus.NotApplicable, "eNotApplicable: no ACIS modeller");
+    }
+}
+
+namespace Autodesk.AutoCAD.DatabaseServices
+{
+    public class LayerTable : SymbolTable { }
+
+    public class LayerTableRecord : SymbolTableRecord
+    {
+        public Colors.Color Color { get; set; } = Colors.Color.FromColorIndex(Colors.ColorMethod.ByAci, 7);
+        public bool IsOff { get; set; }
+        public bool IsFrozen { get; set; }
+        public bool IsHidden { get; set; }
+        public bool IsLocked { get; set; }
+        public bool IsPlottable { get; set; } = true;
+    }
+}
