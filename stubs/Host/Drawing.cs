@@ -4,7 +4,7 @@
 // radius and length, clothoids by length and radii, "clockwise" for right-hand curves; design
 // speeds; cant curves with critical stations; cross slopes [station, slope]; the design criteria
 // file, a path from the host program's folder; XData), profiles (points of vertical intersection
-// with optional vertical curves) and tables; "productVersion" is the host version the drawing
+// with optional vertical curves), tables and arcs (centre x, y, z, radius, angles in degrees); "productVersion" is the host version the drawing
 // is opened with. The host command LIST prints every object with
 // what the stand-in computes for it.
 using System;
@@ -46,6 +46,7 @@ namespace Host
                     case "Alignment": entity = LoadAlignment(o); break;
                     case "Profile": entity = LoadProfile(o, db); break;
                     case "Table": entity = LoadTable(o, db); break;
+                    case "Arc": entity = new Arc(new Point3d(Num(o["center"], "x"), Num(o["center"], "y"), Num(o["center"], "z")), Num(o, "radius"), Num(o, "startAngle") * Math.PI / 180, Num(o, "endAngle") * Math.PI / 180); break;
                     default: throw new InvalidDataException("Unknown object type " + o["type"]);
                 }
                 entity.Layer = (string)o["layer"] ?? "0";

@@ -32,6 +32,7 @@ namespace Host
             ["SAVE"] = arg => Drawing.Save(AcadApp.DocumentManager.MdiActiveDocument.Database, arg),
             ["VIEW"] = _ => PrintView(),
             ["PALETTE"] = arg => HostInput.PaletteCommand(arg),
+            ["GRAPH"] = arg => Graph.Run(Plugins, arg),
         };
 
         [STAThread]

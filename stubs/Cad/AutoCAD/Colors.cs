@@ -71,5 +71,6 @@ namespace Autodesk.AutoCAD.Colors
     {
         public Transparency(byte alpha) { Alpha = alpha; }
         public byte Alpha { get; }
+        public bool IsByAlpha => true;
     }
 }

@@ -36,6 +36,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public bool IsValid => Object != null && !Object.IsErased;
         public Handle Handle => Object?.Handle ?? default(Handle);
         public Database Database => Object?.Database;
+        public DBObject GetObject(OpenMode mode) => IsErased ? throw new Runtime.Exception(ErrorStatus.WasErased, "eWasErased") : Object;
         public bool Equals(ObjectId other) => ReferenceEquals(Object, other.Object);
         public override bool Equals(object obj) => obj is ObjectId id && Equals(id);
         public override int GetHashCode() => Object == null ? 0 : Object.GetHashCode();
@@ -91,6 +92,9 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public bool IsErased { get; internal set; }
 
         public void Erase() => IsErased = true;
+        public void UpgradeOpen() { }
+        public void DowngradeOpen() { }
+        public RXClass GetRXClass() => RXClass.GetClass(GetType());
 
         /// <summary>Every group: 1001 application name, then its values; Nothing when there is none.</summary>
         public ResultBuffer XData
@@ -159,6 +163,10 @@ namespace Autodesk.AutoCAD.DatabaseServices
     {
         public string Layer { get; set; } = "0";
         public virtual void Explode(DBObjectCollection entitySet) => throw new Runtime.Exception(ErrorStatus.NotApplicable, "eNotApplicable");
+        public string Linetype { get; set; } = "ByLayer";
+        public double LinetypeScale { get; set; } = 1;
+        public ObjectId LinetypeId { get; set; }
+        public virtual Extents3d GeometricExtents => throw new Runtime.Exception(ErrorStatus.InvalidExtents, "eInvalidExtents");
     }
 
     public abstract class SymbolTableRecord : DBObject
@@ -226,8 +234,17 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public double Height { get; set; }
     }
 
-    public static class HostApplicationServices
+    public enum FindFileHint { Default = 0 }
+
+    public class HostApplicationServices
     {
+        private HostApplicationServices() { }
+        public static HostApplicationServices Current { get; } = new HostApplicationServices();
+
+        /// <summary>The full path of an existing file; eFileNotFound otherwise.</summary>
+        public string FindFile(string fileName, Database database, FindFileHint hint) =>
+            System.IO.File.Exists(fileName) ? System.IO.Path.GetFullPath(fileName) : throw new Runtime.Exception(ErrorStatus.KeyNotFound, "eFileNotFound: " + fileName);
+
         /// <summary>The database of the active document.</summary>
         public static Database WorkingDatabase => ApplicationServices.Application.DocumentManager.MdiActiveDocument?.Database;
     }
@@ -261,7 +278,16 @@ namespace Autodesk.AutoCAD.DatabaseServices
         internal IEnumerable<DBObject> Objects => objects.Where(o => !o.IsErased);
         internal IEnumerable<DBObject> OwnedBy(DBObject owner) => Objects.Where(o => o.OwnerId.Object == owner);
 
-        private ObjectId layerTableId;
+        private ObjectId layerTableId, clayer, plotStyleNames;
+
+        /// <summary>Whether plot styles go by colour (a colour-dependent drawing) rather than by name.</summary>
+        public bool PlotStyleMode { get; set; } = true;
+
+        /// <summary>The dictionary of named plot styles, made when first asked for.</summary>
+        public ObjectId PlotStyleNameDictionaryId => plotStyleNames.IsValid ? plotStyleNames : (plotStyleNames = Add(new DBDictionary(), null).ObjectId);
+
+        /// <summary>The current layer: layer "0" until another is set.</summary>
+        public ObjectId Clayer { get => clayer.IsValid ? clayer : ((LayerTable)LayerTableId.Object)["0"]; set => clayer = value; }
 
         /// <summary>The layer table, made with its layer "0" when first asked for.</summary>
         public ObjectId LayerTableId

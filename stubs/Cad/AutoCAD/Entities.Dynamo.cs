@@ -25,10 +25,15 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public DBPoint() { }
         public DBPoint(Point3d position) { Position = position; }
         public Point3d Position { get; set; }
+        public override Extents3d GeometricExtents => new Extents3d(Position, Position);
     }
 
     public abstract class Curve : Entity
     {
+        /// <summary>The box around points along the curve.</summary>
+        public override Extents3d GeometricExtents => Box(Enumerable.Range(0, 65).Select(i => { Curve3d c = GetGeCurve(); Interval d = c.GetInterval(); return c.EvaluatePoint(d.LowerBound + d.Length * i / 64); }));
+        internal static Extents3d Box(IEnumerable<Point3d> points) => new Extents3d(new Point3d(points.Min(p => p.X), points.Min(p => p.Y), points.Min(p => p.Z)), new Point3d(points.Max(p => p.X), points.Max(p => p.Y), points.Max(p => p.Z)));
+
         public abstract Curve3d GetGeCurve();
         public virtual Point3d StartPoint => GetGeCurve().StartPoint;
         public virtual Point3d EndPoint => GetGeCurve().EndPoint;
@@ -145,6 +150,8 @@ namespace Autodesk.AutoCAD.DatabaseServices
     {
         private readonly List<(Point2d point, double bulge, double startWidth, double endWidth)> vertices = new List<(Point2d, double, double, double)>();
 
+        public Polyline() { }
+        public Polyline(int vertices) { }
         public int NumberOfVertices => vertices.Count;
         public new bool Closed { get; set; }
         public double Elevation { get; set; }
@@ -178,6 +185,8 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public override Point3d StartPoint => GetPoint3dAt(0);
         public override Point3d EndPoint => Closed ? GetPoint3dAt(0) : GetPoint3dAt(vertices.Count - 1);
         public override Curve3d GetGeCurve() => throw new Runtime.Exception(Runtime.ErrorStatus.NotApplicable, "eNotApplicable");
+        public override Extents3d GeometricExtents => Box(Enumerable.Range(0, vertices.Count).Select(GetPoint3dAt)
+            .Concat(Enumerable.Range(0, Closed ? vertices.Count : vertices.Count - 1).Where(i => vertices[i].bulge != 0).Select(i => GetArcSegmentAt(i)).Select(a => a.EvaluatePoint(a.EndAngle / 2))));
 
         public override void TransformBy(Matrix3d transform)
         {
@@ -284,5 +293,20 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public bool IsHidden { get; set; }
         public bool IsLocked { get; set; }
         public bool IsPlottable { get; set; } = true;
+        public bool IsReconciled { get; set; }
+        public bool IsUsed => Database.Objects.OfType<Entity>().Any(e => e.Layer == Name);
+        public string PlotStyleName { get; set; } = "Normal";
+        public Colors.Transparency Transparency { get; set; } = new Colors.Transparency(255);
+    }
+}
+
+namespace Autodesk.AutoCAD.Runtime
+{
+    /// <summary>The host's run-time class of an object: its name is the host's prefix and the class name.</summary>
+    public class RXClass
+    {
+        private RXClass(string name) { Name = name; }
+        public string Name { get; }
+        public static RXClass GetClass(Type type) => new RXClass("AcDb" + type.Name);
     }
 }

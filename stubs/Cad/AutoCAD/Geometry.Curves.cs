@@ -21,6 +21,7 @@ namespace Autodesk.AutoCAD.Geometry
         public static Point3d operator +(Point3d a, Vector3d v) => new Point3d(a.X + v.X, a.Y + v.Y, a.Z + v.Z);
         public static Point3d operator -(Point3d a, Vector3d v) => new Point3d(a.X - v.X, a.Y - v.Y, a.Z - v.Z);
         public double DistanceTo(Point3d p) => (p - this).Length;
+        public Vector3d GetAsVector() => new Vector3d(X, Y, Z);
         public Vector3d GetVectorTo(Point3d p) => p - this;
         public Point3d TransformBy(Matrix3d m) => m.Apply(this);
 
@@ -53,6 +54,7 @@ namespace Autodesk.AutoCAD.Geometry
         public static Vector3d YAxis => new Vector3d(0, 1, 0);
         public static Vector3d ZAxis => new Vector3d(0, 0, 1);
         public double Length => Math.Sqrt(X * X + Y * Y + Z * Z);
+        public bool IsZeroLength() => Length < 1e-10;
         public Vector3d GetNormal() => Length == 0 ? this : this / Length;
         public double DotProduct(Vector3d v) => X * v.X + Y * v.Y + Z * v.Z;
         public Vector3d CrossProduct(Vector3d v) => new Vector3d(Y * v.Z - Z * v.Y, Z * v.X - X * v.Z, X * v.Y - Y * v.X);
@@ -85,6 +87,9 @@ namespace Autodesk.AutoCAD.Geometry
 
         private Matrix3d(Vector3d x, Vector3d y, Vector3d z, Point3d o) { this.x = x; this.y = y; this.z = z; this.o = o; set = true; }
 
+        /// <summary>From the 16 values of the 4x4 matrix, row by row (the last row 0, 0, 0, 1).</summary>
+        public Matrix3d(double[] data) : this(new Vector3d(data[0], data[4], data[8]), new Vector3d(data[1], data[5], data[9]), new Vector3d(data[2], data[6], data[10]), new Point3d(data[3], data[7], data[11])) { }
+
         private Vector3d X => set ? x : Vector3d.XAxis;
         private Vector3d Y => set ? y : Vector3d.YAxis;
         private Vector3d Z => set ? z : Vector3d.ZAxis;
@@ -111,6 +116,8 @@ namespace Autodesk.AutoCAD.Geometry
         }
 
         public static Matrix3d WorldToPlane(Plane plane) => PlaneToWorld(plane).Inverse();
+        public static Matrix3d PlaneToWorld(Vector3d normal) => PlaneToWorld(new Plane(Point3d.Origin, normal));
+        public static Matrix3d WorldToPlane(Vector3d normal) => WorldToPlane(new Plane(Point3d.Origin, normal));
 
         public CoordinateSystem3d CoordinateSystem3d => new CoordinateSystem3d(o, X, Y);
 

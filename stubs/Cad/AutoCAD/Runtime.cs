@@ -74,6 +74,7 @@ namespace Autodesk.AutoCAD.Runtime
         WasErased,
         UserBreak,
         DuplicateRecordName,
-        RegisteredApplicationIdNotFound
+        RegisteredApplicationIdNotFound,
+        InvalidExtents
     }
 }

@@ -58,6 +58,7 @@ namespace Autodesk.Civil.DatabaseServices
         public double StartingStation => startStation;
         public double Length => EntityList.Sum(e => e.Subs.Sum(s => s.Length));
         public double EndingStation => startStation + Length;
+        public ObjectIdCollection GetSampleLineGroupIds() => new ObjectIdCollection(Database.Objects.OfType<SampleLineGroup>().Where(g => g.ParentAlignmentId == ObjectId).Select(g => g.ObjectId).ToArray());
 
         /// <summary>Sets where the alignment starts: station, point and direction (radians from the X axis, anticlockwise).</summary>
         internal void SetStart(double station, Point2d point, double direction)

@@ -15,6 +15,8 @@ namespace Autodesk.Civil.ApplicationServices
     {
         private readonly Database database;
         internal CivilDocument(Database database) { this.database = database; }
+        public static CivilDocument GetCivilDocument(Database database) => new CivilDocument(database);
+        public Settings.SettingsRoot Settings => Autodesk.Civil.Settings.SettingsRoot.Of(database);
 
         /// <summary>The alignments of the drawing, in the order they were added.</summary>
         public ObjectIdCollection GetAlignmentIds() => new ObjectIdCollection(database.Objects.OfType<Alignment>().Select(a => a.ObjectId).ToArray());

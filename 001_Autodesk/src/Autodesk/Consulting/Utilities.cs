@@ -7,7 +7,7 @@ using Autodesk.DesignScript.Runtime;
 namespace Autodesk.Consulting
 {
     [SupressImportIntoVM]
-    public class Utilities
+    public static class Utilities
     {
         public const double TOLERANCE = 1e-5;
 
@@ -189,7 +189,7 @@ namespace Autodesk.Consulting
         /// Returns null for unrecognised input after logging an error, so callers must handle a
         /// null color.
         /// </summary>
-        public static Autodesk.AutoCAD.Colors.Color GetColor(object input)
+        public static Autodesk.AutoCAD.Colors.Color GetColor(this object input)
         {
             Autodesk.AutoCAD.Colors.Color color = null;
 
@@ -348,7 +348,7 @@ namespace Autodesk.Consulting
         /// <summary>
         /// Null or unrecognised input gives layer "0"; a string is returned as given, unchecked.
         /// </summary>
-        public static string GetLayer(object layer)
+        public static string GetLayer(this object layer)
         {
             var correctInput = "0";
             if (layer != null)

@@ -8,7 +8,6 @@ using DSArc = Autodesk.DesignScript.Geometry.Arc;
 using Autodesk.AutoCAD.DynamoNodes.GeometryConversion;
 using Autodesk.DesignScript.Runtime;
 using Autodesk.Consulting;
-using Autodesk.Consulting.Components;
 using DynamoServices;
 
 namespace Autodesk.AutoCAD.DynamoNodes

@@ -4,7 +4,6 @@ using Autodesk.AutoCAD.Runtime;
 using Autodesk.AutoCAD.DynamoApp.Services;
 using Autodesk.AutoCAD.DynamoNodes.GeometryConversion;
 using Autodesk.Consulting;
-using Autodesk.Consulting.Model;
 using Autodesk.DesignScript.Runtime;
 using DynamoServices;
 using System;

@@ -1,7 +1,6 @@
 using System;
 
 using Autodesk.AutoCAD.DynamoApp.Services;
-using Autodesk.AutoCAD.DynamoApp.Services.Exceptions;
 
 using Autodesk.AutoCAD.DatabaseServices;
 using Autodesk.AutoCAD.Geometry;
@@ -19,8 +18,7 @@ namespace Autodesk.AutoCAD.DynamoNodes
     /// <summary>
     /// Document Extensions
     /// </summary>
-    [Autodesk.DesignScript.Runtime.IsVisibleInDynamoLibrary(false)]
-    public class DocumentExtensions
+    public partial class DocumentExtensions
     {
 
         /// <summary>

@@ -3,12 +3,9 @@ using System.Linq;
 using Autodesk.AutoCAD.DatabaseServices;
 using Autodesk.DesignScript.Geometry;
 using Autodesk.DesignScript.Runtime;
-using Dynamo.Applications.AutoCAD;
-using ADS = Dynamo.Applications.AutoCAD;
 using Dy = Autodesk.AutoCAD.DynamoNodes.GeometryConversion.AutoCADToDynamo;
 using Ac = Autodesk.AutoCAD.DynamoNodes.GeometryConversion.DynamoToAutoCAD;
 using AC = Autodesk.AutoCAD.ApplicationServices;
-using CI = Autodesk.AutoCAD.Interop;
 
 
 namespace Autodesk.AutoCAD.DynamoNodes

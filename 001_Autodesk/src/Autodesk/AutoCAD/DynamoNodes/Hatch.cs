@@ -12,7 +12,7 @@ using Autodesk.AutoCAD.EditorInput;
 using Autodesk.AutoCAD.DynamoApp.Services;
 using DynamoServices;
 using Curve = Autodesk.DesignScript.Geometry.Curve;
-using Arc = Autodesk.DesignScript.Geometry.Arc;
+using DSArc = Autodesk.DesignScript.Geometry.Arc;
 
 namespace Autodesk.AutoCAD.DynamoNodes
 {
@@ -195,7 +195,7 @@ namespace Autodesk.AutoCAD.DynamoNodes
             var line = item.ApproximateWithArcAndLineSegments();
             foreach (var linecurve in line)
             {
-              var arc = linecurve as Arc;
+              var arc = linecurve as DSArc;
               if (arc != null)
               {
                 // rotate curve to x-y plane
@@ -205,7 +205,7 @@ namespace Autodesk.AutoCAD.DynamoNodes
                 // The inverse of the arc's own plane carries the arc onto the world XY plane,
                 // where start and end angles can be measured about Z.
                 var inverse = arcPlane.ToCoordinateSystem().Inverse();
-                var arcXY = (arc.Transform(inverse) as Arc);
+                var arcXY = (arc.Transform(inverse) as DSArc);
 
                 // converting to vectors here is probably unnecessary, but it keeps the calculation for angle correct with respect to direction
                 var startVec = Vector.ByTwoPoints(arcXY.CenterPoint, arcXY.StartPoint);
@@ -340,8 +340,8 @@ namespace Autodesk.AutoCAD.DynamoNodes
       (
           layer: layer,
           block: block,
-          create: ctx => { return new Autodesk.AutoCAD.DatabaseServices.Hatch(); },
-          init: (ctx, hatch, existing) =>
+          createAcObject: ctx => { return new Autodesk.AutoCAD.DatabaseServices.Hatch(); },
+          setAcObjectProperties: (ctx, hatch, existing) =>
           {
             AutoCADUtility.EnsureLayer(ctx, Autodesk.Consulting.Utilities.GetLayer(layer));
 

@@ -8,8 +8,6 @@ using Autodesk.AutoCAD.DynamoApp.Services;
 using Autodesk.DesignScript.Geometry;
 using Autodesk.DesignScript.Runtime;
 
-using Acad = Autodesk.AutoCAD.Internal;
-using Dynamo.Utilities;
 using DynamoServices;
 using Autodesk.Consulting;
 using Autodesk.AutoCAD.Runtime;

@@ -1,9 +1,7 @@
 using Autodesk.AutoCAD.ApplicationServices;
 using Autodesk.AutoCAD.DatabaseServices;
-using Acad = Autodesk.AutoCAD.Internal;
 using Autodesk.AutoCAD.Geometry;
 using Autodesk.DesignScript.Runtime;
-using Dynamo.Utilities;
 using DynamoServices;
 
 namespace Autodesk.AutoCAD.DynamoNodes

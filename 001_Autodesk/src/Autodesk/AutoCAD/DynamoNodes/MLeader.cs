@@ -9,7 +9,6 @@ using Autodesk.AutoCAD.Runtime;
 using Autodesk.Consulting;
 using Autodesk.DesignScript.Geometry;
 using Autodesk.DesignScript.Runtime;
-using Autodesk.DesignScript.Interfaces;
 using DynamoServices;
 using Vector = Autodesk.DesignScript.Geometry.Vector;
 

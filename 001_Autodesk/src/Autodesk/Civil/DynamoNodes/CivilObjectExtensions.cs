@@ -5,13 +5,11 @@ using System.Collections.Generic;
 
 using Autodesk.DesignScript.Runtime;
 using Autodesk.DesignScript.Geometry;
-using Autodesk.DesignScript.Interfaces;
 
 using Autodesk.AutoCAD.DatabaseServices;
 
 using Autodesk.Civil.ApplicationServices;
 using Autodesk.Civil.DatabaseServices;
-using Autodesk.Civil.DynamoNodes.Geometry;
 
 using Autodesk.AutoCAD.DynamoNodes;
 

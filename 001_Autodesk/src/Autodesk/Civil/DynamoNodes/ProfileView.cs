@@ -12,7 +12,9 @@ using Autodesk.AutoCAD.DynamoApp;
 using Autodesk.AutoCAD.DynamoApp.Services;
 using Autodesk.Consulting;
 using Autodesk.DesignScript.Geometry;
+using Point = Autodesk.DesignScript.Geometry.Point;
 using Autodesk.DesignScript.Runtime;
+using DynamoServices;
 
 using AcDynDocument = Autodesk.AutoCAD.DynamoNodes.Document;
 

@@ -5,6 +5,7 @@ using Autodesk.AutoCAD.DynamoApp.Services;
 using Autodesk.AutoCAD.DynamoNodes.GeometryConversion;
 using Autodesk.Consulting;
 using Autodesk.DesignScript.Runtime;
+using DynamoServices;
 using acGeom = Autodesk.AutoCAD.Geometry;
 using dsGeom = Autodesk.DesignScript.Geometry;
 
@@ -35,7 +36,7 @@ namespace Autodesk.AutoCAD.DynamoNodes.Temp
             {
                 block = Document.Current.ModelSpace;
             }
-            return CommonConstruct(
+            return CommonConstruct<MText, global::Autodesk.AutoCAD.DatabaseServices.MText>(
                   layer,
                   block,
                   ctx => new global::Autodesk.AutoCAD.DatabaseServices.MText(),
@@ -63,7 +64,7 @@ namespace Autodesk.AutoCAD.DynamoNodes.Temp
             {
                 block = Document.Current.ModelSpace;
             }
-            return CommonConstruct(
+            return CommonConstruct<MText, global::Autodesk.AutoCAD.DatabaseServices.MText>(
                   layer,
                   block,
                   ctx => new global::Autodesk.AutoCAD.DatabaseServices.MText(),

@@ -1,6 +1,7 @@
 using Autodesk.AutoCAD.DynamoNodes.GeometryConversion;
 using Autodesk.Civil.DatabaseServices;
 using Autodesk.DesignScript.Geometry;
+using Point = Autodesk.DesignScript.Geometry.Point;
 using Autodesk.DesignScript.Runtime;
 
 namespace Autodesk.Civil.DynamoNodes.AlignmentConstraintsExtensions

@@ -4,9 +4,7 @@ using System.Linq;
 
 using Autodesk.DesignScript.Runtime;
 using Autodesk.DesignScript.Geometry;
-using Autodesk.DesignScript.Interfaces;
 
-using Autodesk.Civil.DynamoNodes.ApplicationServices;
 using Autodesk.Civil.DynamoNodes;
 using Autodesk.Civil.DynamoNodes.AlignmentEntitiesExtensions;
 using Autodesk.Civil.DynamoNodes.AlignmentSubEntitiesExtensions;

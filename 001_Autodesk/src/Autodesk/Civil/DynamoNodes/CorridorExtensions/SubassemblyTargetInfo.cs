@@ -3,8 +3,6 @@ using System.Collections.Generic;
 using Autodesk.AutoCAD.DatabaseServices;
 using Autodesk.Civil.DatabaseServices;
 using Autodesk.Civil.DynamoNodes;
-using Autodesk.AutoCAD.Interop;
-using Autodesk.AutoCAD.Interop.Common;
 using Autodesk.Consulting;
 using AcAp = Autodesk.AutoCAD.ApplicationServices.Application;
 using AcGe = Autodesk.AutoCAD.Geometry;

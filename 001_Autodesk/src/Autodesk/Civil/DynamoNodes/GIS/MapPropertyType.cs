@@ -1,11 +1,9 @@
 using OSGeo.MapGuide;
-using Autodesk.Map.Platform;
 
 using Autodesk.AutoCAD.DynamoNodes;
 using Autodesk.AutoCAD.Geometry;
 using Autodesk.AutoCAD.DatabaseServices;
 using Autodesk.DesignScript.Runtime;
-using Autodesk.Aec.Geometry;
 using Autodesk.Aec;
 using Autodesk.Consulting;
 

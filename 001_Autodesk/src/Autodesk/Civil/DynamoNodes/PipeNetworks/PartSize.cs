@@ -4,8 +4,6 @@ using Autodesk.AutoCAD.EditorInput;
 using Autodesk.Civil.DatabaseServices;
 using DynamoServices;
 using Autodesk.DesignScript.Runtime;
-using DynamoMeasurement = Autodesk.DesignScript.Geometry.Measurement;
-using DynamoUnit = Autodesk.DesignScript.Geometry.Unit;
 using Civil = Autodesk.Civil.ApplicationServices;
 
 namespace Autodesk.Civil.DynamoNodes.PipeNetworks

@@ -1,7 +1,6 @@
 using System.Collections.Generic;
 using System.Linq;
 using AD = Autodesk.AutoCAD.ApplicationServices;
-using MDP = Autodesk.Map.Platform;
 using ACDB = Autodesk.AutoCAD.DatabaseServices;
 
 using Autodesk.DesignScript.Runtime;

@@ -9,8 +9,6 @@ using Autodesk.Civil.DatabaseServices;
 using Autodesk.Civil.DynamoNodes.PipeNetworks;
 using Autodesk.Consulting;
 using DynamoServices;
-using DynamoMeasurement = Autodesk.DesignScript.Geometry.Measurement;
-using DynamoUnit = Autodesk.DesignScript.Geometry.Unit;
 
 namespace Autodesk.Civil.DynamoNodes.PipeNetworks
 {

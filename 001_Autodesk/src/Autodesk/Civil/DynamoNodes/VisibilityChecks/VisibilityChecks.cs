@@ -8,7 +8,8 @@ using Autodesk.Civil.DatabaseServices;
 using Autodesk.Civil.DatabaseServices.Styles;
 using Autodesk.Civil.DynamoNodes;
 using Autodesk.DesignScript.Geometry;
-using Autodesk.DesignScript.Interfaces;
+using Point = Autodesk.DesignScript.Geometry.Point;
+using Line = Autodesk.DesignScript.Geometry.Line;
 using Autodesk.DesignScript.Runtime;
 using Autodesk.Consulting;
 
@@ -25,7 +26,7 @@ namespace Autodesk.Civil.DynamoNodes.VisibilityChecks
         /// </summary>
         [IsVisibleInDynamoLibrary(true)]
         [MultiReturn(new[] { "VisibleLines", "ObstructedLines", "ObstructedEyePath", "EyePath", "SightLimitationLine" })]
-        public static Dictionary<string, Object> ByAlignmentProfile(Alignment alignment, Profile profile, List<Surface> surfaces, double start = 0.0, double end = 0.0, double interval = 100.0, double minDistance = 250.0, double eyeHeight = 1.0, double eyeOffset = 0.0, double targetHeight = 0.15, double targetOffset = 0.0, bool straight = false)
+        public static Dictionary<string, object> ByAlignmentProfile(Alignment alignment, Profile profile, List<Surface> surfaces, double start = 0.0, double end = 0.0, double interval = 100.0, double minDistance = 250.0, double eyeHeight = 1.0, double eyeOffset = 0.0, double targetHeight = 0.15, double targetOffset = 0.0, bool straight = false)
         {
             // Profiles are matched by name only, so any alignment profile with the same name
             // passes this check.
@@ -519,7 +520,7 @@ namespace Autodesk.Civil.DynamoNodes.VisibilityChecks
             }
 
             // EyePath is null when fewer than two distinct eye points exist.
-            var returnDict = new Dictionary<string, Object>
+            var returnDict = new Dictionary<string, object>
             {
                 { "VisibleLines", visibleLines},
                 { "ObstructedLines", obstrLines },
