@@ -11,12 +11,10 @@ using AcApp = Autodesk.AutoCAD.ApplicationServices.Application;
 using Autodesk.Civil.ApplicationServices;
 using Autodesk.Civil.DatabaseServices;
 
-using autodesk_v14;
 using System.Collections.Generic;
 using System.Windows.Forms;
 using System.Linq;
 using System.IO.Compression;
-using ElapsedTime;
 
 using Autodesk.AutoCAD.ApplicationServices.Core;
 
@@ -267,7 +265,7 @@ namespace GarvaVex2024
         /// Joins the entities onto pAllargamento first and erases the sources only afterwards. If
         /// JoinEntities throws, nothing is erased and the sources stay in the drawing.
         /// </summary>
-        public void uniscePolilinee2(Curve pAllargamento, Autodesk.AutoCAD.DatabaseServices.Entity[] entita)
+        public void uniscePolilinee2(Curve pAllargamento, params Autodesk.AutoCAD.DatabaseServices.Entity[] entita)
         {
             try
             {

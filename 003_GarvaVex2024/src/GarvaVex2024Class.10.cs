@@ -39,7 +39,7 @@ namespace GarvaVex2024
             {
                 if (previousVp > nextVp)
                 { //frenata passa per DT e poi converge su nextStation
-                    double DR = nextStation - -(nextVp * nextVp - previousVp * previousVp) / (2 * ACCELERATION * -1);//lunghezza frenata
+                    double DR = nextStation - (nextVp * nextVp - previousVp * previousVp) / (2 * ACCELERATION * -1);//lunghezza frenata
                     double D2 = DR - previousStation;//distanza da previousStation a inizio frenaura
 
                     // Speed after accelerating from previousVp over half of D2. The other half

@@ -1,4 +1,5 @@
 using System;
+using GarvaVex;
 using System.Xml;
 using System.Windows.Forms;
 using System.Collections.Generic;
@@ -145,7 +146,8 @@ namespace GarvaVex2024
                                 string roadclass = ReadObjectXDATA();
 
                                 // apre window dialog per selezione parametri
-                                SpeedDiagramDialog windialog = new SpeedDiagramDialog();
+                                FormDiagrammaVelocita windialog = new FormDiagrammaVelocita();
+                                windialog.nomefile_classi_stradali = nomefile_classi_stradali;
 
                                 //Bind the Combobox
                                 windialog.roadclassCombo.Items.Clear();
@@ -169,7 +171,7 @@ namespace GarvaVex2024
                                 windialog.sepdec = m_sepdec;
 
                                 // display the dialog
-                                if (windialog.Display() == SpeedDiagramDialog.status.OK)
+                                if (windialog.Display() == FormDiagrammaVelocita.status.OK)
                                 {
                                     ROAD_CLASS = windialog.roadClass;
                                     ACCELERATION = windialog.acceleration;

@@ -110,10 +110,9 @@ namespace GarvaVex2024
 
 					} while (cur.EntityId != m_Alignment.Entities.LastEntity);
 
-					// The loop stops one short of the end so entita[a + 1] exists; the pattern
-					// checks still read a - 2, a + 2 and beyond without a bounds check, so an arc
-					// near either end of the alignment throws, and the catch below reports it as a
-					// read error and ends the scan.
+					// The loop stops one short of the end so entita[a + 1] exists; each pattern
+					// first checks that the neighbours it reads exist, so an arc near either end of
+					// the alignment only matches the patterns that fit.
 					for (int a = 0; a < entita.Count - 1; a++)
 					{
 						if (entita[a].SubEntityType == AlignmentSubEntityType.Arc)
@@ -125,7 +124,7 @@ namespace GarvaVex2024
 								// Spiral-arc-spiral with a tangent or spiral on each side is the
 								// simple widened curve, so it is tried before the compound pattern
 								// below.
-								if (entita[a - 1].SubEntityType == AlignmentSubEntityType.Spiral && (entita[a - 2].SubEntityType == AlignmentSubEntityType.Line || entita[a - 2].SubEntityType == AlignmentSubEntityType.Spiral) && entita[a + 1].SubEntityType == AlignmentSubEntityType.Spiral && (entita[a + 2].SubEntityType == AlignmentSubEntityType.Line || entita[a + 2].SubEntityType == AlignmentSubEntityType.Spiral))
+								if (a >= 2 && a + 2 < entita.Count && entita[a - 1].SubEntityType == AlignmentSubEntityType.Spiral && (entita[a - 2].SubEntityType == AlignmentSubEntityType.Line || entita[a - 2].SubEntityType == AlignmentSubEntityType.Spiral) && entita[a + 1].SubEntityType == AlignmentSubEntityType.Spiral && (entita[a + 2].SubEntityType == AlignmentSubEntityType.Line || entita[a + 2].SubEntityType == AlignmentSubEntityType.Spiral))
 								{
 									if (creaAllargamento(entita[a - 1], entita[a - 2], arco, entita[a + 1], entita[a + 2]))
 										out_disegnato = true;
@@ -136,7 +135,7 @@ namespace GarvaVex2024
 									// spiral, bounded by a tangent or spiral on each side. Both
 									// arcs are handed over together so the widening runs
 									// continuously through the middle spiral.
-									if (entita[a - 1].SubEntityType == AlignmentSubEntityType.Spiral && (entita[a - 2].SubEntityType == AlignmentSubEntityType.Line || entita[a - 2].SubEntityType == AlignmentSubEntityType.Spiral) && entita[a + 1].SubEntityType == AlignmentSubEntityType.Spiral && entita[a + 2].SubEntityType == AlignmentSubEntityType.Arc && entita[a + 3].SubEntityType == AlignmentSubEntityType.Spiral && (entita[a + 4].SubEntityType == AlignmentSubEntityType.Line || entita[a + 4].SubEntityType == AlignmentSubEntityType.Spiral))
+									if (a >= 2 && a + 4 < entita.Count && entita[a - 1].SubEntityType == AlignmentSubEntityType.Spiral && (entita[a - 2].SubEntityType == AlignmentSubEntityType.Line || entita[a - 2].SubEntityType == AlignmentSubEntityType.Spiral) && entita[a + 1].SubEntityType == AlignmentSubEntityType.Spiral && entita[a + 2].SubEntityType == AlignmentSubEntityType.Arc && entita[a + 3].SubEntityType == AlignmentSubEntityType.Spiral && (entita[a + 4].SubEntityType == AlignmentSubEntityType.Line || entita[a + 4].SubEntityType == AlignmentSubEntityType.Spiral))
 									{
 										AlignmentSubEntityArc arco2 = (AlignmentSubEntityArc)entita[a + 2];
 										if (creaAllargamento2(entita[a - 1], entita[a - 2], arco, entita[a + 1], arco2, entita[a + 3], entita[a + 4]))
@@ -146,7 +145,7 @@ namespace GarvaVex2024
 									{
 										// An arc with a tangent directly on each side and no
 										// transition spirals.
-										if (entita[a - 1].SubEntityType == AlignmentSubEntityType.Line && entita[a + 1].SubEntityType == AlignmentSubEntityType.Line)
+										if (a >= 1 && entita[a - 1].SubEntityType == AlignmentSubEntityType.Line && entita[a + 1].SubEntityType == AlignmentSubEntityType.Line)
 										{
 											if (creaAllargamento3(entita[a - 1], arco, entita[a + 1]))
 												out_disegnato = true;

@@ -788,7 +788,7 @@ public partial class GarvaVex2024Class : IExtensionApplication
     /// Joins the given entities onto pAllargamento, then erases them. They must already be in the
     /// drawing and end to end with it.
     /// </summary>
-    public void uniscePolilinee(Polyline3d pAllargamento, Entity[] entita)
+    public void uniscePolilinee(Polyline3d pAllargamento, params Entity[] entita)
     {
         try
         {

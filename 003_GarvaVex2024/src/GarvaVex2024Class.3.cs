@@ -1,4 +1,5 @@
 using System;
+using GarvaVex;
 using System.Collections.Generic;
 using System.Linq;
 
@@ -186,7 +187,7 @@ namespace GarvaVex2024
                     {
                         // With only one alignment in the drawing it is taken directly, without
                         // showing the selection dialog.
-                        m_Alignment = (m_Transaction.GetObject(ALM_IDS[0], OpenMode.ForRead) as Alignment);
+                        m_Alignment = (m_Transaction.GetObject(ALM_IDS[0], OpenMode.ForWrite) as Alignment);
                         sel = true;
                     }
                     else
@@ -213,7 +214,7 @@ namespace GarvaVex2024
                                 // changes.
                                 if (objectId.ToString() == ALM_SEL)
                                 {
-                                    m_Alignment = (m_Transaction.GetObject(objectId, OpenMode.ForRead) as Alignment);
+                                    m_Alignment = (m_Transaction.GetObject(objectId, OpenMode.ForWrite) as Alignment);
                                     sel = true;
                                     break;
                                 }
@@ -230,7 +231,7 @@ namespace GarvaVex2024
                             if (per.ObjectId != ObjectId.Null)
                             {
                                 ObjectId idalm = per.ObjectId;
-                                m_Alignment = (m_Transaction.GetObject(idalm, OpenMode.ForRead) as Alignment);
+                                m_Alignment = (m_Transaction.GetObject(idalm, OpenMode.ForWrite) as Alignment);
                                 sel = true;
                             }
                         }

@@ -1,4 +1,5 @@
 using System;
+using GarvaVex;
 using System.Collections.Generic;
 using System.Linq;
 using System.IO;
@@ -19,7 +20,6 @@ using Autodesk.AutoCAD.Colors;
 using System.Media;
 using Autodesk.Civil.Settings;
 using Autodesk.Civil.Runtime;
-using ExcelServices;
 
 namespace GarvaVex2024
 {

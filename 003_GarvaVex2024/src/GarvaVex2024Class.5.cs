@@ -28,7 +28,6 @@ using Autodesk.Aec.Publishing.AutoCAD;
 
 // calcolo formule SSP
 using System.Diagnostics.PerformanceData;
-using System.Windows.Documents;
 
 // Selezione oggetti
 using Autodesk.AutoCAD.Windows;
@@ -38,7 +37,6 @@ using Autodesk.Gis.Map;
 using Autodesk.AutoCAD.GraphicsInterface;
 
 // Elenco
-using Autodesk.Customization;
 
 // Cartelle
 using System.Management;
@@ -57,19 +55,15 @@ using System.Reflection.Emit;
 using System.Xml.Linq;
 // cogo
 using Autodesk.AutoCAD.GraphicsSystem;
-using System.Web.UI.WebControls;
 using Autodesk.Aec.PropertyData.DatabaseServices;
 using System.Security.Cryptography;
 
 // estrazione punti do polilinea
 using Autodesk.Civil.DatabaseServices;
-using System.Windows.Media.Media3D;
 using Autodesk.AutoCAD.Windows.ToolPalette;
 using Autodesk.AutoCAD.Windows.Data;
 using Microsoft.VisualBasic.FileIO;
 using System.Reflection.Emit;
-using System.Web.UI.WebControls;
-using log4net.Repository.Hierarchy;
 
 namespace GarvaVex2024
 {
@@ -421,12 +415,12 @@ namespace GarvaVex2024
                                 // Points are projected onto the alignment, with extension allowed,
                                 // before StationOffset. This keeps the station lookup from failing
                                 // for points beyond the alignment's ends.
-                                Point3d p1 = ((Curve)m_Alignment).GetClosestPointTo(dp[i], true);
+                                Point3d p1 = m_Alignment.GetClosestPointTo(dp[i], true);
                                 double staz1 = 0;
                                 double off1 = 0;
                                 m_Alignment.StationOffset(p1.X, p1.Y, ref staz1, ref off1);
 
-                                Point3d p2 = ((Curve)m_Alignment).GetClosestPointTo(dp[i + 1], true);
+                                Point3d p2 = m_Alignment.GetClosestPointTo(dp[i + 1], true);
                                 double staz2 = 0;
                                 double off2 = 0;
                                 m_Alignment.StationOffset(p2.X, p2.Y, ref staz2, ref off2);

@@ -61,7 +61,7 @@ namespace GarvaVex2024
                     }
                     // Existing entities are cleared so each run redraws the diagram from scratch
                     // instead of stacking on earlier tangents.
-                    m_RadiusProfile = tr.GetObject(oIdProfile, OpenMode.ForRead) as Profile;
+                    m_RadiusProfile = tr.GetObject(oIdProfile, OpenMode.ForWrite) as Profile;
                     m_RadiusProfile.Entities.Clear();
 
                     // ciclo i profili per vedere se ce n'è già uno associato
@@ -87,7 +87,7 @@ namespace GarvaVex2024
                         string tmpLayer = m_Alignment.Layer;
                         oProfileVp = Profile.CreateByLayout(PROFILE_NAME + " - velocità progetto", m_CivilDoc, m_Alignment.Name, tmpLayer, PROFILE_STYLE_NAME, PROFILE_LABELSET_NAME);
                     }
-                    m_VpProfile = tr.GetObject(oProfileVp, OpenMode.ForRead) as Profile;
+                    m_VpProfile = tr.GetObject(oProfileVp, OpenMode.ForWrite) as Profile;
                     // The design-speed diagram is cleared too, so it always matches the curvature
                     // diagram built in the same run.
                     m_VpProfile.Entities.Clear();

@@ -1,7 +1,6 @@
 using System;
 using System.Windows.Forms;
 using System.Collections.Generic;
-using Autodesk.CivilLibrary;
 using Microsoft.VisualBasic.CompilerServices;
 
 using Autodesk.Aec.ApplicationServices;

@@ -1,4 +1,5 @@
 using System;
+using GarvaVex;
 using BCmn = Autodesk.AutoCAD.Runtime;
 using BApl = Autodesk.AutoCAD.ApplicationServices.Core;
 using BDbs = Autodesk.AutoCAD.DatabaseServices;
@@ -31,7 +32,7 @@ namespace GarvaVex2024
     {
         // /variabili globali x picchettamento
         public Autodesk.Civil.DatabaseServices.Alignment m_Alignment;
-        public Autodesk.Civil.DatabaseServices.Assembly m_Assembly;
+        public System.Reflection.Assembly m_Assembly;
         public Autodesk.Civil.DatabaseServices.Profile m_ProfiloVel;
         public static Autodesk.Civil.DatabaseServices.Profile m_ProfiloAlt;
         public Autodesk.Civil.DatabaseServices.Profile m_RadiusProfile;
@@ -135,8 +136,8 @@ namespace GarvaVex2024
                         // exists.
                         d.alignmentCombo.SelectedIndex = 0;
                         d.Text = "Verifica Sopraelevazione";
-                        GarvaVex2024.AlignmentSelectionDialog.status ris = d.Display();
-                        if (ris == GarvaVex2024.AlignmentSelectionDialog.status.OK)
+                        AlignmentSelectionDialog.status ris = d.Display();
+                        if (ris == AlignmentSelectionDialog.status.OK)
                         {
                             string al = d.alignmentName;
                             foreach (Autodesk.AutoCAD.DatabaseServices.ObjectId id in alignIds)
@@ -153,7 +154,7 @@ namespace GarvaVex2024
                             }
 
                         }
-                        else if (ris == GarvaVex2024.AlignmentSelectionDialog.status.MANUAL)
+                        else if (ris == AlignmentSelectionDialog.status.MANUAL)
                         {
                             // MANUAL lets the user pick the alignment in the drawing instead of
                             // using the list.

@@ -149,12 +149,15 @@ namespace GarvaVex
                         garvaVex.modificaRaggioAltimetria(data.id, newVal);
                     }
                     // Modifico dati su memoria lista
-                    var data1 = listadati.Find(x => x.pos == selPos);
+                    int at = listadati.FindIndex(x => x.pos == selPos);
+                    var data1 = listadati[at];
                     // The dictionary is rebuilt from every grid row, so all rows are stored, not
                     // just the clicked one. Two rows with the same name would make Add throw.
                     data1.editabili = new Dictionary<string, string>();
                     foreach (DataGridViewRow riga in dgEdit.Rows)
                         data1.editabili.Add((string)riga.Cells[0].Value, (string)riga.Cells[1].Value);
+                    // datiEnt is a struct: the changed copy goes back into the list.
+                    listadati[at] = data1;
                 }
             }
         }
@@ -176,7 +179,7 @@ namespace GarvaVex
 
             if (varr.Equals("Pendenza massima", StringComparison.InvariantCultureIgnoreCase))
                 stream = GetRTFfile(prefixFile + "Pendenze_massime.rtf");
-            else if (varr.Equals(prefixFile + "Percorribilità raccordo", StringComparison.InvariantCultureIgnoreCase) || varr.Equals(prefixFile + "Percorribilità raccordo DM 2001", StringComparison.InvariantCultureIgnoreCase))
+            else if (varr.Equals("Percorribilità raccordo", StringComparison.InvariantCultureIgnoreCase) || varr.Equals("Percorribilità raccordo DM 2001", StringComparison.InvariantCultureIgnoreCase))
                 stream = GetRTFfile(prefixFile + "Percorribilita_raccordo.rtf");
             else if (varr.Equals("Accelerazione altimetrica", StringComparison.InvariantCultureIgnoreCase))
                 stream = GetRTFfile(prefixFile + "Accelerazione_altimetrica.rtf");

@@ -104,18 +104,6 @@ namespace GarvaVex
             return letturaOK;
         }
 
-        //cartella in cui si trova l'assembly
-        public static string AssemblyDirectory
-        {
-            get
-            {
-                // CodeBase is a URI, so the path is unescaped to turn sequences such as %20 back
-                // into characters.
-                var uri = new UriBuilder(System.Reflection.Assembly.GetExecutingAssembly().CodeBase);
-                return System.IO.Path.GetDirectoryName(Uri.UnescapeDataString(uri.Path));
-            }
-        }
-
         //carica il combo delle classi stradali
         public DataTable comboClassi()
         {
@@ -343,7 +331,7 @@ namespace GarvaVex
                             {
                                 if (Prompt.ShowDialog("Il tracciato è composto da un grande numero di entità per cui il processo potrà richiedere molto tempo: "
                                     +"procedere comunque?","Attenzione!"
-                                      ) != DialogResult.OK)
+                                      ) != DialogResult.Yes)
                                     sceltaEseguita = false;
                             }
 

@@ -420,7 +420,7 @@ namespace GarvaVex
                                                             // entry, with stations 0 and type 0, at the end of
                                                             // asub.
                                                             Array.Resize(ref asub, asub.Length + 1);
-                                                            myAlignmentSubEntity masub;
+                                                            myAlignmentSubEntity masub = new myAlignmentSubEntity();
                                                             masub.StartStation = mySubStartStation;
                                                             masub.EndStation = m_Alignment.DesignSpeeds[k].Station;
                                                             masub.Radius = arc.Radius; ;
@@ -446,7 +446,7 @@ namespace GarvaVex
                                                         if (m_Alignment.DesignSpeeds[k].Station > mySubStartStation)
                                                         {
                                                             Array.Resize(ref asub, asub.Length + 1);
-                                                            myAlignmentSubEntity masub;
+                                                            myAlignmentSubEntity masub = new myAlignmentSubEntity();
                                                             masub.StartStation = mySubStartStation;
                                                             masub.EndStation = m_Alignment.DesignSpeeds[k].Station;
                                                             masub.Clockwise = true;
@@ -476,7 +476,7 @@ namespace GarvaVex
                                                         if (m_Alignment.DesignSpeeds[k].Station > mySubStartStation)
                                                         {
                                                             Array.Resize(ref asub, asub.Length + 1);
-                                                            myAlignmentSubEntity masub;
+                                                            myAlignmentSubEntity masub = new myAlignmentSubEntity();
                                                             masub.StartStation = finStation;
                                                             masub.EndStation = m_Alignment.DesignSpeeds[k].Station;
                                                             masub.Radius = arc.Radius; ;
@@ -502,7 +502,7 @@ namespace GarvaVex
                                                         if (m_Alignment.DesignSpeeds[k].Station > mySubStartStation)
                                                         {
                                                             Array.Resize(ref asub, asub.Length + 1);
-                                                            myAlignmentSubEntity masub;
+                                                            myAlignmentSubEntity masub = new myAlignmentSubEntity();
                                                             masub.StartStation = finStation;
                                                             masub.EndStation = m_Alignment.DesignSpeeds[k].Station;
                                                             masub.Clockwise = true;
@@ -538,7 +538,7 @@ namespace GarvaVex
                                             try
                                             {
                                                 Array.Resize(ref asub, asub.Length + 1);
-                                                myAlignmentSubEntity masub;
+                                                myAlignmentSubEntity masub = new myAlignmentSubEntity();
                                                 masub.StartStation = ase.StartStation;
                                                 masub.EndStation = ase.EndStation;
                                                 masub.Radius = arc.Radius; ;
@@ -561,7 +561,7 @@ namespace GarvaVex
                                             try
                                             {
                                                 Array.Resize(ref asub, asub.Length + 1);
-                                                myAlignmentSubEntity masub;
+                                                myAlignmentSubEntity masub = new myAlignmentSubEntity();
                                                 masub.StartStation = ase.StartStation;
                                                 masub.EndStation = ase.EndStation;
                                                 masub.Clockwise = true;
@@ -595,7 +595,7 @@ namespace GarvaVex
                                             try
                                             {
                                                 Array.Resize(ref asub, asub.Length + 1);
-                                                myAlignmentSubEntity masub;
+                                                myAlignmentSubEntity masub = new myAlignmentSubEntity();
                                                 masub.StartStation = ase.StartStation;
                                                 masub.EndStation = ase.EndStation;
                                                 masub.Radius = arc.Radius; ;
@@ -618,7 +618,7 @@ namespace GarvaVex
                                             try
                                             {
                                                 Array.Resize(ref asub, asub.Length + 1);
-                                                myAlignmentSubEntity masub;
+                                                myAlignmentSubEntity masub = new myAlignmentSubEntity();
                                                 masub.StartStation = ase.StartStation;
                                                 masub.EndStation = ase.EndStation;
                                                 masub.Clockwise = true;
@@ -707,7 +707,7 @@ namespace GarvaVex
                                                         if (m_Alignment.DesignSpeeds[k].Station > mySubStartStation)
                                                         {
                                                             Array.Resize(ref asub, asub.Length + 1);
-                                                            myAlignmentSubEntity masub;
+                                                            myAlignmentSubEntity masub = new myAlignmentSubEntity();
                                                             masub.StartStation = mySubStartStation;
                                                             masub.EndStation = m_Alignment.DesignSpeeds[k].Station;
                                                             masub.Radius = arc.Radius; ;
@@ -733,7 +733,7 @@ namespace GarvaVex
                                                         if (m_Alignment.DesignSpeeds[k].Station > mySubStartStation)
                                                         {
                                                             Array.Resize(ref asub, asub.Length + 1);
-                                                            myAlignmentSubEntity masub;
+                                                            myAlignmentSubEntity masub = new myAlignmentSubEntity();
                                                             masub.StartStation = mySubStartStation;
                                                             masub.EndStation = m_Alignment.DesignSpeeds[k].Station;
                                                             masub.Clockwise = true;
@@ -763,7 +763,7 @@ namespace GarvaVex
                                                         if (m_Alignment.DesignSpeeds[k].Station > mySubStartStation)
                                                         {
                                                             Array.Resize(ref asub, asub.Length + 1);
-                                                            myAlignmentSubEntity masub;
+                                                            myAlignmentSubEntity masub = new myAlignmentSubEntity();
                                                             masub.StartStation = mySubStartStation;
                                                             masub.EndStation = iniStation;
                                                             masub.Radius = arc.Radius; ;
@@ -789,7 +789,7 @@ namespace GarvaVex
                                                         if (m_Alignment.DesignSpeeds[k].Station > mySubStartStation)
                                                         {
                                                             Array.Resize(ref asub, asub.Length + 1);
-                                                            myAlignmentSubEntity masub;
+                                                            myAlignmentSubEntity masub = new myAlignmentSubEntity();
                                                             masub.StartStation = mySubStartStation;
                                                             masub.EndStation = iniStation;
                                                             masub.Clockwise = true;
@@ -822,7 +822,7 @@ namespace GarvaVex
                                             try
                                             {
                                                 Array.Resize(ref asub, asub.Length + 1);
-                                                myAlignmentSubEntity masub;
+                                                myAlignmentSubEntity masub = new myAlignmentSubEntity();
                                                 masub.StartStation = ase.StartStation;
                                                 masub.EndStation = ase.EndStation;
                                                 masub.Radius = arc.Radius; ;
@@ -845,7 +845,7 @@ namespace GarvaVex
                                             try
                                             {
                                                 Array.Resize(ref asub, asub.Length + 1);
-                                                myAlignmentSubEntity masub;
+                                                myAlignmentSubEntity masub = new myAlignmentSubEntity();
                                                 masub.StartStation = ase.StartStation;
                                                 masub.EndStation = ase.EndStation;
                                                 masub.Clockwise = true;
@@ -879,7 +879,7 @@ namespace GarvaVex
                                             try
                                             {
                                                 Array.Resize(ref asub, asub.Length + 1);
-                                                myAlignmentSubEntity masub;
+                                                myAlignmentSubEntity masub = new myAlignmentSubEntity();
                                                 masub.StartStation = ase.StartStation;
                                                 masub.EndStation = ase.EndStation;
                                                 masub.Radius = arc.Radius; ;
@@ -902,7 +902,7 @@ namespace GarvaVex
                                             try
                                             {
                                                 Array.Resize(ref asub, asub.Length + 1);
-                                                myAlignmentSubEntity masub;
+                                                myAlignmentSubEntity masub = new myAlignmentSubEntity();
                                                 masub.StartStation = ase.StartStation;
                                                 masub.EndStation = ase.EndStation;
                                                 masub.Clockwise = true;

@@ -101,7 +101,7 @@ namespace GarvaVex
         /// </summary>
         public bool WriteObjectXDATA(string tipo)
         {
-            using (Transaction tr = this.m_TransactionManager.TopTransaction)
+            using (Transaction tr = m_TransactionManager.TopTransaction)
             {
                 // read/create RegAppTable
                 RegAppTable rApps = tr.GetObject(m_Database.RegAppTableId, OpenMode.ForWrite) as RegAppTable;
@@ -139,7 +139,7 @@ namespace GarvaVex
             var xdata = m_Alignment.GetXDataForApplication("C3DCKIT");
             if (xdata != null)
             {
-                Object[] xdataItems = xdata.AsArray();
+                TypedValue[] xdataItems = xdata.AsArray();
                 var xdataEnumerator = xdata.GetEnumerator();
                 while (xdataEnumerator.MoveNext())
                 {
@@ -344,7 +344,7 @@ namespace GarvaVex
             {
                 // Convert.ToChar(10) appends a line feed so the next editor message starts on its
                 // own line.
-                this.m_Editor.WriteMessage("Errore lettura tracciato (" + ex.Message + ")"+Convert.ToChar(10));
+                m_Editor.WriteMessage("Errore lettura tracciato (" + ex.Message + ")"+Convert.ToChar(10));
             }
             return retVal;
         }

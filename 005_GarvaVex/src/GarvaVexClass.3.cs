@@ -106,7 +106,7 @@ namespace GarvaVex
                                         // The selection is applied only when Display returns
                                         // DialogResult.None. Any other result leaves elabora
                                         // false.
-                                        if (frm.Display() == System.Windows.Forms.DialogResult.None)
+                                        if ((System.Windows.Forms.DialogResult)frm.Display() == System.Windows.Forms.DialogResult.None)
                                         {
                                             string sel_id = frm.alignmentName;
                                             foreach (ObjectId ALM_ID in IDS)
@@ -159,8 +159,8 @@ namespace GarvaVex
                 }
                 else
                 {
-                    m_Editor.WriteMessage("ERRORE:  impossibile leggere file di parametri Raggi minimi verticali " + nomefile_parvis + Convert.ToChar(10));
-                    System.Windows.Forms.MessageBox.Show("ERRORE:  impossibile leggere file di parametri Raggi minimi verticali " + nomefile_parvis, "Verifica Altimetrica", System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Information);
+                    m_Editor.WriteMessage("ERRORE:  impossibile leggere file di parametri Raggi minimi verticali " + nomefile_parrmv + Convert.ToChar(10));
+                    System.Windows.Forms.MessageBox.Show("ERRORE:  impossibile leggere file di parametri Raggi minimi verticali " + nomefile_parrmv, "Verifica Altimetrica", System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Information);
                 }
             }
             else

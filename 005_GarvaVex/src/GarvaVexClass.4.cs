@@ -70,7 +70,7 @@ namespace GarvaVex
                 // The RMV and gmax tables are read once per run and reused for every entity
                 // through trovaRmin and trovaGmax.
                 List<rmv> listaRMV = leggeParRMV();
-                List<GarvaVex.gmax> listagmax = leggeParGmax();
+                List<gmax> listagmax = leggeParGmax();
 
                 string poterSorpasso = "";
                 double gmax = 0;
@@ -195,7 +195,7 @@ namespace GarvaVex
 
                         switch (myEntity.EntityType)
                         {
-                            case Autodesk.Civil.DatabaseServices.ProfileEntityType.SymmetricParabola:
+                            case Autodesk.Civil.DatabaseServices.ProfileEntityType.ParabolaSymmetric:
                                 #region verifiche raccordi parabolici
                                 ProfileParabolaSymmetric tipoCurvaPar = (ProfileParabolaSymmetric)myEntity;
 
@@ -536,7 +536,7 @@ namespace GarvaVex
 
                                 break;
 
-                            case Autodesk.Civil.DatabaseServices.ProfileEntityType.AsymmetricParabola:
+                            case Autodesk.Civil.DatabaseServices.ProfileEntityType.ParabolaAsymmetric:
                                 #region raccordo asimetrico
                                 ProfileParabolaAsymmetric tipoCurvaAssimetricaPar = (ProfileParabolaAsymmetric)myEntity;
 

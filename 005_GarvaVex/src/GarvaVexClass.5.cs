@@ -2,6 +2,7 @@ namespace GarvaVex
 {
     using System;
     using System.Collections.Generic;
+    using System.Linq;
     using System.Xml;
     using Autodesk.AutoCAD.ApplicationServices;
     using Autodesk.AutoCAD.ApplicationServices.Core;

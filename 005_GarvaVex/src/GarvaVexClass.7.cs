@@ -8,6 +8,7 @@ using Autodesk.AutoCAD.Runtime;
 using Autodesk.Civil.DatabaseServices;
 using Autodesk.Civil.DatabaseServices.Styles;
 using Microsoft.VisualBasic;
+using OpenMode = Autodesk.AutoCAD.DatabaseServices.OpenMode;
 using System;
 using System.Collections.Concurrent;
 using System.Collections.Generic;
@@ -327,7 +328,6 @@ namespace GarvaVex
                                 cancellaVel(profView.Id, minProfileRRampeId, myT);
                             }
 
-                            DBObject dbObjLabelSetStyleDefaultStyle = SystemObjects.ClassDictionary["AeccDbProfileDataBandLabeling"];
                             ProfileViewBandItemCollection lstyles = profView.Bands.GetBottomBandItems();
                             foreach (ProfileViewBandItem lstyle in lstyles)
                             {

@@ -133,7 +133,8 @@ namespace GarvaVex
         /// Expects fl ordered by descending v. It returns the fl of the first exact match, or
         /// interpolates linearly between the first entry below vel and the one before it. It
         /// returns 0 when fl is empty or when vel is below every v. Example: with (v 100, fl 0.30)
-        /// and (v 80, fl 0.40), vel 90 gives 0.40 − 10·(0.10/20) = 0.35.
+        /// and (v 80, fl 0.40), vel 90 gives 0.40 − 10·(0.10/20) = 0.35. A vel above the first v
+        /// gives the first fl.
         /// </summary>
         public double leggeFL(double vel, List<flv> fl)
         {
@@ -147,6 +148,11 @@ namespace GarvaVex
                 }
                 else if (fl[i].v < vel)
                 {
+                    if (i == 0)
+                    {
+                        temp = fl[i].fl;
+                        break;
+                    }
                     temp = fl[i].fl - ((vel - fl[i].v) * ((fl[i].fl - fl[i - 1].fl) / (fl[i - 1].v - fl[i].v)));
                     break;
                 }

@@ -31,7 +31,7 @@ namespace GarvaVex
                 // transaction.
                 using (Autodesk.AutoCAD.DatabaseServices.Transaction myT = m_TransactionManager.TopTransaction)
                 {
-                    ObjectId[] selAlignmentIds;
+                    ObjectIdCollection selAlignmentIds;
                     selAlignmentIds = m_CivilDoc.GetAlignmentIds();
 
                     // Both profile names are built from the alignment name, so running this again
@@ -584,7 +584,7 @@ namespace GarvaVex
                                     {
                                         // RIALCOLA VELOCITA PROGETTO
 
-                                        vp = calcolaVP(T3.Radius, this.ROAD_CLASS, tipoCalcolo);
+                                        vp = calcolaVP(T3.Radius, this.ROAD_CLASS, tipoCalcolo, "");
                                     }
                                     else
                                     {

@@ -24,7 +24,7 @@ namespace GarvaVex
     public partial class GarvaVexClass : IExtensionApplication
     {
         public Alignment m_Alignment;
-        public Assembly m_Assembly;
+        public System.Reflection.Assembly m_Assembly;
         
         public Profile m_ProfiloVel;
         public static Profile m_ProfiloAlt;

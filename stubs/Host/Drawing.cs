@@ -4,7 +4,10 @@
 // radius and length, clothoids by length and radii, "clockwise" for right-hand curves; design
 // speeds; cant curves with critical stations; cross slopes [station, slope]; the design criteria
 // file, a path from the host program's folder; XData), profiles (points of vertical intersection
-// with optional vertical curves), tables and arcs (centre x, y, z, radius, angles in degrees); "productVersion" is the host version the drawing
+// with optional vertical curves), tables, arcs (centre x, y, z, radius, angles in degrees), lines,
+// points, text, multi-line text, attribute definitions and hatches (loops of [x, y, bulge]), each in
+// model space or in the block it names; "layers" and "blocks" made before the objects; "plotStyleMode"
+// false for plot styles by name; "productVersion" is the host version the drawing
 // is opened with. The host command LIST prints every object with
 // what the stand-in computes for it.
 using System;
@@ -30,6 +33,8 @@ namespace Host
             JObject file = JObject.Parse(File.ReadAllText(path));
             if (file["productVersion"] != null)
                 Autodesk.Aec.ProductInformation.VersionIdAsDouble = (double)file["productVersion"];
+            DrawingRoads.LoadVariables(file);
+            db.PlotStyleMode = (bool?)file["plotStyleMode"] ?? true;
             foreach (string app in file["regApps"]?.Values<string>() ?? Enumerable.Empty<string>())
                 db.RegAppTable.Add(new RegAppTableRecord { Name = app });
             foreach (string style in file["tableStyles"]?.Values<string>() ?? Enumerable.Empty<string>())
@@ -38,6 +43,10 @@ namespace Host
                 if (!styles.Contains(style))
                     db.Add(new TableStyle { Name = style }, styles);
             }
+            foreach (JObject l in file["layers"] ?? new JArray())
+                db.Add(new LayerTableRecord { Name = (string)l["name"], Color = Autodesk.AutoCAD.Colors.Color.FromColorIndex(Autodesk.AutoCAD.Colors.ColorMethod.ByAci, (short)Num(l, "color", 7)) }, db.LayerTableId.Object);
+            foreach (string block in file["blocks"]?.Values<string>() ?? Enumerable.Empty<string>())
+                db.Add(new BlockTableRecord { Name = block }, db.BlockTableId.Object);
             foreach (JObject o in file["objects"] ?? new JArray())
             {
                 Entity entity;
@@ -46,12 +55,22 @@ namespace Host
                     case "Alignment": entity = LoadAlignment(o); break;
                     case "Profile": entity = LoadProfile(o, db); break;
                     case "Table": entity = LoadTable(o, db); break;
+                    case "Corridor": DrawingRoads.LoadCorridor(o, db); continue;
                     case "Arc": entity = new Arc(new Point3d(Num(o["center"], "x"), Num(o["center"], "y"), Num(o["center"], "z")), Num(o, "radius"), Num(o, "startAngle") * Math.PI / 180, Num(o, "endAngle") * Math.PI / 180); break;
+                    case "Line": entity = new Line(P(o["start"]), P(o["end"])); break;
+                    case "Point": entity = new DBPoint(P(o["position"])); break;
+                    case "Text": entity = new DBText { Position = P(o["position"]), TextString = (string)o["text"], Height = Num(o, "height", 2.5), Rotation = Num(o, "rotation") * Math.PI / 180 }; break;
+                    case "MText": entity = new MText { Location = P(o["location"]), Contents = (string)o["text"], TextHeight = Num(o, "height", 2.5), Rotation = Num(o, "rotation") * Math.PI / 180 }; break;
+                    case "AttributeDefinition": entity = new AttributeDefinition { Position = P(o["position"]), Tag = (string)o["tag"], TextString = (string)o["text"] ?? "", Constant = (bool?)o["constant"] ?? false }; break;
+                    case "Hatch": entity = LoadHatch(o); break;
                     default: throw new InvalidDataException("Unknown object type " + o["type"]);
                 }
                 entity.Layer = (string)o["layer"] ?? "0";
                 long handle = o["handle"] == null ? 0 : long.Parse((string)o["handle"], NumberStyles.HexNumber);
-                db.Add(entity, db.ModelSpace, handle);
+                db.Add(entity, o["block"] == null ? db.ModelSpace : ((BlockTable)db.BlockTableId.Object)[(string)o["block"]].Object, handle);
+                if (o["linetype"] != null)
+                    entity.Linetype = (string)o["linetype"];
+                entity.LinetypeScale = Num(o, "linetypeScale", 1);
                 foreach (JProperty group in ((JObject)o["xdata"] ?? new JObject()).Properties())
                 {
                     if (!db.RegAppTable.Has(group.Name))
@@ -65,6 +84,26 @@ namespace Host
         }
 
         private static double Num(JToken o, string name, double otherwise = 0) => o[name] == null ? otherwise : (double)o[name];
+        private static Point3d P(JToken xyz) => new Point3d((double)xyz[0], (double)xyz[1], xyz.Count() > 2 ? (double)xyz[2] : 0);
+
+        /// <summary>A hatch: pattern, scale, angle in degrees and loops, each a list of [x, y] or [x, y, bulge].</summary>
+        private static Hatch LoadHatch(JObject o)
+        {
+            var hatch = new Hatch { PatternScale = Num(o, "scale", 1), PatternAngle = Num(o, "angle") * Math.PI / 180 };
+            hatch.SetHatchPattern(HatchPatternType.PreDefined, (string)o["pattern"] ?? "SOLID");
+            foreach (JArray loop in o["loops"] ?? new JArray())
+            {
+                var points = new Point2dCollection();
+                var bulges = new DoubleCollection();
+                foreach (JArray v in loop)
+                {
+                    points.Add(new Point2d((double)v[0], (double)v[1]));
+                    bulges.Add(v.Count > 2 ? (double)v[2] : 0);
+                }
+                hatch.AppendLoop(HatchLoopTypes.External, points, bulges);
+            }
+            return hatch;
+        }
 
         private static Alignment LoadAlignment(JObject o)
         {
@@ -91,6 +130,7 @@ namespace Host
                 alignment.DesignSpeeds.Add(Num(s, "station"), Num(s, "value")).Comment = (string)s["comment"];
             if (o["criteriaFileName"] != null)
                 alignment.CriteriaFileName = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, (string)o["criteriaFileName"]);
+            DrawingRoads.LoadSuperelevation(alignment, o);
             foreach (JArray c in o["crossSlopes"] ?? new JArray())
                 alignment.CrossSlopes[(double)c[0]] = (double)c[1];
             foreach (JObject c in o["cantCurves"] ?? new JArray())
@@ -245,19 +285,19 @@ namespace Host
         /// <summary>Prints every object of the drawing with its properties, what they hold and its XData.</summary>
         public static void List(Database db, string filter)
         {
-            foreach (Entity entity in db.Objects.OfType<Entity>())
+            foreach (DBObject entity in db.Objects.Where(o => o is Entity || o is LayerTableRecord))
             {
                 string name = entity.GetType().GetProperty("Name")?.GetValue(entity) as string;
                 if (filter.Length > 0 && !string.Equals(filter, name, StringComparison.OrdinalIgnoreCase) && !string.Equals(filter, entity.GetType().Name, StringComparison.OrdinalIgnoreCase))
                     continue;
-                Console.WriteLine(entity.GetType().Name + " handle " + entity.Handle);
+                Console.WriteLine(entity.GetType().Name + " handle " + entity.Handle + (entity.OwnerId.Object is BlockTableRecord block && block.Name != BlockTableRecord.ModelSpace ? " in block " + block.Name : ""));
                 Dump(entity, "  ");
                 foreach (var group in entity.XDataGroups)
                     Console.WriteLine("  XData " + group.Key + ": " + string.Join(" | ", group.Value.Select(v => v.TypeCode + "=" + v.Value)));
             }
         }
 
-        private static readonly string[] Skipped = { "Database", "ObjectId", "Id", "OwnerId", "Handle", "IsErased", "XData", "Cells", "CANTCriticalStaitons", "Columns", "Rows" };
+        private static readonly string[] Skipped = { "Database", "ObjectId", "Id", "OwnerId", "Handle", "IsErased", "XData", "Cells", "CANTCriticalStaitons", "Columns", "Rows", "GeometricExtents" };
 
         private static void Dump(object o, string indent)
         {
@@ -273,6 +313,11 @@ namespace Host
                         Dump(item, indent + "    ");
                     }
                 }
+                else if (value is MText part)
+                {
+                    Console.WriteLine(indent + p.Name + ": " + part.GetType().Name);
+                    Dump(part, indent + "  ");
+                }
                 else if (value != null && !(value is AlignmentSubEntity))
                     Console.WriteLine(indent + p.Name + " = " + Format(value));
             }
@@ -285,9 +330,32 @@ namespace Host
                     Dump(sub, indent + "    ");
                 }
             }
+            if (o is Hatch hatch)
+                for (int i = 0; i < hatch.NumberOfLoops; i++)
+                    Console.WriteLine(indent + "Loop " + i + ": " + string.Join(" ", hatch.GetLoopAt(i).Polyline.Select(v => v.Vertex + (v.Bulge == 0 ? "" : Format(v.Bulge)))));
+            if (o is MLeader leader)
+            {
+                foreach (List<Point3d> line in leader.LeaderLines)
+                    Console.WriteLine(indent + "Leader line: " + string.Join(" ", line));
+                foreach (AttributeReference attribute in leader.Attributes)
+                    Console.WriteLine(indent + "Attribute " + attribute.Tag + " = " + attribute.TextString + " at " + attribute.Position);
+            }
             if (o is Table table)
+            {
+                Console.WriteLine(indent + "Column widths: " + string.Join(" | ", table.Columns.Select(c => Format(c.Width))) + "; row heights: " + string.Join(" | ", table.Rows.Select(r => Format(r.Height))));
                 for (int r = 0; r < table.Rows.Count; r++)
+                {
                     Console.WriteLine(indent + "Row " + r + ": " + string.Join(" | ", Enumerable.Range(0, table.Columns.Count).Select(c => table[r, c].TextString)));
+                    for (int c = 0; c < table.Columns.Count; c++)
+                    {
+                        Cell cell = table[r, c];
+                        if (cell.Alignment != CellAlignment.TopLeft || cell.ContentColor != null || cell.BackgroundColor != null || cell.Borders.Top.Color != null)
+                            Console.WriteLine(indent + "  Cell " + c + ": " + cell.Alignment + ", content " + cell.ContentColor + ", background " + cell.BackgroundColor
+                                + string.Concat(new[] { ("top", cell.Borders.Top), ("bottom", cell.Borders.Bottom), ("left", cell.Borders.Left), ("right", cell.Borders.Right) }
+                                    .Select(b => ", " + b.Item1 + " " + b.Item2.Color + " " + b.Item2.LineWeight + " " + b.Item2.LineStyle + (b.Item2.IsVisible ? "" : " hidden"))));
+                    }
+                }
+            }
         }
 
         private static string Format(object value) =>

@@ -6,7 +6,8 @@
 //                                    an instance node may take its object as the first argument
 //   [name =] name.Member(arg, ...)   a node on the result of an earlier line
 //   [name =] literal                 "text", 1.5, true, false, null, [a, b, ...]
-// where each argument is a literal or the name of an earlier result; lines starting with # are
+//   [name =] name[i]                 an item of an earlier list
+// where each argument is a literal, the name of an earlier result or an item of it; lines starting with # are
 // comments. A type is named by its full name, or by its simple name where that is unique.
 // Prompts that a node opens take their answers from the host's input after the GRAPH line.
 using System;
@@ -178,6 +179,9 @@ namespace Host
                 return d;
             if (values.TryGetValue(text, out object v))
                 return v;
+            Match item = Regex.Match(text, @"^(\w+)\[(\d+)\]$");
+            if (item.Success && values.TryGetValue(item.Groups[1].Value, out object items) && items is IList list)
+                return list[int.Parse(item.Groups[2].Value)];
             throw new ArgumentException("unknown name " + text);
         }
 

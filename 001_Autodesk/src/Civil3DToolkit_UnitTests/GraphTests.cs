@@ -10,7 +10,7 @@ namespace Civil3DToolkit_UnitTests
         private static string Here(string name) => Path.Combine(TestContext.CurrentContext.TestDirectory, name);
 
         /// <summary>Runs the host program with the node library loaded and the drawing open; the input is typed after the GRAPH line.</summary>
-        private static string RunGraph(string drawing, string graph, string input)
+        internal static string RunGraph(string drawing, string graph, string input)
         {
             var start = new ProcessStartInfo("mono", $"\"{Here("Host.exe")}\" \"{Here("Graphs/" + drawing)}\" \"{Here("Civil3DToolkit.dll")}\"")
             {

@@ -64,6 +64,7 @@ namespace Autodesk.AutoCAD.Colors
             return p.Select(v => (int)Math.Round((v + m) * 255)).ToArray();
         }
 
+        public string ColorNameForDisplay => ToString();
         public override string ToString() => ColorMethod == ColorMethod.ByAci ? ColorIndex.ToString() : ColorMethod == ColorMethod.ByColor ? (ColorName ?? $"{Red},{Green},{Blue}") : ColorMethod.ToString().ToUpperInvariant();
     }
 
@@ -72,5 +73,6 @@ namespace Autodesk.AutoCAD.Colors
         public Transparency(byte alpha) { Alpha = alpha; }
         public byte Alpha { get; }
         public bool IsByAlpha => true;
+        public override string ToString() => "alpha " + Alpha;
     }
 }

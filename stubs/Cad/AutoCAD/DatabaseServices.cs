@@ -73,7 +73,8 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public ResultBuffer(params TypedValue[] values) { this.values.AddRange(values); }
         public void Add(TypedValue value) => values.Add(value);
         public TypedValue[] AsArray() => values.ToArray();
-        public IEnumerator<TypedValue> GetEnumerator() => values.GetEnumerator();
+        public ResultBufferEnumerator GetEnumerator() => new ResultBufferEnumerator(values.GetEnumerator());
+        IEnumerator<TypedValue> IEnumerable<TypedValue>.GetEnumerator() => GetEnumerator();
         IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
         public void Dispose() { }
     }
@@ -92,6 +93,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public bool IsErased { get; internal set; }
 
         public void Erase() => IsErased = true;
+        public void Erase(bool erasing) => IsErased = erasing;
         public void UpgradeOpen() { }
         public void DowngradeOpen() { }
         public RXClass GetRXClass() => RXClass.GetClass(GetType());
@@ -161,7 +163,10 @@ namespace Autodesk.AutoCAD.DatabaseServices
 
     public class Entity : DBObject
     {
-        public string Layer { get; set; } = "0";
+        /// <summary>The entity's layer; one never set takes the drawing's current layer when it is appended.</summary>
+        public string Layer { get => layer ?? "0"; set => layer = value; }
+        internal string layer;
+        public Colors.Color Color { get; set; } = Colors.Color.FromColorIndex(Colors.ColorMethod.ByLayer, 256);
         public virtual void Explode(DBObjectCollection entitySet) => throw new Runtime.Exception(ErrorStatus.NotApplicable, "eNotApplicable");
         public string Linetype { get; set; } = "ByLayer";
         public double LinetypeScale { get; set; } = 1;
@@ -182,6 +187,8 @@ namespace Autodesk.AutoCAD.DatabaseServices
 
         public ObjectId AppendEntity(Entity entity)
         {
+            if (entity.layer == null && Database.Clayer.Object is LayerTableRecord current)
+                entity.layer = current.Name;
             Database.Add(entity, this);
             return entity.ObjectId;
         }
@@ -217,10 +224,10 @@ namespace Autodesk.AutoCAD.DatabaseServices
     /// <summary>A dictionary of named objects (the drawing's table styles).</summary>
     public class DBDictionary : DBObject, IEnumerable<KeyValuePair<string, ObjectId>>
     {
-        private IEnumerable<TableStyle> Entries => Database.OwnedBy(this).OfType<TableStyle>();
+        private IEnumerable<(string Name, ObjectId ObjectId)> Entries => Database.OwnedBy(this).Select(o => (o is TableStyle t ? t.Name : (o as Layout)?.LayoutName, o.ObjectId)).Where(e => e.Item1 != null);
         public bool Contains(string entryName) => Entries.Any(e => e.Name == entryName);
-        public ObjectId GetAt(string entryName) => Entries.FirstOrDefault(e => e.Name == entryName)?.ObjectId
-            ?? throw new Runtime.Exception(ErrorStatus.KeyNotFound, "eKeyNotFound: " + entryName);
+        public ObjectId GetAt(string entryName) => Contains(entryName) ? Entries.First(e => e.Name == entryName).ObjectId
+            : throw new Runtime.Exception(ErrorStatus.KeyNotFound, "eKeyNotFound: " + entryName);
         public int Count => Entries.Count();
         public IEnumerator<KeyValuePair<string, ObjectId>> GetEnumerator() => Entries.Select(e => new KeyValuePair<string, ObjectId>(e.Name, e.ObjectId)).GetEnumerator();
         IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
@@ -278,7 +285,36 @@ namespace Autodesk.AutoCAD.DatabaseServices
         internal IEnumerable<DBObject> Objects => objects.Where(o => !o.IsErased);
         internal IEnumerable<DBObject> OwnedBy(DBObject owner) => Objects.Where(o => o.OwnerId.Object == owner);
 
-        private ObjectId layerTableId, clayer, plotStyleNames;
+        private ObjectId layerTableId, clayer, plotStyleNames, linetypeTableId, layouts;
+
+        /// <summary>The dictionary of layouts, made with the model space's layout "Model" when first asked for.</summary>
+        public ObjectId LayoutDictionaryId
+        {
+            get
+            {
+                if (!layouts.IsValid)
+                {
+                    layouts = Add(new DBDictionary(), null).ObjectId;
+                    Add(new Layout { LayoutName = "Model", BlockTableRecordId = CurrentSpaceId }, layouts.Object);
+                }
+                return layouts;
+            }
+        }
+
+        /// <summary>The linetype table, made with the linetypes every drawing has when first asked for.</summary>
+        public ObjectId LinetypeTableId
+        {
+            get
+            {
+                if (!linetypeTableId.IsValid)
+                {
+                    linetypeTableId = Add(new LinetypeTable(), null).ObjectId;
+                    foreach (string name in new[] { "ByBlock", "ByLayer", "Continuous" })
+                        Add(new LinetypeTableRecord { Name = name }, linetypeTableId.Object);
+                }
+                return linetypeTableId;
+            }
+        }
 
         /// <summary>Whether plot styles go by colour (a colour-dependent drawing) rather than by name.</summary>
         public bool PlotStyleMode { get; set; } = true;

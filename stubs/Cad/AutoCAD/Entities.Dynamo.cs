@@ -252,7 +252,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
     }
 
     /// <summary>A 3d polyline: enumerating it gives the ids of its vertices.</summary>
-    public class Polyline3d : Curve, IEnumerable
+    public partial class Polyline3d : Curve, IEnumerable
     {
         internal readonly List<PolylineVertex3d> Vertices = new List<PolylineVertex3d>();
         public new bool Closed { get; set; }
@@ -270,7 +270,11 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public override Curve3d GetGeCurve() => throw new Runtime.Exception(Runtime.ErrorStatus.NotApplicable, "eNotApplicable");
     }
 
-    public class Solid3d : Entity { }
+    public class Solid3d : Entity
+    {
+        /// <summary>No solid modelling here: the section is a plain region.</summary>
+        public Region GetSection(Plane plane) => new Region();
+    }
 
     public class Solid : Entity { }
 
@@ -305,8 +309,20 @@ namespace Autodesk.AutoCAD.Runtime
     /// <summary>The host's run-time class of an object: its name is the host's prefix and the class name.</summary>
     public class RXClass
     {
-        private RXClass(string name) { Name = name; }
+        internal RXClass(string name) { Name = name; }
         public string Name { get; }
         public static RXClass GetClass(Type type) => new RXClass("AcDb" + type.Name);
     }
+}
+
+namespace Autodesk.AutoCAD.DatabaseServices
+{
+    /// <summary>A surface entity: no modelling here, it only holds its place.</summary>
+    public class Surface : Entity { }
+}
+
+namespace Autodesk.AutoCAD.DatabaseServices
+{
+    /// <summary>A region: kept plain, it cannot be exploded into curves here.</summary>
+    public class Region : Entity { }
 }

@@ -155,6 +155,8 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public void SetDogleg(int leaderIndex, Vector3d vector) => Dogleg = vector;
         public void SetBlockAttribute(ObjectId attdefId, AttributeReference att) => attributes[attdefId] = att;
         public AttributeReference GetBlockAttribute(ObjectId attdefId) => attributes.TryGetValue(attdefId, out AttributeReference a) ? a : null;
+        internal IEnumerable<List<Point3d>> LeaderLines => leaders.Where(l => l != null).SelectMany(l => l);
+        internal IEnumerable<AttributeReference> Attributes => attributes.Values;
     }
 
     public class Layout : DBObject
@@ -252,5 +254,56 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public void SetPlotType(PlotSettings plotSet, PlotType plotType) => plotSet.PlotType = plotType;
         public void SetPlotViewName(PlotSettings plotSet, string viewName) => plotSet.PlotViewName = viewName;
         public void SetPlotWindowArea(PlotSettings plotSet, Extents2d window) => plotSet.PlotWindowArea = window;
+    }
+}
+
+namespace Autodesk.AutoCAD.DatabaseServices
+{
+    public enum DataType { Unknown = 0, Long = 1, Double = 2, String = 4, Date = 8, Point = 16, Point3d = 32, ObjectId = 64, Buffer = 128, ResultBuffer = 256, General = 512 }
+    public enum UnitType { Unitless = 0, Distance = 1, Angle = 2, Area = 4, Volume = 8 }
+    public enum ParseOption { ParseOptionNone = 0, SetDefaultFormat = 1, PreserveMtextFormat = 2 }
+    public enum LineWeight { LineWeight000 = 0, LineWeight025 = 25, LineWeight050 = 50, LineWeight100 = 100, ByLineWeightDefault = -3, ByBlock = -2, ByLayer = -1 }
+    public enum GridLineStyle { Single = 1, Double = 2 }
+
+    public struct DataTypeParameter
+    {
+        public DataTypeParameter(DataType dataType, UnitType unitType) { DataType = dataType; UnitType = unitType; }
+        public DataType DataType { get; }
+        public UnitType UnitType { get; }
+    }
+
+    public class CellBorder
+    {
+        public Colors.Color Color { get; set; }
+        public bool IsVisible { get; set; } = true;
+        public double DoubleLineSpacing { get; set; }
+        public double Margin { get; set; }
+        public LineWeight LineWeight { get; set; } = LineWeight.ByBlock;
+        public GridLineStyle LineStyle { get; set; } = GridLineStyle.Single;
+        public ObjectId Linetype { get; set; }
+    }
+
+    public class CellBorders
+    {
+        public CellBorder Top { get; } = new CellBorder();
+        public CellBorder Bottom { get; } = new CellBorder();
+        public CellBorder Left { get; } = new CellBorder();
+        public CellBorder Right { get; } = new CellBorder();
+    }
+
+    public class LinetypeTable : SymbolTable { }
+}
+
+namespace Autodesk.AutoCAD.DatabaseServices
+{
+    /// <summary>A block placed at a position: its record, and the transformation from the block's space.</summary>
+    public class BlockReference : Entity
+    {
+        public BlockReference(Point3d position, ObjectId blockTableRecord) { Position = position; BlockTableRecord = blockTableRecord; }
+        public Point3d Position { get; set; }
+        public ObjectId BlockTableRecord { get; set; }
+        public double Rotation { get; set; }
+        public double Scale { get; set; } = 1;
+        public Matrix3d BlockTransform => Matrix3d.Displacement(Position - Point3d.Origin) * Matrix3d.Rotation(Rotation, Vector3d.ZAxis, Point3d.Origin) * Matrix3d.Scaling(Scale, Point3d.Origin);
     }
 }

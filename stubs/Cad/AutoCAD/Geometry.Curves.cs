@@ -358,6 +358,7 @@ namespace Autodesk.AutoCAD.Geometry
         internal Point3d P, Q;
         public Vector3d Direction => (Q - P).GetNormal();
         public override Point3d EvaluatePoint(double param) => P + (Q - P) * param;
+        public double GetDistanceTo(Point3d point) => (point - EvaluatePoint(GetParameterOf(point))).Length;
     }
 
     public class Line3d : LinearEntity3d

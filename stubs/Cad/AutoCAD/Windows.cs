@@ -37,6 +37,7 @@ namespace Autodesk.AutoCAD.Windows
         public DockSides DockEnabled { get; set; }
         public PaletteSetStyles Style { get; set; }
         public int Opacity { get; set; } = 100;
+        public bool RolledUp { get; set; }
         public Icon Icon { get; set; }
         public Size Size { get; set; } = new Size(300, 400);
         public Size MinimumSize { get; set; }

@@ -31,7 +31,7 @@ namespace Autodesk.Civil.DatabaseServices
     /// <summary>Where a critical station of a cant curve lies: where the cant starts to rise, where the full cant starts and ends, where it is back to none.</summary>
     public enum CANTCriticalStationType { RunoutStart = 768, RunoutEnd = 769, CurveStart = 770, CurveEnd = 771 }
 
-    public class Alignment : Entity
+    public partial class Alignment : Entity
     {
         internal readonly List<AlignmentEntity> EntityList = new List<AlignmentEntity>();
         internal readonly List<CANTCurve> CantCurveList = new List<CANTCurve>();
@@ -120,6 +120,8 @@ namespace Autodesk.Civil.DatabaseServices
         public AlignmentEntity this[int index] => alignment.EntityList[index];
         public AlignmentEntity GetEntityByOrder(int index) => alignment.EntityList[index];
         public AlignmentEntity EntityAtId(int entityId) => alignment.EntityList.First(e => e.EntityId == entityId);
+        public int FirstEntity => alignment.EntityList.First().EntityId;
+        public int LastEntity => alignment.EntityList.Last().EntityId;
         public IEnumerator<AlignmentEntity> GetEnumerator() => alignment.EntityList.GetEnumerator();
         IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
     }
@@ -140,6 +142,10 @@ namespace Autodesk.Civil.DatabaseServices
         public abstract AlignmentEntityType EntityType { get; }
         public int SubEntityCount => Subs.Count;
         public AlignmentSubEntity this[int index] => Subs[index];
+
+        /// <summary>The ids of the entities before and after this one along the chain; 0 at either end.</summary>
+        public int EntityBefore => Owner.EntityList.IndexOf(this) > 0 ? Owner.EntityList[Owner.EntityList.IndexOf(this) - 1].EntityId : 0;
+        public int EntityAfter => Owner.EntityList.IndexOf(this) < Owner.EntityList.Count - 1 ? Owner.EntityList[Owner.EntityList.IndexOf(this) + 1].EntityId : 0;
     }
 
     /// <summary>What every entity has: where it starts and ends along the alignment.</summary>

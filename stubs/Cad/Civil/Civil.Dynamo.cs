@@ -44,24 +44,59 @@ namespace Autodesk.Civil.DatabaseServices
         public string Name { get; set; }
     }
 
+    /// <summary>A parcel: its loops of segments (each from a point, with the bulge of an arc or 0), on a site; area and perimeter from its first loop.</summary>
+    public class Parcel : Entity
+    {
+        internal readonly List<List<(Point2d start, double bulge)>> Loops = new List<List<(Point2d, double)>>();
+        internal readonly Dictionary<string, object> UserDefinedValues = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
+        public string Name { get; set; }
+        public int Number { get; set; }
+        public string StyleName { get; set; } = "Standard";
+        public ObjectId SiteId { get; set; }
+        public Point3d AreaSelectionLabelLocation { get; set; }
+        public object AcadObject => new AECC.Interop.Land.AeccParcel(this);
+
+        /// <summary>The segments of a loop: start, end, bulge.</summary>
+        internal IEnumerable<(Point2d start, Point2d end, double bulge)> Segments(int loop) =>
+            Loops[loop].Select((v, i) => (v.start, Loops[loop][(i + 1) % Loops[loop].Count].start, v.bulge));
+
+        /// <summary>The polygon's area and, for each arc, the area between its chord and the arc.</summary>
+        public double Area => Loops.Count == 0 ? 0 : Math.Abs(Segments(0).Sum(s =>
+        {
+            double c = s.start.GetDistanceTo(s.end), a = 4 * Math.Atan(s.bulge), r = s.bulge == 0 ? 0 : c / (2 * Math.Sin(a / 2));
+            return (s.start.X * s.end.Y - s.end.X * s.start.Y) / 2 + (s.bulge == 0 ? 0 : r * r / 2 * (a - Math.Sin(a)));
+        }));
+
+        public double Perimeter => Loops.Count == 0 ? 0 : Segments(0).Sum(s =>
+        {
+            double c = s.start.GetDistanceTo(s.end), a = 4 * Math.Atan(s.bulge);
+            return s.bulge == 0 ? c : Math.Abs(a * c / (2 * Math.Sin(a / 2)));
+        });
+
+        public Point3d Centroid => Loops.Count == 0 ? default(Point3d) : new Point3d(Loops[0].Average(v => v.start.X), Loops[0].Average(v => v.start.Y), 0);
+    }
+
     public class Corridor : Entity
     {
         public string Name { get; set; }
+        public BaselineCollection Baselines { get; } = new BaselineCollection();
     }
 
     public class Network : DBObject
     {
         public string Name { get; set; }
+        public ObjectIdCollection GetPipeIds() => Parts<Pipe>();
+        public ObjectIdCollection GetStructureIds() => Parts<Structure>();
+        private ObjectIdCollection Parts<T>() where T : Part => new ObjectIdCollection(Database.Objects.OfType<T>().Where(p => p.NetworkId == ObjectId).Select(p => p.ObjectId).ToArray());
     }
 }
 
 namespace Autodesk.Civil.DatabaseServices.Styles
 {
     /// <summary>A parts list: the ids of its part families.</summary>
-    public class PartsList : DBObject
+    public class PartsList : StyleBase
     {
         internal readonly List<ObjectId> Families = new List<ObjectId>();
-        public string Name { get; set; }
         public int Count => Families.Count;
         public ObjectId this[int index] => Families[index];
     }
@@ -69,6 +104,7 @@ namespace Autodesk.Civil.DatabaseServices.Styles
     public class PartSize : DBObject
     {
         public string Name { get; set; }
+        public PartDataRecord SizeDataRecord { get; } = new PartDataRecord();
     }
 
     /// <summary>A part family: the ids of its part sizes.</summary>
@@ -76,14 +112,16 @@ namespace Autodesk.Civil.DatabaseServices.Styles
     {
         internal readonly List<ObjectId> Sizes = new List<ObjectId>();
         public string Name { get; set; }
+        public DomainType Domain { get; set; }
         public int Count => Sizes.Count;
+        public int PartSizeCount => Sizes.Count;
         public ObjectId this[int index] => Sizes[index];
     }
 }
 
 namespace Autodesk.Civil.DatabaseServices
 {
-    public class ProfileView : Entity { public string Name { get; set; } }
+    public partial class ProfileView : Entity { public string Name { get; set; } }
 
     /// <summary>A section view: its graph's origin is the drawing point of offset 0 at its lowest elevation.</summary>
     public class SectionView : Entity

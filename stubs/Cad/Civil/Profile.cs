@@ -13,9 +13,7 @@ namespace Autodesk.Civil.DatabaseServices
 {
     public enum ProfileEntityType { Tangent, Circular, ParabolaSymmetric, ParabolaAsymmetric }
 
-    public enum VerticalCurveType { Crest = 770, Sag = 771 }
-
-    public class Profile : Entity
+    public partial class Profile : Entity
     {
         internal readonly List<ProfilePVI> Pvis = new List<ProfilePVI>();
         internal readonly List<ProfileEntity> EntityList = new List<ProfileEntity>();
@@ -38,6 +36,7 @@ namespace Autodesk.Civil.DatabaseServices
         internal void Layout()
         {
             EntityList.Clear();
+            Pvis.ForEach(p => p.Owner = this);
             double station = Pvis[0].Station, elevation = Pvis[0].Elevation;
             for (int i = 1; i < Pvis.Count; i++)
             {
@@ -72,13 +71,13 @@ namespace Autodesk.Civil.DatabaseServices
         private void Add(ProfileEntity entity)
         {
             entity.Profile = this;
-            entity.EntityId = EntityList.Count + 1;
+            entity.EntityId = (uint)EntityList.Count + 1;
             EntityList.Add(entity);
         }
     }
 
     /// <summary>A point of vertical intersection and the vertical curve about it.</summary>
-    internal class ProfilePVI
+    public partial class ProfilePVI
     {
         public double Station;
         public double Elevation;
@@ -94,9 +93,9 @@ namespace Autodesk.Civil.DatabaseServices
         internal ProfileEntityCollection(Profile profile) { this.profile = profile; }
         public int Count => profile.EntityList.Count;
         public ProfileEntity this[int index] => profile.EntityList[index];
-        public int FirstEntity => profile.EntityList.First().EntityId;
-        public int LastEntity => profile.EntityList.Last().EntityId;
-        public ProfileEntity EntityAtId(int entityId) => profile.EntityList.First(e => e.EntityId == entityId);
+        public uint FirstEntity => profile.EntityList.First().EntityId;
+        public uint LastEntity => profile.EntityList.Last().EntityId;
+        public ProfileEntity EntityAtId(uint entityId) => profile.EntityList.First(e => e.EntityId == entityId);
         public IEnumerator<ProfileEntity> GetEnumerator() => profile.EntityList.GetEnumerator();
         IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
     }
@@ -105,9 +104,9 @@ namespace Autodesk.Civil.DatabaseServices
     {
         internal Profile Profile { get; set; }
         public abstract ProfileEntityType EntityType { get; }
-        public int EntityId { get; internal set; }
-        public int EntityBefore => EntityId > 1 ? EntityId - 1 : 0;
-        public int EntityAfter => EntityId < Profile.EntityList.Count ? EntityId + 1 : 0;
+        public uint EntityId { get; internal set; }
+        public uint EntityBefore => EntityId > 1 ? EntityId - 1 : 0;
+        public uint EntityAfter => EntityId < Profile.EntityList.Count ? EntityId + 1 : 0;
         public double StartStation { get; protected set; }
         public double EndStation { get; protected set; }
         public double Length => EndStation - StartStation;
@@ -156,7 +155,7 @@ namespace Autodesk.Civil.DatabaseServices
     }
 
     /// <summary>A circular arc tangent to both grades.</summary>
-    public class ProfileCircular : ProfileCurve
+    public partial class ProfileCircular : ProfileCurve
     {
         internal ProfileCircular(ProfilePVI pvi, double gradeIn, double gradeOut) : base(pvi, gradeIn, gradeOut)
         {
@@ -183,7 +182,7 @@ namespace Autodesk.Civil.DatabaseServices
         }
     }
 
-    public class ProfileParabolaSymmetric : ProfileCurve
+    public partial class ProfileParabolaSymmetric : ProfileCurve
     {
         internal ProfileParabolaSymmetric(ProfilePVI pvi, double gradeIn, double gradeOut) : base(pvi, gradeIn, gradeOut)
         {

@@ -9,7 +9,10 @@
 //   OK, CANCEL, YES, NO ...  closes the window with that DialogResult.
 // The palette takes the same lines through the host command PALETTE, and also
 //   dblclick path / rclick path / select path   on a tree node, path = key or text, levels split by '|';
-//   tree              prints the tree.
+//   tree              prints the tree;
+//   nodeclick path    clicks a tree node with the left button;
+//   cellclick Grid[row,col]   clicks a DataGridView cell's content (a button column's button);
+//   print Name        prints a control's text, or a DataGridView's rows.
 using System;
 using System.Collections.Generic;
 using System.Globalization;
@@ -134,6 +137,7 @@ namespace CadHost
                     return;
                 case "dblclick":
                 case "rclick":
+                case "nodeclick":
                 case "select":
                     TreeView tree = All(root).OfType<TreeView>().First();
                     TreeNode node = FindNode(tree.Nodes, rest.Split('|')) ?? throw new ArgumentException("no tree node " + rest);
@@ -141,12 +145,28 @@ namespace CadHost
                         tree.SelectedNode = node;
                     else if (verb == "dblclick")
                         Invoke(tree, "OnNodeMouseDoubleClick", new TreeNodeMouseClickEventArgs(node, MouseButtons.Left, 2, 0, 0));
+                    else if (verb == "nodeclick")
+                        Invoke(tree, "OnNodeMouseClick", new TreeNodeMouseClickEventArgs(node, MouseButtons.Left, 1, 0, 0));
                     else
                         Invoke(tree, "OnNodeMouseClick", new TreeNodeMouseClickEventArgs(node, MouseButtons.Right, 1, 0, 0));
                     return;
                 case "tree":
                     foreach (TreeView t in All(root).OfType<TreeView>())
                         PrintNodes(t.Nodes, "");
+                    return;
+                case "cellclick":
+                    int open = rest.IndexOf('[');
+                    var clicked = (DataGridView)(Find(root, rest.Substring(0, open)) ?? throw new ArgumentException("no grid " + rest));
+                    string[] at = rest.Substring(open + 1).TrimEnd(']').Split(',');
+                    Invoke(clicked, "OnCellContentClick", new DataGridViewCellEventArgs(int.Parse(at[1].Trim(), CultureInfo.InvariantCulture), int.Parse(at[0].Trim(), CultureInfo.InvariantCulture)));
+                    return;
+                case "print":
+                    Control shown = Find(root, rest) ?? throw new ArgumentException("no control " + rest);
+                    if (shown is DataGridView rows)
+                        foreach (DataGridViewRow r in rows.Rows)
+                            Console.WriteLine(string.Join(" | ", r.Cells.Cast<DataGridViewCell>().Select(c => Convert.ToString(c.Value, CultureInfo.InvariantCulture))));
+                    else
+                        Console.WriteLine(shown.Text);
                     return;
             }
             int equals = line.IndexOf('=');
@@ -167,7 +187,7 @@ namespace CadHost
                 while (grid.Rows.Count - (grid.AllowUserToAddRows ? 1 : 0) <= row)
                     grid.Rows.Add();
                 int col = int.TryParse(column, out int c) ? c : grid.Columns[column].Index;
-                grid.Rows[row].Cells[col].Value = value;
+                grid.Rows[row].Cells[col].Value = grid.Columns[col] is DataGridViewCheckBoxColumn ? (object)ParseBool(value) : value;
                 return;
             }
             Control control = Find(root, name) ?? throw new ArgumentException("no control " + name);

@@ -75,9 +75,9 @@ namespace Autodesk.AutoCAD.DynamoNodes
               var tempVertex = polyline[j];
               converted.AddVertexAt(j, tempVertex.Vertex, tempVertex.Bulge, 1, 1);
             }
-            // Closes the loop by appending a second copy of the last vertex at the end, not the
-            // first vertex, so the converted polyline has one more vertex than the loop.
-            converted.AddVertexAt(converted.NumberOfVertices, polyline[count - 1].Vertex, polyline[count - 1].Bulge, 1, 1);
+            // Closes the loop by appending a copy of the first vertex at the end, so the converted
+            // polyline has one more vertex than the loop.
+            converted.AddVertexAt(converted.NumberOfVertices, polyline[0].Vertex, polyline[0].Bulge, 1, 1);
             Geometry.Add(converted.ToPolyCurve());
             Log.Instance.Add($"PolyCurve Added");
           }
@@ -324,7 +324,7 @@ namespace Autodesk.AutoCAD.DynamoNodes
     /// <returns></returns>
     public static Hatch ByGeometry(
       List<PolyCurve> boundaries,
-      [DefaultArgument("ANSI31")] string pattern,
+      [DefaultArgument("\"ANSI31\"")] string pattern,
       [DefaultArgument("1")] double scale,
       [DefaultArgument("0")] double rotation,
       [DefaultArgument("\"0\"")] string layer,

@@ -21,12 +21,10 @@ namespace Autodesk.AutoCAD.DynamoNodes
 
       using (var docContext = new Autodesk.AutoCAD.DynamoApp.Services.DocumentContext(Document.Current.AcDocument.Database))
       {
-        // The layer passed here is always null at this point, so the name and colour arguments
-        // play no part in which layer is ensured.
-        AutoCADUtility.EnsureLayer(docContext, Utilities.GetLayer(layer));
+        // The named layer is made when the drawing has none of that name.
+        AutoCADUtility.EnsureLayer(docContext, Utilities.GetLayer(name));
 
-        // The colour is applied only when a layer with this name already exists in the table;
-        // otherwise the document's lookup below decides what is returned.
+        // The colour is applied to the layer of this name, new or existing.
         if (docContext.Transaction.GetObject(docContext.Database.LayerTableId, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead) is Autodesk.AutoCAD.DatabaseServices.LayerTable layerTable && layerTable != null && layerTable.Has(name))
         {
           layerTable.UpgradeOpen();

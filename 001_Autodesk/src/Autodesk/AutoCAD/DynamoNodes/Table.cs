@@ -70,7 +70,7 @@ namespace Autodesk.AutoCAD.DynamoNodes
                             }
                             else if (cellDataType.DataType == Autodesk.AutoCAD.DatabaseServices.DataType.ObjectId)
                             {
-                                rowData.Add(SelectionByQuery.GetObjectByObjectHandle(new ObjectId(new IntPtr(Convert.ToInt64(cellDataType))).Handle.ToString()));
+                                rowData.Add(SelectionByQuery.GetObjectByObjectHandle(new ObjectId(new IntPtr(Convert.ToInt64(cell.Value))).Handle.ToString()));
                             }
                             else if (cellDataType.DataType == Autodesk.AutoCAD.DatabaseServices.DataType.String || cellDataType.DataType == Autodesk.AutoCAD.DatabaseServices.DataType.Buffer || cellDataType.DataType == Autodesk.AutoCAD.DatabaseServices.DataType.General || cellDataType.DataType == Autodesk.AutoCAD.DatabaseServices.DataType.Point || cellDataType.DataType == Autodesk.AutoCAD.DatabaseServices.DataType.Point3d || cellDataType.DataType == Autodesk.AutoCAD.DatabaseServices.DataType.ResultBuffer || cellDataType.DataType == Autodesk.AutoCAD.DatabaseServices.DataType.Unknown)
                             {
@@ -129,7 +129,7 @@ namespace Autodesk.AutoCAD.DynamoNodes
         /// <param name="layer">layer this entity belongs to</param>
         /// <param name="block">Model/Paper space or user block to generate table</param>
         /// <returns>Table</returns>
-        public static Table ByPointData(DesignScript.Geometry.Point point, List<List<object>> data, [DefaultArgument("0.05")]double rowHeight, [DefaultArgument("0.25")]double columnWidth, [DefaultArgument("0.04")]double textHeight, [DefaultArgument("MiddleCenter")]string cellAlignment, [DefaultArgument("\"0\"")]string layer, [DefaultArgument("null")]Block block)
+        public static Table ByPointData(DesignScript.Geometry.Point point, List<List<object>> data, [DefaultArgument("0.05")]double rowHeight, [DefaultArgument("0.25")]double columnWidth, [DefaultArgument("0.04")]double textHeight, [DefaultArgument("\"MiddleCenter\"")]string cellAlignment, [DefaultArgument("\"0\"")]string layer, [DefaultArgument("null")]Block block)
         {
             // A null block means the table is created in model space.
             if (block == null)
@@ -212,8 +212,8 @@ namespace Autodesk.AutoCAD.DynamoNodes
                     }
                     tb.Position = DynamoToAutoCAD.ToPoint3d(point);
                     tb.Layer = layer;
-                    CellAlignment cell = CellAlignment.MiddleCenter;
-                    Enum.TryParse(cellAlignment, true, out cell);
+                    CellAlignment cell;
+                    if (!Enum.TryParse(cellAlignment, true, out cell)) cell = CellAlignment.MiddleCenter;
                     for (int i = 0; i < newRows; i++)
                     {
                         List<object> row = data[i];
@@ -624,12 +624,13 @@ namespace Autodesk.AutoCAD.DynamoNodes
                         {
                             border0.Margin = margin;
                         }
-                        LineWeight lw = LineWeight.ByBlock;
-                        // Line weight and line style names are parsed case-insensitively.
-                        Enum.TryParse(lineWeight, true, out lw);
+                        LineWeight lw;
+                        // Line weight and line style names are parsed case-insensitively; a name
+                        // that does not parse gives ByBlock and Single.
+                        if (!Enum.TryParse(lineWeight, true, out lw)) lw = LineWeight.ByBlock;
                         border0.LineWeight = lw;
-                        GridLineStyle ls = GridLineStyle.Single;
-                        Enum.TryParse(lineStyle, true, out ls);
+                        GridLineStyle ls;
+                        if (!Enum.TryParse(lineStyle, true, out ls)) ls = GridLineStyle.Single;
                         border0.LineStyle = ls;
                         if (loty != ObjectId.Null)
                         {

@@ -206,7 +206,7 @@ namespace Autodesk.Civil.DynamoNodes.PipeNetworks
         /// <summary>
         /// Either entry may be null if its conversion failed during construction.
         /// </summary>
-        public Geometry[] Geometry { get { return new Geometry[] { Solid, Curve }; } }
+        public Autodesk.DesignScript.Geometry.Geometry[] Geometry { get { return new Autodesk.DesignScript.Geometry.Geometry[] { Solid, Curve }; } }
 
         public string AlignmentReference { get { return Internal.RefAlignmentName; } }
         public string SurfaceReference { get { return Internal.RefSurfaceName; } }
@@ -1046,7 +1046,7 @@ namespace Autodesk.Civil.DynamoNodes.PipeNetworks
                     AcDb.ObjectIdCollection surfaceIds = civDoc.GetSurfaceIds();
                     foreach (AcDb.ObjectId surfaceId in surfaceIds)
                     {
-                        TinSurface currentSurface = mgr.Transaction.GetObject(surfaceId, AcDb.OpenMode.ForRead) as TinSurface;
+                        Autodesk.Civil.DatabaseServices.TinSurface currentSurface = mgr.Transaction.GetObject(surfaceId, AcDb.OpenMode.ForRead) as Autodesk.Civil.DatabaseServices.TinSurface;
                         if (currentSurface != null && currentSurface.Name == surface)
                         {
                             InternalDBObject.UpgradeOpen();
@@ -1077,7 +1077,7 @@ namespace Autodesk.Civil.DynamoNodes.PipeNetworks
                     AcDb.ObjectIdCollection alignmentIds = civDoc.GetAlignmentIds();
                     foreach (AcDb.ObjectId alignmentId in alignmentIds)
                     {
-                        Alignment currentAlignment = mgr.Transaction.GetObject(alignmentId, AcDb.OpenMode.ForRead) as Alignment;
+                        Autodesk.Civil.DatabaseServices.Alignment currentAlignment = mgr.Transaction.GetObject(alignmentId, AcDb.OpenMode.ForRead) as Autodesk.Civil.DatabaseServices.Alignment;
                         // There is no null check here, so a non-alignment id throws inside the try
                         // and is logged, which stops the search.
                         if (currentAlignment.Name == alignment)

@@ -596,7 +596,7 @@ namespace Autodesk.Civil.DynamoNodes.PipeNetworks
         {
             // A size from a pipe family would have the wrong domain, so it throws here instead of
             // being logged like other failures.
-            if (null != partSize && partSize.AeccPartFamily.Domain != DomainType.DomainStructure)
+            if (null != partSize && partSize.AeccPartFamily.Domain != DomainType.Structure)
             {
                 throw new Exception("The PartSize does not match the object domain");
             }

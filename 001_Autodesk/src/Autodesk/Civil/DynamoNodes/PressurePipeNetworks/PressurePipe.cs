@@ -8,6 +8,7 @@ using System.Linq;
 using Autodesk.AutoCAD.DynamoApp.Services;
 using Autodesk.AutoCAD.DynamoNodes.GeometryConversion;
 using Autodesk.DesignScript.Geometry;
+using Point = Autodesk.DesignScript.Geometry.Point;
 using DynamoServices;
 using Arc = Autodesk.DesignScript.Geometry.Arc;
 using Autodesk.AutoCAD.Geometry;

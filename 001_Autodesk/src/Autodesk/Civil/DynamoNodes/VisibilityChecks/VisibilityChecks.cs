@@ -114,7 +114,7 @@ namespace Autodesk.Civil.DynamoNodes.VisibilityChecks
             var allLines = new List<Tuple<double, Line>>();
             PolyCurve eyePathCurve = null;
 
-            var outGeometries = new List<Geometry>();
+            var outGeometries = new List<Autodesk.DesignScript.Geometry.Geometry>();
 
             var leftSightLines = new List<Tuple<double, Point>>();
             var rightSightLines = new List<Tuple<double, Point>>();
