@@ -32,7 +32,7 @@ namespace GarvaVex2024
     {
         // /variabili globali x picchettamento
         public Autodesk.Civil.DatabaseServices.Alignment m_Alignment;
-        public System.Reflection.Assembly m_Assembly;
+        public Autodesk.Civil.DatabaseServices.Assembly m_Assembly;
         public Autodesk.Civil.DatabaseServices.Profile m_ProfiloVel;
         public static Autodesk.Civil.DatabaseServices.Profile m_ProfiloAlt;
         public Autodesk.Civil.DatabaseServices.Profile m_RadiusProfile;

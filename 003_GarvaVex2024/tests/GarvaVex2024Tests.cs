@@ -52,6 +52,15 @@ namespace GarvaVex2024.Tests
         }
 
         private const string Rampa = "\"objects\": [ { \"type\": \"Alignment\", \"name\": \"Rampa\", \"criteriaFileName\": \"Data/IT_DM-Strade_05.11.2001.xml\", \"entities\": [ { \"type\": \"Line\", \"length\": 50 } ] },";
+        private static readonly string[] ClasseC = { "roadclassCombo=Cat. C (Extraurbana Secondaria)" };
+        private static readonly string[] Velocita = { "DiagrammaVelocita", ClasseC[0], "velocitaCheckBox=true", "click button1", "100,100" };
+
+        /// <summary>The superelevation critical stations that LIST prints, in order.</summary>
+        private static string Critical(string output)
+        {
+            string[] lines = output.Split('\n').Select(l => l.Trim()).ToArray();
+            return string.Join(" ", lines.Where((l, i) => l.StartsWith("Station = ") && i + 1 < lines.Length && lines[i + 1].StartsWith("StationType")).Select(l => l.Substring(10)));
+        }
 
         [Test]
         public void VerificaSopraelevazioneCapsTransitionsAt25m()
@@ -59,9 +68,74 @@ namespace GarvaVex2024.Tests
             string output = Run(Drawing(), "VerificaSopraelevazione", "OK", "LIST Strada Esempio");
 
             StringAssert.Contains("[Verifica Sopraelevazione] Sopraelevazione verificata correttamente", output);
-            // In: 280 → LevelCrown 320 → 305, ReverseCrown 370 → 330; Out: 680 → LevelCrown 640 → 655, ReverseCrown 590 → 630.
-            string stations = string.Join(" ", output.Split('\n').Where(l => l.Trim().StartsWith("Station = ")).Select(l => l.Trim().Substring(10)));
-            Assert.AreEqual("280 305 330 630 655 680", stations);
+            // In: 280 -> LevelCrown 320 -> 305, ReverseCrown 370 -> 330; Out: 680 -> LevelCrown 640 -> 655, ReverseCrown 590 -> 630.
+            Assert.AreEqual("280 305 330 630 655 680", Critical(output));
+        }
+
+        [Test]
+        public void DiagrammaVelocitaBuildsProfilesViewsAndClass()
+        {
+            string output = Run(Drawing(), "DiagrammaVelocita", ClasseC[0], "recalculateCheckBox=true", "velocitaCheckBox=true", "VpCheckBox=true", "raggiCheckBox=true", "click button1", "100,100", "LIST ProfileView", "SAVE " + tmp + "saved.json");
+
+            string saved = File.ReadAllText(tmp + "saved.json");
+            foreach (string name in new[] { "Strada Esempio - raggi curvatura", "Strada Esempio - velocità progetto", "Strada Esempio - velocità" })
+                StringAssert.Contains("\"name\": \"" + name + "\"", saved);
+            StringAssert.Contains("\"T=Cat. C (Extraurbana Secondaria)\"", saved);
+            StringAssert.Contains("Name = Diagramma raggi curvatura - Strada Esempio", output);
+            StringAssert.Contains("Name = Diagramma velocità - Strada Esempio", output);
+            StringAssert.DoesNotContain("Errore creazione vista profilo", output);
+            StringAssert.Contains("Location = (100,100,0)", output);
+        }
+
+        [Test]
+        public void DiagrammaVelocitaAsksBeforeALongAlignment()
+        {
+            // Over 15 km: refused, no dialog; accepted, the dialog opens.
+            string output = Run(Drawing("{ \"type\": \"Line\", \"length\": 300 },", "{ \"type\": \"Line\", \"length\": 15000 },"), "DiagrammaVelocita", "CANCEL", "DiagrammaVelocita", "OK", "click button2");
+            Assert.AreEqual(2, output.Split('\n').Count(l => l.StartsWith("[Attenzione!]")));
+            Assert.AreEqual(1, output.Split('\n').Count(l => l.StartsWith("[Diagramma Velocità] (FormDiagrammaVelocita)")));
+        }
+
+        [Test]
+        public void QuoteSezioniTablesTheChosenCodes()
+        {
+            string output = Run(Drawing(), "QuoteSezioni", "lstCodici[0,1]=true", "click button1", "100,500", "LIST Table");
+
+            StringAssert.Contains("Position = (100,500,0)", output);
+            StringAssert.Contains("Row 2: 0+100 | Top | 8", output);
+            StringAssert.Contains("Row 3: 0+200 | Top | 8", output);
+        }
+
+        [Test]
+        public void AllargamentoCurvaDrawsWidenedEdges()
+        {
+            string output = Run(Drawing(), "AllargamentoCurva", ClasseC[0], "click button1", "OK", "LIST Polyline3d");
+
+            StringAssert.Contains("Allargamento in curva calcolato correttamente", output);
+            // Inner edge and both outer edges, for the spiral-arc-spiral and the line-arc-line curve.
+            foreach (string layer in new[] { "CKITA-CIGLIO-INT", "CKITA-CIGLIO-EST-DX", "CKITA-CIGLIO-EST-SX" })
+                Assert.AreEqual(2, output.Split('\n').Count(l => l.Trim() == "Layer = " + layer), layer);
+        }
+
+        [Test]
+        public void VerificaAltimetricaShowsEveryEntityInThePalette()
+        {
+            string output = Run(Drawing(), Velocita.Concat(new[] { "VerificaAltimetrica", "click btProfAlt", "Profilo Esempio", "click btDiagramma", "Strada Esempio - velocità", "click button1", "PALETTE tree" }).ToArray());
+
+            StringAssert.Contains("Tracciato [DOC]\n1 - Livelletta [OK]\n2 - Raccordo [OK]\n3 - Livelletta [OK]\n4 - Raccordo [OK]\n5 - Livelletta [OK]", output);
+        }
+
+        [Test]
+        public void DiagrammaVisibilitaWritesStopDataAndView()
+        {
+            string output = Run(Drawing(), Velocita.Concat(new[] { "DiagrammaVisibilita", "click btDiagramma", "Strada Esempio - velocità", "click btProfAlt", "Profilo Esempio",
+                "txtAndata=" + Path.Combine(dir, "drawings", "andata.txt"), "txtArresto=" + tmp + "arresto.txt", "click button1", "100,300", "SAVE " + tmp + "saved.json" }).ToArray());
+
+            StringAssert.Contains("Diagramma visibilità - Arresto - Corsia DX1 (punto basso/sinistra)100,300", output);
+            StringAssert.Contains("\"name\": \"Strada Esempio - Visibilità - Arresto - DX1 - Visibilità effettiva\"", File.ReadAllText(tmp + "saved.json"));
+            string[] arresto = File.ReadAllLines(tmp + "arresto.txt");
+            Assert.AreEqual("ANDATA", arresto[0]);
+            Assert.AreEqual(72, arresto.Length);
         }
 
         [Test]
@@ -70,12 +144,28 @@ namespace GarvaVex2024.Tests
             // None: a message; several: the list, or a pick on screen.
             File.WriteAllText(tmp + "vuoto.json", "{ \"objects\": [] }");
             StringAssert.Contains("Non è presente alcun tracciato da analizzare!", Run(tmp + "vuoto.json", "VerificaSopraelevazione", "OK"));
-            string output = Run(Drawing("\"objects\": [", Rampa), "VerificaSopraelevazione", "alignmentCombo=Rampa", "click btOK", "OK", "LIST Strada Esempio");
+            string output = Run(Drawing("\"objects\": [", Rampa), "VerificaSopraelevazione", "alignmentCombo=Strada Esempio", "click btOK", "OK", "LIST Strada Esempio");
             StringAssert.Contains("(AlignmentSelectionDialog)", output);
-            StringAssert.Contains("Station = 320", output);
+            StringAssert.Contains("280 305 330", Critical(output));
             output = Run(Drawing("\"objects\": [", Rampa), "VerificaSopraelevazione", "click btManuale", "Strada Esempio", "OK", "LIST Strada Esempio");
             StringAssert.Contains("Selezionare tracciato:", output);
-            StringAssert.Contains("Station = 305", output);
+            StringAssert.Contains("280 305 330", Critical(output));
+        }
+
+        [Test]
+        public void AllargamentoCurvaRules()
+        {
+            // A criteria file that is not the roads standard's: an error, nothing drawn.
+            string output = Run(Drawing("IT_DM-Strade_05.11.2001.xml", "IT_DM-INTERSEZIONI_2006_Tipo1.xml"), "AllargamentoCurva", "OK", "LIST Polyline3d");
+            StringAssert.Contains("si deve assegnare al tracciato un file di parametri IT_DM-Strade_05.11.2001", output);
+            StringAssert.DoesNotContain("Polyline3d handle", output);
+            // A cancelled dialog: nothing drawn, no class written.
+            output = Run(Drawing(), "AllargamentoCurva", "click button2", "LIST Polyline3d", "LIST Strada Esempio");
+            StringAssert.DoesNotContain("Polyline3d handle", output);
+            StringAssert.DoesNotContain("T=", output);
+            // An arc at the very start of the alignment matches no pattern, and the curves after it are still widened.
+            output = Run(Drawing("\"entities\": [", "\"entities\": [ { \"type\": \"Arc\", \"radius\": 150, \"length\": 40 },"), "AllargamentoCurva", ClasseC[0], "click button1", "OK", "LIST Polyline3d");
+            Assert.AreEqual(6, output.Split('\n').Count(l => l.StartsWith("Polyline3d handle")));
         }
     }
 }

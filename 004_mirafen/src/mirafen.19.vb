@@ -447,7 +447,7 @@ Partial Public Class mirafen
         'legge file parametri verifiche
         Dim res As String = ""
         Try
-            Dim appPath As String = Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location)
+            Dim appPath As String = Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location)
             Dim xmlDoc As XmlDocument = New XmlDocument()
 
             Dim xmlFN As String = appPath & "\" & leggeConfig("verStdFile")
@@ -499,7 +499,7 @@ fine:
     Public Function leggeConfig(param As String) As String
         Dim valore As String = ""
         Try
-            Dim appPath As String = Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location)
+            Dim appPath As String = Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location)
             Dim map As New ExeConfigurationFileMap With {.ExeConfigFilename = appPath & "\mirafen.dll.config"}
             Dim config As System.Configuration.Configuration = ConfigurationManager.OpenMappedExeConfiguration(map, ConfigurationUserLevel.None)
             valore = config.AppSettings.Settings.Item(param).Value

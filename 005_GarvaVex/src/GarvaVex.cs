@@ -143,7 +143,7 @@ namespace GarvaVex
         {
             get
             {
-                string strLoc = Assembly.GetExecutingAssembly().Location;
+                string strLoc = System.Reflection.Assembly.GetExecutingAssembly().Location;
                 string strDirectory = System.IO.Path.GetDirectoryName(strLoc);
                 return strDirectory;
             }

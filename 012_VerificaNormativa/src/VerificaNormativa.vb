@@ -450,12 +450,12 @@ Partial Public Class VerificaNormativa
         ' Static keeps the name for later calls. Embedded resources are named with the root
         ' namespace, a dot and the file name, so this lookup needs the root namespace to equal the
         ' assembly name.
-        If m_AssemblyName Is Nothing Then m_AssemblyName = [Assembly].GetExecutingAssembly().GetName().Name & "."
+        If m_AssemblyName Is Nothing Then m_AssemblyName = System.Reflection.Assembly.GetExecutingAssembly().GetName().Name & "."
         Return m_AssemblyName
     End Function
 
     Public Function GetIcon(ByVal IconName As String) As Drawing.Icon
-        Dim ThisAssembly As Assembly = [Assembly].GetExecutingAssembly
+        Dim ThisAssembly As System.Reflection.Assembly = System.Reflection.Assembly.GetExecutingAssembly
         Dim myIconName As String = IconName
 
         ' InStr returns 0 when the text is absent. The test ignores case, so "OK" becomes "OK.ico"

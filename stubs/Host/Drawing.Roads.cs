@@ -1,7 +1,8 @@
 // The drawing file's parts that the road checks read (see Drawing.cs for the rest): system
 // variables ("systemVariables": name -> value, whole numbers kept as 16-bit integers as the host
-// keeps them); an alignment's superelevation curves ("superelevationCurves": critical stations
-// with station, type and region Normal/Backward); corridors ("Corridor": name, alignment, the
+// keeps them); profile grade-break label styles ("gradeBreakLabelStyles": names); an alignment's
+// superelevation curves ("superelevationCurves": critical stations with station, type and region
+// Normal/Backward); corridors ("Corridor": name, alignment, the
 // assemblies applied from a station on, each with its links: codes, side Left/Right and points
 // [offset, elevation]; its sample lines by station, each with the corridor's section).
 using System;
@@ -21,6 +22,13 @@ namespace Host
         {
             foreach (JProperty v in ((JObject)file["systemVariables"] ?? new JObject()).Properties())
                 AcadApp.SetSystemVariable(v.Name, v.Value.Type == JTokenType.Integer ? (object)(short)v.Value : ((JValue)v.Value).Value);
+        }
+
+        /// <summary>The profile grade-break label styles the drawing holds ("gradeBreakLabelStyles": names).</summary>
+        public static void LoadLabelStyles(JObject file, Database db)
+        {
+            foreach (string name in file["gradeBreakLabelStyles"]?.Values<string>() ?? Enumerable.Empty<string>())
+                Autodesk.Civil.ApplicationServices.CivilDocument.GetCivilDocument(db).Styles.LabelStyles.ProfileLabelStyles.GradeBreakLabelStyles.Add(name);
         }
 
         public static void LoadSuperelevation(Alignment alignment, JObject o)

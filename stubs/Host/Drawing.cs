@@ -34,6 +34,7 @@ namespace Host
             if (file["productVersion"] != null)
                 Autodesk.Aec.ProductInformation.VersionIdAsDouble = (double)file["productVersion"];
             DrawingRoads.LoadVariables(file);
+            DrawingRoads.LoadLabelStyles(file, db);
             db.PlotStyleMode = (bool?)file["plotStyleMode"] ?? true;
             foreach (string app in file["regApps"]?.Values<string>() ?? Enumerable.Empty<string>())
                 db.RegAppTable.Add(new RegAppTableRecord { Name = app });

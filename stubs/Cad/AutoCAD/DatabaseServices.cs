@@ -409,6 +409,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
         private readonly TransactionManager manager;
         internal Transaction target;
         internal readonly List<DBObject> made = new List<DBObject>();
+        private readonly List<DBObject> opened = new List<DBObject>();
 
         internal Transaction(TransactionManager manager) { this.manager = manager; }
 
@@ -420,7 +421,18 @@ namespace Autodesk.AutoCAD.DatabaseServices
                 throw new Runtime.Exception(ErrorStatus.NullObjectId, "eNullObjectId");
             if (id.IsErased && !openErased)
                 throw new Runtime.Exception(ErrorStatus.WasErased, "eWasErased");
+            if (!opened.Contains(id.Object))
+                opened.Add(id.Object);
             return id.Object;
+        }
+
+        /// <summary>The objects opened or made in this transaction.</summary>
+        public DBObjectCollection GetAllObjects()
+        {
+            var all = new DBObjectCollection();
+            foreach (DBObject obj in opened.Concat(made).Distinct())
+                all.Add(obj);
+            return all;
         }
 
         public void AddNewlyCreatedDBObject(DBObject obj, bool add)

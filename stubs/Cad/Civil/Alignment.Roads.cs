@@ -25,12 +25,13 @@ namespace Autodesk.Civil.DatabaseServices
     {
         NormalCrownStart, LevelCrownStart, ReverseCrownStart, FullSuperElevationReached, FullSuperElevationEnded,
         SECriticalStart, SECriticalEnd, DaylightFullSuperElevationEnded, NormalCrownEnd,
-        EndNormalCrown, LevelCrown, ReverseCrown, BeginNormalCrown
+        EndNormalCrown, LevelCrown, ReverseCrown, BeginNormalCrown,
+        None, NormalCrownFull, BeginLevelCrown, EndLevelCrown, BeginSuper, EndSuper, FullSuper, BeginReverseCurve, EndReverseCurve
     }
 
     public enum SuperelevationTransitionRegionType { Normal = 0, Backward = 1, TransitionIn = 2, TransitionOut = 3 }
 
-    public class SuperelevationCriticalStation
+    public partial class SuperelevationCriticalStation
     {
         public double Station { get; set; }
         public SuperelevationCriticalStationType StationType { get; set; }
@@ -38,7 +39,7 @@ namespace Autodesk.Civil.DatabaseServices
     }
 
     /// <summary>A curve's superelevation: its critical stations in the order the drawing gives them.</summary>
-    public class SuperelevationCurve
+    public partial class SuperelevationCurve
     {
         public string Name { get; set; }
         public List<SuperelevationCriticalStation> CriticalStations { get; } = new List<SuperelevationCriticalStation>();
@@ -223,7 +224,7 @@ namespace Autodesk.Civil.DatabaseServices
             foreach (Point2d p in new[] { a, b })
             {
                 if (!profile.Pvis.Any(v => Math.Abs(v.Station - p.X) <= 1e-9 && Math.Abs(v.Elevation - p.Y) <= 1e-9))
-                    profile.Pvis.Add(new ProfilePVI { Station = p.X, Elevation = p.Y });
+                    profile.Pvis.Add(new ProfilePVI { Station = p.X, Elevation = p.Y, Owner = profile });
             }
             profile.Pvis.Sort((x, y) => x.Station.CompareTo(y.Station));
             return tangent;

@@ -11,7 +11,7 @@ namespace Autodesk.Civil.ApplicationServices
         public static CivilDocument ActiveDocument => new CivilDocument(AcadApplication.DocumentManager.MdiActiveDocument.Database);
     }
 
-    public class CivilDocument
+    public partial class CivilDocument
     {
         private readonly Database database;
         internal CivilDocument(Database database) { this.database = database; }

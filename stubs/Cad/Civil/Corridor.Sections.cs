@@ -12,10 +12,10 @@ using Autodesk.AutoCAD.Geometry;
 
 namespace Autodesk.Civil.DatabaseServices
 {
-    public enum SubassemblySideType { Left = 0, Right = 1, None = 2 }
+    public enum SubassemblySideType { Left = 0, Right = 1, None = 2, kLeft = 0, kRight = 1 }
 
     /// <summary>A subassembly of an assembly: its name and the side of the baseline it builds.</summary>
-    public class Subassembly : Entity
+    public partial class Subassembly : Entity
     {
         public string Name { get; set; }
         public SubassemblySideType Side { get; set; }

@@ -44,7 +44,7 @@ namespace Autodesk.Civil.DatabaseServices
         public ElevationRangeType ElevationRangeMode { get; set; }
         public double ElevationMin { get; set; }
         public double ElevationMax { get; set; }
-        public double StationStart => (AlignmentId.Object as Alignment)?.StartingStation ?? 0;
+        public double StationStart { get => stationStart ?? (AlignmentId.Object as Alignment)?.StartingStation ?? 0; set => stationStart = value; }
         public ProfileViewBands Bands { get; } = new ProfileViewBands();
         public ProfileOverrideCollection GraphOverrides => new ProfileOverrideCollection(this);
         internal readonly List<ProfileOverride> Overrides = new List<ProfileOverride>();

@@ -12,6 +12,7 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using Transaction = Autodesk.AutoCAD.DatabaseServices.Transaction;
+using Point = Autodesk.DesignScript.Geometry.Point;
 
 namespace Autodesk.Civil.DynamoNodes.CorridorExtensions
 {
