@@ -6,6 +6,7 @@ using Autodesk.AutoCAD.Geometry;
 using Autodesk.AutoCAD.Runtime;
 using Autodesk.Civil.DatabaseServices;
 using Exception = Autodesk.AutoCAD.Runtime.Exception;
+using Entity = Autodesk.AutoCAD.DatabaseServices.Entity;
 
 namespace GarvaVex2024;
 

@@ -122,20 +122,25 @@ namespace GarvaVex2024.Tests
         {
             string output = Run(Drawing(), Velocita.Concat(new[] { "VerificaAltimetrica", "click btProfAlt", "Profilo Esempio", "click btDiagramma", "Strada Esempio - velocità", "click button1", "PALETTE tree" }).ToArray());
 
-            StringAssert.Contains("Tracciato [DOC]\n1 - Livelletta [OK]\n2 - Raccordo [OK]\n3 - Livelletta [OK]\n4 - Raccordo [OK]\n5 - Livelletta [OK]", output);
+            // The crest of radius 4000 at 400 is short of the 13186 m that passing needs at 75.9 km/h.
+            StringAssert.Contains("Tracciato [DOC]\n1 - Livelletta [OK]\n2 - Raccordo [KO]\n3 - Livelletta [OK]\n4 - Raccordo [OK]\n5 - Livelletta [OK]", output);
         }
 
         [Test]
         public void DiagrammaVisibilitaWritesStopDataAndView()
         {
             string output = Run(Drawing(), Velocita.Concat(new[] { "DiagrammaVisibilita", "click btDiagramma", "Strada Esempio - velocità", "click btProfAlt", "Profilo Esempio",
-                "txtAndata=" + Path.Combine(dir, "drawings", "andata.txt"), "txtArresto=" + tmp + "arresto.txt", "click button1", "100,300", "SAVE " + tmp + "saved.json" }).ToArray());
+                "txtAndata=" + Path.Combine(dir, "drawings", "andata.txt"), "txtRitorno=" + Path.Combine(dir, "drawings", "ritorno.txt"), "txtArresto=" + tmp + "arresto.txt",
+                "click button1", "100,300", "100,500", "SAVE " + tmp + "saved.json" }).ToArray());
 
-            StringAssert.Contains("Diagramma visibilità - Arresto - Corsia DX1 (punto basso/sinistra)100,300", output);
-            StringAssert.Contains("\"name\": \"Strada Esempio - Visibilità - Arresto - DX1 - Visibilità effettiva\"", File.ReadAllText(tmp + "saved.json"));
+            // One view per direction; the available and required distances as profiles; 71 stopping distances per direction.
+            StringAssert.Contains("Corsia DX1 (punto basso/sinistra)100,300\nVista profilo creata!", output);
+            StringAssert.Contains("Corsia SX1 (punto basso/sinistra)100,500\nVista profilo creata!", output);
+            foreach (string name in new[] { "DX1 - Visibilità effettiva", "DX1 - Visibilità richiesta", "SX1 - Visibilità effettiva", "SX1 - Visibilità richiesta" })
+                StringAssert.Contains("\"name\": \"Strada Esempio - Visibilità - Arresto - " + name + "\"", File.ReadAllText(tmp + "saved.json"));
             string[] arresto = File.ReadAllLines(tmp + "arresto.txt");
-            Assert.AreEqual("ANDATA", arresto[0]);
-            Assert.AreEqual(72, arresto.Length);
+            Assert.AreEqual(new[] { "ANDATA", "RITORNO" }, arresto.Where(l => !char.IsDigit(l[0])).ToArray());
+            Assert.AreEqual(144, arresto.Length);
         }
 
         [Test]

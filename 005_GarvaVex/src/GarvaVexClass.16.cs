@@ -23,6 +23,7 @@ using Autodesk.AutoCAD.Geometry;
 using Autodesk.AutoCAD.DatabaseServices;
 using Autodesk.AutoCAD.Runtime;
 using Autodesk.AutoCAD.LayerManager;
+using Entity = Autodesk.AutoCAD.DatabaseServices.Entity;
 
 namespace GarvaVex
 {

@@ -293,6 +293,11 @@ namespace GarvaVex
                 if (CreateBandStyleSet(PROFILEVIEW_BANDSET_STYLE_NAME) == false)
                     m_Editor.WriteMessage("Stile profilo finca esistente" + Convert.ToChar(10));
                 pvId = ProfileView.Create(m_CivilDoc, "Perdita di tracciato - " + m_Alignment.Name, PROFILEVIEW_BANDSET_STYLE_NAME, m_Alignment.Name, ppr.Value);
+                // The new view spans the profile's elevations with 20 of margin, as CreateProfileView does.
+                ProfileView nuova = Tx.GetObject(pvId, OpenMode.ForWrite) as ProfileView;
+                nuova.ElevationRangeMode = ElevationRangeType.UserSpecified;
+                nuova.ElevationMin = m_VProfile.ElevationMin - 20;
+                nuova.ElevationMax = m_VProfile.ElevationMax + 20;
             }
             ProfileView pv = Tx.GetObject(pvId, OpenMode.ForWrite) as ProfileView;
             pv.StyleName = PROFILE_VIEW_STYLE_1to1;

@@ -990,8 +990,8 @@ namespace GarvaVex
         }
         /// <summary>
         /// Returns true only when the entity is a symmetric parabola, an asymmetric parabola or a
-        /// circular curve whose CurveType is Sag. Tangents and any other entity type give false. A
-        /// failed cast or property read is caught and also gives false.
+        /// circular curve whose CurveType is Crest (a "dosso"). Tangents and any other entity type
+        /// give false. A failed cast or property read is caught and also gives false.
         /// </summary>
         private bool checkDosso(ProfileEntity pEnt)
         {
@@ -1002,21 +1002,21 @@ namespace GarvaVex
                 switch (pEnt.EntityType)
                 {
                     case (ProfileEntityType.ParabolaAsymmetric):
-                        if (((ProfileParabolaAsymmetric)pEnt).CurveType == Autodesk.Civil.VerticalCurveType.Sag)
+                        if (((ProfileParabolaAsymmetric)pEnt).CurveType == Autodesk.Civil.VerticalCurveType.Crest)
                         {
                             res = true;
                         }
                         break;
 
                     case (ProfileEntityType.ParabolaSymmetric):
-                        if (((ProfileParabolaSymmetric)pEnt).CurveType == Autodesk.Civil.VerticalCurveType.Sag)
+                        if (((ProfileParabolaSymmetric)pEnt).CurveType == Autodesk.Civil.VerticalCurveType.Crest)
                         {
                             res = true;
                         }
                         break;
 
                     case (ProfileEntityType.Circular):
-                        if (((ProfileCircular)pEnt).CurveType == Autodesk.Civil.VerticalCurveType.Sag)
+                        if (((ProfileCircular)pEnt).CurveType == Autodesk.Civil.VerticalCurveType.Crest)
                         {
                             res = true;
                         }

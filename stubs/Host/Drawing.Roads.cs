@@ -13,6 +13,7 @@ using Autodesk.AutoCAD.Geometry;
 using Autodesk.Civil.DatabaseServices;
 using Newtonsoft.Json.Linq;
 using AcadApp = Autodesk.AutoCAD.ApplicationServices.Application;
+using Entity = Autodesk.AutoCAD.DatabaseServices.Entity;
 
 namespace Host
 {

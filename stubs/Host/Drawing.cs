@@ -5,11 +5,12 @@
 // speeds; cant curves with critical stations; cross slopes [station, slope]; the design criteria
 // file, a path from the host program's folder; XData), profiles (points of vertical intersection
 // with optional vertical curves), tables, arcs (centre x, y, z, radius, angles in degrees), lines,
-// points, text, multi-line text, attribute definitions and hatches (loops of [x, y, bulge]), each in
+// points, text, multi-line text, attribute definitions, hatches (loops of [x, y, bulge]), surfaces and sites (by name) and
+// section views (name, sample line "SL <station>", origin, offset and elevation ranges), each in
 // model space or in the block it names; "layers" and "blocks" made before the objects; "plotStyleMode"
 // false for plot styles by name; "productVersion" is the host version the drawing
-// is opened with. The host command LIST prints every object with
-// what the stand-in computes for it.
+// is opened with; "map" is the map of layers and their GIS features (stubs/Cad/Gis/Map.cs). The host command LIST prints every object with
+// what the stand-in computes for it. Civil 3D styles: see Drawing.Styles.cs.
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -22,6 +23,7 @@ using Autodesk.AutoCAD.Geometry;
 using Autodesk.Civil.DatabaseServices;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
+using Entity = Autodesk.AutoCAD.DatabaseServices.Entity;
 
 namespace Host
 {
@@ -35,6 +37,7 @@ namespace Host
                 Autodesk.Aec.ProductInformation.VersionIdAsDouble = (double)file["productVersion"];
             DrawingRoads.LoadVariables(file);
             DrawingRoads.LoadLabelStyles(file, db);
+            DrawingStyles.Load(file, db);
             db.PlotStyleMode = (bool?)file["plotStyleMode"] ?? true;
             foreach (string app in file["regApps"]?.Values<string>() ?? Enumerable.Empty<string>())
                 db.RegAppTable.Add(new RegAppTableRecord { Name = app });
@@ -48,6 +51,8 @@ namespace Host
                 db.Add(new LayerTableRecord { Name = (string)l["name"], Color = Autodesk.AutoCAD.Colors.Color.FromColorIndex(Autodesk.AutoCAD.Colors.ColorMethod.ByAci, (short)Num(l, "color", 7)) }, db.LayerTableId.Object);
             foreach (string block in file["blocks"]?.Values<string>() ?? Enumerable.Empty<string>())
                 db.Add(new BlockTableRecord { Name = block }, db.BlockTableId.Object);
+            if (file["map"] is JObject map)
+                Autodesk.Gis.Map.Platform.AcMapMap.Load(map);
             foreach (JObject o in file["objects"] ?? new JArray())
             {
                 Entity entity;
@@ -64,11 +69,17 @@ namespace Host
                     case "MText": entity = new MText { Location = P(o["location"]), Contents = (string)o["text"], TextHeight = Num(o, "height", 2.5), Rotation = Num(o, "rotation") * Math.PI / 180 }; break;
                     case "AttributeDefinition": entity = new AttributeDefinition { Position = P(o["position"]), Tag = (string)o["tag"], TextString = (string)o["text"] ?? "", Constant = (bool?)o["constant"] ?? false }; break;
                     case "Hatch": entity = LoadHatch(o); break;
+                    case "Surface": entity = new TinSurface { Name = (string)o["name"] }; break;
+                    case "Site": db.Add(new Site { Name = (string)o["name"] }, null, o["handle"] == null ? 0 : long.Parse((string)o["handle"], NumberStyles.HexNumber)); continue;
+                    case "SectionView": entity = new SectionView { Name = (string)o["name"], SampleLineId = db.Objects.OfType<SampleLine>().First(l => l.Name == (string)o["sampleLine"]).ObjectId, Origin = P(o["origin"]),
+                        OffsetLeft = Num(o, "offsetLeft", -10), OffsetRight = Num(o, "offsetRight", 10), ElevationMin = Num(o, "elevationMin"), ElevationMax = Num(o, "elevationMax", 10) }; break;
                     default: throw new InvalidDataException("Unknown object type " + o["type"]);
                 }
                 entity.Layer = (string)o["layer"] ?? "0";
                 long handle = o["handle"] == null ? 0 : long.Parse((string)o["handle"], NumberStyles.HexNumber);
                 db.Add(entity, o["block"] == null ? db.ModelSpace : ((BlockTable)db.BlockTableId.Object)[(string)o["block"]].Object, handle);
+                if (o["style"] != null)
+                    DrawingStyles.SetStyle((Autodesk.Civil.DatabaseServices.Entity)entity, (string)o["style"]);
                 if (o["linetype"] != null)
                     entity.Linetype = (string)o["linetype"];
                 entity.LinetypeScale = Num(o, "linetypeScale", 1);
@@ -205,6 +216,8 @@ namespace Host
                     continue;
                 o.AddFirst(new JProperty("handle", entity.Handle.ToString()));
                 o["layer"] = entity.Layer;
+                if (entity is Autodesk.Civil.DatabaseServices.Entity civil && civil.StyleId.IsValid)
+                    o["style"] = civil.StyleName;
                 if (entity.XDataGroups.Count > 0)
                     o["xdata"] = new JObject(entity.XDataGroups.Select(g => new JProperty(g.Key, new JArray(g.Value.Select(v => new JArray(v.TypeCode, v.Value))))));
                 objects.Add(o);
@@ -213,6 +226,7 @@ namespace Host
             {
                 ["regApps"] = new JArray(db.RegAppTable.Select(id => ((RegAppTableRecord)id.Object).Name)),
                 ["tableStyles"] = new JArray(((DBDictionary)db.TableStyleDictionaryId.Object).Select(s => s.Key)),
+                ["civilStyles"] = DrawingStyles.Save(db),
                 ["objects"] = objects
             };
             File.WriteAllText(path, file.ToString(Formatting.Indented));
@@ -298,7 +312,7 @@ namespace Host
             }
         }
 
-        private static readonly string[] Skipped = { "Database", "ObjectId", "Id", "OwnerId", "Handle", "IsErased", "XData", "Cells", "CANTCriticalStaitons", "Columns", "Rows", "GeometricExtents" };
+        private static readonly string[] Skipped = { "Database", "ObjectId", "Id", "OwnerId", "Handle", "IsErased", "XData", "Cells", "CANTCriticalStaitons", "Columns", "Rows", "GeometricExtents", "BaseCurve", "IsPlanar" };
 
         private static void Dump(object o, string indent)
         {
@@ -331,6 +345,12 @@ namespace Host
                     Dump(sub, indent + "    ");
                 }
             }
+            if (o is Polyline polyline)
+                Console.WriteLine(indent + "Vertices: " + string.Join(" ", Enumerable.Range(0, polyline.NumberOfVertices).Select(i => polyline.GetPoint3dAt(i) + (polyline.GetBulgeAt(i) == 0 ? "" : Format(polyline.GetBulgeAt(i))))));
+            if (o is FeatureLine featureLine)
+                Console.WriteLine(indent + "Points: " + string.Join(" ", featureLine.GetPoints(FeatureLinePointType.AllPoints)));
+            if (o is Polyline3d polyline3d)
+                Console.WriteLine(indent + "Vertices: " + string.Join(" ", polyline3d.Vertices.Select(v => v.Position)));
             if (o is Hatch hatch)
                 for (int i = 0; i < hatch.NumberOfLoops; i++)
                     Console.WriteLine(indent + "Loop " + i + ": " + string.Join(" ", hatch.GetLoopAt(i).Polyline.Select(v => v.Vertex + (v.Bulge == 0 ? "" : Format(v.Bulge)))));

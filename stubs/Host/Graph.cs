@@ -2,11 +2,15 @@
 // text of node calls and evaluates it line by line, by reflection, against the node libraries
 // (the loaded plug-ins and the Dynamo stand-in), with the open drawing as Document.Current; each
 // result is printed as Dynamo's Watch shows it. A line is
-//   [name =] Type.Member(arg, ...)   a static node (a property when there are no brackets);
+//   [name =] Type.Member(arg, ...)   a static node (a property, or an enum's value, when there are no brackets);
 //                                    an instance node may take its object as the first argument
 //   [name =] name.Member(arg, ...)   a node on the result of an earlier line
 //   [name =] literal                 "text", 1.5, true, false, null, [a, b, ...]
 //   [name =] name[i]                 an item of an earlier list
+//   [name =] UiNode(item)            a Dynamo UI node made by its class name: a drop-down with the item
+//                                    picked by its name or index (none: its own pick), a selection node
+//                                    (no item) with what is picked at the editor's prompt; the result is
+//                                    what the output AST that the node builds evaluates to
 // where each argument is a literal, the name of an earlier result or an item of it; lines starting with # are
 // comments. A type is named by its full name, or by its simple name where that is unique.
 // Prompts that a node opens take their answers from the host's input after the GRAPH line.
@@ -51,6 +55,10 @@ namespace Host
 
         private static object Evaluate(List<Assembly> libraries, Dictionary<string, object> values, string text)
         {
+            Match node = Regex.Match(text, @"^([A-Za-z_][\w.]*)\s*\((.*)\)$");
+            Type ui = node.Success ? libraries.SelectMany(Types).FirstOrDefault(t => !t.IsAbstract && (t.FullName == node.Groups[1].Value || t.Name == node.Groups[1].Value) && t.GetMethod("BuildOutputAst") != null) : null;
+            if (ui != null)
+                return UiNode(libraries, values, ui, node.Groups[2].Value);
             Match call = Regex.Match(text, @"^([A-Za-z_][\w.]*)\.(\w+)\s*(?:\((.*)\))?$");
             if (!call.Success || text.StartsWith("\""))
                 return Literal(values, text);
@@ -64,6 +72,39 @@ namespace Host
             return Invoke(types[0], null, member, args);
         }
 
+        /// <summary>A UI node as Dynamo makes it, its item picked or its selection made; its output.</summary>
+        private static object UiNode(List<Assembly> libraries, Dictionary<string, object> values, Type type, string item)
+        {
+            object node = Activator.CreateInstance(type);
+            if (item.Trim().Length > 0)
+            {
+                object pick = Literal(values, item);
+                List<object> names = ((IEnumerable)type.GetProperty("Items").GetValue(node)).Cast<object>().Select(i => i.GetType().GetProperty("Name").GetValue(i)).ToList();
+                type.GetProperty("SelectedIndex").SetValue(node, pick is string name ? names.IndexOf(name) : System.Convert.ToInt32(pick));
+            }
+            else
+                type.GetMethod("Select", Type.EmptyTypes)?.Invoke(node, null);
+            MethodInfo build = type.GetMethod("BuildOutputAst");
+            return Ast(libraries, ((IEnumerable)build.Invoke(node, new[] { Activator.CreateInstance(build.GetParameters()[0].ParameterType) })).Cast<object>().First());
+        }
+
+        /// <summary>The value of an output AST: a literal, null, a list, a node library's call by its full name, an assignment's right side.</summary>
+        private static object Ast(List<Assembly> libraries, object node)
+        {
+            Type t = node.GetType();
+            IEnumerable<object> Items(string property) => ((IEnumerable)t.GetProperty(property).GetValue(node)).Cast<object>();
+            switch (t.Name)
+            {
+                case "BinaryExpressionNode": return Ast(libraries, t.GetProperty("RightNode").GetValue(node));
+                case "ExprListNode": return Items("Exprs").Select(e => Ast(libraries, e)).ToList();
+                case "FunctionCallNode":
+                    string name = t.GetProperty("Function").GetValue(node).ToString();
+                    Type type = libraries.SelectMany(Types).First(c => c.FullName == name.Substring(0, name.LastIndexOf('.')));
+                    return Invoke(type, null, name.Substring(name.LastIndexOf('.') + 1), Items("FormalArguments").Select(a => Ast(libraries, a)).ToList());
+                default: return t.GetProperty("Value")?.GetValue(node);
+            }
+        }
+
         private static IEnumerable<Type> Types(Assembly a)
         {
             try { return a.GetExportedTypes(); }
@@ -75,6 +116,8 @@ namespace Host
         {
             if (args == null)
             {
+                if (type.IsEnum)
+                    return Enum.Parse(type, member);
                 PropertyInfo property = type.GetProperty(member, BindingFlags.Public | BindingFlags.Static | BindingFlags.Instance)
                     ?? throw new ArgumentException(type.Name + " has no property " + member);
                 return property.GetValue(instance);

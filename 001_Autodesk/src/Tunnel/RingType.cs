@@ -219,7 +219,7 @@ namespace Tunnel
             if (keyPositions < 0) return null;
             RingType rt = null;
             double angleKeystone = 360.0 / keyPositions;
-            if (segmentsNumber == 0) return rt;
+            if (segmentsNumber <= 1) return rt;
             // The number of key positions minus one must be a multiple of the number of segments
             // minus one; otherwise null is returned.
             if ((keyPositions - 1) % (segmentsNumber - 1) != 0) return rt;
@@ -227,13 +227,14 @@ namespace Tunnel
             // The key segment is centred on 0 and spans one key position. With 16 positions that
             // is -11.25 to 11.25.
             segmentsAngles.Add(new List<double> { -angleKeystone / 2, angleKeystone / 2 });
-            // Every ordinary segment spans three key positions (67.5° for 16 positions), starting
-            // where the key ends.
-            segmentsAngles.Add(new List<double> { angleKeystone / 2, angleKeystone / 2 + 3 * angleKeystone });
-            for (int k = 2; k < segmentsNumber - 1; k++) segmentsAngles.Add(new List<double> { angleKeystone / 2 + 3 * angleKeystone * (k - 1), angleKeystone / 2 + 3 * angleKeystone * k });
+            // The ordinary segments share the other key positions evenly, starting where the key
+            // ends: three each (67.5°) for 16 positions and 6 segments.
+            double span = (keyPositions - 1) / (segmentsNumber - 1) * angleKeystone;
+            segmentsAngles.Add(new List<double> { angleKeystone / 2, angleKeystone / 2 + span });
+            for (int k = 2; k < segmentsNumber - 1; k++) segmentsAngles.Add(new List<double> { angleKeystone / 2 + span * (k - 1), angleKeystone / 2 + span * k });
             // The last segment closes the ring back to the start of the key. For 16 positions and
             // 6 segments it runs from 281.25 to -11.25, so 22.5 + 5·67.5 = 360.
-            segmentsAngles.Add(new List<double> { angleKeystone / 2 + 3 * angleKeystone * (segmentsNumber - 2), -angleKeystone / 2 });
+            segmentsAngles.Add(new List<double> { angleKeystone / 2 + span * (segmentsNumber - 2), -angleKeystone / 2 });
             // This factory always uses the rectangular system and a ring rotation of 0.
             rt = new RingType(externalDiameter, thickness, tapering, lengthMed, keyPositions, beta, RingSystem.Rectangular, segmentsAngles, 0);
             return rt;

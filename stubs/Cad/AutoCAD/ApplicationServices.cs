@@ -19,6 +19,9 @@ namespace Autodesk.AutoCAD.ApplicationServices
 
         public static DocumentCollection DocumentManager { get; } = new DocumentCollection();
 
+        /// <summary>The host's main window: none, the host program runs in a console.</summary>
+        public static Windows.Window MainWindow => null;
+
         /// <summary>The application's automation object; its locale is the host's user interface culture.</summary>
         public static object AcadApplication { get; } = new AutomationApplication();
 

@@ -190,6 +190,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
             if (entity.layer == null && Database.Clayer.Object is LayerTableRecord current)
                 entity.layer = current.Name;
             Database.Add(entity, this);
+            (entity as Polyline3d)?.Own();
             return entity.ObjectId;
         }
 

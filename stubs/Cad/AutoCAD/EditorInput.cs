@@ -79,6 +79,20 @@ namespace Autodesk.AutoCAD.EditorInput
         public Point3d Value { get; }
     }
 
+    public class SelectionSet
+    {
+        private readonly ObjectId[] ids;
+        internal SelectionSet(ObjectId[] ids) { this.ids = ids; }
+        public int Count => ids.Length;
+        public ObjectId[] GetObjectIds() => ids;
+    }
+
+    public class PromptSelectionResult : PromptResult
+    {
+        internal PromptSelectionResult(PromptStatus status, SelectionSet value) : base(status, null) { Value = value; }
+        public SelectionSet Value { get; }
+    }
+
     public class Editor
     {
         private readonly Document document;
@@ -138,6 +152,16 @@ namespace Autodesk.AutoCAD.EditorInput
             if (xyz.Length < 2 || xyz.Any(double.IsNaN))
                 return new PromptPointResult(PromptStatus.Cancel, default(Point3d));
             return new PromptPointResult(PromptStatus.OK, new Point3d(xyz[0], xyz[1], xyz.Length > 2 ? xyz[2] : 0));
+        }
+
+        /// <summary>Objects by name or handle, separated by commas.</summary>
+        public PromptSelectionResult GetSelection()
+        {
+            string answer = Ask("Select objects: ");
+            var ids = (answer ?? "").Split(',').Select(a => a.Trim()).Where(a => a.Length > 0)
+                .Select(a => document.Database.Objects.OfType<Entity>().FirstOrDefault(o => Name(o) == a || o.Handle.ToString().Equals(a, StringComparison.OrdinalIgnoreCase)))
+                .Where(o => o != null).Select(o => o.ObjectId).ToArray();
+            return new PromptSelectionResult(ids.Length > 0 ? PromptStatus.OK : PromptStatus.Error, new SelectionSet(ids));
         }
 
         public PromptResult GetString(string message) => GetString(new PromptStringOptions(message));

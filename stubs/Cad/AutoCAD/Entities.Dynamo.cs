@@ -38,6 +38,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public virtual Point3d StartPoint => GetGeCurve().StartPoint;
         public virtual Point3d EndPoint => GetGeCurve().EndPoint;
         public virtual bool Closed => StartPoint.DistanceTo(EndPoint) < 1e-9;
+        public virtual bool IsPlanar => true;
         public virtual void TransformBy(Matrix3d transform) => throw new Runtime.Exception(Runtime.ErrorStatus.NotApplicable, "eNotApplicable");
 
         /// <summary>The point at a distance along the curve from its start.</summary>
@@ -204,6 +205,25 @@ namespace Autodesk.AutoCAD.DatabaseServices
             }
         }
 
+        /// <summary>A line for each straight segment, an arc for each bulged one.</summary>
+        public override void Explode(DBObjectCollection entitySet)
+        {
+            for (int i = 0; i < (Closed ? vertices.Count : vertices.Count - 1); i++)
+            {
+                Point2d p = vertices[i].point, q = vertices[(i + 1) % vertices.Count].point;
+                double b = vertices[i].bulge;
+                if (b == 0)
+                {
+                    entitySet.Add(new Line(GetPoint3dAt(i), GetPoint3dAt((i + 1) % vertices.Count)) { Layer = Layer });
+                    continue;
+                }
+                double a = 4 * Math.Atan(b), c = p.GetDistanceTo(q), h = c / 2 / Math.Tan(a / 2);
+                var center = new Point2d((p.X + q.X) / 2 - (q.Y - p.Y) / c * h, (p.Y + q.Y) / 2 + (q.X - p.X) / c * h);
+                double from = Math.Atan2(p.Y - center.Y, p.X - center.X), to = Math.Atan2(q.Y - center.Y, q.X - center.X);
+                entitySet.Add(new Arc(new Point3d(center.X, center.Y, Elevation), Normal, c / (2 * Math.Sin(Math.Abs(a) / 2)), b > 0 ? from : to, b > 0 ? to : from) { Layer = Layer });
+            }
+        }
+
         /// <summary>The same vertices in the other order, each bulge moved to the segment it now starts and negated.</summary>
         public void ReverseCurve()
         {
@@ -264,7 +284,8 @@ namespace Autodesk.AutoCAD.DatabaseServices
             return vertex.ObjectId;
         }
 
-        public IEnumerator GetEnumerator() => Vertices.Select(v => (object)v.ObjectId).GetEnumerator();
+        /// <summary>The vertices' ids; the vertices themselves while the polyline is in no drawing.</summary>
+        public IEnumerator GetEnumerator() => Vertices.Select(v => v.Database == null ? v : (object)v.ObjectId).GetEnumerator();
         public override Point3d StartPoint => Vertices[0].Position;
         public override Point3d EndPoint => Vertices[Vertices.Count - 1].Position;
         public override Curve3d GetGeCurve() => throw new Runtime.Exception(Runtime.ErrorStatus.NotApplicable, "eNotApplicable");

@@ -16,6 +16,7 @@ namespace Autodesk.AutoCAD.Geometry
     public partial struct Point3d
     {
         public Point3d(double x, double y, double z) { X = x; Y = y; Z = z; }
+        public Point3d(double[] xyz) : this(xyz[0], xyz[1], xyz[2]) { }
         public double X { get; }
         public double Y { get; }
         public double Z { get; }

@@ -13,6 +13,12 @@ namespace Autodesk.AutoCAD.Windows
     [Flags]
     public enum PaletteSetStyles { ShowPropertiesMenu = 1, ShowAutoHideButton = 2, ShowCloseButton = 4, NameEditable = 8, ShowTabForSingle = 16, Snappable = 32 }
 
+    /// <summary>A window of the host.</summary>
+    public class Window
+    {
+        public void Focus() { }
+    }
+
     public class Palette
     {
         internal Palette(string name, Control control) { Name = name; Control = control; }

@@ -47,7 +47,6 @@ namespace Autodesk.Civil.DatabaseServices
 
     public partial class Alignment
     {
-        public ObjectId StyleId { get; set; }
         public List<SuperelevationCurve> SuperelevationCurves { get; } = new List<SuperelevationCurve>();
         public ObjectIdCollection GetProfileIds() => new ObjectIdCollection(Database.Objects.OfType<Profile>().Where(p => p.AlignmentId == ObjectId).Select(p => p.ObjectId).ToArray());
         public ObjectIdCollection GetProfileViewIds() => new ObjectIdCollection(Database.Objects.OfType<ProfileView>().Where(v => v.AlignmentId == ObjectId).Select(v => v.ObjectId).ToArray());
@@ -159,7 +158,7 @@ namespace Autodesk.Civil.DatabaseServices
         public string DesignCheckSetName { get; set; }
         public bool UseDesignCheckSet { get; set; }
         public double Length => EndingStation - StartingStation;
-        public IEnumerable<ProfilePVI> PVIs => Pvis;
+        public ProfilePVICollection PVIs => new ProfilePVICollection(this);
 
         private IEnumerable<double> Elevations => EntityList.SelectMany(e => Enumerable.Range(0, 21).Select(i => e.ElevationAt(e.StartStation + e.Length * i / 20)));
         public double ElevationMin => Elevations.Min();

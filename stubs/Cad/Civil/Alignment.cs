@@ -89,7 +89,7 @@ namespace Autodesk.Civil.DatabaseServices
             {
                 sub.StartStation = station;
                 sub.StartPoint = point;
-                sub.StartDirection = direction;
+                sub.StartDirection = sub.Heading ?? direction;
                 point = sub.PointAt(sub.Length);
                 direction = sub.DirectionAt(sub.Length);
                 station += sub.Length;
@@ -254,6 +254,9 @@ namespace Autodesk.Civil.DatabaseServices
         public Point2d EndPoint => PointAt(Length);
         internal double StartDirection { get; set; }
 
+        /// <summary>A direction of its own where the sub-entity does not go on from the one before (a polyline's kink); else null.</summary>
+        internal double? Heading { get; set; }
+
         /// <summary>Signed curvature (positive turning left) at the start and at the end.</summary>
         internal abstract double CurvatureIn { get; }
         internal abstract double CurvatureOut { get; }
@@ -381,7 +384,7 @@ namespace Autodesk.Civil.DatabaseServices
         IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
     }
 
-    public class CANTCriticalStation
+    public partial class CANTCriticalStation
     {
         public double Station { get; set; }
         public CANTCriticalStationType StationType { get; set; }

@@ -23,5 +23,6 @@ namespace Autodesk.Civil.ApplicationServices
         public ObjectIdCollection GetPipeNetworkIds() => new ObjectIdCollection(database.Objects.OfType<Network>().Select(n => n.ObjectId).ToArray());
         public ObjectIdCollection GetSurfaceIds() => new ObjectIdCollection(database.Objects.OfType<Autodesk.Civil.DatabaseServices.Surface>().Select(s => s.ObjectId).ToArray());
         public ObjectIdCollection GetAlignmentIds() => new ObjectIdCollection(database.Objects.OfType<Alignment>().Select(a => a.ObjectId).ToArray());
+        public ObjectIdCollection CorridorCollection => new ObjectIdCollection(database.Objects.OfType<Corridor>().Select(c => c.ObjectId).ToArray());
     }
 }

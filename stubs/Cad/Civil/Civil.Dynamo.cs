@@ -42,6 +42,7 @@ namespace Autodesk.Civil.DatabaseServices
     public class Site : DBObject
     {
         public string Name { get; set; }
+        public ObjectIdCollection GetFeatureLineIds() => new ObjectIdCollection(Database.Objects.OfType<FeatureLine>().Where(f => f.SiteId == ObjectId).Select(f => f.ObjectId).ToArray());
     }
 
     /// <summary>A parcel: its loops of segments (each from a point, with the bulge of an arc or 0), on a site; area and perimeter from its first loop.</summary>
@@ -51,7 +52,7 @@ namespace Autodesk.Civil.DatabaseServices
         internal readonly Dictionary<string, object> UserDefinedValues = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
         public string Name { get; set; }
         public int Number { get; set; }
-        public string StyleName { get; set; } = "Standard";
+        public Parcel() { StyleName = "Standard"; }
         public ObjectId SiteId { get; set; }
         public Point3d AreaSelectionLabelLocation { get; set; }
         public object AcadObject => new AECC.Interop.Land.AeccParcel(this);
@@ -168,14 +169,14 @@ namespace Autodesk.Civil.DatabaseServices
         public SectionPointCollection SectionPoints { get; } = new SectionPointCollection();
     }
 
-    public class SampleLineGroup : DBObject
+    public partial class SampleLineGroup : DBObject
     {
         public string Name { get; set; }
         public ObjectId ParentAlignmentId { get; set; }
     }
 
     /// <summary>A sample line: its station along its group's alignment; its sections are the objects it owns.</summary>
-    public class SampleLine : Entity
+    public partial class SampleLine : Entity
     {
         public string Name { get; set; }
         public double Station { get; set; }

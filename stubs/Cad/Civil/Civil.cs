@@ -10,7 +10,7 @@ namespace Autodesk.Civil
     public enum SpiralDefinitionType { Clothoid = 256 }
 
     /// <summary>Which part of a section a cross slope is read for.</summary>
-    public enum SuperelevationCrossSegmentType { sectBothSides }
+    public enum SuperelevationCrossSegmentType { sectBothSides, LeftInLane, LeftInShoulder, LeftOutLane, LeftOutShoulder, RightInLane, RightInShoulder, RightOutLane, RightOutShoulder }
 
     /// <summary>Thrown when an entity that was asked for is not there.</summary>
     public class EntityNotFoundException : SystemException

@@ -155,7 +155,6 @@ namespace Autodesk.Civil.Runtime
 
     public interface IParam
     {
-        string Key { get; }
         string DisplayName { get; set; }
         string Description { get; set; }
         string Comment { get; set; }

@@ -39,8 +39,6 @@ namespace Autodesk.Civil.DatabaseServices
         public ObjectId AlignmentId { get; set; }
         public Point3d Location { get; set; }
         public string Description { get; set; }
-        public string StyleName { get; set; }
-        public ObjectId StyleId { get; set; }
         public ElevationRangeType ElevationRangeMode { get; set; }
         public double ElevationMin { get; set; }
         public double ElevationMax { get; set; }
@@ -70,7 +68,9 @@ namespace Autodesk.Civil.DatabaseServices
             station = StationStart + x - Location.X;
             elevation = ElevationMin + y - Location.Y;
             Alignment a = AlignmentId.Object as Alignment;
-            return a == null || (station >= a.StartingStation - 1e-9 && station <= a.EndingStation + 1e-9);
+            // Inside the view: within the alignment's stations and, where a range is set, its elevations.
+            return (a == null || (station >= a.StartingStation - 1e-9 && station <= a.EndingStation + 1e-9))
+                && (ElevationRangeMode != ElevationRangeType.UserSpecified || (elevation >= ElevationMin - 1e-9 && elevation <= ElevationMax + 1e-9));
         }
     }
 
@@ -129,11 +129,10 @@ namespace Autodesk.Civil.DatabaseServices
     }
 
     /// <summary>Labels of a profile in a view; the groups are objects of the drawing that know both.</summary>
-    public abstract class ProfileLabelGroupBase : Entity
+    public abstract class ProfileLabelGroupBase : LabelBase
     {
         public ObjectId ViewId { get; set; }
         public ObjectId ProfileId { get; set; }
-        public ObjectId StyleId { get; set; }
         protected static ObjectIdCollection Of<T>(ObjectId viewId, ObjectId profileId) where T : ProfileLabelGroupBase =>
             new ObjectIdCollection(viewId.Database?.Objects.OfType<T>().Where(g => g.ViewId == viewId && g.ProfileId == profileId).Select(g => g.ObjectId).ToArray() ?? new ObjectId[0]);
         protected static ObjectId Make(ProfileLabelGroupBase group, ObjectId viewId, ObjectId profileId, ObjectId styleId)

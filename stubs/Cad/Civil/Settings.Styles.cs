@@ -21,4 +21,28 @@ namespace Autodesk.Civil.Settings
         public SettingsValue<ObjectId> ProfileViewBandStyleId { get; } = new SettingsValue<ObjectId>();
         public SettingsValue<ObjectId> ProjectionStyleId { get; } = new SettingsValue<ObjectId>();
     }
+
+    public class SettingsProfile
+    {
+        public SettingsProfileStyles StyleSettings { get; } = new SettingsProfileStyles();
+    }
+
+    public class SettingsProfileStyles
+    {
+        public SettingsValue<ObjectId> ProfileStyleId { get; } = new SettingsValue<ObjectId>();
+        public SettingsValue<ObjectId> ProfileLabelSetId { get; } = new SettingsValue<ObjectId>();
+    }
+
+    public class SettingsAlignment
+    {
+        public SettingsAlignmentStyles StyleSettings { get; } = new SettingsAlignmentStyles();
+    }
+
+    public class SettingsAlignmentStyles
+    {
+        public SettingsValue<ObjectId> AlignmentStyleId { get; } = new SettingsValue<ObjectId>();
+        public SettingsValue<string> AlignmentStyle { get; } = new SettingsValue<string>();
+        public SettingsValue<ObjectId> AlignmentLabelSetId { get; } = new SettingsValue<ObjectId>();
+        public SettingsValue<string> AlignmentLabelSet { get; } = new SettingsValue<string>();
+    }
 }

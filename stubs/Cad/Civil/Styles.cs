@@ -83,7 +83,7 @@ namespace Autodesk.Civil.DatabaseServices.Styles
         public StyleCollectionBase PartsListSet => Collection("PartsListSet");
         public StyleCollectionBase PipeStyles => Collection("PipeStyles");
         public StyleCollectionBase PointCloudStyles => Collection("PointCloudStyles");
-        public StyleCollectionBase PointStyles => Collection("PointStyles");
+        public StyleCollectionBase PointStyles => new StyleCollectionBase(Database, Path + ".PointStyles") { Make = () => new PointStyle() };
         public ProfileStyleCollection ProfileStyles => new ProfileStyleCollection(Database, Path + ".ProfileStyles");
         public ProfileViewBandSetStyleCollection ProfileViewBandSetStyles => new ProfileViewBandSetStyleCollection(Database, Path + ".ProfileViewBandSetStyles");
         public ProfileViewStyleCollection ProfileViewStyles => new ProfileViewStyleCollection(Database, Path + ".ProfileViewStyles");

@@ -134,7 +134,7 @@ namespace Autodesk.Civil.DynamoNodes
         internal Corridor(Db.Corridor corridor, bool isDynamoOwned) : base(corridor, isDynamoOwned) { }
     }
 
-    public class Site : ObjectBase
+    public class Site : DynObject
     {
         internal Site(Db.Site site, bool isDynamoOwned) : base(site, isDynamoOwned) { }
         public string Name => ((Db.Site)AcObject).Name;

@@ -53,6 +53,9 @@ namespace Autodesk.AutoCAD.DynamoNodes
                 return dictionary.Has(name, ctx.Transaction) ? new PropertySetDefinition((Aec.PropertyData.DatabaseServices.PropertySetDefinition)ctx.Transaction.GetObject(dictionary.GetAt(name), OpenMode.ForRead)) : null;
         }
 
+        /// <summary>The drawing's geographic coordinate system code (system variable CGEOCS).</summary>
+        public string GetCoordinateSystemCode() => (string)ApplicationServices.Application.GetSystemVariable("CGEOCS");
+
         public Block BlockByName(string name)
         {
             using (var ctx = new DocumentContext(AcDocument))
@@ -118,10 +121,10 @@ namespace Autodesk.AutoCAD.DynamoNodes
         public override string ToString() => GetType().Name + "(Handle = " + Handle + ")";
     }
 
-    /// <summary>The wrapper of an entity.</summary>
+    /// <summary>The wrapper of an entity (or of a site, which SelectionByQuery gives as an object too).</summary>
     public class Object : ObjectBase
     {
-        protected Object(Entity entity, bool isDynamoOwned) : base(entity, isDynamoOwned) { }
+        protected Object(DBObject entity, bool isDynamoOwned) : base(entity, isDynamoOwned) { }
 
         public string Layer => ((Entity)AcObject).Layer;
 

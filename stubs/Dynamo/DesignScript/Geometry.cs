@@ -91,6 +91,14 @@ namespace Autodesk.DesignScript.Geometry
         public bool IsParallel(Vector other) => Cross(other).Length <= 1e-9 * Math.Max(1, Length * other.Length);
         public Vector Transform(CoordinateSystem cs) => cs.XAxis.Scale(X).Add(cs.YAxis.Scale(Y)).Add(cs.ZAxis.Scale(Z));
 
+        /// <summary>The vector turned about the axis by the angle in degrees, anticlockwise looking down the axis (Rodrigues).</summary>
+        public Vector Rotate(Vector axis, double degrees)
+        {
+            Vector k = axis.Normalized();
+            double a = degrees * Math.PI / 180, c = Math.Cos(a), s = Math.Sin(a);
+            return Scale(c).Add(k.Cross(this).Scale(s)).Add(k.Scale(k.Dot(this) * (1 - c)));
+        }
+
         /// <summary>Angle between the two, 0..180 degrees.</summary>
         public double AngleWithVector(Vector otherVector)
         {

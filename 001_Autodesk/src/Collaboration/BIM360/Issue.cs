@@ -227,7 +227,7 @@ namespace Collaboration.BIM360
 			List<Issue> issues = new List<Issue>();
 
 			var client = new RestClient();
-			client.BaseUrl = new Uri("https://developer.api.autodesk.com/");
+			client.BaseUrl = new Uri(Service.BaseUrl);
 
 			// Filter is placed first, before the paging parameters, and is inserted as given, so
 			// it must already be a complete query fragment such as a filter parameter and its
@@ -343,7 +343,7 @@ namespace Collaboration.BIM360
 			List<Issue> issues = new List<Issue>();
 
 			var client = new RestClient();
-			client.BaseUrl = new Uri("https://developer.api.autodesk.com/");
+			client.BaseUrl = new Uri(Service.BaseUrl);
 
 			string resource = string.Format("issues/v1/containers/{0}/quality-issues/{1}", issue.ContainerId, issue.Id);
 
@@ -391,7 +391,7 @@ namespace Collaboration.BIM360
 			List<Issue> issues = new List<Issue>();
 
 			var client = new RestClient();
-			client.BaseUrl = new Uri("https://developer.api.autodesk.com/");
+			client.BaseUrl = new Uri(Service.BaseUrl);
 
 			string resource = string.Format("issues/v1/containers/{0}/quality-issues/{1}", issue.ContainerId, issue.Id);
 

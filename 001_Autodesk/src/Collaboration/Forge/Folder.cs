@@ -107,7 +107,7 @@ namespace Collaboration.Forge
             Folder _return_folder = null;
 
             RestClient _client = new RestClient();
-            _client.BaseUrl = new Uri("https://developer.api.autodesk.com/");
+            _client.BaseUrl = new Uri(Service.BaseUrl);
             // The project id comes from this instance's Project, while the folder id comes from
             // the argument; GetParentFolder calls this on the argument itself, so both refer to
             // the same project.
@@ -165,7 +165,7 @@ namespace Collaboration.Forge
             List<Folder> _return_folders = new List<Folder>();
 
             RestClient _client = new RestClient();
-            _client.BaseUrl = new Uri("https://developer.api.autodesk.com/");
+            _client.BaseUrl = new Uri(Service.BaseUrl);
             // Top folders are listed through the project service keyed by hub and project, unlike
             // the other calls, which use the data service keyed by project alone.
             string _url = string.Format("project/v1/hubs/{0}/projects/{1}/topFolders", Project.Hub.Id, Project.Id);
@@ -223,7 +223,7 @@ namespace Collaboration.Forge
             List<dynamic> _return_items = new List<dynamic>();
 
             RestClient _client = new RestClient();
-            _client.BaseUrl = new Uri("https://developer.api.autodesk.com/");
+            _client.BaseUrl = new Uri(Service.BaseUrl);
             string _url = string.Format("data/v1/projects/{0}/folders/{1}/contents", Folder.Project.Id, Folder.Id);
             var _request = new RestRequest(_url, Method.GET);
             _request.RequestFormat = DataFormat.Json;
@@ -289,7 +289,7 @@ namespace Collaboration.Forge
             List<dynamic> _return_items = new List<dynamic>();
 
             RestClient _client = new RestClient();
-            _client.BaseUrl = new Uri("https://developer.api.autodesk.com/");
+            _client.BaseUrl = new Uri(Service.BaseUrl);
             // Filter is inserted verbatim after "?", so the caller must supply an already encoded
             // query string, for example filter[fileType]=rvt; an empty Filter leaves a bare
             // trailing "?".

@@ -62,7 +62,7 @@ namespace Collaboration.Forge
         {
             List<Hub> hubs = new List<Hub>();
             var client = new RestClient();
-            client.BaseUrl = new Uri("https://developer.api.autodesk.com/");
+            client.BaseUrl = new Uri(Service.BaseUrl);
             // The filter is appended verbatim after '?', so it must already be a URL query string;
             // an empty filter leaves a bare '?' and lists every hub.
             var request = new RestRequest(string.Format("project/v1/hubs?{0}", filter), Method.GET)
@@ -119,7 +119,7 @@ namespace Collaboration.Forge
         {
             List<Hub> hubs = new List<Hub>();
             var client = new RestClient();
-            client.BaseUrl = new Uri("https://developer.api.autodesk.com/");
+            client.BaseUrl = new Uri(Service.BaseUrl);
             string resource = "project/v1/hubs";
             var request = new RestRequest(resource, Method.GET)
             { RequestFormat = DataFormat.Json };

@@ -88,7 +88,7 @@ namespace Collaboration.Forge
         private Folder _getparentfolder(Item Item)
         {
             var client = new RestClient();
-            client.BaseUrl = new Uri("https://developer.api.autodesk.com/");
+            client.BaseUrl = new Uri(Service.BaseUrl);
             String uri = String.Format("data/v1/projects/{0}/items/{1}/parent", Item.Project.Id, Item.Id);
             var request = new RestRequest(uri);
             request.RequestFormat = RestSharp.DataFormat.Json;
@@ -117,7 +117,7 @@ namespace Collaboration.Forge
             var exp = new List<Version>();
 
             var client = new RestClient();
-            client.BaseUrl = new Uri("https://developer.api.autodesk.com/");
+            client.BaseUrl = new Uri(Service.BaseUrl);
             String uri = String.Format("data/v1/projects/{0}/items/{1}/versions", Item.Project.Id, Item.Id);
             var request = new RestRequest(uri);
             request.RequestFormat = RestSharp.DataFormat.Json;
@@ -148,7 +148,7 @@ namespace Collaboration.Forge
         private Version _gettip(Item Item)
         {
             var client = new RestClient();
-            client.BaseUrl = new Uri("https://developer.api.autodesk.com/");
+            client.BaseUrl = new Uri(Service.BaseUrl);
             String uri = String.Format("data/v1/projects/{0}/items/{1}/tip", Item.Project.Id, Item.Id);
             var request = new RestRequest(uri);
             request.RequestFormat = RestSharp.DataFormat.Json;
@@ -177,7 +177,7 @@ namespace Collaboration.Forge
         private Item _byid(Project Project, String Id)
         {
             var client = new RestClient();
-            client.BaseUrl = new Uri("https://developer.api.autodesk.com/");
+            client.BaseUrl = new Uri(Service.BaseUrl);
             String uri = String.Format("data/v1/projects/{0}/items/{1}", Project.Id, Id);
             var request = new RestRequest(uri);
             request.RequestFormat = RestSharp.DataFormat.Json;

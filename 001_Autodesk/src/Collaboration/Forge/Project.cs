@@ -150,7 +150,7 @@ namespace Collaboration.Forge
         {
             // connect to API to retrieve details
             List<Project> projectlist = new List<Project>();
-            var client = new RestClient("https://developer.api.autodesk.com/");
+            var client = new RestClient(Service.BaseUrl);
 
             var request = new RestRequest(string.Format("project/v1/hubs/{0}/projects", Hub.Id), Method.GET);
             request.RequestFormat = DataFormat.Json;
@@ -215,7 +215,7 @@ namespace Collaboration.Forge
         {
             // connect to API to retrieve details
             List<Project> projectlist = new List<Project>();
-            var client = new RestClient("https://developer.api.autodesk.com/");
+            var client = new RestClient(Service.BaseUrl);
 
             // The filter is appended verbatim as the query string, e.g. "filter[id]=1234" gives
             // "project/v1/hubs/{hub}/projects?filter[id]=1234". With the default empty filter the

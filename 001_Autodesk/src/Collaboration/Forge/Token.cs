@@ -68,7 +68,7 @@ namespace Collaboration.Forge
         private Dictionary<string, string> GetToken(string ClientId, string ClientSecret, string GrantType, string Scope)
         {
             RestClient client = new RestClient();
-            client.BaseUrl = new Uri("https://developer.api.autodesk.com/");
+            client.BaseUrl = new Uri(Service.BaseUrl);
             string resource = $"authentication/v1/authenticate";
             RestRequest request = new RestRequest(resource, Method.POST);
 

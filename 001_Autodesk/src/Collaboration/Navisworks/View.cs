@@ -53,7 +53,7 @@ namespace Collaboration.Navisworks
 
         /// <summary>
         /// Looks along the alignment's Y axis at the section's station. One plane cuts at the
-        /// station, and a second, facing the other way one unit further on, is added only when
+        /// station, and a second, facing the other way depth further on, is added only when
         /// depth is non-zero.
         /// </summary>
         public static View BySectionView(
@@ -116,9 +116,9 @@ namespace Collaboration.Navisworks
                         }
                     };
 
-                    // The second plane passes one unit ahead along Y with a reversed normal, so
-                    // the two planes enclose a one-unit slab.
-                    var translatedPosition = position.Translate(yaxis, 1) as Point;
+                    // The second plane passes depth ahead along Y with a reversed normal, so the
+                    // two planes enclose a slab depth thick.
+                    var translatedPosition = position.Translate(yaxis, depth) as Point;
                     var yaxisReverse = yaxis.Reverse();
                     var clipplane1 = new clipplane
                     {

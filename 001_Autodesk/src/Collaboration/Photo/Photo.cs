@@ -332,9 +332,9 @@ namespace Collaboration.Photo
         /// </seearch>
         public static DSGeometry.Vector Direction(Photo photo)
         {
-            // Heading 0 is taken as the drawing's +Y axis. The vector is rotated about Z by
-            // GpsImgDir, which DesignScript treats as degrees.
-            return DSGeometry.Vector.ByCoordinates(0, 1, 0).Rotate(DSGeometry.Vector.ZAxis(), photo.GpsImgDir);
+            // Heading 0 is taken as the drawing's +Y axis. The heading runs clockwise (90 is
+            // east, +X), so the vector is rotated about Z by -GpsImgDir degrees.
+            return DSGeometry.Vector.ByCoordinates(0, 1, 0).Rotate(DSGeometry.Vector.ZAxis(), -photo.GpsImgDir);
         }
 
         /// <summary>

@@ -29,6 +29,32 @@ namespace Autodesk.AutoCAD.DynamoNodes
     {
         public static AcObjectsSelectionHelper<T> Instance { get; } =
             new AcObjectsSelectionHelper<T>();
+
+        /// <summary>
+        /// Asks at the editor's prompt for entities of type T, one a prompt, until the prompt is
+        /// answered with nothing (after the first for SelectionType.One).
+        /// </summary>
+        IEnumerable<T> IModelSelectionHelper<T>.RequestSelectionOfType(string selectionMessage,
+            SelectionType selectionType, SelectionObjectType objectType)
+        {
+            var list = new List<T>();
+            var o = DocumentContext.StartupDocument;
+            if (o == null)
+                return list;
+            using (var context = new DocumentContext(o))
+            {
+                Application.MainWindow?.Focus();
+                PromptEntityResult item;
+                while ((item = o.Editor.GetEntity(new PromptEntityOptions("\r\n" + selectionMessage))).Status == PromptStatus.OK)
+                {
+                    if (context.Transaction.GetObject(item.ObjectId, OpenMode.ForRead) is T entity)
+                        list.Add(entity);
+                    if (selectionType == SelectionType.One)
+                        break;
+                }
+            }
+            return list;
+        }
     }
 
     [NodeName("Select Objects")]

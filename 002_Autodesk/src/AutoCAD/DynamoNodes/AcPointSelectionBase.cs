@@ -75,7 +75,7 @@ namespace Autodesk.AutoCAD.DynamoNodes
         /// <summary>
         /// AutoCAD's active document on the moment when the objects were selected
         /// </summary>
-        protected Document SelectionOwner { get; private set; }
+        protected Autodesk.AutoCAD.ApplicationServices.Document SelectionOwner { get; private set; }
 
         [JsonIgnore]
         public AcDynamoModel DynamoModel
@@ -242,7 +242,7 @@ namespace Autodesk.AutoCAD.DynamoNodes
             if (typeof(TT) != typeof(T))
                 return "";
 
-            var identifers = (from x in elements.Cast<Point3d>() where true select string.Join(";", new double[] { x.X, x.Y, x.Z }));
+            var identifers = (from x in elements.Cast<Point3d>() where true select string.Join(";", new double[] { x.X, x.Y, x.Z }.Select(d => d.ToString(System.Globalization.CultureInfo.InvariantCulture))));
 
             return identifers.Any() ? string.Join(" ", identifers) : "";
         }

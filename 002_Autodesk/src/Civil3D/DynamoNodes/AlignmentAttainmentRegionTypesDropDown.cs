@@ -41,19 +41,19 @@ namespace Autodesk.Civil3D.DynamoNodes
         protected override SelectionState PopulateItemsCore(string currentSelection)
         {
             this.Items.Clear();
-            // Display names are shortened; the value passed on is the full name, e.g. "Beginning"
-            // outputs "BeginningAttainmentRegion".
+            // The names are the attainment region types that AddSuperelevationData reads.
             var items = new List<DynamoDropDownItem>()
             {
-                new DynamoDropDownItem("AutoAttainment", "AutoAttainmentRegionType"),
-                new DynamoDropDownItem("Beginning", "BeginningAttainmentRegion"),
-                new DynamoDropDownItem("Ending", "EndingAttainmentRegion")
+                new DynamoDropDownItem("None", "None"),
+                new DynamoDropDownItem("InAlignment", "InAlignment"),
+                new DynamoDropDownItem("OutOfAlignment", "OutOfAlignment"),
+                new DynamoDropDownItem("Shared", "Shared")
             };
             Items.AddRange(items);
-            // Sorting by display name places "AutoAttainment" first, then "Beginning", then
-            // "Ending".
+            // Sorting by display name places "InAlignment" first, then "None", "OutOfAlignment"
+            // and "Shared".
             Items = Items.OrderBy(x => x.Name).ToObservableCollection();
-            // Selection always returns to index 0, "AutoAttainment", after repopulating.
+            // Selection always returns to index 0, "InAlignment", after repopulating.
             SelectedIndex = 0;
             return SelectionState.Restore;
         }

@@ -26,10 +26,9 @@ namespace Autodesk.Civil3D.DynamoNodes
     public class AlignmentCriticalStationTypesDropDown : AcDropDownBase
     {
         /// <summary>
-        /// This value is what the constructors pass to the base class, and it differs from the port
-        /// name declared in the attributes above.
+        /// The name of the output port, as the attributes above declare it.
         /// </summary>
-        private const string outputName = "AttainmentRegionType";
+        private const string outputName = "CriticalStationType";
 
         /// <summary>
         /// Instantiate the critical station type dropdown node.
@@ -47,33 +46,26 @@ namespace Autodesk.Civil3D.DynamoNodes
         {
             this.Items.Clear();
             // Display name and output value match for every entry, so the emitted string equals
-            // the name shown.
+            // the name shown: the critical station types that AddSuperelevationData reads.
             var items = new List<DynamoDropDownItem>()
             {
-                new DynamoDropDownItem("BeginAlignment", "BeginAlignment"),
-                new DynamoDropDownItem("BeginFullCant", "BeginFullCant"),
-                new DynamoDropDownItem("BeginFullSuper", "BeginFullSuper"),
-                new DynamoDropDownItem("BeginLevelRail", "BeginLevelRail"),
+                new DynamoDropDownItem("BeginLevelCrown", "BeginLevelCrown"),
                 new DynamoDropDownItem("BeginNormalCrown", "BeginNormalCrown"),
-                new DynamoDropDownItem("BeginNormalShoulder", "BeginNormalShoulder"),
-                new DynamoDropDownItem("BeginShoulderRollover", "BeginShoulderRollover"),
-                new DynamoDropDownItem("EndAlignment", "EndAlignment"),
-                new DynamoDropDownItem("EndFullCant", "EndFullCant"),
-                new DynamoDropDownItem("EndFullSuper", "EndFullSuper"),
-                new DynamoDropDownItem("EndLevelRail", "EndLevelRail"),
+                new DynamoDropDownItem("BeginReverseCurve", "BeginReverseCurve"),
+                new DynamoDropDownItem("BeginSuper", "BeginSuper"),
+                new DynamoDropDownItem("EndLevelCrown", "EndLevelCrown"),
                 new DynamoDropDownItem("EndNormalCrown", "EndNormalCrown"),
-                new DynamoDropDownItem("EndShoulderRollover", "EndShoulderRollover"),
-                new DynamoDropDownItem("LevelCrown", "LevelCrown"),
-                new DynamoDropDownItem("LowShoulderMatch", "LowShoulderMatch"),
-                new DynamoDropDownItem("Manual", "Manual"),
-                new DynamoDropDownItem("ReverseCrown", "ReverseCrown"),
-                new DynamoDropDownItem("ShoulderBreakOver", "ShoulderBreakOver")
+                new DynamoDropDownItem("EndReverseCurve", "EndReverseCurve"),
+                new DynamoDropDownItem("EndSuper", "EndSuper"),
+                new DynamoDropDownItem("FullSuper", "FullSuper"),
+                new DynamoDropDownItem("None", "None"),
+                new DynamoDropDownItem("NormalCrownFull", "NormalCrownFull")
             };
             Items.AddRange(items);
             // Ordinal-free LINQ ordering by name uses the current culture's comparison; the
             // entries above are already in that order, so sorting leaves them unchanged.
             Items = Items.OrderBy(x => x.Name).ToObservableCollection();
-            // Selection is always reset to index 0, "BeginAlignment", regardless of
+            // Selection is always reset to index 0, "BeginLevelCrown", regardless of
             // currentSelection.
             SelectedIndex = 0;
             return SelectionState.Restore;

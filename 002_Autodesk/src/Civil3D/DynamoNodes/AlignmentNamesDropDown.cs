@@ -1,3 +1,4 @@
+using Autodesk.DesignScript.Runtime;
 using Autodesk.AutoCAD.DynamoApp.Services;
 using Autodesk.AutoCAD.DynamoNodes;
 using Autodesk.Consulting;

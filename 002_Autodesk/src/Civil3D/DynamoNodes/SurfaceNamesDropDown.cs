@@ -1,3 +1,4 @@
+using Autodesk.DesignScript.Runtime;
 using System;
 using Newtonsoft.Json;
 using System.Collections.Generic;

@@ -1,3 +1,4 @@
+using Autodesk.DesignScript.Runtime;
 using Newtonsoft.Json;
 using System.Collections.Generic;
 using Dynamo.Graph.Nodes;

@@ -65,8 +65,8 @@ namespace Autodesk.AutoCAD.DynamoNodes
                     Log.Instance.Add($"Curve is Horizontal");
                     var reversed = false;
                     // The curve is reversed so its normal points along +Z, matching the plane
-                    // built below. The segment list is rebuilt so that the disposal at the end
-                    // covers the reversed pieces.
+                    // built below, and the polyline is turned back to the input's direction. The
+                    // segment list is rebuilt so that the disposal at the end covers the reversed pieces.
                     if (curve.Normal.Z < 0)
                     {
                         curve = curve.Reverse() as PolyCurve;
@@ -77,6 +77,7 @@ namespace Autodesk.AutoCAD.DynamoNodes
 
                     Autodesk.AutoCAD.DatabaseServices.Polyline polyline = new Autodesk.AutoCAD.DatabaseServices.Polyline();
                     polyline = DynamoToAutoCAD.ToPolyline(curve);
+                    if (reversed) { polyline.ReverseCurve(); }
 
                     bool z = false;
                     bool isLarge = false;
@@ -169,8 +170,9 @@ namespace Autodesk.AutoCAD.DynamoNodes
                 {
                     Log.Instance.Add($"Curve is Horizontal");
                     var reversed = false;
-                    // The curve is reversed so its normal points along +Z. The segment list is
-                    // rebuilt from the reversed curve so the later disposal covers those pieces.
+                    // The curve is reversed so its normal points along +Z, and the polyline is
+                    // turned back to the input's direction. The segment list is rebuilt from the
+                    // reversed curve so the later disposal covers those pieces.
                     if (curve.Normal.Z < 0)
                     {
                         curve = curve.Reverse() as PolyCurve;
@@ -181,6 +183,7 @@ namespace Autodesk.AutoCAD.DynamoNodes
 
                     Autodesk.AutoCAD.DatabaseServices.Polyline polyline = new Autodesk.AutoCAD.DatabaseServices.Polyline();
                     polyline = DynamoToAutoCAD.ToPolyline(curve);
+                    if (reversed) { polyline.ReverseCurve(); }
 
                     bool z = false;
                     bool isLarge = false;
@@ -211,10 +214,11 @@ namespace Autodesk.AutoCAD.DynamoNodes
                         // interior points.
                         if (Math.Abs(c.TangentAtParameter(0).Normalized().Dot(c.TangentAtParameter(1).Normalized()) - 1) > 0.00001)
                         {
-                            // Arc radius is estimated from the chord and the mid-ordinate as r =
-                            // c² / (8m). For example, a chord of 10 with midordinate 0.1 gives r =
-                            // 100 / 0.8 = 125.
-                            var radius = Math.Pow(c.StartPoint.DistanceTo(c.EndPoint), 2) / (8.0 * midordinate);
+                            // Arc radius is estimated from the segment's chord c and its own
+                            // sagitta s as r = c² / (8s) + s/2. For example, a chord of 10 with a
+                            // sagitta of 0.1 gives r = 100 / 0.8 + 0.05 = 125.05.
+                            var sagitta = c.PointAtParameter(0.5).DistanceTo(Point.ByCoordinates((c.StartPoint.X + c.EndPoint.X) / 2, (c.StartPoint.Y + c.EndPoint.Y) / 2, (c.StartPoint.Z + c.EndPoint.Z) / 2));
+                            var radius = Math.Pow(c.StartPoint.DistanceTo(c.EndPoint), 2) / (8.0 * sagitta) + sagitta / 2;
                             Log.Instance.Debug($"Radius: {radius}");
                             // This is the angle subtended by one tessellation chord whose sagitta
                             // equals the midordinate. With m = 0.1 and r = 125 it is
@@ -222,9 +226,9 @@ namespace Autodesk.AutoCAD.DynamoNodes
                             var angle = 2.0 * Math.Asin(Math.Sqrt(2 * midordinate / radius));
                             Log.Instance.Debug($"Angle: {angle}");
                             // This is the parameter step per chord: the chord's arc length,
-                            // angle·radius, as a fraction of the unit parameter range. With the
-                            // numbers above it is 1 / (0.08·125) = 0.1.
-                            double L = 1 / (angle * radius);
+                            // angle·radius, as a fraction of the segment's length. With the numbers
+                            // above and a segment 31.4 long it is 0.08·125 / 31.4 = 0.32.
+                            double L = angle * radius / c.Length;
                             Log.Instance.Debug($"Parameter: {L}"); 
                             // The leftover after a whole number of steps is split equally between
                             // both ends, so the interior points sit centred along the segment.

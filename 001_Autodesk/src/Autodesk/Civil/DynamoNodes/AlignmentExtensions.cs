@@ -169,7 +169,7 @@ namespace Autodesk.Civil.DynamoNodes
                         double offOut = 0d;
                         // The PI lies off the alignment on curved segments, so the offset output
                         // is nonzero there; only the station is kept in this node.
-                        cAlign.StationOffset(loc.X, loc.Y, out stnOut, out offOut);
+                        cAlign.StationOffset(loc.X, loc.Y, ref stnOut, ref offOut);
                         stations.Add(stnOut);
                     }
                 }
@@ -203,7 +203,7 @@ namespace Autodesk.Civil.DynamoNodes
                         var loc = station.Location;
                         double stnOut = 0d;
                         double offOut = 0d;
-                        cAlign.StationOffset(loc.X, loc.Y, out stnOut, out offOut);
+                        cAlign.StationOffset(loc.X, loc.Y, ref stnOut, ref offOut);
                         out_stations.Add(stnOut);
                         out_offsets.Add(offOut);
                     }
@@ -751,17 +751,17 @@ namespace Autodesk.Civil.DynamoNodes
 
 
                     var sampleLineName = $"{sampleLinePrefix}-{sampleLineCount + 1}";
-                    var sampleLineGroupId = sampleLineGroup.ObjectId;
+                    var groupId = sampleLineGroup.ObjectId;
                     Point2dCollection samlePoints = new Point2dCollection();
                     samlePoints.Add(leftOffsetPoint);
                     samlePoints.Add(rightOffsetPoint);
 
 
-                    var sampleLineId = SampleLine.Create(sampleLineName, sampleLineGroupId, samlePoints);
-                    var sampleLine = (SampleLine)docContext.Transaction.GetObject(sampleLineId, OpenMode.ForWrite);
+                    var sampleLineId = SampleLine.Create(sampleLineName, groupId, samlePoints);
+                    var newSampleLine = (SampleLine)docContext.Transaction.GetObject(sampleLineId, OpenMode.ForWrite);
 
                     // Always uses the first sample line style in the drawing.
-                    sampleLine.StyleId = CivilDocument.GetCivilDocument(docContext.Document.Database).Styles.SampleLineStyles[0];
+                    newSampleLine.StyleId = CivilDocument.GetCivilDocument(docContext.Document.Database).Styles.SampleLineStyles[0];
 
                     // The Dynamo geometry is disposed explicitly; an exception before here skips
                     // this.

@@ -470,9 +470,6 @@ namespace Autodesk.Civil.DynamoNodes.LandDevelopment
                     DBObject dbobj = plineId.GetObject(OpenMode.ForWrite);
                     dbobj.Erase();
 
-                    dbobj = tempId.GetObject(OpenMode.ForWrite);
-                    dbobj.Erase();
-
                 }
                 else
                 {

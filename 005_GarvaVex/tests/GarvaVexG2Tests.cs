@@ -1,0 +1,119 @@
+using System;
+using System.Diagnostics;
+using System.IO;
+using System.Linq;
+using System.Text.RegularExpressions;
+using NUnit.Framework;
+
+namespace GarvaVex.Tests
+{
+    /// <summary>
+    /// The speed and visibility diagrams and the track-loss check, run as the host program runs
+    /// them: Host.exe, in a new process, opens data/stradaG2.json (a crest at 450 between two sags,
+    /// one curve of radius 400) and takes the commands and answers from its input.
+    /// </summary>
+    public class GarvaVexG2Tests
+    {
+        /// <summary>FormDiagrammaVelocita: class B, every diagram, design speeds recalculated.</summary>
+        private const string Velocita = "DiagrammaVelocita\nroadclassCombo=Cat. B (Extraurbana Principale)\nvelocitaCheckBox=true\nVpCheckBox=true\nraggiCheckBox=true\nrecalculateCheckBox=true\nclick button1\n0,-300\n";
+
+        private const string Report = "Sight Distance Report\nStation,Sight Distance (m),Daytime,Available,Section,Horizontal Sight,Operating Speed (km/h),Problem\n";
+
+        private static string Bin => TestContext.CurrentContext.TestDirectory;
+        private string tmp;
+
+        [SetUp]
+        public void MakeTemp()
+        {
+            tmp = Path.Combine(Path.GetTempPath(), "g2-" + Guid.NewGuid().ToString("N")) + "/";
+            Directory.CreateDirectory(tmp);
+            File.WriteAllText(tmp + "andata.txt", Report + string.Concat(Enumerable.Range(0, 9).Select(i => $"0+{i * 100:000}.00m,{150 + 10 * i}.00m,Yes,Yes,1,Yes,100,Yes\n")));
+            File.WriteAllText(tmp + "ritorno.txt", Report + "0+100.00m,90.00m,Yes,Yes,1,Yes,100,No\n0+500.00m,300.00m,Yes,Yes,1,Yes,100,Yes\n");
+        }
+
+        [TearDown]
+        public void Clean() => Directory.Delete(tmp, true);
+
+        /// <summary>FormDiagrammaVisibilita for stopping: both reports, the stop-data file, the picked profiles.</summary>
+        private string Visibilita(string andata) => $"DiagrammaVisibilita\ntxtAndata={andata}\ntxtRitorno={tmp}ritorno.txt\ntxtArresto={tmp}arresto.txt\n" +
+            "click btDiagramma\nStrada G2 - velocità\nclick btProfAlt\nProfilo Altimetrico\nclick button1\n0,-1000\n0,-1500\n";
+
+        private static string Run(string drawing, string script)
+        {
+            var start = new ProcessStartInfo("mono", $"\"{Path.Combine(Bin, "Host.exe")}\" \"{drawing}\" \"{Path.Combine(Bin, "GarvaVex.dll")}\"")
+            {
+                UseShellExecute = false, RedirectStandardInput = true, RedirectStandardOutput = true, RedirectStandardError = true
+            };
+            start.EnvironmentVariables["MONO_IOMAP"] = "all";
+            using (Process host = Process.Start(start))
+            {
+                host.StandardError.ReadToEndAsync();
+                host.StandardInput.WriteLine(script);
+                host.StandardInput.Close();
+                string printed = host.StandardOutput.ReadToEnd().Replace("\r", "");
+                host.WaitForExit();
+                return printed;
+            }
+        }
+
+        /// <summary>The test drawing, its text changed from one string to another.</summary>
+        private string Drawing(string from = "\"", string into = "\"")
+        {
+            File.WriteAllText(tmp + "drawing.json", File.ReadAllText(Path.Combine(Bin, "data", "stradaG2.json")).Replace(from, into));
+            return tmp + "drawing.json";
+        }
+
+        [Test]
+        public void DiagrammaVelocitaBuildsDiagramsRewritesDesignSpeedsAndPlacesViews()
+        {
+            string printed = Run(Drawing(), Velocita + "SAVE " + tmp + "saved.json");
+            string saved = Regex.Replace(File.ReadAllText(tmp + "saved.json"), @"\s+", " ");
+
+            Assert.AreEqual(3, Regex.Matches(printed, "Vista profilo creata!").Count);
+            StringAssert.Contains("T=Cat. B (Extraurbana Principale)", saved);
+            // The curve of radius 400 (310 to 460) is taken at 96.5 km/h, the tangents at 120.
+            StringAssert.Contains("\"station\": 310.0, \"value\": 96.52", saved);
+            StringAssert.Contains("\"name\": \"Strada G2 - velocità progetto\"", saved);
+        }
+
+        [Test]
+        public void DiagrammaVisibilitaWritesStopDataAndOneViewPerSide()
+        {
+            string printed = Run(Drawing(), Velocita + Visibilita(tmp + "andata.txt") + "LIST ProfileView");
+            string[] arresto = File.ReadAllLines(tmp + "arresto.txt");
+
+            StringAssert.Contains("Name = Diagramma visibilità - Arresto - Corsia DX1 - Strada G2", printed);
+            StringAssert.Contains("Name = Diagramma visibilità - Arresto - Corsia SX1 - Strada G2", printed);
+            // A stopping distance for each station of each report, the first at 120 km/h down the 6 % grade.
+            Assert.AreEqual("ANDATA", arresto[0]);
+            StringAssert.StartsWith("279.13", arresto[1]);
+            Assert.AreEqual("RITORNO", arresto[10]);
+        }
+
+        [Test]
+        public void PerditaTracciatoDrawsAndTablesTheRoadReappearingBeyondTheCrest()
+        {
+            string printed = Run(Drawing(), "PerditaTracciato\nProfilo Altimetrico\n0,-500\n0,-800\nLIST Table\nLIST Line");
+
+            // The eye 1.1 m above the road at 375.8, the sight line over the crest meets the road
+            // again at 833.4 on the far rise; the same mirrored coming back.
+            StringAssert.Contains("Row 2: Andata | 0+375.82 | 0+833.39 | 457.57 |", printed);
+            StringAssert.Contains("Row 3: Ritorno | 0+524.17 | 0+066.60 | 457.57 |", printed);
+            StringAssert.Contains("StartPoint = (375.826", printed);
+            StringAssert.Contains("EndPoint = (833.398", printed);
+        }
+
+        [Test]
+        public void ErrorPathsStopBeforeTheDiagrams()
+        {
+            File.WriteAllText(tmp + "vuoto.json", "{ \"systemVariables\": { \"COLORTHEME\": 1 } }");
+            StringAssert.Contains("Non è presente alcun tracciato da analizzare!", Run(tmp + "vuoto.json", "PerditaTracciato\nOK"));
+            StringAssert.Contains("IT_DM-INTERSEZIONI_2006_Tipo#N#-(v.*).XML", Run(Drawing(), "PerditaTracciatoRampe\nOK"));
+            StringAssert.Contains("non ha dossi", Run(Drawing("\"curve\": \"Circular\", ", ""), "PerditaTracciato\nProfilo Altimetrico\nOK"));
+            StringAssert.DoesNotContain("Diagramma visibilità", Run(Drawing(), "DiagrammaVisibilita\nclick button2\nLIST ProfileView"));
+            StringAssert.Contains("Errore creazione diagramma Visibilità", Run(Drawing(), Velocita + Visibilita(tmp + "manca.txt")));
+            File.WriteAllText(tmp + "guasto.txt", Report + "abc,12m,Yes\n");
+            StringAssert.Contains("Errore lettura report:", Run(Drawing(), Velocita + Visibilita(tmp + "guasto.txt")));
+        }
+    }
+}
