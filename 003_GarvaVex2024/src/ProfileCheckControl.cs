@@ -62,6 +62,8 @@ namespace GarvaVex2024
             sdFunz.m_ProfiloVel = selVel;
             tipoCalcolo = "S";
             sdFunz.verificaAltimetrica(roadClass, tipoCalcolo);
+            // The check opens 005's palette too; this control, in the command's palette, stands for it.
+            GarvaVexClass.m_PaletteSet_ProfileCheck.Visible = false;
 
             // One node per checked record, keyed by its position as 005's view keys them; the
             // icon tells whether any of its checks failed.

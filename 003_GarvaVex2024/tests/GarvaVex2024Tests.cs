@@ -81,6 +81,8 @@ namespace GarvaVex2024.Tests
             foreach (string name in new[] { "Strada Esempio - raggi curvatura", "Strada Esempio - velocità progetto", "Strada Esempio - velocità" })
                 StringAssert.Contains("\"name\": \"" + name + "\"", saved);
             StringAssert.Contains("\"T=Cat. C (Extraurbana Secondaria)\"", saved);
+            // Braking from 100 to 65.9 km/h at 0.8 m/s² ends where the arc starts (380), so it starts 272.6 before.
+            StringAssert.Contains("\"station\": 107.42005", saved);
             StringAssert.Contains("Name = Diagramma raggi curvatura - Strada Esempio", output);
             StringAssert.Contains("Name = Diagramma velocità - Strada Esempio", output);
             StringAssert.DoesNotContain("Errore creazione vista profilo", output);
@@ -131,11 +133,13 @@ namespace GarvaVex2024.Tests
         {
             string output = Run(Drawing(), Velocita.Concat(new[] { "DiagrammaVisibilita", "click btDiagramma", "Strada Esempio - velocità", "click btProfAlt", "Profilo Esempio",
                 "txtAndata=" + Path.Combine(dir, "drawings", "andata.txt"), "txtRitorno=" + Path.Combine(dir, "drawings", "ritorno.txt"), "txtArresto=" + tmp + "arresto.txt",
-                "click button1", "100,300", "100,500", "SAVE " + tmp + "saved.json" }).ToArray());
+                "ckAllarg=true", "click button1", "100,300", "100,500", "SAVE " + tmp + "saved.json" }).ToArray());
 
             // One view per direction; the available and required distances as profiles; 71 stopping distances per direction.
             StringAssert.Contains("Corsia DX1 (punto basso/sinistra)100,300\nVista profilo creata!", output);
             StringAssert.Contains("Corsia SX1 (punto basso/sinistra)100,500\nVista profilo creata!", output);
+            // The widening outline where the outbound sight falls short (100 to 260).
+            StringAssert.Contains("Polilinea allargamento Visibilità DX creata", output);
             foreach (string name in new[] { "DX1 - Visibilità effettiva", "DX1 - Visibilità richiesta", "SX1 - Visibilità effettiva", "SX1 - Visibilità richiesta" })
                 StringAssert.Contains("\"name\": \"Strada Esempio - Visibilità - Arresto - " + name + "\"", File.ReadAllText(tmp + "saved.json"));
             string[] arresto = File.ReadAllLines(tmp + "arresto.txt");

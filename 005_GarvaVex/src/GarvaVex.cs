@@ -189,7 +189,7 @@ namespace GarvaVex
         /// The palette set and its form are created once per session during type initialization.
         /// All instances share them.
         /// </summary>
-        private static Autodesk.AutoCAD.Windows.PaletteSet m_PaletteSet_ProfileCheck = new Autodesk.AutoCAD.Windows.PaletteSet("CK ITALIA - Verifica Altimetrica");
+        public static Autodesk.AutoCAD.Windows.PaletteSet m_PaletteSet_ProfileCheck = new Autodesk.AutoCAD.Windows.PaletteSet("CK ITALIA - Verifica Altimetrica");
         private static FormMostraRisultatiAnalisi myPalette = new FormMostraRisultatiAnalisi();
         public struct tangente
         {

@@ -610,7 +610,8 @@ namespace GarvaVex
                                     {
                                         //recupero dati da form di input
                                         string tipoDiagramma = fm.tipoDiagramma;
-                                        string classeStrada = fm.classeStrada;
+                                        // Ramps stop by the alignment's class, which is the one the ramp class file holds.
+                                        string classeStrada = tipoCalcolo == "R" ? roadClass : fm.classeStrada;
                                         string nfAndata = fm.nfAndata;
                                         string nfRitorno = fm.nfRitorno;
                                         string corsia = fm.corsia;

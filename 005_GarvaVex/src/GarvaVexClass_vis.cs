@@ -304,9 +304,6 @@ public partial class GarvaVexClass : IExtensionApplication
                     }
                 }
 
-                // The left side has no DM2006 required-distance tangents here.
-                // m_VisMinProfileRRampe is created and cleared above but receives no entities in
-                // this loop.
                 dato1 = datiVisR[datiVisR.Count - 1];
                 for (int j = datiVisR.Count - 2; j >= 0; j--)
                 {
@@ -314,6 +311,13 @@ public partial class GarvaVexClass : IExtensionApplication
                     vertexStart = new Point2d(dato1.StartStation, dato1.MinimumSightDistance);
                     vertexEnd = new Point2d(dato2.StartStation, dato2.MinimumSightDistance);
                     m_VisMinProfileR.Entities.AddFixedTangent(vertexStart, vertexEnd);
+
+                    if (tipoCalcolo == "R")
+                    {
+                        vertexStart = new Point2d(dato1.StartStation, dato1.MinimumSightDistanceRampe);
+                        vertexEnd = new Point2d(dato2.StartStation, dato2.MinimumSightDistanceRampe);
+                        m_VisMinProfileRRampe.Entities.AddFixedTangent(vertexStart, vertexEnd);
+                    }
 
                     vertexStart = new Point2d(dato1.StartStation, dato1.SightDistance);
                     vertexEnd = new Point2d(dato2.StartStation, dato2.SightDistance);

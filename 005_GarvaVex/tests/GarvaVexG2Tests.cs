@@ -91,14 +91,39 @@ namespace GarvaVex.Tests
         }
 
         [Test]
+        public void DiagrammaVisibilitaDrawsTheWideningWhereSightFallsShort()
+        {
+            // Short of the stopping distance from 300 to 500 only.
+            File.WriteAllText(tmp + "allarg.txt", Report + string.Concat(Enumerable.Range(0, 41).Select(i => $"0+{i * 20:000}.00m,{(i >= 15 && i <= 25 ? 120 : 400)}.00m,Yes,Yes,1,Yes,100,Yes\n")));
+            string printed = Run(Drawing(), Velocita + Visibilita(tmp + "allarg.txt").Replace("click button1", "ckAllarg=true\nclick button1") + "LIST Polyline3d");
+
+            StringAssert.Contains("Polilinea allargamento Visibilità DX creata: colore 140", printed);
+            Assert.AreEqual(1, Regex.Matches(printed, "Polyline3d handle").Count);
+        }
+
+        [Test]
+        public void DiagrammaVisibilitaRampeStopsByTheRampClassOnBothSides()
+        {
+            string printed = Run(Drawing("IT_DM-Strade_05.11.2001", "IT_DM-INTERSEZIONI_2006_Tipo1"), "DiagrammaVelocitaRampe\nroadclassCombo=Rampa Tipo 1\nclick button1\n0,-300\n" +
+                Visibilita(tmp + "andata.txt").Replace("DiagrammaVisibilita\n", "DiagrammaVisibilitaRampe\n") + "LIST ProfileView");
+            string[] arresto = File.ReadAllLines(tmp + "arresto.txt");
+
+            // The ramp entered at 40 km/h down the 6 % grade, braking as Rampa Tipo 1 does.
+            StringAssert.StartsWith("42.98", arresto[1]);
+            // The return side's view, which shows its DM 2006 required distance too.
+            StringAssert.Contains("Name = Diagramma visibilità - Arresto - Corsia SX1 - Strada G2", printed);
+        }
+
+        [Test]
         public void PerditaTracciatoDrawsAndTablesTheRoadReappearingBeyondTheCrest()
         {
             string printed = Run(Drawing(), "PerditaTracciato\nProfilo Altimetrico\n0,-500\n0,-800\nLIST Table\nLIST Line");
 
             // The eye 1.1 m above the road at 375.8, the sight line over the crest meets the road
-            // again at 833.4 on the far rise; the same mirrored coming back.
-            StringAssert.Contains("Row 2: Andata | 0+375.82 | 0+833.39 | 457.57 |", printed);
-            StringAssert.Contains("Row 3: Ritorno | 0+524.17 | 0+066.60 | 457.57 |", printed);
+            // again at 833.4 on the far rise; the same mirrored coming back. Both short of the 550 m
+            // needed at the design speed of 100.
+            StringAssert.Contains("Row 2: Andata | 0+375.82 | 0+833.39 | 457.57 | 550.00 | KO", printed);
+            StringAssert.Contains("Row 3: Ritorno | 0+524.17 | 0+066.60 | 457.57 | 550.00 | KO", printed);
             StringAssert.Contains("StartPoint = (375.826", printed);
             StringAssert.Contains("EndPoint = (833.398", printed);
         }
