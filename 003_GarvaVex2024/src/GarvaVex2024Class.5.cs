@@ -151,12 +151,11 @@ namespace GarvaVex2024
                         Point3dCollection punti = new Point3dCollection();
                         Point3d puntoMinimo = new Point3d();
 
-                        // The last entry of datiVis is never processed, so a deficit run that
-                        // reaches the end of the list is never closed into linee and produces no
-                        // outline.
-                        for (int i = 0; i < datiVis.Count - 1; i++)
+                        // The loop runs one step past the last entry: the empty entry there counts
+                        // as sufficient, so a deficit run that reaches the end is closed into linee.
+                        for (int i = 0; i <= datiVis.Count; i++)
                         {
-                            subDatiVis s = datiVis[i];
+                            subDatiVis s = i < datiVis.Count ? datiVis[i] : new subDatiVis();
 
                             // Only stations where the required sight distance exceeds the
                             // available one produce a chord. Equal values count as sufficient and
@@ -516,9 +515,9 @@ namespace GarvaVex2024
                         Point3dCollection punti = new Point3dCollection();
                         Point3d puntoMinimo = new Point3d();
 
-                        for (int i = 0; i < datiVis.Count - 1; i++)
+                        for (int i = 0; i <= datiVis.Count; i++)
                         {
-                            subDatiVis s = datiVis[i];
+                            subDatiVis s = i < datiVis.Count ? datiVis[i] : new subDatiVis();
 
                             if (s.MinimumSightDistance > s.SightDistance)
                             {
@@ -780,9 +779,9 @@ namespace GarvaVex2024
                         Point3dCollection punti = new Point3dCollection();
                         Point3d puntoMinimo = new Point3d();
 
-                        for (int i = 0; i < datiVisR.Count - 1; i++)
+                        for (int i = 0; i <= datiVisR.Count; i++)
                         {
-                            subDatiVis s = datiVisR[i];
+                            subDatiVis s = i < datiVisR.Count ? datiVisR[i] : new subDatiVis();
 
                             if (s.MinimumSightDistance > s.SightDistance)
                             {
@@ -1027,9 +1026,9 @@ namespace GarvaVex2024
                         Point3dCollection punti = new Point3dCollection();
                         Point3d puntoMinimo = new Point3d();
 
-                        for (int i = 0; i < datiVisR.Count - 1; i++)
+                        for (int i = 0; i <= datiVisR.Count; i++)
                         {
-                            subDatiVis s = datiVisR[i];
+                            subDatiVis s = i < datiVisR.Count ? datiVisR[i] : new subDatiVis();
 
                             if (s.MinimumSightDistance > s.SightDistance)
                             {

@@ -74,12 +74,11 @@ namespace GarvaVex
                         List<Line> lineeVis = new List<Line>();
                         Point3dCollection collectionPoint = new Point3dCollection();
                         Point3d point = new Point3d();
-                        // The bound is Count - 1, so the last record is never examined. A run of
-                        // sight lines still open when the loop ends is never flushed into
-                        // lineAllargamento.
-                        for (int ind = 0; ind < datiVis.Count - 1; ind++)
+                        // The loop runs one step past the last record: the empty record there counts
+                        // as satisfied, so a run still open at the end is closed into lineAllargamento.
+                        for (int ind = 0; ind <= datiVis.Count; ind++)
                         {
-                            var data = datiVis[ind];
+                            var data = ind < datiVis.Count ? datiVis[ind] : new subDatiVis();
                             // A circle is built only where the available distance falls short of
                             // the required one. Its radius is the required distance and its centre
                             // is on the main offset at the record's start station.
@@ -407,9 +406,9 @@ namespace GarvaVex
                         List<Line> lineeVis = new List<Line>();
                         Point3dCollection collectionPoint = new Point3dCollection();
                         Point3d point = new Point3d();
-                        for (int ind = 0; ind < datiVis.Count - 1; ind++)
+                        for (int ind = 0; ind <= datiVis.Count; ind++)
                         {
-                            var data = datiVis[ind];
+                            var data = ind < datiVis.Count ? datiVis[ind] : new subDatiVis();
                             if (data.MinimumSightDistance > data.SightDistance) //se la Ds è inferiore alla Dr si crea la visibilità e si verifica il nuovo allargamento
                             {
                                 double tmpx = 0;
@@ -631,9 +630,9 @@ namespace GarvaVex
                         List<Line> lineeVis = new List<Line>();
                         Point3dCollection collectionPoint = new Point3dCollection();
                         Point3d point = new Point3d();
-                        for (int ind = 0; ind < datiVisR.Count - 1; ind++)
+                        for (int ind = 0; ind <= datiVisR.Count; ind++)
                         {
-                            var data = datiVisR[ind];
+                            var data = ind < datiVisR.Count ? datiVisR[ind] : new subDatiVis();
                             if (data.MinimumSightDistance > data.SightDistance) //se la Ds è inferiore alla Dr si crea la visibilità e si verifica il nuovo allargamento
                             {
                                 double tmpx = 0;
@@ -838,9 +837,9 @@ namespace GarvaVex
                         List<Line> lineeVis = new List<Line>();
                         Point3dCollection collectionPoint = new Point3dCollection();
                         Point3d point = new Point3d();
-                        for (int ind = 0; ind < datiVisR.Count - 1; ind++)
+                        for (int ind = 0; ind <= datiVisR.Count; ind++)
                         {
-                            var data = datiVisR[ind];
+                            var data = ind < datiVisR.Count ? datiVisR[ind] : new subDatiVis();
                             if (data.MinimumSightDistance > data.SightDistance) //se la Ds è inferiore alla Dr si crea la visibilità e si verifica il nuovo allargamento
                             {
                                 double tmpx = 0;

@@ -93,12 +93,12 @@ namespace GarvaVex.Tests
         [Test]
         public void DiagrammaVisibilitaDrawsTheWideningWhereSightFallsShort()
         {
-            // Short of the stopping distance from 300 to 500 only.
-            File.WriteAllText(tmp + "allarg.txt", Report + string.Concat(Enumerable.Range(0, 41).Select(i => $"0+{i * 20:000}.00m,{(i >= 15 && i <= 25 ? 120 : 400)}.00m,Yes,Yes,1,Yes,100,Yes\n")));
+            // Short of the stopping distance from 200 to 300, and from 400 to the report's end at 500.
+            File.WriteAllText(tmp + "allarg.txt", Report + string.Concat(Enumerable.Range(0, 26).Select(i => $"0+{i * 20:000}.00m,{(i >= 10 && i <= 15 || i >= 20 ? 120 : 400)}.00m,Yes,Yes,1,Yes,100,Yes\n")));
             string printed = Run(Drawing(), Velocita + Visibilita(tmp + "allarg.txt").Replace("click button1", "ckAllarg=true\nclick button1") + "LIST Polyline3d");
 
             StringAssert.Contains("Polilinea allargamento Visibilità DX creata: colore 140", printed);
-            Assert.AreEqual(1, Regex.Matches(printed, "Polyline3d handle").Count);
+            Assert.AreEqual(2, Regex.Matches(printed, "Polyline3d handle").Count);
         }
 
         [Test]
@@ -112,6 +112,30 @@ namespace GarvaVex.Tests
             StringAssert.StartsWith("42.98", arresto[1]);
             // The return side's view, which shows its DM 2006 required distance too.
             StringAssert.Contains("Name = Diagramma visibilità - Arresto - Corsia SX1 - Strada G2", printed);
+        }
+
+        [Test]
+        public void DiagrammaVisibilitaCicloDrawsTheReportsAsRead()
+        {
+            string printed = Run(Drawing("IT_DM-Strade_05.11.2001", "IT_DM-CICLABILI_30.11.1999"), $"DiagrammaVisibilitaCiclo\ntxtAndata={tmp}andata.txt\ntxtRitorno={tmp}ritorno.txt\n" +
+                $"txtArresto={tmp}arresto.txt\nclick button1\n0,-1000\n0,-1500\nSAVE {tmp}saved.json");
+            string saved = Regex.Replace(File.ReadAllText(tmp + "saved.json"), @"\s+", " ");
+
+            // No profiles picked and no speeds: the available distances as the report gives them, a view per side.
+            StringAssert.Contains("DX1 - Visibilità effettiva\", \"alignment\": \"Strada G2\", \"pvis\": [ { \"station\": 0.0, \"elevation\": 150.0 }", saved);
+            StringAssert.DoesNotContain("Visibilità richiesta", saved);
+            StringAssert.Contains("Corsia SX1 (punto basso/sinistra)0,-1500\nVista profilo creata!", printed);
+        }
+
+        [Test]
+        public void PerditaTracciatoRampeTakesTheRampDesignSpeeds()
+        {
+            string printed = Run(Drawing("IT_DM-Strade_05.11.2001", "IT_DM-INTERSEZIONI_2006_Tipo1"), "DiagrammaVelocitaRampe\nroadclassCombo=Rampa Tipo 1\nclick button1\n0,-300\n" +
+                "PerditaTracciatoRampe\nProfilo Altimetrico\n0,-500\n0,-800\nLIST Table");
+
+            // The design speeds the ramp's speed diagram rewrote: 66.3 km/h at 385 past the outbound eye, 40 at the end.
+            StringAssert.Contains("Row 2: Andata | 0+375.82 | 0+833.39 | 457.57 | 330.00 | OK", printed);
+            StringAssert.Contains("Row 3: Ritorno | 0+524.17 | 0+066.60 | 457.57 | 220.00 | OK", printed);
         }
 
         [Test]
