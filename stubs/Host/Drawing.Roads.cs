@@ -1,10 +1,11 @@
 // The drawing file's parts that the road checks read (see Drawing.cs for the rest): system
 // variables ("systemVariables": name -> value, whole numbers kept as 16-bit integers as the host
 // keeps them); profile grade-break label styles ("gradeBreakLabelStyles": names); an alignment's
-// superelevation curves ("superelevationCurves": critical stations with station, type and region
+// superelevation curves ("superelevationCurves": station of the point of intersection, critical stations with station, type and region
 // Normal/Backward); corridors ("Corridor": name, alignment, the
 // assemblies applied from a station on, each with its links: codes, side Left/Right and points
-// [offset, elevation]; its sample lines by station, each with the corridor's section).
+// [offset, elevation]; its sample lines by station, each with the corridor's section); subassemblies with their
+// points, links and shapes; assemblies with their offset assemblies.
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -36,7 +37,7 @@ namespace Host
         {
             foreach (JObject c in o["superelevationCurves"] ?? new JArray())
             {
-                var curve = new SuperelevationCurve { Name = (string)c["name"] };
+                var curve = new SuperelevationCurve { Name = (string)c["name"], PvStation = (double?)c["pvStation"] ?? 0 };
                 foreach (JObject s in c["criticalStations"] ?? new JArray())
                     curve.CriticalStations.Add(new SuperelevationCriticalStation
                     {
@@ -46,6 +47,44 @@ namespace Host
                     });
                 alignment.SuperelevationCurves.Add(curve);
             }
+        }
+
+        /// <summary>A subassembly on its own ("Subassembly": name, side, origin, points with codes, offset and elevation,
+        /// links with codes and point indices, shapes with codes and link indices).</summary>
+        public static Entity LoadSubassembly(JObject o)
+        {
+            double[] origin = o["origin"]?.ToObject<double[]>() ?? new double[3];
+            var sub = new Autodesk.Civil.DatabaseServices.Subassembly { Name = (string)o["name"], Origin = new Point3d(origin[0], origin[1], 0),
+                Side = (SubassemblySideType)Enum.Parse(typeof(SubassemblySideType), (string)o["side"] ?? "Right") };
+            foreach (JObject p in o["points"] ?? new JArray())
+                sub.Points.Add(new Point { Index = sub.Points.Count, Codes = p["codes"]?.ToObject<string[]>() ?? new string[0], Offset = (double)p["offset"], Elevation = (double)p["elevation"],
+                    Location = new Point3d(origin[0] + (double)p["offset"], origin[1] + (double)p["elevation"], 0) });
+            foreach (JObject l in o["links"] ?? new JArray())
+            {
+                var link = new Link { Index = sub.Links.Count, Codes = l["codes"]?.ToObject<string[]>() ?? new string[0] };
+                link.Points.AddRange(l["points"].Values<int>().Select(i => sub.Points[i]));
+                sub.Links.Add(link);
+            }
+            foreach (JObject h in o["shapes"] ?? new JArray())
+            {
+                var shape = new Shape { Index = sub.Shapes.Count, Codes = h["codes"]?.ToObject<string[]>() ?? new string[0] };
+                shape.Links.AddRange(h["links"].Values<int>().Select(i => sub.Links[i]));
+                sub.Shapes.Add(shape);
+            }
+            return sub;
+        }
+
+        /// <summary>An empty assembly ("Assembly": name, location, offset assemblies with name and offset [x, y, z]).</summary>
+        public static Entity LoadAssembly(JObject o)
+        {
+            double[] at = o["location"]?.ToObject<double[]>() ?? new double[3];
+            var assembly = new Assembly { Name = (string)o["name"], Location = new Point3d(at[0], at[1], 0) };
+            foreach (JObject a in o["offsetAssemblies"] ?? new JArray())
+            {
+                double[] offset = a["offset"].ToObject<double[]>();
+                assembly.OffsetAssemblies.Add(new OffsetAssembly { Name = (string)a["name"], Offset = new Vector3d(offset[0], offset[1], offset[2]) });
+            }
+            return assembly;
         }
 
         /// <summary>A corridor along its alignment, added with its subassemblies, sample lines and sections.</summary>

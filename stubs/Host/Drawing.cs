@@ -2,7 +2,9 @@
 // back from it, so that what a command changed can be read. Objects: alignments (start station,
 // point and direction in degrees; entities with their sub-entities: lines by length, arcs by
 // radius and length, clothoids by length and radii, "clockwise" for right-hand curves; design
-// speeds; cant curves with critical stations; cross slopes [station, slope]; the design criteria
+// speeds; cant curves with critical stations (rise of the left and right rail), track width and pivot; cross
+// slopes [station, slope]; station equations; an offset
+// alignment's parent ("offsetOf") and "nominalOffset"; the design criteria
 // file, a path from the host program's folder; XData), profiles (points of vertical intersection
 // with optional vertical curves), tables, arcs (centre x, y, z, radius, angles in degrees), lines,
 // points, text, multi-line text, attribute definitions, hatches (loops of [x, y, bulge]), surfaces and sites (by name) and
@@ -10,7 +12,8 @@
 // model space or in the block it names; "layers" and "blocks" made before the objects; "plotStyleMode"
 // false for plot styles by name; "productVersion" is the host version the drawing
 // is opened with; "map" is the map of layers and their GIS features (stubs/Cad/Gis/Map.cs). The host command LIST prints every object with
-// what the stand-in computes for it. Civil 3D styles: see Drawing.Styles.cs.
+// what the stand-in computes for it. Civil 3D styles: see Drawing.Styles.cs; surface triangles, parcels,
+// networks and profile views: Drawing.Land.cs.
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -38,6 +41,8 @@ namespace Host
             DrawingRoads.LoadVariables(file);
             DrawingRoads.LoadLabelStyles(file, db);
             DrawingStyles.Load(file, db);
+            DrawingLand.LoadClassifications(file, db);
+            DrawingLand.LoadPartsLists(file, db);
             db.PlotStyleMode = (bool?)file["plotStyleMode"] ?? true;
             foreach (string app in file["regApps"]?.Values<string>() ?? Enumerable.Empty<string>())
                 db.RegAppTable.Add(new RegAppTableRecord { Name = app });
@@ -62,6 +67,8 @@ namespace Host
                     case "Profile": entity = LoadProfile(o, db); break;
                     case "Table": entity = LoadTable(o, db); break;
                     case "Corridor": DrawingRoads.LoadCorridor(o, db); continue;
+                    case "Subassembly": entity = DrawingRoads.LoadSubassembly(o); break;
+                    case "Assembly": entity = DrawingRoads.LoadAssembly(o); break;
                     case "Arc": entity = new Arc(new Point3d(Num(o["center"], "x"), Num(o["center"], "y"), Num(o["center"], "z")), Num(o, "radius"), Num(o, "startAngle") * Math.PI / 180, Num(o, "endAngle") * Math.PI / 180); break;
                     case "Line": entity = new Line(P(o["start"]), P(o["end"])); break;
                     case "Point": entity = new DBPoint(P(o["position"])); break;
@@ -69,7 +76,14 @@ namespace Host
                     case "MText": entity = new MText { Location = P(o["location"]), Contents = (string)o["text"], TextHeight = Num(o, "height", 2.5), Rotation = Num(o, "rotation") * Math.PI / 180 }; break;
                     case "AttributeDefinition": entity = new AttributeDefinition { Position = P(o["position"]), Tag = (string)o["tag"], TextString = (string)o["text"] ?? "", Constant = (bool?)o["constant"] ?? false }; break;
                     case "Hatch": entity = LoadHatch(o); break;
-                    case "Surface": entity = new TinSurface { Name = (string)o["name"] }; break;
+                    case "Surface": var tin = new TinSurface { Name = (string)o["name"] }; tin.Triangles.AddRange((o["triangles"] ?? new JArray()).Select(t => t.Select(P).ToArray())); entity = tin; break;
+                    case "Parcel": entity = DrawingLand.LoadParcel(o, db); break;
+                    case "ProfileView": entity = DrawingLand.LoadProfileView(o, db); break;
+                    case "Pipe": entity = DrawingLand.LoadPipe(o, db); break;
+                    case "PressurePipe": entity = DrawingLand.LoadPressurePipe(o, db); break;
+                    case "PressureFitting": entity = DrawingLand.LoadFitting(o, db); break;
+                    case "Structure": entity = DrawingLand.LoadStructure(o, db); break;
+                    case "Network": db.Add(new Network { Name = (string)o["name"] }, null, o["handle"] == null ? 0 : long.Parse((string)o["handle"], NumberStyles.HexNumber)); continue;
                     case "Site": db.Add(new Site { Name = (string)o["name"] }, null, o["handle"] == null ? 0 : long.Parse((string)o["handle"], NumberStyles.HexNumber)); continue;
                     case "SectionView": entity = new SectionView { Name = (string)o["name"], SampleLineId = db.Objects.OfType<SampleLine>().First(l => l.Name == (string)o["sampleLine"]).ObjectId, Origin = P(o["origin"]),
                         OffsetLeft = Num(o, "offsetLeft", -10), OffsetRight = Num(o, "offsetRight", 10), ElevationMin = Num(o, "elevationMin"), ElevationMax = Num(o, "elevationMax", 10) }; break;
@@ -78,6 +92,10 @@ namespace Host
                 entity.Layer = (string)o["layer"] ?? "0";
                 long handle = o["handle"] == null ? 0 : long.Parse((string)o["handle"], NumberStyles.HexNumber);
                 db.Add(entity, o["block"] == null ? db.ModelSpace : ((BlockTable)db.BlockTableId.Object)[(string)o["block"]].Object, handle);
+                if (entity is Autodesk.Civil.DatabaseServices.Assembly assembly)
+                    assembly.OffsetAssemblies.ForEach(a => a.AssemblyId = assembly.ObjectId);
+                if (o["offsetOf"] != null)
+                    ((Alignment)entity).OffsetAlignmentInfo = new OffsetAlignmentInfo { ParentAlignmentId = db.Objects.OfType<Alignment>().First(a => a.Name == (string)o["offsetOf"]).ObjectId, NominalOffset = Num(o, "nominalOffset") };
                 if (o["style"] != null)
                     DrawingStyles.SetStyle((Autodesk.Civil.DatabaseServices.Entity)entity, (string)o["style"]);
                 if (o["linetype"] != null)
@@ -92,6 +110,7 @@ namespace Host
                     entity.XData = new ResultBuffer(values.ToArray());
                 }
             }
+            DrawingLand.Connect(db);
             return db;
         }
 
@@ -145,11 +164,17 @@ namespace Host
             DrawingRoads.LoadSuperelevation(alignment, o);
             foreach (JArray c in o["crossSlopes"] ?? new JArray())
                 alignment.CrossSlopes[(double)c[0]] = (double)c[1];
+            alignment.TrackWidth = Num(o, "trackWidth");
+            alignment.Pivot = (RailAlignmentPivotType)Enum.Parse(typeof(RailAlignmentPivotType), (string)o["pivot"] ?? "Center");
+            foreach (JObject q in o["stationEquations"] ?? new JArray())
+                alignment.StationEquations.Add(new StationEquation { RawStationBack = Num(q, "rawStationBack"), StationBack = Num(q, "stationBack"), StationAhead = Num(q, "stationAhead"),
+                    EquationType = (string)q["type"] == "Decreasing" ? StationEquationType.Decreasing : StationEquationType.Increasing });
             foreach (JObject c in o["cantCurves"] ?? new JArray())
             {
                 var curve = new CANTCurve { StartStation = Num(c, "startStation"), EndStation = Num(c, "endStation") };
                 foreach (JObject s in c["criticalStations"] ?? new JArray())
-                    curve.Stations.Add(new CANTCriticalStation { Station = Num(s, "station"), StationType = (CANTCriticalStationType)Enum.Parse(typeof(CANTCriticalStationType), (string)s["type"]), AppliedCANT = Num(s, "appliedCANT") });
+                    curve.Stations.Add(new CANTCriticalStation { Station = Num(s, "station"), StationType = (CANTCriticalStationType)Enum.Parse(typeof(CANTCriticalStationType), (string)s["type"]), AppliedCANT = Num(s, "appliedCANT"),
+                        LeftRailElevationDifference = Num(s, "leftRail"), RightRailElevationDifference = Num(s, "rightRail") });
                 alignment.CantCurveList.Add(curve);
             }
             return alignment;
@@ -312,7 +337,7 @@ namespace Host
             }
         }
 
-        private static readonly string[] Skipped = { "Database", "ObjectId", "Id", "OwnerId", "Handle", "IsErased", "XData", "Cells", "CANTCriticalStaitons", "Columns", "Rows", "GeometricExtents", "BaseCurve", "IsPlanar" };
+        private static readonly string[] Skipped = { "Database", "ObjectId", "Id", "OwnerId", "Handle", "IsErased", "XData", "Cells", "CANTCriticalStaitons", "Columns", "Rows", "GeometricExtents", "BaseCurve", "IsPlanar", "AcadObject" };
 
         private static void Dump(object o, string indent)
         {
@@ -349,6 +374,8 @@ namespace Host
                 Console.WriteLine(indent + "Vertices: " + string.Join(" ", Enumerable.Range(0, polyline.NumberOfVertices).Select(i => polyline.GetPoint3dAt(i) + (polyline.GetBulgeAt(i) == 0 ? "" : Format(polyline.GetBulgeAt(i))))));
             if (o is FeatureLine featureLine)
                 Console.WriteLine(indent + "Points: " + string.Join(" ", featureLine.GetPoints(FeatureLinePointType.AllPoints)));
+            if (o is Parcel parcel)
+                Console.WriteLine(indent + "User-defined: " + string.Join(", ", parcel.UserDefinedValues.Select(v => v.Key + " = " + Format(v.Value))));
             if (o is Polyline3d polyline3d)
                 Console.WriteLine(indent + "Vertices: " + string.Join(" ", polyline3d.Vertices.Select(v => v.Position)));
             if (o is Hatch hatch)

@@ -39,6 +39,9 @@ namespace Host
         public static int Main(string[] args)
         {
             Console.OutputEncoding = new UTF8Encoding(false);
+            // The subassembly catalogues live in the host's own content folder unless one is given.
+            if (Environment.GetEnvironmentVariable("AECCCONTENT_DIR") == null)
+                Environment.SetEnvironmentVariable("AECCCONTENT_DIR", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Content"));
             string drawing = args.LastOrDefault(a => a.EndsWith(".json", StringComparison.OrdinalIgnoreCase));
             try
             {

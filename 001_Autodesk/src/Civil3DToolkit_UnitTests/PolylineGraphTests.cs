@@ -19,7 +19,8 @@ namespace Civil3DToolkit_UnitTests
             StringAssert.Contains("Vertices: (500000,4649995,0) (500095,4649995,0) (500095,4649950,0)", output);
             // The 3d polycurve: its line and arc plain, then the arc cut into chords of midordinate 0.5 (five inner points).
             StringAssert.Contains("Vertices: (0,0,0) (20,0,2) (20,20,4)", output);
-            Match tessellated = Regex.Match(output, @"Polyline3d handle 10\n(?:  .*\n)*?  Vertices: (.*)\n");
+            string handle = Regex.Match(output, @"tessellated = Polyline3D\(Handle = (\w+)\)").Groups[1].Value;
+            Match tessellated = Regex.Match(output, @"Polyline3d handle " + handle + @"\n(?:  .*\n)*?  Vertices: (.*)\n");
             Assert.AreEqual(9, Regex.Matches(tessellated.Groups[1].Value, @"\(").Count, tessellated.Value);
             StringAssert.Contains("(30,10,3)", tessellated.Groups[1].Value);
             StringAssert.IsMatch(@"tessellatedVertices = Dictionary\n  Points : List\n(    .*\n){8}  Latitude", output);

@@ -1,7 +1,8 @@
 // Stand-in for the drawing entities of Autodesk.AutoCAD.DatabaseServices that the node library
 // reads and makes: points, lines, arcs, circles and lightweight polylines compute their points,
 // segments, lengths and transformations for real; ellipses, helices, splines, 2d/3d polylines and
-// solids hold what is set on them (no solid modelling: ACIS output is refused).
+// solids hold what is set on them, a pipe's body its centre line and radius (no solid modelling:
+// ACIS output is refused).
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -291,10 +292,36 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public override Curve3d GetGeCurve() => throw new Runtime.Exception(Runtime.ErrorStatus.NotApplicable, "eNotApplicable");
     }
 
+    /// <summary>No solid modelling here: a body swept along a centre line (a pipe's) is kept as that line and its radius.</summary>
     public class Solid3d : Entity
     {
-        /// <summary>No solid modelling here: the section is a plain region.</summary>
-        public Region GetSection(Plane plane) => new Region();
+        internal List<Point3d> Path { get; } = new List<Point3d>();
+        internal double Radius { get; set; }
+
+        /// <summary>The circle where the plane cuts the centre line; a plain region where it cuts none.</summary>
+        public Region GetSection(Plane plane)
+        {
+            var region = new Region();
+            for (int i = 0; i + 1 < Path.Count && region.Curves.Count == 0; i++)
+            {
+                double a = (Path[i] - plane.PointOnPlane).DotProduct(plane.Normal), b = (Path[i + 1] - plane.PointOnPlane).DotProduct(plane.Normal);
+                if (a * b <= 0 && a != b)
+                    region.Curves.Add(new Circle(Path[i] + (Path[i + 1] - Path[i]) * (a / (a - b)), plane.Normal, Radius));
+            }
+            return region;
+        }
+
+        /// <summary>The faces that end each run of the centre line (caps and joints), each bounded by its circle.</summary>
+        public override void Explode(DBObjectCollection entitySet)
+        {
+            for (int i = 0; i < Path.Count; i++)
+            {
+                new Plane(Path[i], Path[Math.Min(i + 1, Path.Count - 1)] - Path[Math.Max(i - 1, 0)]).Axes(out Vector3d x, out _);
+                var face = new Surface();
+                face.Curves.Add(new Ellipse { Center = Path[i], Normal = Path[Math.Min(i + 1, Path.Count - 1)] - Path[Math.Max(i - 1, 0)], MajorAxis = x * Radius });
+                entitySet.Add(face);
+            }
+        }
     }
 
     public class Solid : Entity { }
@@ -338,12 +365,20 @@ namespace Autodesk.AutoCAD.Runtime
 
 namespace Autodesk.AutoCAD.DatabaseServices
 {
-    /// <summary>A surface entity: no modelling here, it only holds its place.</summary>
-    public class Surface : Entity { }
+    /// <summary>A surface entity: no modelling here, it only holds its place and the curves that bound it.</summary>
+    public class Surface : Entity
+    {
+        internal List<Curve> Curves { get; } = new List<Curve>();
+        public override void Explode(DBObjectCollection entitySet) => Curves.ForEach(c => entitySet.Add(c));
+    }
 }
 
 namespace Autodesk.AutoCAD.DatabaseServices
 {
-    /// <summary>A region: kept plain, it cannot be exploded into curves here.</summary>
-    public class Region : Entity { }
+    /// <summary>A region: kept plain, as the curves that bound it.</summary>
+    public class Region : Entity
+    {
+        internal List<Curve> Curves { get; } = new List<Curve>();
+        public override void Explode(DBObjectCollection entitySet) => Curves.ForEach(c => entitySet.Add(c));
+    }
 }

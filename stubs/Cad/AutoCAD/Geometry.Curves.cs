@@ -358,6 +358,9 @@ namespace Autodesk.AutoCAD.Geometry
         internal Point3d P, Q;
         public Vector3d Direction => (Q - P).GetNormal();
         public override Point3d EvaluatePoint(double param) => P + (Q - P) * param;
+
+        /// <summary>The foot of the perpendicular from the point, within the line's interval.</summary>
+        public new double GetParameterOf(Point3d point) => Math.Max(Start, Math.Min(End, (point - P).DotProduct(Q - P) / (Q - P).DotProduct(Q - P)));
         public double GetDistanceTo(Point3d point) => (point - EvaluatePoint(GetParameterOf(point))).Length;
     }
 

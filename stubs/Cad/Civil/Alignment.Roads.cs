@@ -161,8 +161,8 @@ namespace Autodesk.Civil.DatabaseServices
         public ProfilePVICollection PVIs => new ProfilePVICollection(this);
 
         private IEnumerable<double> Elevations => EntityList.SelectMany(e => Enumerable.Range(0, 21).Select(i => e.ElevationAt(e.StartStation + e.Length * i / 20)));
-        public double ElevationMin => Elevations.Min();
-        public double ElevationMax => Elevations.Max();
+        public double ElevationMin => Elevations.DefaultIfEmpty().Min();
+        public double ElevationMax => Elevations.DefaultIfEmpty().Max();
 
         /// <summary>The grade at a station: the slope of the entity there.</summary>
         public double GradeAt(double station)

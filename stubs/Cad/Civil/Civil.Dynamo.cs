@@ -166,7 +166,7 @@ namespace Autodesk.Civil.DatabaseServices
         public ObjectId SourceId { get; set; }
         public string SourceName { get; set; }
         public SectionSourceType SourceType { get; set; }
-        public SectionPointCollection SectionPoints { get; } = new SectionPointCollection();
+        public virtual SectionPointCollection SectionPoints { get; } = new SectionPointCollection();
     }
 
     public partial class SampleLineGroup : DBObject

@@ -2,11 +2,14 @@
 // parameters of Autodesk.Civil.Runtime: the drawing's assemblies with their groups of
 // subassemblies and offset assemblies, the subassemblies with their points, links, shapes and
 // parameters (by name, each with its display name, description and value), the targets of a
-// subassembly. Objects hold what is set on them; attaching a subassembly records its group.
+// subassembly, a catalogue item imported with its parameters. Objects hold what is set on them; attaching a
+// subassembly records its group.
 using System;
 using System.Collections;
 using System.Collections.Generic;
+using System.Globalization;
 using System.Linq;
+using System.Xml.Linq;
 using Autodesk.AutoCAD.DatabaseServices;
 using Autodesk.AutoCAD.Geometry;
 using Autodesk.Civil.DatabaseServices;
@@ -59,12 +62,13 @@ namespace Autodesk.Civil.DatabaseServices
             return group;
         }
 
-        /// <summary>Adds the subassembly to the group of the subassembly that owns the hook point.</summary>
+        /// <summary>Adds the subassembly to the group of the subassembly that owns the hook point, its origin moved there.</summary>
         public void AddSubassembly(ObjectId subassemblyId, Point hookPoint)
         {
             AssemblyGroup group = Groups.FirstOrDefault(g => g.Subassemblies.Any(id => ((Subassembly)id.Object).Points.Contains(hookPoint)))
                 ?? throw new Autodesk.AutoCAD.Runtime.Exception(Autodesk.AutoCAD.Runtime.ErrorStatus.InvalidInput, "eInvalidInput: the hook point is on no subassembly of the assembly");
             Attach(group, subassemblyId);
+            ((Subassembly)subassemblyId.Object).Origin = hookPoint.Location;
         }
 
         private void Attach(AssemblyGroup group, ObjectId subassemblyId)
@@ -102,9 +106,39 @@ namespace Autodesk.Civil.DatabaseServices
         public ObjectId ImportStockSubassembly(string subassemblyName, string macroName, Point3d location) =>
             database.ModelSpace.AppendEntity(new Subassembly { Name = subassemblyName, MacroName = macroName, Origin = location });
 
-        /// <summary>Makes a subassembly of a catalogue item (its tool catalogue file and item id) at the location; its parameters are set by the caller.</summary>
-        public ObjectId ImportSubassembly(string subassemblyName, string catalogFile, string itemId, Point3d location) =>
-            database.ModelSpace.AppendEntity(new Subassembly { Name = subassemblyName, MacroName = itemId, Origin = location });
+        /// <summary>Makes a subassembly of a catalogue item (its tool catalogue file and item id) at the location, with the
+        /// parameters that the item lists: each element's name, data type, display name, description and default value.</summary>
+        public ObjectId ImportSubassembly(string subassemblyName, string catalogFile, string itemId, Point3d location)
+        {
+            var sub = new Subassembly { Name = subassemblyName, MacroName = itemId, Origin = location };
+            XElement tool = XDocument.Load(catalogFile).Descendants("Tool").FirstOrDefault(t => t.Descendants("ItemID").Any(i => ((string)i.Attribute("idValue")).Trim('{', '}') == itemId))
+                ?? throw new Autodesk.AutoCAD.Runtime.Exception(Autodesk.AutoCAD.Runtime.ErrorStatus.InvalidInput, "eInvalidInput: no item " + itemId + " in " + catalogFile);
+            foreach (XElement p in tool.Element("Params")?.Elements() ?? Enumerable.Empty<XElement>())
+            {
+                string type = ((string)p.Attribute("DataType") ?? "").ToLowerInvariant(), name = p.Name.LocalName, text = p.Nodes().OfType<XText>().FirstOrDefault()?.Value.Trim() ?? "";
+                IParam param;
+                if (type.Contains("double"))
+                {
+                    ParamDouble value = sub.ParamsDouble.Add(name, double.Parse(text, CultureInfo.InvariantCulture));
+                    value.TypeInfo = Enum.TryParse((string)p.Attribute("TypeInfo"), out TypeInfoDouble info) ? info : TypeInfoDouble.Double;
+                    param = value;
+                }
+                else if (type.Contains("long"))
+                {
+                    ParamLong value = sub.ParamsLong.Add(name, int.Parse(text, CultureInfo.InvariantCulture));
+                    foreach (XElement item in p.Elements("Enum").Elements())
+                        value.AddEnumData(item.Name.LocalName, (string)item.Attribute("DisplayName"), int.Parse(item.Value, CultureInfo.InvariantCulture));
+                    param = value;
+                }
+                else if (type.Contains("bo"))
+                    param = sub.ParamsBool.Add(name, bool.Parse(text));
+                else
+                    param = sub.ParamsString.Add(name, text);
+                param.DisplayName = (string)p.Attribute("DisplayName") ?? name;
+                param.Description = (string)p.Attribute("Description");
+            }
+            return database.ModelSpace.AppendEntity(sub);
+        }
 
         public IEnumerator<ObjectId> GetEnumerator() => All.Select(s => s.ObjectId).ToList().GetEnumerator();
         IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();

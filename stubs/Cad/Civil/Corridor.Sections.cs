@@ -1,7 +1,8 @@
 // Stand-in for the corridor part of Autodesk.Civil.DatabaseServices that the section checks read:
 // a corridor's baselines hold the assemblies applied along them, each applied at a station with
 // its links (codes, the subassembly they belong to, their points as station/offset/elevation to
-// the baseline); a corridor section along a sample line names its corridor; the subassemblies
+// the baseline); a corridor section along a sample line names its corridor and takes its points
+// from the links there; the subassemblies
 // know their side. Links by code and the assembly in force at a station are looked up for real.
 using System;
 using System.Collections;
@@ -70,9 +71,27 @@ namespace Autodesk.Civil.DatabaseServices
     /// <summary>A section of a corridor along a sample line.</summary>
     public class CorridorSection : Section
     {
-        public ObjectId CorridorId { get; set; }
+        /// <summary>The corridor is the section's source.</summary>
+        public ObjectId CorridorId { get => SourceId; set => SourceId = value; }
         public double Station { get; set; }
         public ObjectId GetCorridor() => CorridorId;
+
+        /// <summary>The links of the corridor's assemblies at the station, each a run of points at (offset, elevation); a run's last point has no segment (-1).</summary>
+        public override SectionPointCollection SectionPoints
+        {
+            get
+            {
+                var points = new SectionPointCollection();
+                var corridor = (Corridor)CorridorId.GetObject(OpenMode.ForRead);
+                foreach (CalculatedLink link in corridor.Baselines.Where(b => b.AppliedAssemblies.Count > 0).SelectMany(b => b.GetAppliedAssemblyAtStation(Station).Links))
+                    for (int i = 0; i < link.CalculatedPoints.Count; i++)
+                    {
+                        Point3d p = link.CalculatedPoints[i].StationOffsetElevationToBaseline;
+                        points.Add(new SectionPoint(new Point3d(p.Y, p.Z, 0), i + 1 < link.CalculatedPoints.Count ? points.Count + 1 : -1));
+                    }
+                return points;
+            }
+        }
     }
 
     /// <summary>One source of a sample line group's sections (a corridor, a surface): the sections made from it.</summary>

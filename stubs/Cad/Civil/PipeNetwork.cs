@@ -146,7 +146,7 @@ namespace Autodesk.Civil.DatabaseServices
 
     public class PressurePart : Part
     {
-        public Solid3d Get3dBody() => Solid3dBody;
+        public virtual Solid3d Get3dBody() => Solid3dBody;
     }
 
     public class PressurePipe : PressurePart
@@ -158,6 +158,19 @@ namespace Autodesk.Civil.DatabaseServices
         public double InnerDiameter { get; set; }
         public double OuterDiameter => InnerDiameter + 2 * WallThickness;
         public double Slope => Math.Sqrt(Math.Pow(EndPoint.X - StartPoint.X, 2) + Math.Pow(EndPoint.Y - StartPoint.Y, 2)) is double l && l > 0 ? (EndPoint.Z - StartPoint.Z) / l : 0;
+
+        /// <summary>The points where a bent pipe's centre line turns between its ends.</summary>
+        internal List<Point3d> Bends { get; } = new List<Point3d>();
+
+        /// <summary>The body swept along the centre line, of the outer diameter.</summary>
+        public override Solid3d Get3dBody()
+        {
+            var body = new Solid3d { Radius = OuterDiameter / 2 };
+            body.Path.Add(StartPoint);
+            body.Path.AddRange(Bends);
+            body.Path.Add(EndPoint);
+            return body;
+        }
     }
 
     public class PressureFitting : PressurePart

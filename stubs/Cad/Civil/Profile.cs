@@ -23,8 +23,8 @@ namespace Autodesk.Civil.DatabaseServices
         public string Name { get; set; }
         public ObjectId AlignmentId { get; set; }
         public ProfileEntityCollection Entities { get; }
-        public double StartingStation => Pvis.First().Station;
-        public double EndingStation => Pvis.Last().Station;
+        public double StartingStation => Pvis.FirstOrDefault()?.Station ?? 0;
+        public double EndingStation => Pvis.LastOrDefault()?.Station ?? 0;
 
         public double ElevationAt(double station)
         {
@@ -79,8 +79,11 @@ namespace Autodesk.Civil.DatabaseServices
     /// <summary>A point of vertical intersection and the vertical curve about it.</summary>
     public partial class ProfilePVI
     {
-        public double Station;
-        public double Elevation;
+        private double elevation;
+        public double Station { get; set; }
+
+        /// <summary>Set on a profile already laid out, the profile is laid out again.</summary>
+        public double Elevation { get => elevation; set { elevation = value; Owner?.Layout(); } }
         public ProfileEntityType? CurveType;
         public double Radius;
         public double Length1;

@@ -1,7 +1,7 @@
 // Stand-in for what Dynamo's profile view nodes use of Autodesk.Civil.DatabaseServices.ProfileView
 // beyond the road checks: a view made from an alignment's id at a point (named, with a band set
-// and a style), the name of its alignment, and a station range that holds what is set on it and
-// is the alignment's own until then.
+// and a style), the name of its alignment, a station range that holds what is set on it and
+// is the alignment's own until then, and the graph's extents.
 using System.Linq;
 using Autodesk.AutoCAD.DatabaseServices;
 using Autodesk.AutoCAD.Geometry;
@@ -14,6 +14,9 @@ namespace Autodesk.Civil.DatabaseServices
         public double StationEnd { get => stationEnd ?? (AlignmentId.Object as Alignment)?.EndingStation ?? 0; set => stationEnd = value; }
         public string AlignmentName => (AlignmentId.Object as Alignment)?.Name;
         public ObjectId BandSetStyleId { get; set; }
+
+        /// <summary>The graph: from its origin over the station range and the elevation range, at 1:1.</summary>
+        public override Extents3d GeometricExtents => new Extents3d(Location, new Point3d(Location.X + StationEnd - StationStart, Location.Y + ElevationMax - ElevationMin, Location.Z));
 
         /// <summary>Makes a view of the alignment's profiles at the point, named after the alignment and the views it has.</summary>
         public static ObjectId Create(ObjectId alignmentId, Point3d insertionPoint)

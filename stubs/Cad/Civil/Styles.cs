@@ -149,7 +149,7 @@ namespace Autodesk.Civil.DatabaseServices.Styles
     public class LabelSetStylesRoot : StylesGroup
     {
         public StyleCollectionBase AlignmentLabelSetStyles => Collection("AlignmentLabelSetStyles");
-        public LabelSetStyleCollection ProfileLabelSetStyles => new LabelSetStyleCollection(Database, Path + ".ProfileLabelSetStyles");
+        public LabelSetStyleCollection ProfileLabelSetStyles => new LabelSetStyleCollection(Database, Path + ".ProfileLabelSetStyles") { Make = () => new ProfileLabelSetStyle() };
         public StyleCollectionBase SectionLabelSetStyles => Collection("SectionLabelSetStyles");
     }
 

@@ -2,7 +2,7 @@
 // MapGuide's feature service (OSGeo.MapGuide): the drawing's map ("map": name, coordinate system
 // code, layers each over a feature source and class whose GeoJSON features the drawing gives).
 // Selections evaluate FDO filter text (comparisons, LIKE, IS NULL joined by AND/OR/NOT, and a
-// spatial test against a GeomFromText polygon) over those features; the GeoJSON writer hands the
+// spatial test, or the test of envelopes, against a GeomFromText polygon) over those features; the GeoJSON writer hands the
 // feature on to Newtonsoft.Json, reprojected by the transform it is given.
 using System;
 using System.Collections;
@@ -395,6 +395,7 @@ namespace OSGeo.MapGuide
                 {
                     case "INSIDE": case "WITHIN": case "COVEREDBY": return allIn;
                     case "INTERSECTS": return intersects;
+                    case "ENVELOPEINTERSECTS": return pts.Count > 0 && pts.Max(p => p.Item1) >= ring.Min(p => p.X) && pts.Min(p => p.Item1) <= ring.Max(p => p.X) && pts.Max(p => p.Item2) >= ring.Min(p => p.Y) && pts.Min(p => p.Item2) <= ring.Max(p => p.Y);
                     case "DISJOINT": return !intersects;
                     case "CONTAINS": return ring.All(p => Inside(pts, p));
                     case "CROSSES": case "OVERLAPS": return intersects && !allIn && !ring.All(p => Inside(pts, p));

@@ -105,6 +105,16 @@ namespace Autodesk.Civil.DynamoNodes
         public double EndStation => Db.EndingStation;
         public double ElevationByStation(double station) => Db.ElevationAt(station);
 
+        /// <summary>The profile's points of vertical intersection, each in the PVI wrapper of the node library that defines one.</summary>
+        public IList<object> PVIs
+        {
+            get
+            {
+                Type pvi = AppDomain.CurrentDomain.GetAssemblies().Select(a => a.GetType("Autodesk.Civil.DynamoNodes.PVI")).First(t => t != null);
+                return Db.PVIs.Select(p => Activator.CreateInstance(pvi, System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Public, null, new object[] { p }, null)).ToList();
+            }
+        }
+
         /// <summary>The alignment's system at the station, raised to the profile's elevation; along the grade when asked.</summary>
         public CoordinateSystem CoordinateSystemByStation(double station, bool vertical = true)
         {

@@ -11,7 +11,8 @@ namespace Autodesk.AutoCAD.DynamoApp.Services
     public class DocumentContext : IDisposable
     {
         public DocumentContext(Document document) : this(document, document.Database) { }
-        public DocumentContext(Database database) : this(null, database) { }
+        /// <summary>On a drawing's database: the open document that holds it, if it is open.</summary>
+        public DocumentContext(Database database) : this(MdiActiveDocument?.Database == database ? MdiActiveDocument : null, database) { }
 
         private DocumentContext(Document document, Database database)
         {

@@ -309,9 +309,9 @@ namespace Autodesk.Civil.DynamoNodes
                                         Log.Instance.Info($"{newStation}");
                                         try
                                         {
-                                            // Asymmetric lengths are passed in their original
-                                            // order even though the station is mirrored.
-                                            revProfile.PVIs.AddPVIAsymParabola(newStation, curSub.PVIElevation, curSub.AsymmetricLength1, curSub.AsymmetricLength2);
+                                            // Mirroring the station swaps the lengths before
+                                            // and after the PVI.
+                                            revProfile.PVIs.AddPVIAsymParabola(newStation, curSub.PVIElevation, curSub.AsymmetricLength2, curSub.AsymmetricLength1);
                                         }
                                         catch (Exception e)
                                         {
@@ -1110,7 +1110,7 @@ namespace Autodesk.Civil.DynamoNodes
             using (DocumentContext.MdiActiveDocument.LockDocument())
             {
                 
-                using (var db = DocumentContext.MdiActiveDocument.Database)
+                var db = DocumentContext.MdiActiveDocument.Database;
                 {
                     using (var trans = db.TransactionManager.StartOpenCloseTransaction())
                     {

@@ -81,13 +81,10 @@ namespace Autodesk.Civil.DynamoNodes
             List<Point> points = new List<Point>();
             foreach (var pt in list)
             {
-                // A point whose SegmentTo is -1 ends the current run, and the points gathered so
-                // far become one polycurve.
-                if( pt.SegmentTo != -1 )
-                {
-                    points.Add(pt.Location.ToPoint());
-                }
-                else
+                // A point whose SegmentTo is -1 has no outgoing segment: it is the last of the
+                // current run (as is the last point), and the run becomes one polycurve.
+                points.Add(pt.Location.ToPoint());
+                if (pt.SegmentTo == -1 || pt == list[list.Count - 1])
                 {
                     if (points.Count != 0)
                     {

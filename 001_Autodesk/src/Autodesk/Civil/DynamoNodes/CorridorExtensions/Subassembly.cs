@@ -589,9 +589,9 @@ namespace Autodesk.Civil.DynamoNodes.CorridorExtensions
                                 foreach (var p in p_list)
                                 {
                                     var namep = p[0];
-                                    // ToDictionary throws on two parameters with the same display
-                                    // name; the outer catch then logs it and null is returned.
-                                    if (!dbsubass.ParamsBool.ToDictionary(x => x.DisplayName).ContainsKey(namep))
+                                    // Looked up by key, the catalog element name that Add and the
+                                    // indexer take.
+                                    if (!dbsubass.ParamsBool.ToDictionary(x => x.Key).ContainsKey(namep))
                                     {
                                         dbsubass.ParamsBool.Add(namep, Convert.ToBoolean(p[4]));
                                     }
@@ -610,7 +610,7 @@ namespace Autodesk.Civil.DynamoNodes.CorridorExtensions
                                 foreach (var p in p_list)
                                 {
                                     var namep = p[0];
-                                    if (!dbsubass.ParamsDouble.ToDictionary(x => x.DisplayName).ContainsKey(namep))
+                                    if (!dbsubass.ParamsDouble.ToDictionary(x => x.Key).ContainsKey(namep))
                                     {
                                         dbsubass.ParamsDouble.Add(namep, Convert.ToDouble(p[4]));
                                     }
@@ -628,7 +628,7 @@ namespace Autodesk.Civil.DynamoNodes.CorridorExtensions
                                 foreach (var p in p_list)
                                 {
                                     var namep = p[0];
-                                    if (!dbsubass.ParamsLong.ToDictionary(x => x.DisplayName).ContainsKey(namep))
+                                    if (!dbsubass.ParamsLong.ToDictionary(x => x.Key).ContainsKey(namep))
                                     {
                                         // Only the text before the enum markup becomes the value;
                                         // the enum items are registered only when the parameter is
@@ -664,7 +664,7 @@ namespace Autodesk.Civil.DynamoNodes.CorridorExtensions
                                 foreach (var p in p_list)
                                 {
                                     var namep = p[0];
-                                    if (!dbsubass.ParamsString.ToDictionary(x => x.DisplayName).ContainsKey(namep))
+                                    if (!dbsubass.ParamsString.ToDictionary(x => x.Key).ContainsKey(namep))
                                     {
                                         dbsubass.ParamsString.Add(namep, p[4]);
                                     }

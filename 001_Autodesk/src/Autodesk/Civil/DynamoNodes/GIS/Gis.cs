@@ -339,19 +339,19 @@ namespace Autodesk.Civil.DynamoNodes.GIS
 
             for (int i = 0; i <= r; i++)
             {
-                // Every vertex is written with Z = 0 to match the XYZ tag. Values are formatted
-                // with the current culture, so a comma decimal separator would change the text. A
-                // row (3.5, 2) gives "3.5 2 0".
-                strs.Add(string.Join(" ", coords[i, 0], coords[i, 1], 0));
+                // Every vertex is written with Z = 0 to match the XYZ tag, in the invariant culture
+                // that the filter text needs. A row (3.5, 2) gives "3.5 2 0".
+                strs.Add(string.Join(" ", coords[i, 0].ToString(System.Globalization.CultureInfo.InvariantCulture), coords[i, 1].ToString(System.Globalization.CultureInfo.InvariantCulture), 0));
             }
 
             string 
                 sOperation = "";
 
-            // EnvelopeIntersects has no case here and falls to the default, so it is sent as
-            // INSIDE.
             switch (operation)
             {
+                case SpatialOperations.EnvelopeIntersects:
+                    sOperation = "ENVELOPEINTERSECTS";
+                    break;
                 case SpatialOperations.Contains:
                     sOperation = "CONTAINS";
                     break;

@@ -428,6 +428,8 @@ namespace Autodesk.Civil.DynamoNodes.LandDevelopment
                         if (s_count != 0)
                             name = $"{name} ({s_count})";
                     }
+                    // Only a feature line created below is returned.
+                    fl = null;
 
                     try
                     {

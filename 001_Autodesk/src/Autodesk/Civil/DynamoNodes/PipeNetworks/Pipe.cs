@@ -140,17 +140,17 @@ namespace Autodesk.Civil.DynamoNodes.PipeNetworks
         /// </summary>
         public double StartInvert { get { return StartPoint.Z - (InnerHeight/2); } }
         /// <summary>
-        /// The Actual variants scale the half-height by cos(atan(Slope)), the vertical projection
-        /// of the half-height across a sloped pipe. Example: Slope 0.75 gives cos(atan(0.75)) =
-        /// 0.8, so with InnerHeight 0.6 the offset is 0.24 instead of 0.3.
+        /// The Actual variants divide the half-height by cos(atan(Slope)), the vertical distance
+        /// from the axis to the wall of a sloped pipe. Example: Slope 0.75 gives cos(atan(0.75)) =
+        /// 0.8, so with InnerHeight 0.6 the offset is 0.375 instead of 0.3.
         /// </summary>
-        public double ActualStartInvert { get { return StartPoint.Z - (Math.Cos(Math.Atan(Slope)) * InnerHeight/2); } }
+        public double ActualStartInvert { get { return StartPoint.Z - (InnerHeight / 2 / Math.Cos(Math.Atan(Slope))); } }
         public double EndInvert { get { return EndPoint.Z - (InnerHeight / 2); } }
-        public double ActualEndInvert { get { return EndPoint.Z - (Math.Cos(Math.Atan(Slope)) * InnerHeight / 2); } }
+        public double ActualEndInvert { get { return EndPoint.Z - (InnerHeight / 2 / Math.Cos(Math.Atan(Slope))); } }
         public double StartObvert { get { return StartPoint.Z + (InnerHeight / 2); } }
         public double EndObvert { get { return EndPoint.Z + (InnerHeight / 2); } }
-        public double ActualStartObvert { get { return StartPoint.Z + (Math.Cos(Math.Atan(Slope)) * InnerHeight / 2); } }
-        public double ActualEndObvert { get { return EndPoint.Z + (Math.Cos(Math.Atan(Slope)) * InnerHeight / 2); } }
+        public double ActualStartObvert { get { return StartPoint.Z + (InnerHeight / 2 / Math.Cos(Math.Atan(Slope))); } }
+        public double ActualEndObvert { get { return EndPoint.Z + (InnerHeight / 2 / Math.Cos(Math.Atan(Slope))); } }
 
         /// <summary>
         /// Curved pipes are rebuilt as an arc through start, mid and end points; every other

@@ -190,22 +190,22 @@ namespace Autodesk.Civil.DynamoNodes.PressurePipeNetworks
         /// <summary>
         /// Gets the vertical starting elevation of the inside of this pipe, as set by the inner diameter and angle.
         /// </summary>
-        public double ActualStartInvert => StartPoint.Z - (Math.Cos(Math.Atan(Slope)) * InnerDiameter / 2);
+        public double ActualStartInvert => StartPoint.Z - (InnerDiameter / 2 / Math.Cos(Math.Atan(Slope)));
 
         /// <summary>
         /// Gets the vertical ending elevation of the inside of this pipe, as set by the inner diameter and angle.
         /// </summary>
-        public double ActualEndInvert => EndPoint.Z - (Math.Cos(Math.Atan(Slope)) * InnerDiameter / 2);
+        public double ActualEndInvert => EndPoint.Z - (InnerDiameter / 2 / Math.Cos(Math.Atan(Slope)));
 
         /// <summary>
         /// Gets the vertical starting elevation of the outside of this pipe, as set by the inner diameter and angle.
         /// </summary>
-        public double ActualStartObvert => StartPoint.Z + (Math.Cos(Math.Atan(Slope)) * InnerDiameter / 2);
+        public double ActualStartObvert => StartPoint.Z + (InnerDiameter / 2 / Math.Cos(Math.Atan(Slope)));
 
         /// <summary>
         /// Gets the vertical ending elevation of the outside of this pipe, as set by the inner diameter and angle.
         /// </summary>
-        public double ActualEndObvert => EndPoint.Z + (Math.Cos(Math.Atan(Slope)) * InnerDiameter / 2);
+        public double ActualEndObvert => EndPoint.Z + (InnerDiameter / 2 / Math.Cos(Math.Atan(Slope)));
         
         /// <summary>
         /// Gets the curve of this pipe along it's center.
@@ -262,6 +262,7 @@ namespace Autodesk.Civil.DynamoNodes.PressurePipeNetworks
                 // Each value is read in its own try block, so one failing read is logged and
                 // leaves that field at its default while the rest are still filled.
                 _startPoint = pipe.StartPoint.ToPoint();
+                _startElevation = pipe.StartPoint.Z;
             }
             catch (Exception ex)
             {
@@ -271,6 +272,7 @@ namespace Autodesk.Civil.DynamoNodes.PressurePipeNetworks
             try
             {
                 _endPoint = pipe.EndPoint.ToPoint();
+                _endElevation = pipe.EndPoint.Z;
             }
             catch (Exception ex)
             {

@@ -223,9 +223,9 @@ namespace Autodesk.Civil.DynamoNodes.VisibilityChecks
                             
                             var visible = true;
                             
-                            // A target counts as blocked if any surface hit lies closer than
-                            // minDistance along the ray. Null surfaces are skipped, and any
-                            // surface whose intersection throws is treated as clear.
+                            // A target counts as blocked if any surface hit lies nearer to the eye
+                            // than the target. Null surfaces are skipped, and any surface whose
+                            // intersection throws is treated as clear.
                             foreach (Surface surface in surfaces)
                             {
                                 try
@@ -239,7 +239,7 @@ namespace Autodesk.Civil.DynamoNodes.VisibilityChecks
 
                                     var intersectionDynPt = civSurPoint.ToPoint();
                                     var distance = intersectionDynPt.DistanceTo(eyePathP3d);
-                                    if (distance < minDistance)
+                                    if (distance < path.Length)
                                     {
                                         visible = false;
                                         obstructedTargets.Add(targetPt);
@@ -369,14 +369,14 @@ namespace Autodesk.Civil.DynamoNodes.VisibilityChecks
                         if (sLine.DoesIntersect(zxPlane))
                         {
                             var pt = sLine.Intersect(zxPlane).First() as Point;
+                            if(pt == null)
+                            {
+                                continue;
+                            }
                             var pStation = alignment.StationOffsetByPoint(pt)["Station"];
                             // Crossings more than one interval away in station are ignored so
                             // distant lines don't bleed into this cross-section.
                             if (Math.Abs(pStation - cs.Item1) > interval)
-                            {
-                                continue;
-                            }
-                            if(pt == null)
                             {
                                 continue;
                             }
