@@ -132,7 +132,7 @@ namespace Civil3DToolkit_UnitTests
             StringAssert.IsMatch(@"VisibleLines : List\n(    \[\d\] Line.*\n){3}  ObstructedLines : List\n(    \[\d\] Line.*\n){2}  ObstructedEyePath", output);
             StringAssert.Contains("[0] Line(StartPoint = Point(X = 84.147, Y = 45.970, Z = 101.000), EndPoint = Point(X = 90.930, Y = 141.615, Z = 100.020)", output);
             StringAssert.Contains("ObstructedEyePath : List\n    [0] Point(X = 0.000, Y = 0.000, Z = 101.000)\n    [1] Point(X = 47.943, Y = 12.242, Z = 101.000)\n", output);
-            StringAssert.Contains("EyePath : PolyCurve(NumberOfCurves = 5)", output);
+            StringAssert.Contains("EyePath : PolyCurve(NumberOfCurves = 6)", output);
         }
     }
 }

@@ -24,7 +24,7 @@ namespace Autodesk.Civil.DatabaseServices
         public string StyleName { get; set; } = "Standard";
         public ObjectId SiteId { get; set; }
 
-        /// <summary>A feature line along the curve, in the curve's block and layer, on the site (none: siteless).</summary>
+        /// <summary>A feature line along the curve, in the curve's block and layer, on the site (none: siteless); a curve with no length in plan makes none.</summary>
         public static ObjectId Create(string name, ObjectId curveId) => Create(name, curveId, ObjectId.Null);
 
         public static ObjectId Create(string name, ObjectId curveId, ObjectId siteId)
@@ -36,6 +36,7 @@ namespace Autodesk.Civil.DatabaseServices
                 : curve is Polyline3d p3 ? p3.Vertices.Select(v => v.Position).Concat(p3.Closed ? new[] { p3.Vertices[0].Position } : new Point3d[0])
                 : new[] { curve.StartPoint, curve.EndPoint };
             line.points.AddRange(vertices.Select(v => (v, true)));
+            if (line.Length2D < 1e-9) throw new AcException(ErrorStatus.InvalidInput, "eInvalidInput");
             ((BlockTableRecord)curve.OwnerId.GetObject(OpenMode.ForWrite)).AppendEntity(line);
             return line.ObjectId;
         }

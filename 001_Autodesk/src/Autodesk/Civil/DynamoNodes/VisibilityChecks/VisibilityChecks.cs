@@ -126,9 +126,9 @@ namespace Autodesk.Civil.DynamoNodes.VisibilityChecks
             using (new DocumentContext(Document.Current.AcDocument))
             {
 
-                // Exact equality ends the loop; this works because the step is clamped to land
-                // exactly on effectiveEnd and the check after the body breaks on it.
-                while (eyeStation != effectiveEnd)
+                // The check after the body ends the loop once effectiveEnd, where the step is
+                // clamped to land, has been processed.
+                while (true)
                 {
                     var targetPoints = new List<Point>();
                     var obstructedTargets = new List<Point>();
