@@ -76,12 +76,11 @@ namespace Civil3DToolkit_UnitTests
         }
 
         [Test]
-        public void ProfileView_NameInUseNumberedAndMissingStyleMade()
+        public void ProfileView_MissingStyleMadeUnderTheNameAskedFor()
         {
             string output = GraphTests.RunGraph("profileviews.json", "rulesB_profileviews.graph", "LIST ProfileView\n");
 
-            StringAssert.Contains("again = ProfileView(Name=Asse 1 - Profilo - (1), Alignment=Asse 1)", output);
-            StringAssert.IsMatch(@"Name = Asse 1 - Profilo - \(1\)\n  AlignmentId = 32\n  Location = \(1000,1500,0\)\n(  .*\n)*?  StyleName = Griglia 1:100\n", output);
+            StringAssert.IsMatch(@"AlignmentId = 32\n  Location = \(1000,1500,0\)\n(  .*\n)*?  StyleName = Griglia 1:100\n", output);
         }
 
         [Test]

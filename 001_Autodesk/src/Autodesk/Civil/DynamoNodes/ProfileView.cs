@@ -153,7 +153,7 @@ namespace Autodesk.Civil.DynamoNodes
                 }
 
                 //Check Name for Duplication
-                var OccurenceCount = AcDynDocument.Current.ModelSpace.Objects.Select(x => x.InternalDBObject).Where(x => x is DatabaseServices.ProfileView && ((DatabaseServices.ProfileView)x).Name.StartsWith(profileViewName)).Count();
+                var OccurenceCount = dc.Transaction.GetAllObjects().Cast<DBObject>().Where(x => x is DatabaseServices.ProfileView && ((DatabaseServices.ProfileView)x).Name.StartsWith(profileViewName)).Count();
                 // Any earlier " - (n)" suffix is stripped, then the count is appended. With "PV"
                 // and "PV - (1)" present, the new name is "PV - (2)".
                 if (OccurenceCount > 0) { Log.Instance.Warning($"Profile View Name '{profileViewName}' already in use"); profileViewName = profileViewName.Split(new string[] { " - (" }, System.StringSplitOptions.None)[0] + string.Format(" - ({0})", OccurenceCount); Log.Instance.Warning($"New Profile View Name: {profileViewName}"); }
