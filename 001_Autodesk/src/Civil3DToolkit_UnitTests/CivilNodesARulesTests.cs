@@ -81,7 +81,7 @@ namespace Civil3DToolkit_UnitTests
         }
 
         [Test]
-        public void Assemblies_RefusedSubassembliesSideHookFallbacksRenamesAndMissingCatalogue()
+        public void Assemblies_RefusedSubassembliesFallbacksRenamesMissingCatalogueAndParametersConverted()
         {
             string output = Run("rulesA_assemblies.json", "rulesA_assemblies.graph", "LIST Subassembly\n");
 
@@ -101,6 +101,12 @@ namespace Civil3DToolkit_UnitTests
             StringAssert.Contains("Subassembly handle 81\n  Origin = (0,0,0)\n  HasSide = True\n  HasParentAssembly = True\n", output);
             StringAssert.Contains("members = List\n  [0] Subassembly(Name=Corsia)\n  [1] Subassembly(Name=Corsia - (1))\n  [2] Subassembly(Name=Banchina)\n", output);
             StringAssert.Contains("noTool = null\nnoFolder = null (Warning: DirectoryNotFoundException", output);
+            // A text that is no number leaves the width at the catalogue's 0.5; the side, the lining and the code take
+            // "0", 0 and 12 converted to a whole number, a truth value and a text.
+            StringAssert.Contains("width = 0.5\n", output);
+            StringAssert.Contains("side = 0\n", output);
+            StringAssert.Contains("lined = false\n", output);
+            StringAssert.Contains("code = 12\n", output);
         }
 
         [Test]
