@@ -16,10 +16,10 @@ namespace Civil3DToolkit_UnitTests
             // Station 400 lies past the end (280): no point, no radius, no sub-entities.
             StringAssert.Contains("offBearing = Dictionary\n  Easting : NaN\n  Northing : NaN\n  Bearing : NaN\n", output);
             StringAssert.Contains("offRadius = Dictionary\n  Radius : 0\n  Direction : 0\noffSubs = List\nanyLayer", output);
-            // A line has no radius; the arc of radius 200 turns left, its mid direction crossed with its start one pointing down.
+            // A line has no radius; the arc of radius 200 turns left: its direction at the middle crossed with that at the start points down.
             StringAssert.Contains("onLine = Dictionary\n  Radius : Infinity\n  Direction : 0\n", output);
             StringAssert.Contains("onArc = Dictionary\n  Radius : 200\n  Direction : -1\n", output);
-            // No layer keeps the three exploded entities; a layer the alignment is not on keeps none.
+            // An empty layer keeps all three exploded entities; a layer the alignment is not on keeps none.
             StringAssert.IsMatch(@"anyLayer = List\n(  \[\d\] List\n    \[0\] .*\n){3}otherLayer = List\nnotOffset", output);
             StringAssert.Contains("ParentAlignment : null\n  Regions : List\n  Side : \n", output);
             // "M" in any case is metric, three digits after the separator; anything else two, the separator replaced.
