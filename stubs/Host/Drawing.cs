@@ -13,7 +13,7 @@
 // false for plot styles by name; "productVersion" is the host version the drawing
 // is opened with; "map" is the map of layers and their GIS features (stubs/Cad/Gis/Map.cs). The host command LIST prints every object with
 // what the stand-in computes for it. Civil 3D styles: see Drawing.Styles.cs; surface triangles, parcels,
-// networks and profile views: Drawing.Land.cs.
+// networks and profile views: Drawing.Land.cs; solids and surfaces written back: Drawing.Tin.cs.
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -78,6 +78,7 @@ namespace Host
                     case "Hatch": entity = LoadHatch(o); break;
                     case "Surface": var tin = new TinSurface { Name = (string)o["name"] }; tin.Triangles.AddRange((o["triangles"] ?? new JArray()).Select(t => t.Select(P).ToArray())); entity = tin; break;
                     case "Parcel": entity = DrawingLand.LoadParcel(o, db); break;
+                    case "Solid3d": entity = DrawingTin.LoadSolid(o); break;
                     case "ProfileView": entity = DrawingLand.LoadProfileView(o, db); break;
                     case "Pipe": entity = DrawingLand.LoadPipe(o, db); break;
                     case "PressurePipe": entity = DrawingLand.LoadPressurePipe(o, db); break;
@@ -236,7 +237,7 @@ namespace Host
             var objects = new JArray();
             foreach (Entity entity in db.Objects.OfType<Entity>())
             {
-                JObject o = entity is Alignment a ? SaveAlignment(a) : entity is Profile p ? SaveProfile(p) : entity is Table t ? SaveTable(t) : null;
+                JObject o = entity is Alignment a ? SaveAlignment(a) : entity is Profile p ? SaveProfile(p) : entity is Table t ? SaveTable(t) : DrawingTin.Save(entity);
                 if (o == null)
                     continue;
                 o.AddFirst(new JProperty("handle", entity.Handle.ToString()));

@@ -53,6 +53,7 @@ namespace Host
                 return 2;
             }
             HostInput.WatchDialogs();
+            (Autodesk.AutoCAD.ApplicationServices.DocumentCollection.ReadDrawing, Autodesk.AutoCAD.ApplicationServices.DocumentCollection.WriteDrawing) = (Drawing.Load, Drawing.Save);
             AppDomain.CurrentDomain.AssemblyResolve += ResolveDependency;
             foreach (string arg in args.Where(a => a != drawing))
             {

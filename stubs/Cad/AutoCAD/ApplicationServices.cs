@@ -45,7 +45,7 @@ namespace Autodesk.AutoCAD.ApplicationServices
         public static void SetSystemVariable(string name, object value) => variables[name] = value;
     }
 
-    public class DocumentCollection : IEnumerable<Document>
+    public partial class DocumentCollection : IEnumerable<Document>
     {
         private readonly List<Document> documents = new List<Document>();
 
@@ -65,7 +65,7 @@ namespace Autodesk.AutoCAD.ApplicationServices
         IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
     }
 
-    public class Document
+    public partial class Document
     {
         internal Document(Database database, string name)
         {

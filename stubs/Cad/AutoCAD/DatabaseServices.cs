@@ -172,6 +172,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public double LinetypeScale { get; set; } = 1;
         public ObjectId LinetypeId { get; set; }
         public virtual Extents3d GeometricExtents => throw new Runtime.Exception(ErrorStatus.InvalidExtents, "eInvalidExtents");
+        public virtual void TransformBy(Matrix3d transform) => throw new Runtime.Exception(ErrorStatus.NotApplicable, "eNotApplicable");
     }
 
     public abstract class SymbolTableRecord : DBObject
@@ -258,7 +259,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
     }
 
     /// <summary>The drawing: its objects, the tables every drawing has, and its transactions.</summary>
-    public class Database : IDisposable
+    public partial class Database : IDisposable
     {
         private readonly List<DBObject> objects = new List<DBObject>();
         private long nextHandle = 1;

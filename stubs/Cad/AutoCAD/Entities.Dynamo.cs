@@ -40,7 +40,6 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public virtual Point3d EndPoint => GetGeCurve().EndPoint;
         public virtual bool Closed => StartPoint.DistanceTo(EndPoint) < 1e-9;
         public virtual bool IsPlanar => true;
-        public virtual void TransformBy(Matrix3d transform) => throw new Runtime.Exception(Runtime.ErrorStatus.NotApplicable, "eNotApplicable");
 
         /// <summary>The point at a distance along the curve from its start.</summary>
         public virtual Point3d GetPointAtDist(double value)
@@ -293,7 +292,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
     }
 
     /// <summary>No solid modelling here: a body swept along a centre line (a pipe's) is kept as that line and its radius.</summary>
-    public class Solid3d : Entity
+    public partial class Solid3d : Entity
     {
         internal List<Point3d> Path { get; } = new List<Point3d>();
         internal double Radius { get; set; }

@@ -37,8 +37,6 @@ namespace Autodesk.Civil.DatabaseServices
         }
     }
 
-    public class TinSurface : Surface { }
-
     public class Site : DBObject
     {
         public string Name { get; set; }

@@ -157,6 +157,16 @@ namespace Autodesk.AutoCAD.DynamoNodes
                 ctx.Transaction.GetObject(InternalObjectId, OpenMode.ForWrite).Erase();
         }
 
+        /// <summary>Moves the entity from the world into the coordinate system (its origin and axes); the same object.</summary>
+        public Object Transform(DesignScript.Geometry.CoordinateSystem coordinateSystem)
+        {
+            DesignScript.Geometry.Vector x = coordinateSystem.XAxis, y = coordinateSystem.YAxis, z = coordinateSystem.ZAxis;
+            using (var ctx = new DocumentContext(AcObject.Database))
+                ((Entity)ctx.Transaction.GetObject(InternalObjectId, OpenMode.ForWrite)).TransformBy(Geometry.Matrix3d.AlignCoordinateSystem(Geometry.Point3d.Origin, Geometry.Vector3d.XAxis, Geometry.Vector3d.YAxis, Geometry.Vector3d.ZAxis,
+                    new Geometry.Point3d(coordinateSystem.Origin.X, coordinateSystem.Origin.Y, coordinateSystem.Origin.Z), new Geometry.Vector3d(x.X, x.Y, x.Z), new Geometry.Vector3d(y.X, y.Y, y.Z), new Geometry.Vector3d(z.X, z.Y, z.Z)));
+            return this;
+        }
+
         /// <summary>The plain wrapper of an entity.</summary>
         [SupressImportIntoVM]
         public static Object InternalMakeObject(DBObject obj, bool isDynamoOwned = false)

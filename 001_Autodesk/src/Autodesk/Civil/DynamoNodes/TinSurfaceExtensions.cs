@@ -647,6 +647,7 @@ namespace Autodesk.Civil.DynamoNodes
         {
 
             Autodesk.Civil.DynamoNodes.Surface returnobj = null;
+            bool cropped = false;
             if (String.IsNullOrEmpty(newName) || String.IsNullOrWhiteSpace(newName))
             {
                 Consulting.Log.Instance.Error("New Name is invalid");
@@ -704,6 +705,7 @@ namespace Autodesk.Civil.DynamoNodes
                             // With DuplicateRecordCloning.Ignore, records that already exist in
                             // the target drawing are left as they are rather than overwritten.
                             Tempdb.WblockCloneObjects(new ObjectIdCollection(new ObjectId[] { objId }), btr.ObjectId, new Autodesk.AutoCAD.DatabaseServices.IdMapping(), DuplicateRecordCloning.Ignore, false);
+                            cropped = true;
                         }
                         else
                         {
@@ -718,8 +720,8 @@ namespace Autodesk.Civil.DynamoNodes
 
             }
     
-            // A second context finds the copied surface by name. This lookup runs even when
-            // cropping failed, so an existing surface with the same name would be returned.
+            // A second context finds the copied surface by name, once cropping has made one.
+            if (cropped)
             using (var ctx = new DocumentContext(Autodesk.AutoCAD.DynamoNodes.Document.Current.AcDocument))
             {
                 foreach (ObjectId siteId in Autodesk.Civil.ApplicationServices.CivilApplication.ActiveDocument.GetSurfaceIds())
