@@ -261,7 +261,7 @@ namespace Autodesk.Civil.DatabaseServices
         public static ObjectId CreateByCropping(Database database, string surfaceName, ObjectId fromSurfaceId, ObjectIdCollection boundaryIds, Point2d keepPoint)
         {
             var from = (TinSurface)fromSurfaceId.Object;
-            var rings = boundaryIds.Select(id => Factory.CreatePolygon(Vertices((Curve)id.Object, 0.01).Select(p => new Nts.Coordinate(p.X, p.Y)).ToArray())).ToList();
+            var rings = boundaryIds.Select(id => Vertices((Curve)id.Object, 0.01)).Select(v => Factory.CreatePolygon(v.Concat(new[] { v[0] }).Select(p => new Nts.Coordinate(p.X, p.Y)).ToArray())).ToList();
             Nts.Geometry keep = rings.Where(r => r.Contains(Factory.CreatePoint(new Nts.Coordinate(keepPoint.X, keepPoint.Y)))).OrderBy(r => r.Area).FirstOrDefault();
             if (keep == null)
                 keep = rings.Aggregate((Nts.Geometry)Factory.CreatePolygon(from.Triangles.Envelope()), (g, r) => g.Difference(r));
