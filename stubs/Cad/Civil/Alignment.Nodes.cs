@@ -242,6 +242,17 @@ namespace Autodesk.Civil.DatabaseServices
             double direction = last.DirectionAt(last.Length) + Math.PI;
             foreach (AlignmentSubEntity s in Chain.Where(s => s.Heading != null))
                 s.Heading = s.DirectionAt(s.Length) + Math.PI;
+            // An entity placed on its own starts, the other way, where it ended.
+            foreach (AlignmentEntity e in EntityList.Where(e => e.Subs[0].Origin != null))
+            {
+                AlignmentSubEntity first = e.Subs[0], final = e.Subs[e.Subs.Count - 1];
+                Point2d at = final.EndPoint;
+                double heading = final.DirectionAt(final.Length) + Math.PI;
+                first.Origin = null;
+                first.Heading = null;
+                final.Origin = at;
+                final.Heading = heading;
+            }
             EntityList.Reverse();
             foreach (AlignmentEntity e in EntityList)
             {

@@ -88,7 +88,7 @@ namespace Autodesk.Civil.DatabaseServices
             foreach (AlignmentSubEntity sub in EntityList.SelectMany(e => e.Subs))
             {
                 sub.StartStation = station;
-                sub.StartPoint = point;
+                sub.StartPoint = sub.Origin ?? point;
                 sub.StartDirection = sub.Heading ?? direction;
                 point = sub.PointAt(sub.Length);
                 direction = sub.DirectionAt(sub.Length);
@@ -112,7 +112,7 @@ namespace Autodesk.Civil.DatabaseServices
         }
     }
 
-    public class AlignmentEntityCollection : IEnumerable<AlignmentEntity>
+    public partial class AlignmentEntityCollection : IEnumerable<AlignmentEntity>
     {
         private readonly Alignment alignment;
         internal AlignmentEntityCollection(Alignment alignment) { this.alignment = alignment; }
@@ -256,6 +256,9 @@ namespace Autodesk.Civil.DatabaseServices
 
         /// <summary>A direction of its own where the sub-entity does not go on from the one before (a polyline's kink); else null.</summary>
         internal double? Heading { get; set; }
+
+        /// <summary>A start point of its own where the sub-entity does not start where the one before ends (a fixed entity); else null.</summary>
+        internal Point2d? Origin { get; set; }
 
         /// <summary>Signed curvature (positive turning left) at the start and at the end.</summary>
         internal abstract double CurvatureIn { get; }

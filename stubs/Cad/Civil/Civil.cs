@@ -3,8 +3,12 @@ using System;
 
 namespace Autodesk.Civil
 {
-    /// <summary>How a spiral's curvature varies; a clothoid's varies linearly with its length.</summary>
-    public enum SpiralType { Clothoid = 256 }
+    /// <summary>How a spiral's curvature varies; a clothoid's varies linearly with its length. The alignment stand-in lays every kind as a clothoid.</summary>
+    public enum SpiralType
+    {
+        Clothoid = 256, Bloss, LeastAbsoluteDeflection, Biquadratic, Cubic, CustomBiquadratic, CustomCubic, CustomCubicParabola,
+        CustomParabola, CustomSemiquadratic, CustomSine, CustomUserDefined, Parabola, Radioid, Sinusoid, UserDefined
+    }
 
     /// <summary>The same choice as SpiralType, under the name some callers use.</summary>
     public enum SpiralDefinitionType { Clothoid = 256 }

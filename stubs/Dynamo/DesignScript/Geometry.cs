@@ -59,6 +59,9 @@ namespace Autodesk.DesignScript.Geometry
 
         public bool DoesIntersect(Geometry other) => Intersect(other).Length > 0;
 
+        /// <summary>A polycurve's pieces; any other shape alone.</summary>
+        public Geometry[] Explode() => this is PolyCurve pc ? pc.Curves() : new Geometry[] { this };
+
         public double DistanceTo(Geometry other) => Samples().SelectMany(p => other.Samples().Select(q => p.DistanceTo(q))).DefaultIfEmpty(0).Min();
 
         /// <summary>No solid modelling kernel reads SAT files here.</summary>
@@ -88,6 +91,7 @@ namespace Autodesk.DesignScript.Geometry
         public Vector Cross(Vector v) => new Vector(Y * v.Z - Z * v.Y, Z * v.X - X * v.Z, X * v.Y - Y * v.X);
         public Vector Normalized() => Length == 0 ? this : Scale(1 / Length);
         public Point AsPoint() => Point.ByCoordinates(X, Y, Z);
+        public bool IsAlmostEqualTo(Vector other) => Math.Abs(X - other.X) <= 1e-6 && Math.Abs(Y - other.Y) <= 1e-6 && Math.Abs(Z - other.Z) <= 1e-6;
         public bool IsParallel(Vector other) => Cross(other).Length <= 1e-9 * Math.Max(1, Length * other.Length);
         public Vector Transform(CoordinateSystem cs) => cs.XAxis.Scale(X).Add(cs.YAxis.Scale(Y)).Add(cs.ZAxis.Scale(Z));
 
@@ -389,7 +393,6 @@ namespace Autodesk.DesignScript.Geometry
             : Enumerable.Range(0, 64).Select(i => (Curve)new Line(At(i / 64.0), At((i + 1) / 64.0))).ToArray();
 
         /// <summary>A polycurve's curves; any other curve is one piece.</summary>
-        public Geometry[] Explode() => this is PolyCurve pc ? pc.Curves() : new Geometry[] { this };
 
         public virtual Curve Reverse() => new NurbsCurve(Enumerable.Range(0, Steps + 1).Select(i => At(1 - i / (double)Steps)).ToList());
 

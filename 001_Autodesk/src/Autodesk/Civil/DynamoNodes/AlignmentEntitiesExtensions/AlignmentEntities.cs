@@ -360,7 +360,7 @@ namespace Autodesk.Civil.DynamoNodes.AlignmentEntitiesExtensions
             {
                 // For a single simple curve, Explode is expected to give back that curve alone, so
                 // one element is added.
-                curves = ((Geometry)curve).Explode().Cast<Curve>().ToList();
+                curves = ((Autodesk.DesignScript.Geometry.Geometry)curve).Explode().Cast<Curve>().ToList();
             }
             foreach(Curve c in curves)
             {
@@ -1525,9 +1525,9 @@ namespace Autodesk.Civil.DynamoNodes.AlignmentEntitiesExtensions
                 // Always assigned in one of the two branches below.
                 ACDB.AlignmentArc arc = null;
                 // The position of the entity id among the arguments selects the API overload. With
-                // the id last the curve is placed using next, and with the id first it is placed
-                // using previous, as the next parameter describes.
-                if(next)
+                // the id last the entity is the curve's next one, so the curve goes before it; with
+                // the id first it is the previous one, so the curve goes at its end, as next asks.
+                if(!next)
                 {
                     arc = ec.AddFloatingCurve(
                     passThroughPt.ToPoint3d(),
@@ -1579,7 +1579,7 @@ namespace Autodesk.Civil.DynamoNodes.AlignmentEntitiesExtensions
                 ACDB.AlignmentEntityCollection ec = acAlignment.Entities;
 
                 ACDB.AlignmentArc arc = null;
-                if (next)
+                if (!next)
                 {
                     // Both branches pass the same values. Only the place of the entity id differs.
                     arc = ec.AddFloatingCurve(
@@ -1628,7 +1628,7 @@ namespace Autodesk.Civil.DynamoNodes.AlignmentEntitiesExtensions
                 ACDB.AlignmentEntityCollection ec = acAlignment.Entities;
 
                 ACDB.AlignmentArc arc = null;
-                if (next)
+                if (!next)
                 {
                     arc = ec.AddFloatingCurve(
                     passThroughPt.ToPoint3d(), 
@@ -1685,7 +1685,7 @@ namespace Autodesk.Civil.DynamoNodes.AlignmentEntitiesExtensions
                 ACDB.AlignmentEntityCollection ec = acAlignment.Entities;
 
                 ACDB.AlignmentArc arc = null;
-                if (next)
+                if (!next)
                 {
                     // paramValue is read according to curveParamType. For example, with paramType
                     // 7 it is the delta angle.
@@ -1736,7 +1736,7 @@ namespace Autodesk.Civil.DynamoNodes.AlignmentEntitiesExtensions
                 ACDB.AlignmentLine line = null;
                 // As with the floating curves, the argument order of the entity id picks whether
                 // the line follows or precedes the entity.
-                if (next)
+                if (!next)
                 {
                     line = ec.AddFloatingLine(passThroughPt.ToPoint3d(), subEnt.Entity.EntityId);
                 }
@@ -1775,9 +1775,9 @@ namespace Autodesk.Civil.DynamoNodes.AlignmentEntitiesExtensions
                 ACDB.AlignmentEntityCollection ec = acAlignment.Entities;
 
                 ACDB.AlignmentLine line = null;
-                // The length is passed first when next is true and second otherwise. The value is
+                // The length is passed first when next is false and second otherwise. The value is
                 // the same.
-                if (next)
+                if (!next)
                 {
                     line = ec.AddFloatingLine(length, subEnt.Entity.EntityId);
                 }
@@ -2130,10 +2130,10 @@ namespace Autodesk.Civil.DynamoNodes.AlignmentEntitiesExtensions
                 ACDB.AlignmentEntityCollection ec = acAlignment.Entities;
                 // Always assigned in one of the branches below.
                 ACDB.AlignmentSpiral spiral = null;
-                if (next)
+                if (!next)
                 {
-                    // With next true, the entity id sits between the length and isClockwise. This
-                    // selects the overload that places the spiral using next.
+                    // With next false, the entity id sits between the length and isClockwise. This
+                    // selects the overload that places the spiral before the entity.
                     spiral = ec.AddFloatSpiral(
                     radius,
                     length,
