@@ -394,7 +394,7 @@ namespace Autodesk.Civil.DatabaseServices
             if (start != null)
             {
                 entity.Subs[0].Origin = start.Value.p;
-                entity.Subs[0].Heading = start.Value.a;
+                entity.Subs[0].Heading = Norm(start.Value.a);
             }
             entity.Owner = alignment;
             entity.EntityId = alignment.EntityList.Count == 0 ? 1 : alignment.EntityList.Max(e => e.EntityId) + 1;
