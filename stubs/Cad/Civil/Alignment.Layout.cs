@@ -7,9 +7,10 @@
 // last); where it must also pass a point, the attached line is lengthened or cut, or the attached
 // arc cut, to the tangent point. A free entity joins the entity before it to the one after it,
 // tangent to both, which are cut or lengthened to its ends: curves and spiral groups join lines,
-// lines and spiral-line-spiral groups join arcs. Spirals are clothoids whatever their definition
-// (which is kept); spiral values are lengths, or A values where constraints say so. What the
-// inputs cannot make raises the host's error.
+// lines, spiral-spiral and spiral-line-spiral groups join arcs (a lone free spiral, fixed by its
+// neighbours, is not laid). Spirals are clothoids whatever their definition (which is kept);
+// spiral values are lengths, or A values where constraints say so; curves are given by length
+// (or angle). What the inputs cannot make raises the host's error.
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -317,8 +318,15 @@ namespace Autodesk.Civil.DatabaseServices
         public AlignmentSCS AddFreeSpiral(int previousEntity, int nextEntity, double spiralParam, SpiralParamType spiralParamType, SpiralCurveType spiralCurveType, SpiralType spiralDefinition) =>
             throw Cannot("a free spiral between a line and an arc is fixed by them, so a spiral of a given value would move one of them; the stand-in does not lay it");
 
-        public AlignmentSTS AddFreeSSBetweenCurves(int previousEntity, int nextEntity, double spiralRatio, SpiralParamType spiralParamType, SpiralType spiralDefinition) =>
-            throw Cannot("spirals joining two arcs directly are not laid by the stand-in");
+        /// <summary>Two spirals meeting where the curvature is nil between two arcs, the first as long as the ratio times the second.</summary>
+        public AlignmentSTS AddFreeSSBetweenCurves(int previousEntity, int nextEntity, double spiralRatio, SpiralParamType spiralParamType, SpiralType spiralDefinition)
+        {
+            SpiralLength(spiralRatio, spiralParamType);
+            AlignmentSubEntityArc first = AttachedArc(previousEntity, true), second = AttachedArc(nextEntity, false);
+            double Miss(double length) { try { return Tangent(first, second, length, length / spiralRatio).length; } catch (AcException) { return double.NaN; } }
+            double best = Roots(Miss, 1e-6, Math.PI * Math.Min(first.Radius, second.Radius)).Cast<double?>().FirstOrDefault() ?? throw Cannot("no spirals of that ratio join the arcs");
+            return BetweenArcs(previousEntity, nextEntity, best, best / spiralRatio, spiralDefinition, s => new AlignmentSTS(s.Where(x => !(x is AlignmentSubEntityLine)).ToList()));
+        }
 
         /// <summary>Spiral, line of the length, spiral between two arcs; both spirals alike, as long as the line's length needs.</summary>
         public AlignmentSTS AddFreeSTS(int previousEntity, int nextEntity, double tangentLength, SpiralType spiralDefinition)
@@ -705,8 +713,6 @@ namespace Autodesk.Civil.DatabaseServices
             Vector2d u = Dir(heading);
             Point2d start = first.CenterPoint + Mul(Left(u), -rho1) + Mul(u, x1), end = second.CenterPoint + Mul(Left(u), -rho2) + Mul(u, -x2);
             double tangent = Dot(end - start, u);
-            if (tangent <= 0)
-                throw Cannot("the arcs are too close for the line");
             var subs = new List<AlignmentSubEntity>();
             if (length1 > 0)
             {
@@ -723,7 +729,9 @@ namespace Autodesk.Civil.DatabaseServices
         private T BetweenArcs<T>(int previousEntity, int nextEntity, double length1, double length2, SpiralType definition, Func<List<AlignmentSubEntity>, T> wrap) where T : AlignmentEntity
         {
             AlignmentSubEntityArc first = AttachedArc(previousEntity, true), second = AttachedArc(nextEntity, false);
-            List<AlignmentSubEntity> subs = Tangent(first, second, length1, length2, definition).subs;
+            var (subs, tangent) = Tangent(first, second, length1, length2, definition);
+            if (tangent < -1e-9)
+                throw Cannot("the arcs are too close for the line");
             Point2d start = subs[0].StartPoint, end = subs[subs.Count - 1].EndPoint;
             CutArc(second, false, end);
             CutArc(first, true, start);
