@@ -1,5 +1,6 @@
 // Stand-in for the alignment part of Autodesk.Civil.DatabaseServices: an alignment is a chain of
-// entities laid end to end from its start point, direction and station; each entity is one or
+// entities laid end to end from its start point, direction and station (an entity placed on its
+// own, as a fixed one is, starts at its own point and direction); each entity is one or
 // more sub-entities (line, circular arc, clothoid). Stations, points, directions, lengths, radii
 // and spiral parameters are computed from that chain, and again whenever a radius or a length is
 // set. Design speeds and cant (curves and their critical stations) are kept as the drawing gives them.
