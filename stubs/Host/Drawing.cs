@@ -111,6 +111,7 @@ namespace Host
                 }
             }
             DrawingLand.Connect(db);
+            DrawingQto.Load(file, db);
             return db;
         }
 

@@ -151,8 +151,8 @@ namespace Autodesk.Aec.PropertyData.DatabaseServices
         public ObjectId PropertySetDefinition { get; }
         public string PropertySetDefinitionName => ((PropertySetDefinition)PropertySetDefinition.GetObject(OpenMode.ForRead)).Name;
         public List<PropertySetData> PropertySetData => data;
-        public int PropertyNameToId(string name) => data.FirstOrDefault(d => d.Definition.Name == name)?.Id
-            ?? throw new AutoCAD.Runtime.Exception(AutoCAD.Runtime.ErrorStatus.KeyNotFound, "eKeyNotFound: " + name);
+        /// <summary>The id of the property of that name; -1 when the set has none.</summary>
+        public int PropertyNameToId(string name) => data.FirstOrDefault(d => d.Definition.Name == name)?.Id ?? -1;
         public object GetAt(int id) => data.First(d => d.Id == id).Value;
         public void SetAt(int id, object value) => data.First(d => d.Id == id).Value = value;
     }
@@ -161,6 +161,9 @@ namespace Autodesk.Aec.PropertyData.DatabaseServices
     {
         /// <summary>The ids of the property sets attached to the object.</summary>
         public static ObjectIdCollection GetPropertySets(DBObject dbobj) => new ObjectIdCollection(dbobj.Database.OwnedBy(dbobj).OfType<PropertySet>().Select(p => p.ObjectId).ToArray());
+
+        /// <summary>The ids of the definitions of the property sets attached to the object.</summary>
+        public static ObjectIdCollection GetPropertySetDefinitionsUsed(DBObject dbobj) => new ObjectIdCollection(dbobj.Database.OwnedBy(dbobj).OfType<PropertySet>().Select(p => p.PropertySetDefinition).ToArray());
 
         /// <summary>Attaches a property set of the definition to the object.</summary>
         public static void AddPropertySet(DBObject dbobj, ObjectId propertySetDefinitionId)

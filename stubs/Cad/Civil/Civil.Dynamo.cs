@@ -77,7 +77,7 @@ namespace Autodesk.Civil.DatabaseServices
         public Point3d Centroid => Loops.Count == 0 ? default(Point3d) : new Point3d(Loops[0].Average(v => v.start.X), Loops[0].Average(v => v.start.Y), 0);
     }
 
-    public class Corridor : Entity
+    public partial class Corridor : Entity
     {
         public string Name { get; set; }
         public BaselineCollection Baselines { get; } = new BaselineCollection();

@@ -48,7 +48,7 @@ namespace Autodesk.Civil.DatabaseServices
     }
 
     /// <summary>An assembly applied at one station of a baseline.</summary>
-    public class AppliedAssembly
+    public partial class AppliedAssembly
     {
         public double Station { get; set; }
         public CalculatedLinkCollection Links { get; } = new CalculatedLinkCollection();

@@ -1,5 +1,5 @@
 // Stand-in for the Civil 3D entities whose style a drawing's user sets (Autodesk.Civil.DatabaseServices):
-// the base of the Civil entities with its style (the id of a style object of the drawing, its name
+// the base of the Civil entities with its name and style (the id of a style object of the drawing, its name
 // read from that object), the labels, the cogo point, and the kinds of object and label that hold
 // nothing beyond their style; and the default styles of the drawing's settings (Autodesk.Civil.Settings),
 // which hold what is set on them.
@@ -16,6 +16,12 @@ namespace Autodesk.Civil.DatabaseServices
 
         /// <summary>The name of the style at StyleId; where there is none, the name last set.</summary>
         public string StyleName { get => StyleId.Object is StyleBase style ? style.Name : styleName; set { styleName = value; StyleId = ObjectId.Null; } }
+
+        private string name;
+
+        /// <summary>The name; where the kind of entity keeps its own, that one.</summary>
+        public string Name { get => Own == null ? name : (string)Own.GetValue(this); set { if (Own == null) name = value; else Own.SetValue(this, value); } }
+        private System.Reflection.PropertyInfo Own => GetType().GetProperty(nameof(Name)) is var p && p.DeclaringType != typeof(Entity) ? p : null;
     }
 
     public class LabelBase : Entity { }

@@ -199,7 +199,7 @@ namespace Autodesk.Civil.DynamoNodes
                                 }
                             }
 
-                            wbs = GetObjectPropertyByName(trx.Transaction, obj, propertySetName, propertyWBS);
+                            wbs = GetObjectPropertyByName(trx.Transaction, obj, propertySetName, propertyWBS) ?? UNKNOWN;
                             dbCache.Add(handle, Tuple.Create(obj, propVal, wbs));
                         }
                         else
@@ -269,7 +269,7 @@ namespace Autodesk.Civil.DynamoNodes
             // Only property sets actually attached to the object are searched, and the first one
             // whose name matches is taken.
             foreach (ObjectId oid in PropertyDataServices.GetPropertySetDefinitionsUsed(obj)) {
-                var psDefinition = t.GetObject(oid, OpenMode.ForRead) as PropertySetDefinition;
+                var psDefinition = t.GetObject(oid, OpenMode.ForRead) as Autodesk.Aec.PropertyData.DatabaseServices.PropertySetDefinition;
                 if (psDefinition.Name == propertySetName)
                 {
                     psDefinitionId = oid;
@@ -285,7 +285,7 @@ namespace Autodesk.Civil.DynamoNodes
             }
 
             var psId = PropertyDataServices.GetPropertySet(obj, psDefinitionId);
-            var ps = t.GetObject(psId, OpenMode.ForRead) as PropertySet;
+            var ps = t.GetObject(psId, OpenMode.ForRead) as Autodesk.Aec.PropertyData.DatabaseServices.PropertySet;
 
             var propId = ps.PropertyNameToId(propertyName);
             if (propId < 0) {
@@ -305,10 +305,6 @@ namespace Autodesk.Civil.DynamoNodes
 
         static private string GetDetailedReport(AcApp.Document adoc, CivilApp.CivilDocument cdoc, bool export = true, string folder = "")
         {
-            // Fixed temp path where the export is expected to appear. The copy below reads from
-            // here.
-            var targetReportFile = Path.Combine(Path.GetTempPath(), "Detailed_QTOReport.xml");
-
             var reportName = Path.GetFileNameWithoutExtension(adoc.Name);
 
             var ret = "";
@@ -327,11 +323,6 @@ namespace Autodesk.Civil.DynamoNodes
                 if (export)
                 {
                     success = CivilDB.QTOUtility.GenerateXMLReport(qtoDetail, ref resultFile, ref warnings);
-
-                    // Blocks until the exported file exists at the temp path, so the copy finds
-                    // it.
-                    while (!File.Exists(targetReportFile))
-                    { }
                 }
 
                 if (success)
@@ -342,7 +333,7 @@ namespace Autodesk.Civil.DynamoNodes
                         File.Delete(ret);
                     }
 
-                    File.Copy(targetReportFile, ret, true);
+                    File.Copy(resultFile, ret, true);
                 }
                 else
                 {
@@ -585,7 +576,7 @@ namespace Autodesk.Civil.DynamoNodes
                 {
                     foreach (var item in cutFillItems)
                     {
-                        partials.Add(item.Item1, Math.Round(item.Item2, 3));
+                        partials[item.Item1] = Math.Round((partials.TryGetValue(item.Item1, out var earlier) ? earlier : 0) + item.Item2, 3);
                         // The total adds the unrounded volumes and is rounded only at the end. It
                         // can therefore differ slightly from the sum of the rounded partials.
                         total += item.Item2;
