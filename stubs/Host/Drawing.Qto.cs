@@ -21,8 +21,9 @@ namespace Host
     {
         public static void Load(JObject file, Database db)
         {
-            PayItemData data = PayItemData.Of(db);
-            data.Items.AddRange((file["payItems"] ?? new JArray()).Select(i => i.ToObject<string[]>()));
+            // Only a drawing that has them gets the objects that hold them, so that the others keep their handles.
+            PayItemData data = file["payItems"] == null && file["volumeSurfaces"] == null ? null : PayItemData.Of(db);
+            data?.Items.AddRange((file["payItems"] ?? new JArray()).Select(i => i.ToObject<string[]>()));
             foreach (JProperty style in ((JObject)file["codeSetStyles"] ?? new JObject()).Properties())
             {
                 var styles = CivilDocument.GetCivilDocument(db).Styles.CodeSetStyles;
@@ -57,6 +58,8 @@ namespace Host
                 db.Add(surface, db.ModelSpace, v["handle"] == null ? 0 : long.Parse((string)v["handle"], NumberStyles.HexNumber));
                 data.Assigned[surface.ObjectId] = v["payItems"]?.ToObject<string[]>().ToList() ?? new System.Collections.Generic.List<string>();
             }
+            if (file["propertySets"] == null)
+                return;
             var definitions = new DictionaryPropertySetDefinitions(db);
             foreach (JProperty set in ((JObject)file["propertySets"] ?? new JObject()).Properties())
             {
