@@ -112,6 +112,7 @@ namespace Host
                 }
             }
             DrawingLand.Connect(db);
+            DrawingQto.Load(file, db);
             return db;
         }
 
