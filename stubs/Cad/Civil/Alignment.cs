@@ -46,7 +46,7 @@ namespace Autodesk.Civil.DatabaseServices
             DesignSpeeds = new DesignSpeedCollection();
         }
 
-        public string Name { get; set; }
+        public override string Name { get; set; }
         public string Description { get; set; }
 
         /// <summary>The design criteria file (XML) assigned to the alignment.</summary>

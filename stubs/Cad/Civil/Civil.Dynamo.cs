@@ -13,7 +13,7 @@ namespace Autodesk.Civil.DatabaseServices
     public class Surface : Entity
     {
         internal readonly List<Point3d[]> Triangles = new List<Point3d[]>();
-        public string Name { get; set; }
+        public override string Name { get; set; }
 
         /// <summary>Where the ray from the point along the direction first meets the triangles; eNoIntersections when it meets none.</summary>
         public Point3d GetIntersectionPoint(Point3d startPoint, Vector3d direction)
@@ -48,7 +48,7 @@ namespace Autodesk.Civil.DatabaseServices
     {
         internal readonly List<List<(Point2d start, double bulge)>> Loops = new List<List<(Point2d, double)>>();
         internal readonly Dictionary<string, object> UserDefinedValues = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
-        public string Name { get; set; }
+        public override string Name { get; set; }
         public int Number { get; set; }
         public Parcel() { StyleName = "Standard"; }
         public ObjectId SiteId { get; set; }
@@ -77,7 +77,7 @@ namespace Autodesk.Civil.DatabaseServices
 
     public partial class Corridor : Entity
     {
-        public string Name { get; set; }
+        public override string Name { get; set; }
         public BaselineCollection Baselines { get; } = new BaselineCollection();
     }
 
@@ -120,12 +120,12 @@ namespace Autodesk.Civil.DatabaseServices.Styles
 
 namespace Autodesk.Civil.DatabaseServices
 {
-    public partial class ProfileView : Entity { public string Name { get; set; } }
+    public partial class ProfileView : Entity { public override string Name { get; set; } }
 
     /// <summary>A section view: its graph's origin is the drawing point of offset 0 at its lowest elevation.</summary>
     public class SectionView : Entity
     {
-        public string Name { get; set; }
+        public override string Name { get; set; }
         public ObjectId SampleLineId { get; set; }
         public Point3d Origin { get; set; }
         public double OffsetLeft { get; set; } = -10;
@@ -160,7 +160,7 @@ namespace Autodesk.Civil.DatabaseServices
     /// <summary>A section of a surface, corridor or pipe network along a sample line.</summary>
     public class Section : Entity
     {
-        public string Name { get; set; }
+        public override string Name { get; set; }
         public ObjectId SourceId { get; set; }
         public string SourceName { get; set; }
         public SectionSourceType SourceType { get; set; }
@@ -176,7 +176,7 @@ namespace Autodesk.Civil.DatabaseServices
     /// <summary>A sample line: its station along its group's alignment; its sections are the objects it owns.</summary>
     public partial class SampleLine : Entity
     {
-        public string Name { get; set; }
+        public override string Name { get; set; }
         public double Station { get; set; }
         public ObjectId GroupId { get; set; }
         public ObjectIdCollection GetSectionIds() => new ObjectIdCollection(Database.OwnedBy(this).OfType<Section>().Select(x => x.ObjectId).ToArray());

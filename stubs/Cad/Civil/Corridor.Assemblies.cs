@@ -45,7 +45,7 @@ namespace Autodesk.Civil.DatabaseServices
     /// <summary>An assembly: its groups of subassemblies, each group hooked where the assembly's subassemblies are added.</summary>
     public class Assembly : Entity
     {
-        public string Name { get; set; }
+        public override string Name { get; set; }
         public AssemblyType Type { get; set; }
         public Point3d Location { get; set; }
         public bool IsUsed { get; set; }

@@ -18,7 +18,7 @@ namespace Autodesk.Civil.DatabaseServices
     /// <summary>A subassembly of an assembly: its name and the side of the baseline it builds.</summary>
     public partial class Subassembly : Entity
     {
-        public string Name { get; set; }
+        public override string Name { get; set; }
         public SubassemblySideType Side { get; set; }
     }
 

@@ -17,11 +17,8 @@ namespace Autodesk.Civil.DatabaseServices
         /// <summary>The name of the style at StyleId; where there is none, the name last set.</summary>
         public string StyleName { get => StyleId.Object is StyleBase style ? style.Name : styleName; set { styleName = value; StyleId = ObjectId.Null; } }
 
-        private string name;
-
-        /// <summary>The name; where the kind of entity keeps its own, that one.</summary>
-        public string Name { get => Own == null ? name : (string)Own.GetValue(this); set { if (Own == null) name = value; else Own.SetValue(this, value); } }
-        private System.Reflection.PropertyInfo Own => GetType().GetProperty(nameof(Name)) is var p && p.DeclaringType != typeof(Entity) ? p : null;
+        /// <summary>The name; the kinds of entity that list it among their own properties override it.</summary>
+        public virtual string Name { get; set; }
     }
 
     public class LabelBase : Entity { }

@@ -20,7 +20,7 @@ namespace Autodesk.Civil.DatabaseServices
     /// <summary>A part of a network: its name, network, part family and size, material and description, on an optional reference surface and alignment.</summary>
     public class Part : Entity
     {
-        public string Name { get; set; }
+        public override string Name { get; set; }
         public ObjectId NetworkId { get; set; }
         public string NetworkName => (NetworkId.IsNull ? null : NetworkId.GetObject(OpenMode.ForRead) as Network)?.Name;
         public ObjectId PartFamilyId { get; set; }

@@ -20,7 +20,7 @@ namespace Autodesk.Civil.DatabaseServices
 
         public Profile() { Entities = new ProfileEntityCollection(this); }
 
-        public string Name { get; set; }
+        public override string Name { get; set; }
         public ObjectId AlignmentId { get; set; }
         public ProfileEntityCollection Entities { get; }
         public double StartingStation => Pvis.FirstOrDefault()?.Station ?? 0;
