@@ -249,7 +249,7 @@ Partial Public Class mirafen
                                     For nSpeed As Integer = MinSpeed To MaxSpeed
                                         If trattaSel = "Tutte" Or trattaSel = "Tratta " & nSpeed.ToString Then
 
-                                            n = myPalette.TreeView1.Nodes(myPalette.TreeView1.Nodes.IndexOfKey("t" & MinSpeed.ToString))
+                                            n = myPalette.TreeView1.Nodes(myPalette.TreeView1.Nodes.IndexOfKey("t" & nSpeed.ToString))
                                             verificaRanghiCurva(i, eArc, myPalette.TreeView1.Nodes, f_out, ReadObjectXDATA("Tratta" & nSpeed.ToString))
                                         End If
                                     Next
@@ -296,7 +296,7 @@ Partial Public Class mirafen
                                     For nSpeed As Integer = MinSpeed To MaxSpeed
                                         If trattaSel = "Tutte" Or trattaSel = "Tratta " & nSpeed.ToString Then
 
-                                            n = myPalette.TreeView1.Nodes(myPalette.TreeView1.Nodes.IndexOfKey("t" & MinSpeed.ToString))
+                                            n = myPalette.TreeView1.Nodes(myPalette.TreeView1.Nodes.IndexOfKey("t" & nSpeed.ToString))
                                             Dim tratta As String = ReadObjectXDATA("Tratta" & nSpeed.ToString)
                                             'la prima clotoide che incontro in questa tratta non è legata a curve precedenti
                                             If Not (i > 0 AndAlso i < LastItem AndAlso m_Alignment.Entities(i - 1).EntityType = 258 AndAlso m_Alignment.Entities(i + 1).EntityType = 258) Then
@@ -334,7 +334,7 @@ Partial Public Class mirafen
                                     For nSpeed As Integer = MinSpeed To MaxSpeed
                                         If trattaSel = "Tutte" Or trattaSel = "Tratta " & nSpeed.ToString Then
 
-                                            n = myPalette.TreeView1.Nodes(myPalette.TreeView1.Nodes.IndexOfKey("t" & MinSpeed.ToString))
+                                            n = myPalette.TreeView1.Nodes(myPalette.TreeView1.Nodes.IndexOfKey("t" & nSpeed.ToString))
                                             Dim tratta As String = ReadObjectXDATA("Tratta" & nSpeed.ToString)
 
                                             'Se l'entita e' una curva composta (Spirale-arco-spirale), fare la verifica dell'intera entita
@@ -390,7 +390,7 @@ Partial Public Class mirafen
                                     For nSpeed As Integer = MinSpeed To MaxSpeed
                                         If trattaSel = "Tutte" Or trattaSel = "Tratta " & nSpeed.ToString Then
 
-                                            n = myPalette.TreeView1.Nodes(myPalette.TreeView1.Nodes.IndexOfKey("t" & MinSpeed.ToString))
+                                            n = myPalette.TreeView1.Nodes(myPalette.TreeView1.Nodes.IndexOfKey("t" & nSpeed.ToString))
                                             Dim tratta As String = ReadObjectXDATA("Tratta" & nSpeed.ToString)
 
                                             'Se l'entita e' una curva composta (spirale-arco-spirale-spirale-arco-spirale), fare la verifica dell'intera entita
@@ -446,7 +446,7 @@ Partial Public Class mirafen
                                     For nSpeed As Integer = MinSpeed To MaxSpeed
                                         If trattaSel = "Tutte" Or trattaSel = "Tratta " & nSpeed.ToString Then
 
-                                            n = myPalette.TreeView1.Nodes(myPalette.TreeView1.Nodes.IndexOfKey("t" & MinSpeed.ToString))
+                                            n = myPalette.TreeView1.Nodes(myPalette.TreeView1.Nodes.IndexOfKey("t" & nSpeed.ToString))
                                             Dim tratta As String = ReadObjectXDATA("Tratta" & nSpeed.ToString)
 
                                             'Se l'entita e' una curva composta (sclotoide-c-sclotoide), fare la verifica dell'intera entita
@@ -503,7 +503,7 @@ Partial Public Class mirafen
                                     For nSpeed As Integer = MinSpeed To MaxSpeed
                                         If trattaSel = "Tutte" Or trattaSel = "Tratta " & nSpeed.ToString Then
 
-                                            n = myPalette.TreeView1.Nodes(myPalette.TreeView1.Nodes.IndexOfKey("t" & MinSpeed.ToString))
+                                            n = myPalette.TreeView1.Nodes(myPalette.TreeView1.Nodes.IndexOfKey("t" & nSpeed.ToString))
                                             Dim tratta As String = ReadObjectXDATA("Tratta" & nSpeed.ToString)
                                             Dim spirale As AlignmentSubEntitySpiral
                                             Dim coeff As Integer = 1

@@ -198,6 +198,29 @@ PALETTE ComboTratte=Tratta 2")
     End Sub
 
     <Test>
+    Public Sub EachSectionInTheComboListsItsEntities()
+        ' Section 2 starts inside the arc of entity 5, which belongs to both sections.
+        Dim drawing As JObject = Ferrovia()
+        drawing("objects")(0)("designSpeeds")(1)("station") = 1400
+        Dim trees() As String = Run(Definizione & vbLf & Ranghi & "
+click ButtonOK
+PALETTE ComboTratte=Tratta 1
+PALETTE tree
+PALETTE ComboTratte=Tratta 2
+PALETTE tree", drawing).Split({"PALETTE tree"}, StringSplitOptions.None)
+
+        StringAssert.DoesNotContain("Errore", trees(1) & trees(2))
+        For Each node In {"1 - Rettifilo", "4 - Curva a raggio variabile", "5 - Curva circolare"}
+            StringAssert.Contains(node, trees(1))
+        Next
+        StringAssert.DoesNotContain("6 - Curva", trees(1))
+        For Each node In {"5 - Curva circolare", "6 - Curva a raggio variabile", "7 - Rettifilo"}
+            StringAssert.Contains(node, trees(2))
+        Next
+        StringAssert.DoesNotContain("4 - Curva", trees(2))
+    End Sub
+
+    <Test>
     Public Sub EveryCommandStopsWithoutAlignment()
         Dim printed As String = Run("DefinizioneVelocita
 OK
