@@ -52,12 +52,12 @@ namespace GarvaVex
             int idcur = prevEnt.id;
 
             AlignmentEntity v0 = m_Alignment.Entities.EntityAtId(idcur);
+            // The scan starts after prevEnt on its own entity and at the first sub-entity of each
+            // entity after it.
+            int first = prevEnt.subId + 1;
             do
             {
-                // The upper bound SubEntityCount - 1 leaves out each entity's last sub-entity. The
-                // start index is prevEnt.subId + 1 on every entity visited, not only on the first
-                // one.
-                for (int i = prevEnt.subId + 1; i < v0.SubEntityCount - 1; i++)
+                for (int i = first; i < v0.SubEntityCount; i++)
                 {
                     // Reaching ent's own sub-entity ends the scan, so ent itself is never tested.
                     if (idcur == ent.id && i == ent.subId) // verificato fino alla transizione precedente, esco
@@ -74,6 +74,7 @@ namespace GarvaVex
                     }
                 }
 
+                first = 0;
                 // The id only moves on while ent's entity has not been reached. The loop condition
                 // then ends the walk as soon as idcur equals ent.id.
                 if (idcur != ent.id)

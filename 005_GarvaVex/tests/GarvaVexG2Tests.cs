@@ -3,6 +3,7 @@ using System.Diagnostics;
 using System.IO;
 using System.Linq;
 using System.Text.RegularExpressions;
+using Newtonsoft.Json.Linq;
 using NUnit.Framework;
 
 namespace GarvaVex.Tests
@@ -74,6 +75,21 @@ namespace GarvaVex.Tests
             // The curve of radius 400 (310 to 460) is taken at 96.5 km/h, the tangents at 120.
             StringAssert.Contains("\"station\": 310.0, \"value\": 96.52", saved);
             StringAssert.Contains("\"name\": \"Strada G2 - velocità progetto\"", saved);
+        }
+
+        [Test]
+        public void DiagrammaVelocitaAcceleratesOnALineBetweenCurvesAndNotOnSpirals()
+        {
+            // Arc R 200 (300 to 420), a 200 m line, the curve R 400 (680 to 830), two spirals, an arc R 250 from 950.
+            string drawing = Drawing("{ \"type\": \"Line\", \"length\": 250 },", "{ \"type\": \"Line\", \"length\": 300 }, { \"type\": \"Arc\", \"radius\": 200, \"length\": 120 }, { \"type\": \"Line\", \"length\": 200 },");
+            File.WriteAllText(drawing, File.ReadAllText(drawing).Replace("{ \"type\": \"Line\", \"length\": 380 }", "{ \"type\": \"Spiral\", \"length\": 60, \"radiusOut\": 250 }, { \"type\": \"Arc\", \"radius\": 250, \"length\": 100 }, { \"type\": \"Line\", \"length\": 220 }"));
+            Run(drawing, "DiagrammaVelocita\nroadclassCombo=Cat. C (Extraurbana Secondaria)\nclick button1\n0,-300\nSAVE " + tmp + "saved.json");
+            var speed = JObject.Parse(File.ReadAllText(tmp + "saved.json"))["objects"].First(o => (string)o["name"] == "Strada G2 - velocità")["pvis"];
+
+            // Up from 73.53 km/h to 100 on the line, then down to 96.56 on the curve.
+            Assert.That(speed.Where(p => (double)p["station"] > 420 && (double)p["station"] < 680).Select(p => (double)p["elevation"]), Has.Some.EqualTo(100));
+            // From the curve R 400 straight down to the arc R 250 across the spirals.
+            Assert.That(speed.Select(p => (double)p["station"]), Has.None.InRange(831, 949));
         }
 
         [Test]
