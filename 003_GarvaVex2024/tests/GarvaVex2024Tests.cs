@@ -55,10 +55,10 @@ namespace GarvaVex2024.Tests
         private static readonly string[] ClasseC = { "roadclassCombo=Cat. C (Extraurbana Secondaria)" };
         private static readonly string[] Velocita = { "DiagrammaVelocita", ClasseC[0], "velocitaCheckBox=true", "click button1", "100,100" };
 
-        /// <summary>The superelevation critical stations that LIST prints, in order.</summary>
+        /// <summary>The critical stations of the superelevation curves that LIST prints, in order.</summary>
         private static string Critical(string output)
         {
-            string[] lines = output.Split('\n').Select(l => l.Trim()).ToArray();
+            string[] lines = output.Substring(output.IndexOf("SuperelevationCurves:")).Split('\n').Select(l => l.Trim()).ToArray();
             return string.Join(" ", lines.Where((l, i) => l.StartsWith("Station = ") && i + 1 < lines.Length && lines[i + 1].StartsWith("StationType")).Select(l => l.Substring(10)));
         }
 

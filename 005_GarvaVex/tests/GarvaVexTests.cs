@@ -139,7 +139,7 @@ SAVE " + Path.Combine(Path.GetTempPath(), "garvavex-palette.json"));
 
             // Manual pick in AlignmentSelectionDialog.
             string manual = Run(Tracciati, "VerificaSopraelevazione\nclick btManuale\nAsse principale\nOK\nLIST Asse principale");
-            CollectionAssert.AreEqual(new[] { "40", "65", "90", "210", "235", "260" }, Values(manual, "Station"));
+            CollectionAssert.AreEqual(new[] { "40", "65", "90", "210", "235", "260" }, Values(manual.Substring(manual.IndexOf("SuperelevationCurves:")), "Station"));
 
             StringAssert.Contains("[Diagramma Velocità] ERRORE: per la creazione diagrammi si deve assegnare al tracciato un file di parametri IT_DM-INTERSEZIONI_2006_Tipo#N#", Run(Strada, "AllargamentoCurvaRampe\nOK"));
 

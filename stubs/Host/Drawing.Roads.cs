@@ -1,6 +1,7 @@
 // The drawing file's parts that the road checks read (see Drawing.cs for the rest): system
 // variables ("systemVariables": name -> value, whole numbers kept as 16-bit integers as the host
-// keeps them); profile grade-break label styles ("gradeBreakLabelStyles": names); an alignment's
+// keeps them); profile grade-break label styles ("gradeBreakLabelStyles": names); alignment settings
+// ("alignmentSettings": "defaultRadius" of the curves put between tangents); an alignment's
 // superelevation curves ("superelevationCurves": station of the point of intersection, critical stations with station, type and region
 // Normal/Backward); corridors ("Corridor": name, alignment, the
 // assemblies applied from a station on, each with its links: codes, side Left/Right and points
@@ -33,18 +34,26 @@ namespace Host
                 Autodesk.Civil.ApplicationServices.CivilDocument.GetCivilDocument(db).Styles.LabelStyles.ProfileLabelStyles.GradeBreakLabelStyles.Add(name);
         }
 
+        /// <summary>The alignment settings the drawing sets ("alignmentSettings": "defaultRadius").</summary>
+        public static void LoadAlignmentSettings(JObject file, Database db)
+        {
+            if (file["alignmentSettings"]?["defaultRadius"] != null)
+                Autodesk.Civil.ApplicationServices.CivilDocument.GetCivilDocument(db).Settings.GetSettings<Autodesk.Civil.Settings.SettingsAlignment>().DefaultRadius = (double)file["alignmentSettings"]["defaultRadius"];
+        }
+
         public static void LoadSuperelevation(Alignment alignment, JObject o)
         {
             foreach (JObject c in o["superelevationCurves"] ?? new JArray())
             {
                 var curve = new SuperelevationCurve { Name = (string)c["name"], PvStation = (double?)c["pvStation"] ?? 0 };
                 foreach (JObject s in c["criticalStations"] ?? new JArray())
-                    curve.CriticalStations.Add(new SuperelevationCriticalStation
-                    {
-                        Station = (double)s["station"],
-                        StationType = (SuperelevationCriticalStationType)Enum.Parse(typeof(SuperelevationCriticalStationType), (string)s["type"]),
-                        TransitionRegionType = (SuperelevationTransitionRegionType)Enum.Parse(typeof(SuperelevationTransitionRegionType), (string)s["region"] ?? "Normal")
-                    });
+                {
+                    // The curve's critical stations are the alignment's, one store.
+                    SuperelevationCriticalStation station = alignment.SuperelevationCriticalStations.Add((double)s["station"],
+                        (SuperelevationCriticalStationType)Enum.Parse(typeof(SuperelevationCriticalStationType), (string)s["type"]), SuperelevationAttainmentRegionType.None);
+                    station.TransitionRegionType = (SuperelevationTransitionRegionType)Enum.Parse(typeof(SuperelevationTransitionRegionType), (string)s["region"] ?? "Normal");
+                    curve.CriticalStations.Add(station);
+                }
                 alignment.SuperelevationCurves.Add(curve);
             }
         }

@@ -40,6 +40,7 @@ namespace Host
                 Autodesk.Aec.ProductInformation.VersionIdAsDouble = (double)file["productVersion"];
             DrawingRoads.LoadVariables(file);
             DrawingRoads.LoadLabelStyles(file, db);
+            DrawingRoads.LoadAlignmentSettings(file, db);
             DrawingStyles.Load(file, db);
             DrawingLand.LoadClassifications(file, db);
             DrawingLand.LoadPartsLists(file, db);

@@ -37,6 +37,11 @@ namespace Civil3DToolkit_UnitTests
             StringAssert.Contains("badType = null (Warning: Exception: alignmentType must be an integer between 1 and 5.)", output);
             // The profile it has already is given back; only the reversal adds one, and none for the alignment without profiles.
             StringAssert.Contains("sameProfile = Profile(Name = Rossa)\n", output);
+            // A style the drawing lacks is refused: no profile.
+            StringAssert.Contains("unknownStyle = null\n", output);
+            // With no radius in the drawing the curve takes the host's 100: tangents of 200 each lose 100, a quarter circle joins them.
+            StringAssert.IsMatch(@"curvedLength = 357\.0796\d*\n", output);
+            StringAssert.Contains("straightLength = 400\n", output);
             StringAssert.Contains("profilesOfR = List\n  [0] Profile(Name = Rossa)\n  [1] Profile(Name = Rossa_Reverse)\nprofilesOfN = List\n", output);
             // On stations 0 to 100 the circular sag of radius 300 at 70 mirrors to 30, the crest of length 20 at 40 to 60,
             // and the first grade of 0.1 up from 10 becomes the last, down to 10.
@@ -63,7 +68,7 @@ namespace Civil3DToolkit_UnitTests
         [Test]
         public void SuperelevationAndCant_StationsOutsideTypesThatDoNotParseAndCantByPivot()
         {
-            string output = Run("rulesA_cant.json", "rulesA_super.graph");
+            string output = Run("rulesA_cant.json", "rulesA_super.graph", "LIST Binario D\n");
 
             // No cross slopes: every segment reads 0.
             StringAssert.IsMatch(@"noSlopes = Dictionary\n(  \w+CrossSlope : 0\n){8}", output);
@@ -72,7 +77,10 @@ namespace Civil3DToolkit_UnitTests
             StringAssert.Contains("atEndStation = 100.000005\n", output);
             StringAssert.Contains("badType = null (Warning: ", output);
             // Only the station at the end is there: nothing added by the bad type, nothing removed where there was none, none found past the end.
-            StringAssert.Contains("removedNone = Alignment(Name = Binario S)\nfoundBeyond = null\ndata = List\n  [0] Autodesk.Civil.DynamoNodes.AlignmentSuperelevationDataExtensions+AlignmentSuperelevationData\noutside", output);
+            StringAssert.Contains("removedNone = Alignment(Name = Binario S)\nfoundBeyond = null\ndata = List\n  [0] Autodesk.Civil.DynamoNodes.AlignmentSuperelevationDataExtensions+AlignmentSuperelevationData\nremovedOwn", output);
+            // The drawing's critical station removed is gone from the station set and from its superelevation curve.
+            StringAssert.Contains("stationsOfD = List\n  [0] 70\noutside", output);
+            StringAssert.Contains("CriticalStations:\n        - SuperelevationCriticalStation\n          Station = 70\n", output);
             // Before the run-out there is no cant; in full, 0.15 on 1.5 turns the section by asin(0.1) = 5.739 degrees,
             // the same way whether the right rail is lowered about the left or the left raised about the right.
             StringAssert.Contains("outside = Dictionary\n  TrackWidth : 1.5\n  LeftRailElevationDifference : 0\n  RightRailElevationDifference : 0\n  AppliedCANT : 0\n  Rotation : 0\n", output);

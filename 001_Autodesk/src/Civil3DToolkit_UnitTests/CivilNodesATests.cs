@@ -26,14 +26,17 @@ namespace Civil3DToolkit_UnitTests
         {
             string output = GraphTests.RunGraph("alignmentedit.json", "alignmentedit.graph", "LIST Asse C\nLIST Binario\nLIST Terreno B\nLIST Progetto B_Reverse\nLIST Asse B\n").Replace("\r", "");
 
-            StringAssert.Contains("fromPolylineLength = 200\n", output);
-            StringAssert.Contains("StartPoint = (600,0)\n      EndPoint = (600,100)\n", output);
+            // The right angle at (600, 0) takes a curve of the drawing's radius 20: each tangent 20 shorter, a quarter circle between.
+            StringAssert.IsMatch(@"fromPolylineLength = 191\.4159\d*\n", output);
+            StringAssert.Contains("Radius = 20\n      Clockwise = False\n      CenterPoint = (580,20)\n", output);
             StringAssert.Contains("AlignmentType = Rail (5)\n", output);
             // Sampled from the plane z = 5 + 35 (y + 100) / 300 along y = 0.
             StringAssert.Contains("ProfileType = EG (0)", output);
             StringAssert.Contains("StartElevation = 16.666667\n", output);
+            StringAssert.IsMatch(@"Name = Terreno B\n(  .*\n)*?  StyleName = Progetto\n  Layer = Profili\n", output);
             // The asymmetric crest at 80 (20 before, 40 after) mirrors to 120 with 40 before and 20 after.
             StringAssert.Contains("AsymmetricLength1 = 40\n      AsymmetricLength2 = 20\n      CurveType = Crest (770)\n      PVIStation = 120\n", output);
+            StringAssert.IsMatch(@"Name = Progetto B_Reverse\n(  .*\n)*?  StyleName = Progetto\n  Layer = Profili\n", output);
             // The reversed alignment starts where it ended.
             StringAssert.Contains("StartPoint = (191.821681955931,-36.2130207414263)", output);
         }
@@ -59,10 +62,11 @@ namespace Civil3DToolkit_UnitTests
             // Halfway through the spiral the cross slope runs from -2.5 % to 7 %.
             StringAssert.Contains("RightOutShoulderCrossSlope : 0.0225\n", output);
             StringAssert.Contains("addedStation = 20\naddedType = BeginNormalCrown\n", output);
-            // One added by hand, six at the arc's ends and two at each spiral's; one removed again.
-            StringAssert.IsMatch(@"data = List\n(  \[\d+\] .*\n){11}atStation", output);
-            StringAssert.IsMatch(@"after = List\n(  \[\d+\] .*\n){10}curves", output);
-            StringAssert.Contains("atStationType = EndLevelCrown\natStationRegion = InAlignment\n", output);
+            // The drawing's two, one added by hand, six at the arc's ends and two at each spiral's; one removed again.
+            StringAssert.IsMatch(@"data = List\n(  \[\d+\] .*\n){13}atStation", output);
+            StringAssert.IsMatch(@"after = List\n(  \[\d+\] .*\n){12}curves", output);
+            // At 140 the drawing's own comes before the three added there from the geometry.
+            StringAssert.Contains("atStationType = BeginSuper\natStationRegion = None\n", output);
             StringAssert.Contains("pvStation = 190\n", output);
             StringAssert.Contains("Station = 101\n      StationType = EndNormalCrown (9)", output);
             StringAssert.DoesNotContain("Station = 20\n      StationType = BeginNormalCrown", output);

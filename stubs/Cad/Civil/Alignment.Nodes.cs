@@ -101,7 +101,7 @@ namespace Autodesk.Civil.DatabaseServices
         public double RightRailElevationDifference { get; set; }
     }
 
-    /// <summary>What makes an alignment from a polyline: the polyline, whether it is erased after.</summary>
+    /// <summary>What makes an alignment from a polyline: the polyline, whether curves join its tangents, whether it is erased after.</summary>
     public class PolylineOptions
     {
         public ObjectId PlineId { get; set; }
@@ -109,11 +109,12 @@ namespace Autodesk.Civil.DatabaseServices
         public bool EraseExistingEntities { get; set; }
     }
 
-    /// <summary>The superelevation critical stations of an alignment, in station order.</summary>
+    /// <summary>The superelevation critical stations of an alignment, in station order: those of its superelevation curves and those added.</summary>
     public class SuperelevationCriticalStationCollection : IEnumerable<SuperelevationCriticalStation>
     {
+        private readonly Alignment alignment;
         private readonly List<SuperelevationCriticalStation> stations;
-        internal SuperelevationCriticalStationCollection(List<SuperelevationCriticalStation> stations) { this.stations = stations; }
+        internal SuperelevationCriticalStationCollection(Alignment alignment) { this.alignment = alignment; stations = alignment.criticalStations; }
         public int Count => stations.Count;
 
         public SuperelevationCriticalStation Add(double station, SuperelevationCriticalStationType stationType, SuperelevationAttainmentRegionType regionType)
@@ -124,7 +125,11 @@ namespace Autodesk.Civil.DatabaseServices
             return added;
         }
 
-        public void Remove(SuperelevationCriticalStation station) => stations.Remove(station);
+        public void Remove(SuperelevationCriticalStation station)
+        {
+            stations.Remove(station);
+            alignment.SuperelevationCurves.ForEach(c => c.CriticalStations.Remove(station));
+        }
 
         /// <summary>The critical station nearest to the station within the tolerance; Nothing when there is none.</summary>
         public SuperelevationCriticalStation GetCriticalStationAt(double station, double tolerance) =>
@@ -136,7 +141,7 @@ namespace Autodesk.Civil.DatabaseServices
 
     public partial class Alignment
     {
-        private readonly List<SuperelevationCriticalStation> criticalStations = new List<SuperelevationCriticalStation>();
+        internal readonly List<SuperelevationCriticalStation> criticalStations = new List<SuperelevationCriticalStation>();
         public AlignmentType AlignmentType { get; set; } = AlignmentType.Centerline;
         public List<StationEquation> StationEquations { get; } = new List<StationEquation>();
         public OffsetAlignmentInfo OffsetAlignmentInfo { get; set; }
@@ -144,7 +149,7 @@ namespace Autodesk.Civil.DatabaseServices
         public RailAlignmentInfo RailAlignmentInfo => new RailAlignmentInfo { Alignment = this, TrackWidth = TrackWidth, Pivot = Pivot };
         public double TrackWidth { get; set; }
         public RailAlignmentPivotType Pivot { get; set; }
-        public SuperelevationCriticalStationCollection SuperelevationCriticalStations => new SuperelevationCriticalStationCollection(criticalStations);
+        public SuperelevationCriticalStationCollection SuperelevationCriticalStations => new SuperelevationCriticalStationCollection(this);
 
         public ObjectIdCollection GetChildOffsetAlignmentIds() =>
             new ObjectIdCollection(Database.Objects.OfType<Alignment>().Where(a => a.OffsetAlignmentInfo?.ParentAlignmentId == ObjectId).Select(a => a.ObjectId).ToArray());
@@ -227,7 +232,7 @@ namespace Autodesk.Civil.DatabaseServices
                     return subs.Zip(subs.Skip(1), (a, b) => (a, b)).Where(p => p.a.CurvatureOut * p.b.CurvatureIn < 0 || (p.a.CurvatureOut == 0 && p.b.CurvatureIn == 0 && p.a.CurvatureIn * p.b.CurvatureOut < 0))
                         .Select(p => At(p.b.StartStation, type)).ToArray();
                 case StationTypes.Superelevation:
-                    return SuperelevationCurves.SelectMany(c => c.CriticalStations).Concat(criticalStations).Select(s => s.Station).OrderBy(s => s).Select(s => At(s, type)).ToArray();
+                    return criticalStations.Select(s => s.Station).OrderBy(s => s).Select(s => At(s, type)).ToArray();
                 default:
                     // Offset targets and widening regions are not held: no stations.
                     return new Station[0];
@@ -318,13 +323,22 @@ namespace Autodesk.Civil.DatabaseServices
             return ActiveDatabase.ModelSpace.AppendEntity(alignment);
         }
 
-        /// <summary>An alignment along a polyline's segments: a line for each straight one, an arc for each bulge.</summary>
+        /// <summary>
+        /// An alignment along a polyline's segments: a line for each straight one, an arc for each bulge; with curves
+        /// between tangents, an arc of the drawing's default radius tangent to both lines at each vertex between two
+        /// straight segments, the lines trimmed where it touches them.
+        /// </summary>
         public static ObjectId Create(CivilDocument document, PolylineOptions options, string alignmentName, string siteName, string layerName, string styleName, string labelSetName)
         {
             DBObject source = options.PlineId.Object;
             var vertices = source is Polyline2d pl2d ? pl2d.Vertices.Select(v => (point: new Point2d(v.Position.X, v.Position.Y), bulge: v.Bulge)).ToList()
                 : source is Polyline pl ? Enumerable.Range(0, pl.NumberOfVertices).Select(i => (point: pl.GetPoint2dAt(i), bulge: pl.GetBulgeAt(i))).ToList()
                 : throw new ArgumentException("The polyline options name no polyline");
+            double curveRadius = document.Settings.GetSettings<Autodesk.Civil.Settings.SettingsAlignment>().DefaultRadius;
+            double Chord(int i) => Math.Atan2(vertices[i + 1].point.Y - vertices[i].point.Y, vertices[i + 1].point.X - vertices[i].point.X);
+            // The turn (anticlockwise positive) at a vertex where a curve joins two straight segments; else none.
+            double Turn(int i) => options.AddCurvesBetweenTangents && i > 0 && i < vertices.Count - 1 && vertices[i - 1].bulge == 0 && vertices[i].bulge == 0
+                ? Math.IEEERemainder(Chord(i) - Chord(i - 1), 2 * Math.PI) : 0;
             var alignment = new Alignment { Name = alignmentName, Layer = layerName };
             Point2d start = vertices[0].point;
             double direction = 0;
@@ -337,7 +351,16 @@ namespace Autodesk.Civil.DatabaseServices
                     direction = chordDirection - angle / 2;
                 // Each segment keeps its own direction, so the alignment turns at the polyline's kinks.
                 if (bulge == 0)
-                    alignment.AddEntity(new AlignmentLine(new AlignmentSubEntityLine { Length = chord, Heading = chordDirection }));
+                {
+                    double turn = Turn(i + 1);
+                    alignment.AddEntity(new AlignmentLine(new AlignmentSubEntityLine { Length = chord - curveRadius * (Math.Tan(Math.Abs(Turn(i)) / 2) + Math.Tan(Math.Abs(turn) / 2)), Heading = chordDirection }));
+                    if (turn != 0)
+                    {
+                        var curve = new AlignmentSubEntityArc { Clockwise = turn < 0, Length = curveRadius * Math.Abs(turn) };
+                        curve.Radius = curveRadius;
+                        alignment.AddEntity(new AlignmentArc(curve));
+                    }
+                }
                 else
                 {
                     double radius = chord / (2 * Math.Sin(Math.Abs(angle) / 2));
@@ -409,7 +432,7 @@ namespace Autodesk.Civil.DatabaseServices
             Alignment alignment = db.Objects.OfType<Alignment>().FirstOrDefault(a => a.Name == alignmentName) ?? throw new ArgumentException("no alignment " + alignmentName);
             Surface surface = db.Objects.OfType<Surface>().FirstOrDefault(s => s.Name == surfaceName) ?? throw new ArgumentException("no surface " + surfaceName);
             double start = Math.Max(alignment.StartingStation, sampleStart), end = Math.Min(alignment.EndingStation, sampleEnd);
-            var profile = new Profile { Name = profileName, AlignmentId = alignment.ObjectId, Layer = layerName, ProfileType = ProfileType.EG };
+            var profile = new Profile { Name = profileName, AlignmentId = alignment.ObjectId, Layer = layerName, StyleId = civilDocument.Styles.ProfileStyles[styleName], ProfileType = ProfileType.EG };
             int n = Math.Max(1, (int)Math.Ceiling(end - start));
             for (int i = 0; i <= n; i++)
             {

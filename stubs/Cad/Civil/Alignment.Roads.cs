@@ -173,16 +173,13 @@ namespace Autodesk.Civil.DatabaseServices
             return (e.ElevationAt(b) - e.ElevationAt(a)) / (b - a);
         }
 
-        /// <summary>Makes an empty layout profile of the named alignment.</summary>
-        public static ObjectId CreateByLayout(string profileName, CivilDocument civilDocument, string alignmentName, ObjectId layerId, string styleName, string labelSetName)
+        /// <summary>Makes an empty layout profile of the named alignment, on the named layer, in the drawing's profile style of that name.</summary>
+        public static ObjectId CreateByLayout(string profileName, CivilDocument civilDocument, string alignmentName, string layerName, string styleName, string labelSetName)
         {
             Database db = AutoCAD.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Database;
             Alignment alignment = db.Objects.OfType<Alignment>().FirstOrDefault(a => a.Name == alignmentName) ?? throw new ArgumentException("no alignment " + alignmentName);
-            return db.ModelSpace.AppendEntity(new Profile { Name = profileName, AlignmentId = alignment.ObjectId });
+            return db.ModelSpace.AppendEntity(new Profile { Name = profileName, AlignmentId = alignment.ObjectId, Layer = layerName, StyleId = civilDocument.Styles.ProfileStyles[styleName] });
         }
-
-        public static ObjectId CreateByLayout(string profileName, CivilDocument civilDocument, string alignmentName, string layerName, string styleName, string labelSetName) =>
-            CreateByLayout(profileName, civilDocument, alignmentName, ObjectId.Null, styleName, labelSetName);
     }
 
     public partial class ProfileCircular

@@ -1,5 +1,6 @@
 // Stand-in for the default styles of Autodesk.Civil.Settings: each kind of object's settings name
 // the styles that new objects of that kind take. They hold what is set on them (no style until then).
+// The alignment settings hold the radius of the curves put between tangents too.
 using Autodesk.AutoCAD.DatabaseServices;
 
 namespace Autodesk.Civil.Settings
@@ -36,6 +37,9 @@ namespace Autodesk.Civil.Settings
     public class SettingsAlignment
     {
         public SettingsAlignmentStyles StyleSettings { get; } = new SettingsAlignmentStyles();
+
+        /// <summary>The radius of the curve put at each vertex between tangents (drawing units): the drawing's, else 100.</summary>
+        internal double DefaultRadius { get; set; } = 100;
     }
 
     public class SettingsAlignmentStyles
