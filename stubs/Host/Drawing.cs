@@ -10,7 +10,7 @@
 // points, text, multi-line text, attribute definitions, hatches (loops of [x, y, bulge]), surfaces and sites (by name) and
 // section views (name, sample line "SL <station>", origin, offset and elevation ranges), each in
 // model space or in the block it names; "layers" and "blocks" made before the objects; "plotStyleMode"
-// false for plot styles by name; "productVersion" is the host version the drawing
+// false for plot styles by name (named plot styles and paper-space layouts: Drawing.Plot.cs); "productVersion" is the host version the drawing
 // is opened with; "map" is the map of layers and their GIS features (stubs/Cad/Gis/Map.cs). The host command LIST prints every object with
 // what the stand-in computes for it. Civil 3D styles: see Drawing.Styles.cs; surface triangles, parcels,
 // networks and profile views: Drawing.Land.cs; solids and surfaces written back: Drawing.Tin.cs.
@@ -44,6 +44,7 @@ namespace Host
             DrawingLand.LoadClassifications(file, db);
             DrawingLand.LoadPartsLists(file, db);
             db.PlotStyleMode = (bool?)file["plotStyleMode"] ?? true;
+            DrawingPlot.Load(file, db);
             foreach (string app in file["regApps"]?.Values<string>() ?? Enumerable.Empty<string>())
                 db.RegAppTable.Add(new RegAppTableRecord { Name = app });
             foreach (string style in file["tableStyles"]?.Values<string>() ?? Enumerable.Empty<string>())

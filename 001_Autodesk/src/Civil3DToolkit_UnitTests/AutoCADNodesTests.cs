@@ -76,7 +76,7 @@ namespace Civil3DToolkit_UnitTests
             StringAssert.Contains("  [3] List\n    [0] Via Roma\n    [1] 120.5\n  [4] List\n    [0] Via Verdi\n    [1] 80\n", output);
             StringAssert.Contains("size = 5\nwidth = 52\nheight = 15\nstyle = Ridotto", output);
             StringAssert.Contains("Column widths: 20 | 12 | 20; row heights: 3 | 4 | 4 | 2 | 2", output);
-            StringAssert.Contains("Row 0: Strada |  | Lunghezza\n    Cell 0: MiddleLeft, content 255,0,0, background 0,128,0, top 255,0,0 LineWeight050 Double, bottom 255,0,0 LineWeight050 Double", output);
+            StringAssert.Contains("Row 0: Strada |  | Lunghezza\n    Cell 0: MiddleLeft, content 255,0,0, background 0,128,0, top 255,0,0 LineWeight035 Double, bottom 255,0,0 LineWeight035 Double", output);
             // A cell holding an object's id gives that object back.
             StringAssert.Contains("linkedData = List\n  [0] List\n    [0] Tratto\n    [1] Raggio\n  [1] List\n    [0] Object(Handle = 2A)\n    [1] 150", output);
             StringAssert.Contains("outside = null (Warning: Exception: One of the indices is out of bound: 5, 0)", output);

@@ -223,10 +223,10 @@ namespace Autodesk.AutoCAD.DatabaseServices
 
     public class BlockTable : SymbolTable { }
 
-    /// <summary>A dictionary of named objects (the drawing's table styles).</summary>
+    /// <summary>A dictionary of named objects (the drawing's table styles, layouts, named plot styles).</summary>
     public class DBDictionary : DBObject, IEnumerable<KeyValuePair<string, ObjectId>>
     {
-        private IEnumerable<(string Name, ObjectId ObjectId)> Entries => Database.OwnedBy(this).Select(o => (o is TableStyle t ? t.Name : (o as Layout)?.LayoutName, o.ObjectId)).Where(e => e.Item1 != null);
+        private IEnumerable<(string Name, ObjectId ObjectId)> Entries => Database.OwnedBy(this).Select(o => (o is TableStyle t ? t.Name : o is PlaceHolder h ? h.Name : (o as Layout)?.LayoutName, o.ObjectId)).Where(e => e.Item1 != null);
         public bool Contains(string entryName) => Entries.Any(e => e.Name == entryName);
         public ObjectId GetAt(string entryName) => Contains(entryName) ? Entries.First(e => e.Name == entryName).ObjectId
             : throw new Runtime.Exception(ErrorStatus.KeyNotFound, "eKeyNotFound: " + entryName);

@@ -161,7 +161,21 @@ namespace Autodesk.AutoCAD.DatabaseServices
 
     public class Layout : DBObject
     {
-        public string LayoutName { get; set; }
+        private string layoutName;
+
+        /// <summary>The layout's name: "Model" keeps its own, and no two layouts of a drawing share one (whatever the case).</summary>
+        public string LayoutName
+        {
+            get => layoutName;
+            set
+            {
+                if (Database != null && layoutName == "Model")
+                    throw new Runtime.Exception(Runtime.ErrorStatus.InvalidInput, "eInvalidInput: the layout Model cannot be renamed");
+                if (Database != null && Database.OwnedBy(OwnerId.Object).OfType<Layout>().Any(l => l != this && string.Equals(l.LayoutName, value, StringComparison.OrdinalIgnoreCase)))
+                    throw new Runtime.Exception(Runtime.ErrorStatus.DuplicateRecordName, "eDuplicateRecordName: " + value);
+                layoutName = value;
+            }
+        }
         public ObjectId BlockTableRecordId { get; set; }
         public Extents2d PlotPaperMargins { get; set; }
         public ObjectIdCollection GetViewports() => new ObjectIdCollection(Database.OwnedBy(BlockTableRecordId.Object).OfType<Viewport>().Select(v => v.ObjectId).ToArray());
@@ -235,17 +249,45 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public Extents2d PlotWindowArea { get; internal set; }
     }
 
-    /// <summary>Sets plot settings. The host stand-in has no plotters, paper sizes or plot style tables to list.</summary>
+    /// <summary>A named plot style of the drawing: an entry of its plot style name dictionary.</summary>
+    public class PlaceHolder : DBObject
+    {
+        internal string Name { get; set; }
+    }
+
+    /// <summary>
+    /// Sets plot settings. The host's plot devices with their paper sizes (canonical media names)
+    /// and its plot style tables are the host program's data file Data/Plotters.json; a device,
+    /// paper size or table that it does not list is refused.
+    /// </summary>
     public class PlotSettingsValidator
     {
         public static PlotSettingsValidator Current { get; } = new PlotSettingsValidator();
-        public System.Collections.Specialized.StringCollection GetPlotDeviceList() => new System.Collections.Specialized.StringCollection();
-        public System.Collections.Specialized.StringCollection GetPlotStyleSheetList() => new System.Collections.Specialized.StringCollection();
-        public System.Collections.Specialized.StringCollection GetCanonicalMediaNameList(PlotSettings plotSet) => new System.Collections.Specialized.StringCollection();
+        private static Newtonsoft.Json.Linq.JObject plotters;
+        private static Newtonsoft.Json.Linq.JObject Plotters => plotters ?? (plotters = Newtonsoft.Json.Linq.JObject.Parse(System.IO.File.ReadAllText(System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data", "Plotters.json"))));
+        private static IEnumerable<string> Devices => ((Newtonsoft.Json.Linq.JObject)Plotters["devices"]).Properties().Select(p => p.Name);
+        private static IEnumerable<string> Media(string device) => device == null ? Enumerable.Empty<string>() : Plotters["devices"][device].Values<string>();
+        private static string Known(IEnumerable<string> names, string name) => names.Contains(name) ? name : throw new Runtime.Exception(Runtime.ErrorStatus.InvalidInput, "eInvalidInput: " + name);
+
+        private static System.Collections.Specialized.StringCollection List(IEnumerable<string> names)
+        {
+            var list = new System.Collections.Specialized.StringCollection();
+            list.AddRange(names.ToArray());
+            return list;
+        }
+
+        public System.Collections.Specialized.StringCollection GetPlotDeviceList() => List(Devices);
+        public System.Collections.Specialized.StringCollection GetPlotStyleSheetList() => List(Plotters["plotStyleTables"].Values<string>());
+        public System.Collections.Specialized.StringCollection GetCanonicalMediaNameList(PlotSettings plotSet) => List(Media(plotSet.PlotConfigurationName));
         public void SetDefaultPlotConfig(PlotSettings plotSet) { plotSet.PlotConfigurationName = "None"; plotSet.PlotType = plotSet.ModelType ? PlotType.Display : PlotType.Layout; }
-        public void SetPlotConfigurationName(PlotSettings plotSet, string plotDeviceName, string mediaName) { plotSet.PlotConfigurationName = plotDeviceName; plotSet.CanonicalMediaName = mediaName; }
-        public void SetCanonicalMediaName(PlotSettings plotSet, string mediaName) => plotSet.CanonicalMediaName = mediaName;
-        public void SetCurrentStyleSheet(PlotSettings plotSet, string styleSheetName) => plotSet.CurrentStyleSheet = styleSheetName;
+        public void SetPlotConfigurationName(PlotSettings plotSet, string plotDeviceName, string mediaName)
+        {
+            Known(Devices, plotDeviceName);
+            plotSet.CanonicalMediaName = mediaName == null ? null : Known(Media(plotDeviceName), mediaName);
+            plotSet.PlotConfigurationName = plotDeviceName;
+        }
+        public void SetCanonicalMediaName(PlotSettings plotSet, string mediaName) => plotSet.CanonicalMediaName = Known(Media(plotSet.PlotConfigurationName), mediaName);
+        public void SetCurrentStyleSheet(PlotSettings plotSet, string styleSheetName) => plotSet.CurrentStyleSheet = Known(Plotters["plotStyleTables"].Values<string>(), styleSheetName);
         public void SetCustomPrintScale(PlotSettings plotSet, CustomScale scale) => plotSet.CustomPrintScale = scale;
         public void SetPlotCentered(PlotSettings plotSet, bool isCentered) => plotSet.PlotCentered = isCentered;
         public void SetPlotOrigin(PlotSettings plotSet, Point2d origin) => plotSet.PlotOrigin = origin;
@@ -262,7 +304,13 @@ namespace Autodesk.AutoCAD.DatabaseServices
     public enum DataType { Unknown = 0, Long = 1, Double = 2, String = 4, Date = 8, Point = 16, Point3d = 32, ObjectId = 64, Buffer = 128, ResultBuffer = 256, General = 512 }
     public enum UnitType { Unitless = 0, Distance = 1, Angle = 2, Area = 4, Volume = 8 }
     public enum ParseOption { ParseOptionNone = 0, SetDefaultFormat = 1, PreserveMtextFormat = 2 }
-    public enum LineWeight { LineWeight000 = 0, LineWeight025 = 25, LineWeight050 = 50, LineWeight100 = 100, ByLineWeightDefault = -3, ByBlock = -2, ByLayer = -1 }
+    public enum LineWeight
+    {
+        LineWeight000 = 0, LineWeight005 = 5, LineWeight009 = 9, LineWeight013 = 13, LineWeight015 = 15, LineWeight018 = 18, LineWeight020 = 20, LineWeight025 = 25,
+        LineWeight030 = 30, LineWeight035 = 35, LineWeight040 = 40, LineWeight050 = 50, LineWeight053 = 53, LineWeight060 = 60, LineWeight070 = 70, LineWeight080 = 80,
+        LineWeight090 = 90, LineWeight100 = 100, LineWeight106 = 106, LineWeight120 = 120, LineWeight140 = 140, LineWeight158 = 158, LineWeight200 = 200, LineWeight211 = 211,
+        ByLineWeightDefault = -3, ByBlock = -2, ByLayer = -1
+    }
     public enum GridLineStyle { Single = 1, Double = 2 }
 
     public struct DataTypeParameter

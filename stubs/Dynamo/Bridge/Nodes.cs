@@ -121,7 +121,7 @@ namespace Autodesk.AutoCAD.DynamoNodes
         public override string ToString() => GetType().Name + "(Handle = " + Handle + ")";
     }
 
-    /// <summary>The wrapper of an entity (or of a site, which SelectionByQuery gives as an object too).</summary>
+    /// <summary>The wrapper of an entity (or of a site or a layout, which SelectionByQuery gives as an object too).</summary>
     public class Object : ObjectBase
     {
         protected Object(DBObject entity, bool isDynamoOwned) : base(entity, isDynamoOwned) { }
@@ -167,7 +167,7 @@ namespace Autodesk.AutoCAD.DynamoNodes
             return this;
         }
 
-        /// <summary>The plain wrapper of an entity.</summary>
+        /// <summary>The plain wrapper of an entity or a layout.</summary>
         [SupressImportIntoVM]
         public static Object InternalMakeObject(DBObject obj, bool isDynamoOwned = false)
         {
@@ -179,6 +179,7 @@ namespace Autodesk.AutoCAD.DynamoNodes
                 case DBText t: return new Text(t, isDynamoOwned);
                 case Solid3d s: return new Solid(s, isDynamoOwned);
                 case Entity e: return new Object(e, isDynamoOwned);
+                case DatabaseServices.Layout l: return new Object(l, isDynamoOwned);
                 default: return null;
             }
         }

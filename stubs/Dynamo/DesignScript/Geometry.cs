@@ -437,6 +437,8 @@ namespace Autodesk.DesignScript.Geometry
             }
             if (!(other is Curve curve))
                 yield break;
+            // A point where two pieces of the other curve join is one crossing.
+            var met = new List<Point>();
             foreach (Line o in curve.ApproximateWithArcAndLineSegments().Select(c => c as Line ?? null).Where(c => c != null)
                 .Concat(curve.ApproximateWithArcAndLineSegments().Where(c => !(c is Line)).SelectMany(c => Enumerable.Range(0, 64).Select(i => new Line(c.At(i / 64.0), c.At((i + 1) / 64.0))))))
             {
@@ -449,8 +451,11 @@ namespace Autodesk.DesignScript.Geometry
                 if (s < -1e-9 || s > 1 + 1e-9 || t < -1e-9 || t > 1 + 1e-9)
                     continue;
                 Point p = At(s);
-                if (p.DistanceTo(o.At(t)) < 1e-6)
+                if (p.DistanceTo(o.At(t)) < 1e-6 && !met.Any(q => q.DistanceTo(p) < 1e-6))
+                {
+                    met.Add(p);
                     yield return p;
+                }
             }
         }
 

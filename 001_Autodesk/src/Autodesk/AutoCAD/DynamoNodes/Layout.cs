@@ -174,7 +174,7 @@ namespace Autodesk.AutoCAD.DynamoNodes
                             var polyline = (Autodesk.AutoCAD.DatabaseServices.Polyline)documentContext.Transaction.GetObject(viewport.NonRectClipEntityId, OpenMode.ForRead);
                             // Each vertex becomes a point, and the boundary is built closed from
                             // them with PolyCurve.ByPoints.
-                            for (int i = 0; i < polyline.NumberOfVertices - 1; i++)
+                            for (int i = 0; i < polyline.NumberOfVertices; i++)
                             {
                                 var vertices = polyline.GetPoint2dAt(i);
                                 pointBBX.Add(Point.ByCoordinates(vertices.X, vertices.Y));
