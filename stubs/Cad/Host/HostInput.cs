@@ -1,7 +1,8 @@
 // Not a host API: the host program's input. One reader of typed lines, shared by the host's
 // command loop, the editor's prompts, the dialogs and the palette. A modal window (a form shown
 // with ShowDialog or Application.ShowModalDialog, a message box, an input box) is answered from
-// the lines that follow, one line each time the window's message loop goes idle:
+// the lines that follow, one line each time the window's message loop goes idle (while a line is
+// awaited, the open windows go on drawing themselves):
 //   Name=value        sets the named control (TextBox text, ComboBox item or text, CheckBox or
 //                     RadioButton state, NumericUpDown value), searched through nested controls;
 //   Grid[row,col]=v   sets a DataGridView cell, adding rows as needed;
@@ -19,6 +20,7 @@ using System.Globalization;
 using System.IO;
 using System.Linq;
 using System.Reflection;
+using System.Threading.Tasks;
 using System.Windows.Forms;
 using Autodesk.AutoCAD.Windows;
 
@@ -54,13 +56,24 @@ namespace CadHost
         public static string ReadLine()
         {
             string line;
-            while ((line = Reader.ReadLine()) != null)
+            while ((line = NextLine()) != null)
             {
                 line = line.Trim();
                 if (!line.StartsWith("#"))
                     return line;
             }
             return null;
+        }
+
+        /// <summary>One line of input; while it is awaited, the windows that are open go on drawing themselves.</summary>
+        private static string NextLine()
+        {
+            if (Application.OpenForms.Count == 0)
+                return Reader.ReadLine();
+            var next = Task.Run(() => Reader.ReadLine());
+            while (!next.Wait(20))
+                Application.DoEvents();
+            return next.Result;
         }
 
         /// <summary>From now on modal windows take their answers from the input.</summary>
