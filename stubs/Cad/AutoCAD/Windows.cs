@@ -1,5 +1,6 @@
 // Stand-in for Autodesk.AutoCAD.Windows: a palette set shows the controls added to it in a real
-// modeless window once it is made visible; the host command PALETTE acts on that window.
+// modeless window once it is made visible, at its size (also when that is set while it is shown);
+// the host command PALETTE acts on that window.
 using System;
 using System.Collections.Generic;
 using System.Drawing;
@@ -32,6 +33,7 @@ namespace Autodesk.AutoCAD.Windows
         private readonly List<Palette> palettes = new List<Palette>();
         private Form window;
         private bool visible;
+        private Size size = new Size(300, 400);
 
         public PaletteSet(string name) { Name = name; }
         public PaletteSet(string name, Guid toolId) : this(name) { }
@@ -45,9 +47,23 @@ namespace Autodesk.AutoCAD.Windows
         public int Opacity { get; set; } = 100;
         public bool RolledUp { get; set; }
         public Icon Icon { get; set; }
-        public Size Size { get; set; } = new Size(300, 400);
+        /// <summary>Its size; set while it is shown, the window takes it at once.</summary>
+        public Size Size
+        {
+            get => size;
+            set
+            {
+                size = value;
+                if (visible && window != null)
+                    window.Size = Shown;
+            }
+        }
+
         public Size MinimumSize { get; set; }
         public Point Location { get; set; }
+
+        /// <summary>The window's size: the size set, no smaller than the minimum.</summary>
+        private Size Shown => new Size(Math.Max(Size.Width, MinimumSize.Width), Math.Max(Size.Height, MinimumSize.Height));
 
         public Palette Add(string name, Control control)
         {
@@ -70,7 +86,7 @@ namespace Autodesk.AutoCAD.Windows
                         window = new Form { Text = Name, ShowInTaskbar = false, AutoScroll = true };
                         Windows.Add(window);
                     }
-                    window.Size = new Size(Math.Max(Size.Width, MinimumSize.Width), Math.Max(Size.Height, MinimumSize.Height));
+                    window.Size = Shown;
                     window.StartPosition = FormStartPosition.Manual;
                     window.Location = Location;
                     int top = 0;
