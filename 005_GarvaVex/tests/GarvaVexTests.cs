@@ -146,6 +146,12 @@ SAVE " + Path.Combine(Path.GetTempPath(), "garvavex-palette.json"));
             string cancelled = Run(Strada, "AllargamentoCurva\nclick button2\nLIST Polyline3d\nLIST Asse principale");
             StringAssert.DoesNotContain("Polyline3d handle", cancelled);
             StringAssert.DoesNotContain("XData", cancelled);
+
+            // Widening not needed: the aborted transaction takes back the class it wrote, the one committed before stays.
+            string aborted = Run(Strada, "AllargamentoCurva\n" + string.Format(Allargamento, "Cat. C (Extraurbana Secondaria)") + "\nAllargamentoCurva\n" +
+                string.Format(Allargamento, "Cat. E (Urbana di Quartiere)").Replace("riduzAllargCorsiaTextBox=0", "riduzAllargCorsiaTextBox=80") + "\nLIST Asse principale");
+            StringAssert.Contains("[Allargamento in Curva] Allargamento in curva non necessario", aborted);
+            StringAssert.EndsWith("XData C3DCKIT: 1000=T=Cat. C (Extraurbana Secondaria)\n", aborted);
         }
 
         [Test]

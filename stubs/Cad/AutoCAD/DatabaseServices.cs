@@ -1,12 +1,13 @@
 // Stand-in for Autodesk.AutoCAD.DatabaseServices: the drawing database as a plain list of objects
 // that know their owner, object ids that point at them, transactions (nested; an aborted one
-// erases the objects it made; the TopTransaction handed to helpers ends only with its owner),
-// XData kept per registered application, symbol tables, dictionaries and the view record.
-// Changes made to existing objects stay even when a transaction aborts.
+// erases the objects it made and puts back those it opened for write as they were; the
+// TopTransaction handed to helpers ends only with its owner), XData kept per registered
+// application, symbol tables, dictionaries and the view record.
 using System;
 using System.Collections;
 using System.Collections.Generic;
 using System.Linq;
+using System.Reflection;
 using Autodesk.AutoCAD.Geometry;
 using Autodesk.AutoCAD.Runtime;
 
@@ -36,7 +37,14 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public bool IsValid => Object != null && !Object.IsErased;
         public Handle Handle => Object?.Handle ?? default(Handle);
         public Database Database => Object?.Database;
-        public DBObject GetObject(OpenMode mode) => IsErased ? throw new Runtime.Exception(ErrorStatus.WasErased, "eWasErased") : Object;
+        public DBObject GetObject(OpenMode mode)
+        {
+            if (IsErased)
+                throw new Runtime.Exception(ErrorStatus.WasErased, "eWasErased");
+            if (mode == OpenMode.ForWrite)
+                Object.UpgradeOpen();
+            return Object;
+        }
         public bool Equals(ObjectId other) => ReferenceEquals(Object, other.Object);
         public override bool Equals(object obj) => obj is ObjectId id && Equals(id);
         public override int GetHashCode() => Object == null ? 0 : Object.GetHashCode();
@@ -94,7 +102,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
 
         public void Erase() => IsErased = true;
         public void Erase(bool erasing) => IsErased = erasing;
-        public void UpgradeOpen() { }
+        public void UpgradeOpen() => Database?.TransactionManager.Changing(this);
         public void DowngradeOpen() { }
         public RXClass GetRXClass() => RXClass.GetClass(GetType());
 
@@ -151,6 +159,29 @@ namespace Autodesk.AutoCAD.DatabaseServices
             var rb = new ResultBuffer(new TypedValue((int)DxfCode.ExtendedDataRegAppName, group.Key));
             group.Value.ForEach(rb.Add);
             return rb;
+        }
+
+        /// <summary>What the object holds now (its fields, and the items of its lists), as a way to put it back.</summary>
+        internal Action State()
+        {
+            var restore = new List<Action>();
+            for (Type type = GetType(); type != null; type = type.BaseType)
+                foreach (FieldInfo field in type.GetFields(BindingFlags.Instance | BindingFlags.Public | BindingFlags.NonPublic | BindingFlags.DeclaredOnly))
+                {
+                    object value = field.GetValue(this);
+                    var list = value as IList;
+                    object[] items = list != null && !list.IsFixedSize ? list.Cast<object>().ToArray() : null;
+                    restore.Add(() =>
+                    {
+                        field.SetValue(this, value);
+                        if (items != null)
+                        {
+                            list.Clear();
+                            Array.ForEach(items, item => list.Add(item));
+                        }
+                    });
+                }
+            return () => restore.ForEach(r => r());
         }
 
         public void Dispose() { }
@@ -390,6 +421,13 @@ namespace Autodesk.AutoCAD.DatabaseServices
                 active[active.Count - 1].made.Add(obj);
         }
 
+        /// <summary>The transaction on top remembers an object opened for write as it was before.</summary>
+        internal void Changing(DBObject obj)
+        {
+            if (active.Count > 0)
+                active[active.Count - 1].Remember(obj, obj.State);
+        }
+
         internal void End(Transaction transaction, bool commit)
         {
             int at = active.IndexOf(transaction);
@@ -400,9 +438,17 @@ namespace Autodesk.AutoCAD.DatabaseServices
                 End(active[i], commit);
             active.RemoveAt(at);
             if (!commit)
+            {
+                foreach (Action restore in transaction.before.Values)
+                    restore();
                 transaction.made.ForEach(o => o.IsErased = true);
+            }
             else if (at > 0)
+            {
                 active[at - 1].made.AddRange(transaction.made);
+                foreach (var change in transaction.before)
+                    active[at - 1].Remember(change.Key, () => change.Value);
+            }
         }
     }
 
@@ -411,6 +457,8 @@ namespace Autodesk.AutoCAD.DatabaseServices
         private readonly TransactionManager manager;
         internal Transaction target;
         internal readonly List<DBObject> made = new List<DBObject>();
+        // How to put back each object that was there before and that this transaction opened for write.
+        internal readonly Dictionary<DBObject, Action> before = new Dictionary<DBObject, Action>();
         private readonly List<DBObject> opened = new List<DBObject>();
 
         internal Transaction(TransactionManager manager) { this.manager = manager; }
@@ -425,7 +473,16 @@ namespace Autodesk.AutoCAD.DatabaseServices
                 throw new Runtime.Exception(ErrorStatus.WasErased, "eWasErased");
             if (!opened.Contains(id.Object))
                 opened.Add(id.Object);
+            if (mode == OpenMode.ForWrite)
+                (target ?? this).Remember(id.Object, id.Object.State);
             return id.Object;
+        }
+
+        /// <summary>Keeps the first state of an object that this transaction did not make.</summary>
+        internal void Remember(DBObject obj, Func<Action> state)
+        {
+            if (!before.ContainsKey(obj) && !made.Contains(obj))
+                before.Add(obj, state());
         }
 
         /// <summary>The objects opened or made in this transaction.</summary>
