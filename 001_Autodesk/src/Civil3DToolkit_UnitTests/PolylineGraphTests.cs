@@ -17,6 +17,10 @@ namespace Civil3DToolkit_UnitTests
             StringAssert.IsMatch(@"Latitude : List\n    \[0\] 42\.0020\d*\n", output);
             StringAssert.IsMatch(@"Longitude : List\n    \[0\] 15\n    \[1\] 15\.0012\d*\n", output);
             StringAssert.Contains("Vertices: (500000,4649995,0) (500095,4649995,0) (500095,4649950,0)", output);
+            // The line and the half circle of radius 10 offset by -2: the arc about the same centre with radius 8, 10 + 8π long, on the source's layer.
+            string offset = Regex.Match(output, @"hookOffsets = List\n  \[0\] Polyline\(Handle = (\w+)\)").Groups[1].Value;
+            StringAssert.IsMatch(@"Polyline handle " + offset + @"\n(  .*\n)*?  Length = 35\.1327\d*\n(  .*\n)*?  EndPoint = \(10,18,0\)\n  Layer = Strade\n", output);
+            StringAssert.Contains("Vertices: (0,2,0) (10,2,0)1 (10,18,0)", output);
             // The 3d polycurve: its line and arc plain, then the arc cut into chords of midordinate 0.5 (five inner points).
             StringAssert.Contains("Vertices: (0,0,0) (20,0,2) (20,20,4)", output);
             string handle = Regex.Match(output, @"tessellated = Polyline3D\(Handle = (\w+)\)").Groups[1].Value;

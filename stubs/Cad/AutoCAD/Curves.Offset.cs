@@ -1,6 +1,6 @@
 // Stand-in for the offset of 2d and 3d polylines (Curve.GetOffsetCurves), done by the lightweight
-// polyline's offset (Curves.Roads.cs) in the polyline's plane: a 3d polyline must lie in a plane
-// of constant Z, as the host refuses non-planar ones.
+// polyline's offset (Curves.Roads.cs) in the polyline's plane, on the polyline's layer: a 3d polyline
+// must lie in a plane of constant Z, as the host refuses non-planar ones.
 using System.Linq;
 using Autodesk.AutoCAD.Geometry;
 
@@ -12,7 +12,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
         {
             var flat = new Polyline { Closed = polyline.Closed, Elevation = polyline.Elevation, Normal = polyline.Normal };
             flat.ConvertFrom(polyline, false);
-            var result = new Polyline2d { Closed = polyline.Closed, Elevation = polyline.Elevation, Normal = polyline.Normal };
+            var result = new Polyline2d { Closed = polyline.Closed, Elevation = polyline.Elevation, Normal = polyline.Normal, layer = polyline.layer };
             var offset = (Polyline)flat.GetOffsetCurves(offsetDist)[0];
             for (int i = 0; i < offset.NumberOfVertices; i++)
                 result.Vertices.Add(new Vertex2d { Position = new Point3d(offset.GetPoint2dAt(i).X, offset.GetPoint2dAt(i).Y, polyline.Elevation), Bulge = offset.GetBulgeAt(i) });
@@ -29,7 +29,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
                 flat.AddVertexAt(i, new Point2d(polyline.Vertices[i].Position.X, polyline.Vertices[i].Position.Y), 0, 0, 0);
             var offset = (Polyline)flat.GetOffsetCurves(offsetDist)[0];
             var points = new Point3dCollection(Enumerable.Range(0, offset.NumberOfVertices).Select(i => new Point3d(offset.GetPoint2dAt(i).X, offset.GetPoint2dAt(i).Y, z)).ToArray());
-            return new DBObjectCollection { new Polyline3d(Poly3dType.SimplePoly, points, polyline.Closed) };
+            return new DBObjectCollection { new Polyline3d(Poly3dType.SimplePoly, points, polyline.Closed) { layer = polyline.layer } };
         }
     }
 }

@@ -99,24 +99,84 @@ namespace Autodesk.AutoCAD.DatabaseServices
                 poly.Own();
         }
 
-        /// <summary>The polyline offset by a distance, left of its direction for a negative one (straight segments, mitred).</summary>
+        /// <summary>
+        /// The polyline offset by a distance, left of its direction for a negative one, on its layer: each straight
+        /// segment moved along its normal, each arc kept about its centre with its radius changed by the distance;
+        /// neighbours meet where they cross, extended as needed.
+        /// </summary>
         public static DBObjectCollection GetOffsetCurves(this Polyline polyline, double offsetDist)
         {
             int n = polyline.NumberOfVertices;
             var pts = Enumerable.Range(0, n).Select(polyline.GetPoint2dAt).ToList();
-            Vector2d Normal(int i) { Vector2d d = pts[i + 1] - pts[i]; double len = Math.Sqrt(d.X * d.X + d.Y * d.Y); return new Vector2d(d.Y / len, -d.X / len); }
-            var result = new Polyline();
+            // Each segment moved: its ends and, for an arc, its centre and new radius (0 for a straight segment).
+            var moved = new List<(Point2d s, Point2d e, Point2d c, double r)>();
+            for (int i = 0; i + 1 < n; i++)
+            {
+                Point2d p = pts[i], q = pts[i + 1];
+                double b = polyline.GetBulgeAt(i), dx = q.X - p.X, dy = q.Y - p.Y, len = Math.Sqrt(dx * dx + dy * dy);
+                if (b == 0)
+                {
+                    var normal = new Vector2d(dy / len * offsetDist, -dx / len * offsetDist);
+                    moved.Add((p + normal, q + normal, p, 0));
+                    continue;
+                }
+                double h = len / 2 / Math.Tan(2 * Math.Atan(b)), radius = len / (2 * Math.Sin(2 * Math.Abs(Math.Atan(b))));
+                var c = new Point2d((p.X + q.X) / 2 - dy / len * h, (p.Y + q.Y) / 2 + dx / len * h);
+                double k = 1 + Math.Sign(b) * offsetDist / radius;
+                moved.Add((new Point2d(c.X + (p.X - c.X) * k, c.Y + (p.Y - c.Y) * k), new Point2d(c.X + (q.X - c.X) * k, c.Y + (q.Y - c.Y) * k), c, radius * k));
+            }
+            var result = new Polyline { layer = polyline.layer };
             for (int i = 0; i < n; i++)
             {
-                Vector2d a = i > 0 ? Normal(i - 1) : Normal(i), b = i < n - 1 ? Normal(i) : Normal(i - 1);
-                var m = new Vector2d(a.X + b.X, a.Y + b.Y);
-                double k = offsetDist / (1 + a.X * b.X + a.Y * b.Y) ;
-                result.AddVertexAt(i, new Point2d(pts[i].X + m.X * k, pts[i].Y + m.Y * k), polyline.GetBulgeAt(i), 0, 0);
+                Point2d v = i == 0 ? moved[0].s : i == n - 1 ? moved[n - 2].e : Meet(moved[i - 1], moved[i]);
+                result.AddVertexAt(i, v, polyline.GetBulgeAt(i), 0, 0);
             }
+            // An arc's bulge is a quarter of the angle that it now sweeps about its centre, in its own sense.
+            for (int i = 0; i + 1 < n; i++)
+                if (moved[i].r != 0)
+                {
+                    Point2d c = moved[i].c, p = result.GetPoint2dAt(i), q = result.GetPoint2dAt(i + 1);
+                    double b = polyline.GetBulgeAt(i), angle = Math.Atan2((p.X - c.X) * (q.Y - c.Y) - (p.Y - c.Y) * (q.X - c.X), (p.X - c.X) * (q.X - c.X) + (p.Y - c.Y) * (q.Y - c.Y));
+                    if (Math.Sign(angle) != Math.Sign(b))
+                        angle += Math.Sign(b) * 2 * Math.PI;
+                    result.SetBulgeAt(i, Math.Tan(angle / 4));
+                }
             result.Elevation = polyline.Elevation;
             var curves = new DBObjectCollection();
             curves.Add(result);
             return curves;
+        }
+
+        /// <summary>Where two moved segments meet: their common end, else the crossing of their lines or circles nearest the first one's end.</summary>
+        private static Point2d Meet((Point2d s, Point2d e, Point2d c, double r) a, (Point2d s, Point2d e, Point2d c, double r) b)
+        {
+            if (a.e.GetDistanceTo(b.s) < 1e-9)
+                return a.e;
+            double fx, fy, ux, uy, h;
+            if (a.r == 0 && b.r == 0)
+            {
+                double ax = a.e.X - a.s.X, ay = a.e.Y - a.s.Y, bx = b.e.X - b.s.X, by = b.e.Y - b.s.Y, cross = ax * by - ay * bx;
+                if (Math.Abs(cross) < 1e-12)
+                    return a.e;
+                double t = ((b.s.X - a.s.X) * by - (b.s.Y - a.s.Y) * bx) / cross;
+                return new Point2d(a.s.X + ax * t, a.s.Y + ay * t);
+            }
+            if (a.r == 0 || b.r == 0)
+            {
+                var (line, circle) = a.r == 0 ? (a, b) : (b, a);
+                double len = line.s.GetDistanceTo(line.e), lx = (line.e.X - line.s.X) / len, ly = (line.e.Y - line.s.Y) / len;
+                double along = (circle.c.X - line.s.X) * lx + (circle.c.Y - line.s.Y) * ly;
+                fx = line.s.X + lx * along; fy = line.s.Y + ly * along; ux = lx; uy = ly;
+                h = Math.Sqrt(Math.Max(0, circle.r * circle.r - (fx - circle.c.X) * (fx - circle.c.X) - (fy - circle.c.Y) * (fy - circle.c.Y)));
+            }
+            else
+            {
+                double d = a.c.GetDistanceTo(b.c), x = (d * d + a.r * a.r - b.r * b.r) / (2 * d), cx = (b.c.X - a.c.X) / d, cy = (b.c.Y - a.c.Y) / d;
+                fx = a.c.X + cx * x; fy = a.c.Y + cy * x; ux = -cy; uy = cx;
+                h = Math.Sqrt(Math.Max(0, a.r * a.r - x * x));
+            }
+            Point2d one = new Point2d(fx + ux * h, fy + uy * h), two = new Point2d(fx - ux * h, fy - uy * h);
+            return one.GetDistanceTo(a.e) <= two.GetDistanceTo(a.e) ? one : two;
         }
 
         /// <summary>The distance along the polyline from its start to a point on it.</summary>
