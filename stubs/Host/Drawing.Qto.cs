@@ -2,17 +2,14 @@
 // list, [id, description, unit] each); "codeSetStyles" (name -> code -> pay item ids); a corridor's
 // "codeSetStyle" and, on each of its applied assemblies, "shapes" (codes, side Left/Right and boundary
 // points [offset, elevation]); "volumeSurfaces" (name, handle, "base" and "comparison" surface
-// names, "cutFactor", "fillFactor", "payItems"); "propertySets" (definition name -> property names)
-// and "propertyValues" (the object's name, the set's name and its "values": property -> value).
+// names, "cutFactor", "fillFactor", "payItems"); the property sets that name objects: Drawing.PropertySets.cs.
 using System.Globalization;
 using System.Linq;
-using Autodesk.Aec.PropertyData.DatabaseServices;
 using Autodesk.AutoCAD.DatabaseServices;
 using Autodesk.AutoCAD.Geometry;
 using Autodesk.Civil.ApplicationServices;
 using Autodesk.Civil.DatabaseServices;
 using Newtonsoft.Json.Linq;
-using CivilEntity = Autodesk.Civil.DatabaseServices.Entity;
 using Surface = Autodesk.Civil.DatabaseServices.Surface;
 
 namespace Host
@@ -57,25 +54,6 @@ namespace Host
                     CutFactor = (double?)v["cutFactor"] ?? 1, FillFactor = (double?)v["fillFactor"] ?? 1 };
                 db.Add(surface, db.ModelSpace, v["handle"] == null ? 0 : long.Parse((string)v["handle"], NumberStyles.HexNumber));
                 data.Assigned[surface.ObjectId] = v["payItems"]?.ToObject<string[]>().ToList() ?? new System.Collections.Generic.List<string>();
-            }
-            if (file["propertySets"] == null)
-                return;
-            var definitions = new DictionaryPropertySetDefinitions(db);
-            foreach (JProperty set in ((JObject)file["propertySets"] ?? new JObject()).Properties())
-            {
-                var definition = new PropertySetDefinition();
-                foreach (string property in set.Value.Values<string>())
-                    definition.Definitions.Add(new PropertyDefinition { Name = property });
-                definitions.AddNewRecord(set.Name, definition);
-            }
-            foreach (JObject v in file["propertyValues"] ?? new JArray())
-            {
-                CivilEntity entity = db.Objects.OfType<CivilEntity>().First(e => e.Name == (string)v["object"]);
-                ObjectId definitionId = definitions.GetAt((string)v["set"]);
-                PropertyDataServices.AddPropertySet(entity, definitionId);
-                var set = (PropertySet)PropertyDataServices.GetPropertySet(entity, definitionId).GetObject(OpenMode.ForRead);
-                foreach (JProperty value in ((JObject)v["values"]).Properties())
-                    set.SetAt(set.PropertyNameToId(value.Name), ((JValue)value.Value).Value);
             }
         }
     }

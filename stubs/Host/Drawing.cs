@@ -13,7 +13,7 @@
 // false for plot styles by name; "productVersion" is the host version the drawing
 // is opened with; "map" is the map of layers and their GIS features (stubs/Cad/Gis/Map.cs). The host command LIST prints every object with
 // what the stand-in computes for it. Civil 3D styles: see Drawing.Styles.cs; surface triangles, parcels,
-// networks and profile views: Drawing.Land.cs; solids and surfaces written back: Drawing.Tin.cs.
+// networks and profile views: Drawing.Land.cs; solids and surfaces written back: Drawing.Tin.cs; property sets: Drawing.PropertySets.cs.
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -113,6 +113,7 @@ namespace Host
             }
             DrawingLand.Connect(db);
             DrawingQto.Load(file, db);
+            DrawingPropertySets.Load(file, db);
             return db;
         }
 

@@ -138,23 +138,30 @@ namespace Autodesk.Aec.PropertyData.DatabaseServices
         public object GetData() => Value;
     }
 
-    /// <summary>A property set attached to an object: a value for each property of its definition.</summary>
+    /// <summary>A property set attached to an object: a value for each property of its definition, which it follows.</summary>
     public class PropertySet : DBObject
     {
         private readonly List<PropertySetData> data = new List<PropertySetData>();
-        internal PropertySet(PropertySetDefinition definition)
-        {
-            PropertySetDefinition = definition.ObjectId;
-            data.AddRange(definition.Definitions.Select(d => new PropertySetData(d) { Value = d.DefaultData }));
-        }
+        internal PropertySet(PropertySetDefinition definition) { PropertySetDefinition = definition.ObjectId; }
 
         public ObjectId PropertySetDefinition { get; }
         public string PropertySetDefinitionName => ((PropertySetDefinition)PropertySetDefinition.GetObject(OpenMode.ForRead)).Name;
-        public List<PropertySetData> PropertySetData => data;
+
+        /// <summary>The values; a property added to the definition since has its default.</summary>
+        public List<PropertySetData> PropertySetData
+        {
+            get
+            {
+                var definition = (PropertySetDefinition)PropertySetDefinition.GetObject(OpenMode.ForRead);
+                data.AddRange(definition.Definitions.Where(d => data.All(v => v.Definition != d)).Select(d => new PropertySetData(d) { Value = d.DefaultData }));
+                return data;
+            }
+        }
+
         /// <summary>The id of the property of that name; -1 when the set has none.</summary>
-        public int PropertyNameToId(string name) => data.FirstOrDefault(d => d.Definition.Name == name)?.Id ?? -1;
-        public object GetAt(int id) => data.First(d => d.Id == id).Value;
-        public void SetAt(int id, object value) => data.First(d => d.Id == id).Value = value;
+        public int PropertyNameToId(string name) => PropertySetData.FirstOrDefault(d => d.Definition.Name == name)?.Id ?? -1;
+        public object GetAt(int id) => PropertySetData.First(d => d.Id == id).Value;
+        public void SetAt(int id, object value) => PropertySetData.First(d => d.Id == id).Value = value;
     }
 
     public static class PropertyDataServices
