@@ -30,7 +30,7 @@ namespace Host
     {
         public static ProfileView LoadProfileView(JObject o, Database db)
         {
-            var view = new ProfileView { Name = (string)o["name"], Location = P(o["location"]) };
+            var view = new ProfileView { Name = (string)o["name"], Location = Drawing.P(o["location"]) };
             view.AlignmentId = db.Objects.OfType<Alignment>().First(a => a.Name == (string)o["alignment"]).ObjectId;
             if (o["elevations"] is JArray range)
             {
@@ -95,11 +95,9 @@ namespace Host
             return part;
         }
 
-        private static Point3d P(JToken xyz) => new Point3d((double)xyz[0], (double)xyz[1], xyz.Count() > 2 ? (double)xyz[2] : 0);
-
         public static Structure LoadStructure(JObject o, Database db) => LoadPart(new Structure
         {
-            Location = P(o["location"]), RimElevation = (double?)o["rim"] ?? 0, SumpElevation = (double?)o["sump"] ?? 0,
+            Location = Drawing.P(o["location"]), RimElevation = (double?)o["rim"] ?? 0, SumpElevation = (double?)o["sump"] ?? 0,
             InnerDiameterOrWidth = (double?)o["innerDiameter"] ?? 0,
         }, o, db);
 
@@ -109,23 +107,23 @@ namespace Host
             double inner = (double?)o["innerDiameter"] ?? 0;
             return LoadPart(new Pipe
             {
-                StartPoint = P(o["start"]), EndPoint = P(o["end"]), InnerDiameterOrWidth = inner, InnerHeight = (double?)o["innerHeight"] ?? inner,
+                StartPoint = Drawing.P(o["start"]), EndPoint = Drawing.P(o["end"]), InnerDiameterOrWidth = inner, InnerHeight = (double?)o["innerHeight"] ?? inner,
                 StartStructureId = Structure((string)o["startStructure"]), EndStructureId = Structure((string)o["endStructure"]),
             }, o, db);
         }
 
-        public static PressureFitting LoadFitting(JObject o, Database db) => LoadPart(new PressureFitting { Location = P(o["location"]) }, o, db);
+        public static PressureFitting LoadFitting(JObject o, Database db) => LoadPart(new PressureFitting { Location = Drawing.P(o["location"]) }, o, db);
 
         public static PressurePipe LoadPressurePipe(JObject o, Database db)
         {
             ObjectId Fitting(string name) => name == null ? ObjectId.Null : db.Objects.OfType<PressureFitting>().First(f => f.Name == name).ObjectId;
             var pipe = LoadPart(new PressurePipe
             {
-                StartPoint = P(o["start"]), EndPoint = P(o["end"]), InnerDiameter = (double?)o["innerDiameter"] ?? 0, Material = (string)o["material"],
+                StartPoint = Drawing.P(o["start"]), EndPoint = Drawing.P(o["end"]), InnerDiameter = (double?)o["innerDiameter"] ?? 0, Material = (string)o["material"],
                 StartPartId = Fitting((string)o["startFitting"]), EndPartId = Fitting((string)o["endFitting"]),
             }, o, db);
             if (o["mid"] != null)
-                pipe.Bends.Add(P(o["mid"]));
+                pipe.Bends.Add(Drawing.P(o["mid"]));
             return pipe;
         }
 

@@ -30,9 +30,9 @@ namespace Host
                 {
                     var viewport = new Viewport
                     {
-                        Number = (int)v["number"], CenterPoint = P(v["center"]), Width = (double)v["width"], Height = (double)v["height"],
+                        Number = (int)v["number"], CenterPoint = Drawing.P(v["center"]), Width = (double)v["width"], Height = (double)v["height"],
                         ViewCenter = new Point2d((double)v["viewCenter"][0], (double)v["viewCenter"][1]), ViewHeight = (double)v["viewHeight"],
-                        ViewTarget = v["target"] == null ? Point3d.Origin : P(v["target"]), ViewDirection = v["direction"] == null ? Vector3d.ZAxis : P(v["direction"]).GetAsVector(),
+                        ViewTarget = v["target"] == null ? Point3d.Origin : Drawing.P(v["target"]), ViewDirection = v["direction"] == null ? Vector3d.ZAxis : Drawing.P(v["direction"]).GetAsVector(),
                         TwistAngle = ((double?)v["twist"] ?? 0) * Math.PI / 180
                     };
                     if (v["clip"] is JArray clip)
@@ -48,7 +48,5 @@ namespace Host
                 }
             }
         }
-
-        private static Point3d P(JToken xyz) => new Point3d((double)xyz[0], (double)xyz[1], xyz.Count() > 2 ? (double)xyz[2] : 0);
     }
 }

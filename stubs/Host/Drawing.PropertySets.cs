@@ -31,7 +31,7 @@ namespace Host
             if (file["propertySets"] == null)
                 return;
             var definitions = new DictionaryPropertySetDefinitions(db);
-            foreach (JProperty set in ((JObject)file["propertySets"] ?? new JObject()).Properties())
+            foreach (JProperty set in ((JObject)file["propertySets"]).Properties())
             {
                 var definition = new PropertySetDefinition();
                 foreach (JToken property in set.Value)

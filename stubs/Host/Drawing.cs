@@ -120,7 +120,7 @@ namespace Host
         }
 
         private static double Num(JToken o, string name, double otherwise = 0) => o[name] == null ? otherwise : (double)o[name];
-        private static Point3d P(JToken xyz) => new Point3d((double)xyz[0], (double)xyz[1], xyz.Count() > 2 ? (double)xyz[2] : 0);
+        internal static Point3d P(JToken xyz) => new Point3d((double)xyz[0], (double)xyz[1], xyz.Count() > 2 ? (double)xyz[2] : 0);
 
         /// <summary>A hatch: pattern, scale, angle in degrees and loops, each a list of [x, y] or [x, y, bulge].</summary>
         private static Hatch LoadHatch(JObject o)

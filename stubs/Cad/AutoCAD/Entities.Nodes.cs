@@ -266,6 +266,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
         private static Newtonsoft.Json.Linq.JObject plotters;
         private static Newtonsoft.Json.Linq.JObject Plotters => plotters ?? (plotters = Newtonsoft.Json.Linq.JObject.Parse(System.IO.File.ReadAllText(System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data", "Plotters.json"))));
         private static IEnumerable<string> Devices => ((Newtonsoft.Json.Linq.JObject)Plotters["devices"]).Properties().Select(p => p.Name);
+        private static IEnumerable<string> StyleTables => Plotters["plotStyleTables"].Values<string>();
         private static IEnumerable<string> Media(string device) => device == null ? Enumerable.Empty<string>() : Plotters["devices"][device].Values<string>();
         private static string Known(IEnumerable<string> names, string name) => names.Contains(name) ? name : throw new Runtime.Exception(Runtime.ErrorStatus.InvalidInput, "eInvalidInput: " + name);
 
@@ -277,7 +278,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
         }
 
         public System.Collections.Specialized.StringCollection GetPlotDeviceList() => List(Devices);
-        public System.Collections.Specialized.StringCollection GetPlotStyleSheetList() => List(Plotters["plotStyleTables"].Values<string>());
+        public System.Collections.Specialized.StringCollection GetPlotStyleSheetList() => List(StyleTables);
         public System.Collections.Specialized.StringCollection GetCanonicalMediaNameList(PlotSettings plotSet) => List(Media(plotSet.PlotConfigurationName));
         public void SetDefaultPlotConfig(PlotSettings plotSet) { plotSet.PlotConfigurationName = "None"; plotSet.PlotType = plotSet.ModelType ? PlotType.Display : PlotType.Layout; }
         public void SetPlotConfigurationName(PlotSettings plotSet, string plotDeviceName, string mediaName)
@@ -287,7 +288,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
             plotSet.PlotConfigurationName = plotDeviceName;
         }
         public void SetCanonicalMediaName(PlotSettings plotSet, string mediaName) => plotSet.CanonicalMediaName = Known(Media(plotSet.PlotConfigurationName), mediaName);
-        public void SetCurrentStyleSheet(PlotSettings plotSet, string styleSheetName) => plotSet.CurrentStyleSheet = Known(Plotters["plotStyleTables"].Values<string>(), styleSheetName);
+        public void SetCurrentStyleSheet(PlotSettings plotSet, string styleSheetName) => plotSet.CurrentStyleSheet = Known(StyleTables, styleSheetName);
         public void SetCustomPrintScale(PlotSettings plotSet, CustomScale scale) => plotSet.CustomPrintScale = scale;
         public void SetPlotCentered(PlotSettings plotSet, bool isCentered) => plotSet.PlotCentered = isCentered;
         public void SetPlotOrigin(PlotSettings plotSet, Point2d origin) => plotSet.PlotOrigin = origin;
