@@ -55,8 +55,10 @@ namespace GarvaVex
             // The scan starts after prevEnt on its own entity and at the first sub-entity of each
             // entity after it.
             int first = prevEnt.subId + 1;
+            bool last;
             do
             {
+                last = idcur == ent.id;
                 for (int i = first; i < v0.SubEntityCount; i++)
                 {
                     // Reaching ent's own sub-entity ends the scan, so ent itself is never tested.
@@ -75,15 +77,14 @@ namespace GarvaVex
                 }
 
                 first = 0;
-                // The id only moves on while ent's entity has not been reached. The loop condition
-                // then ends the walk as soon as idcur equals ent.id.
-                if (idcur != ent.id)
+                // The walk moves on until ent's own entity has been scanned up to ent.
+                if (!last)
                 {
                     idcur = v0.EntityAfter;
                     v0 = m_Alignment.Entities.EntityAtId(idcur);
                 }
 
-            } while (idcur != ent.id);
+            } while (!last);
             return comp;
 
         }

@@ -80,9 +80,12 @@ namespace GarvaVex.Tests
         [Test]
         public void DiagrammaVelocitaAcceleratesOnALineBetweenCurvesAndNotOnSpirals()
         {
-            // Arc R 200 (300 to 420), a 200 m line, the curve R 400 (680 to 830), two spirals, an arc R 250 from 950.
+            // Arc R 200 (300 to 420), a 200 m line, the curve R 400 (680 to 830), two spirals, an arc R 250 from 950,
+            // a line, an arc R 130 (1270 to 1330), then one entity: spiral, arc R 430 (1360 to 1380), spiral, arc R 140 from 1410.
             string drawing = Drawing("{ \"type\": \"Line\", \"length\": 250 },", "{ \"type\": \"Line\", \"length\": 300 }, { \"type\": \"Arc\", \"radius\": 200, \"length\": 120 }, { \"type\": \"Line\", \"length\": 200 },");
-            File.WriteAllText(drawing, File.ReadAllText(drawing).Replace("{ \"type\": \"Line\", \"length\": 380 }", "{ \"type\": \"Spiral\", \"length\": 60, \"radiusOut\": 250 }, { \"type\": \"Arc\", \"radius\": 250, \"length\": 100 }, { \"type\": \"Line\", \"length\": 220 }"));
+            File.WriteAllText(drawing, File.ReadAllText(drawing).Replace("{ \"type\": \"Line\", \"length\": 380 }", "{ \"type\": \"Spiral\", \"length\": 60, \"radiusOut\": 250 }, { \"type\": \"Arc\", \"radius\": 250, \"length\": 100 }, { \"type\": \"Line\", \"length\": 220 }, " +
+                "{ \"type\": \"Arc\", \"radius\": 130, \"length\": 60 }, { \"type\": \"SpiralCurveSpiralCurveSpiral\", \"subEntities\": [ { \"type\": \"Spiral\", \"length\": 30, \"radiusOut\": 430 }, { \"type\": \"Arc\", \"radius\": 430, \"length\": 20 }, " +
+                "{ \"type\": \"Spiral\", \"length\": 30, \"radiusIn\": 430, \"radiusOut\": 140 }, { \"type\": \"Arc\", \"radius\": 140, \"length\": 60 }, { \"type\": \"Spiral\", \"length\": 30, \"radiusIn\": 140 } ] }, { \"type\": \"Line\", \"length\": 400 }"));
             Run(drawing, "DiagrammaVelocita\nroadclassCombo=Cat. C (Extraurbana Secondaria)\nclick button1\n0,-300\nSAVE " + tmp + "saved.json");
             var speed = JObject.Parse(File.ReadAllText(tmp + "saved.json"))["objects"].First(o => (string)o["name"] == "Strada G2 - velocità")["pvis"];
 
@@ -90,6 +93,8 @@ namespace GarvaVex.Tests
             Assert.That(speed.Where(p => (double)p["station"] > 420 && (double)p["station"] < 680).Select(p => (double)p["elevation"]), Has.Some.EqualTo(100));
             // From the curve R 400 straight down to the arc R 250 across the spirals.
             Assert.That(speed.Select(p => (double)p["station"]), Has.None.InRange(831, 949));
+            // Up again on the arc R 430 between the arcs R 130 and R 140.
+            Assert.That(speed.Select(p => (double)p["station"]), Has.Some.InRange(1331, 1409));
         }
 
         [Test]
