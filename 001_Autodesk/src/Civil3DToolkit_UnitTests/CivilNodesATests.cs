@@ -29,6 +29,7 @@ namespace Civil3DToolkit_UnitTests
             // The right angle at (600, 0) takes a curve of the drawing's radius 20: each tangent 20 shorter, a quarter circle between.
             StringAssert.IsMatch(@"fromPolylineLength = 191\.4159\d*\n", output);
             StringAssert.Contains("Radius = 20\n      Clockwise = False\n      CenterPoint = (580,20)\n", output);
+            StringAssert.Contains("StyleName = Asse di progetto\n  Layer = Assi\n", output);
             StringAssert.Contains("AlignmentType = Rail (5)\n", output);
             // Sampled from the plane z = 5 + 35 (y + 100) / 300 along y = 0.
             StringAssert.Contains("ProfileType = EG (0)", output);

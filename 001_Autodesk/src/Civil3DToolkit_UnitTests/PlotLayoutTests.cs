@@ -27,15 +27,20 @@ namespace Civil3DToolkit_UnitTests
         [Test]
         public void Layouts_ViewportsReadByPointAndTransformed()
         {
-            string output = GraphTests.RunGraph("viewports.json", "viewports.graph", "").Replace("\r", "");
+            string output = GraphTests.RunGraph("viewports.json", "viewports.graph", "LIST Polyline\n").Replace("\r", "");
 
             StringAssert.Contains("block = Block(Name = *Paper_Space)\nviewports = List\n  [0] Viewport\n  [1] Viewport\n", output);
             StringAssert.Contains("number = 3\ncenter = Point(X = 110.000, Y = 150.000, Z = 0.000)\nwidth = 180\nheight = 120\nscale = 0.5\nviewCenter = Point(X = 500.000, Y = 300.000, Z = 0.000)\nviewHeight = 240\n", output);
             StringAssert.Contains("outlineStart = Point(X = 20.000, Y = 90.000, Z = 0.000)\noutlineLength = 600\n", output);
             StringAssert.Contains("twist = 90\ntarget = Point(X = 1000.000, Y = 2000.000, Z = 0.000)\nclip = PolyCurve(NumberOfCurves = 5)\nclipLength = 626.27416997", output);
-            StringAssert.Contains("toPaper = CoordinateSystem(Origin = Point(X = 1320.000, Y = -350.000, Z = 0.000)", output);
+            // The clip pentagon offset 2 outwards stays closed, its closing side offset too.
+            StringAssert.Contains("NumberOfVertices = 5\n  Closed = True\n  Elevation = 0\n  Normal = (0,0,1)\n  Length = 641.587878\n", output);
+            StringAssert.Contains("Vertices: (238,48,0) (402,48,0) (402,170.828427124746,0) (320,252.828427124746,0) (238,170.828427124746,0)", output);
+            // At scale 0.5 the axes are 0.5 long one way and 2 the other, and points go through them as the viewport shows them.
+            StringAssert.Contains("toPaper = CoordinateSystem(Origin = Point(X = 1320.000, Y = -350.000, Z = 0.000), XAxis = Vector(X = 0.000, Y = 0.500, Z = 0.000, Length = 0.500), YAxis = Vector(X = -0.500, Y = 0.000, Z = 0.000, Length = 0.500)", output);
+            StringAssert.Contains("toModel = CoordinateSystem(Origin = Point(X = 700.000, Y = 2640.000, Z = 0.000), XAxis = Vector(X = 0.000, Y = -2.000, Z = 0.000, Length = 2.000), YAxis = Vector(X = 2.000, Y = 0.000, Z = 0.000, Length = 2.000)", output);
             StringAssert.Contains("cornerInModel = Point(X = 320.000, Y = 180.000, Z = 0.000)\natCorner = Viewport\natCornerNumber = 3\n", output);
-            StringAssert.Contains("detailInModel = Point(X = 940.000, Y = 1980.000, Z = 0.000)\nbyPoint = Viewport\nbyPointNumber = 2\n", output);
+            StringAssert.Contains("detailInModel = Point(X = 940.000, Y = 1980.000, Z = 0.000)\ninsideThroughCS = Point(X = 940.000, Y = 1980.000, Z = 0.000)\nbackOnPaper = Point(X = 330.000, Y = 120.000, Z = 0.000)\nbyPoint = Viewport\nbyPointNumber = 2\n", output);
             // Inside the clipped viewport's extents but off its pentagon.
             StringAssert.Contains("nowhere = null\n", output);
             StringAssert.Contains("direction = Vector(X = 1.000, Y = -1.000, Z = 1.000, Length = 1.732)\nrenamed = Layout(Name=Sezioni)\nbyNewName = Layout(Name=Sezioni)\n", output);

@@ -102,17 +102,17 @@ namespace Autodesk.AutoCAD.DatabaseServices
         /// <summary>
         /// The polyline offset by a distance, left of its direction for a negative one, on its layer: each straight
         /// segment moved along its normal, each arc kept about its centre with its radius changed by the distance;
-        /// neighbours meet where they cross, extended as needed.
+        /// neighbours meet where they cross, extended as needed; a closed polyline stays closed, its closing segment offset too.
         /// </summary>
         public static DBObjectCollection GetOffsetCurves(this Polyline polyline, double offsetDist)
         {
-            int n = polyline.NumberOfVertices;
+            int n = polyline.NumberOfVertices, m = polyline.Closed ? n : n - 1;
             var pts = Enumerable.Range(0, n).Select(polyline.GetPoint2dAt).ToList();
             // Each segment moved: its ends and, for an arc, its centre and new radius (0 for a straight segment).
             var moved = new List<(Point2d s, Point2d e, Point2d c, double r)>();
-            for (int i = 0; i + 1 < n; i++)
+            for (int i = 0; i < m; i++)
             {
-                Point2d p = pts[i], q = pts[i + 1];
+                Point2d p = pts[i], q = pts[(i + 1) % n];
                 double b = polyline.GetBulgeAt(i), dx = q.X - p.X, dy = q.Y - p.Y, len = Math.Sqrt(dx * dx + dy * dy);
                 if (b == 0)
                 {
@@ -125,17 +125,17 @@ namespace Autodesk.AutoCAD.DatabaseServices
                 double k = 1 + Math.Sign(b) * offsetDist / radius;
                 moved.Add((new Point2d(c.X + (p.X - c.X) * k, c.Y + (p.Y - c.Y) * k), new Point2d(c.X + (q.X - c.X) * k, c.Y + (q.Y - c.Y) * k), c, radius * k));
             }
-            var result = new Polyline { layer = polyline.layer };
+            var result = new Polyline { layer = polyline.layer, Closed = polyline.Closed };
             for (int i = 0; i < n; i++)
             {
-                Point2d v = i == 0 ? moved[0].s : i == n - 1 ? moved[n - 2].e : Meet(moved[i - 1], moved[i]);
+                Point2d v = m < n && i == 0 ? moved[0].s : m < n && i == n - 1 ? moved[n - 2].e : Meet(moved[(i + m - 1) % m], moved[i]);
                 result.AddVertexAt(i, v, polyline.GetBulgeAt(i), 0, 0);
             }
             // An arc's bulge is a quarter of the angle that it now sweeps about its centre, in its own sense.
-            for (int i = 0; i + 1 < n; i++)
+            for (int i = 0; i < m; i++)
                 if (moved[i].r != 0)
                 {
-                    Point2d c = moved[i].c, p = result.GetPoint2dAt(i), q = result.GetPoint2dAt(i + 1);
+                    Point2d c = moved[i].c, p = result.GetPoint2dAt(i), q = result.GetPoint2dAt((i + 1) % n);
                     double b = polyline.GetBulgeAt(i), angle = Math.Atan2((p.X - c.X) * (q.Y - c.Y) - (p.Y - c.Y) * (q.X - c.X), (p.X - c.X) * (q.X - c.X) + (p.Y - c.Y) * (q.Y - c.Y));
                     if (Math.Sign(angle) != Math.Sign(b))
                         angle += Math.Sign(b) * 2 * Math.PI;

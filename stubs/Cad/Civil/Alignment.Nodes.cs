@@ -326,7 +326,7 @@ namespace Autodesk.Civil.DatabaseServices
         /// <summary>
         /// An alignment along a polyline's segments: a line for each straight one, an arc for each bulge; with curves
         /// between tangents, an arc of the drawing's default radius tangent to both lines at each vertex between two
-        /// straight segments, the lines trimmed where it touches them.
+        /// straight segments, the lines trimmed where it touches them; in the drawing's alignment style of that name (none where no name is given).
         /// </summary>
         public static ObjectId Create(CivilDocument document, PolylineOptions options, string alignmentName, string siteName, string layerName, string styleName, string labelSetName)
         {
@@ -339,7 +339,7 @@ namespace Autodesk.Civil.DatabaseServices
             // The turn (anticlockwise positive) at a vertex where a curve joins two straight segments; else none.
             double Turn(int i) => options.AddCurvesBetweenTangents && i > 0 && i < vertices.Count - 1 && vertices[i - 1].bulge == 0 && vertices[i].bulge == 0
                 ? Math.IEEERemainder(Chord(i) - Chord(i - 1), 2 * Math.PI) : 0;
-            var alignment = new Alignment { Name = alignmentName, Layer = layerName };
+            var alignment = new Alignment { Name = alignmentName, Layer = layerName, StyleId = string.IsNullOrEmpty(styleName) ? ObjectId.Null : document.Styles.AlignmentStyles[styleName] };
             Point2d start = vertices[0].point;
             double direction = 0;
             for (int i = 0; i < vertices.Count - 1; i++)
