@@ -163,6 +163,15 @@ OK")
     End Sub
 
     <Test>
+    Public Sub FailedCantCheckLeavesTheCantAsItWas()
+        ' Section 1's curve gets 160 · 1500 / 1800 m; then section 2 has no "Dati2" and the check fails.
+        Dim printed As String = Run("VerificaSopraelevFerr", JObject.Parse(File.ReadAllText(Path.Combine(bin, "drawings", "senzaDati2.json"))))
+
+        StringAssert.Contains("ERRORE: ", printed)
+        Assert.That(saved("objects")(0)("cantCurves")(0)("criticalStations").Select(Function(s) CDbl(s("appliedCANT"))), [Is].EqualTo({0, 0.12, 0.12, 0}))
+    End Sub
+
+    <Test>
     Public Sub PaletteOpensZoomsEditsRefreshesAndTabulatesTheReport()
         Dim printed As String = Run(Definizione & "
 VerificaFerroviaria

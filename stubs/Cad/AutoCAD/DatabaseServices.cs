@@ -1,7 +1,7 @@
 // Stand-in for Autodesk.AutoCAD.DatabaseServices: the drawing database as a plain list of objects
 // that know their owner, object ids that point at them, transactions (nested; an aborted one
-// erases the objects it made and puts back those it opened for write as they were; the
-// TopTransaction handed to helpers ends only with its owner), XData kept per registered
+// erases the objects it made and puts back those it opened for write as they were, with what they
+// hold; the TopTransaction handed to helpers ends only with its owner), XData kept per registered
 // application, symbol tables, dictionaries and the view record.
 using System;
 using System.Collections;
@@ -161,25 +161,31 @@ namespace Autodesk.AutoCAD.DatabaseServices
             return rb;
         }
 
-        /// <summary>What the object holds now (its fields, and the items of its lists), as a way to put it back.</summary>
-        internal Action State()
+        /// <summary>What the object holds now (its fields, the items of its lists, and so on down the stand-in
+        /// objects these hold, other database objects and the database aside), as a way to put it back.</summary>
+        internal Action State() => State(this, new HashSet<object>());
+
+        private static Action State(object obj, HashSet<object> seen)
         {
             var restore = new List<Action>();
-            for (Type type = GetType(); type != null; type = type.BaseType)
+            for (Type type = obj.GetType(); type != null && type.Assembly != typeof(object).Assembly; type = type.BaseType)
                 foreach (FieldInfo field in type.GetFields(BindingFlags.Instance | BindingFlags.Public | BindingFlags.NonPublic | BindingFlags.DeclaredOnly))
                 {
-                    object value = field.GetValue(this);
+                    object value = field.GetValue(obj);
                     var list = value as IList;
                     object[] items = list != null && !list.IsFixedSize ? list.Cast<object>().ToArray() : null;
                     restore.Add(() =>
                     {
-                        field.SetValue(this, value);
+                        field.SetValue(obj, value);
                         if (items != null)
                         {
                             list.Clear();
                             Array.ForEach(items, item => list.Add(item));
                         }
                     });
+                    foreach (object held in items ?? new[] { value })
+                        if (held != null && held.GetType().IsClass && held.GetType().Assembly == typeof(DBObject).Assembly && !(held is DBObject) && !(held is Database) && seen.Add(held))
+                            restore.Add(State(held, seen));
                 }
             return () => restore.ForEach(r => r());
         }
