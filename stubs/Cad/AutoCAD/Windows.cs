@@ -1,6 +1,6 @@
 // Stand-in for Autodesk.AutoCAD.Windows: a palette set shows the controls added to it in a real
-// modeless window once it is made visible, at its size (also when that is set while it is shown);
-// the host command PALETTE acts on that window.
+// modeless window once it is made visible, at its size (also when that is set while it is shown),
+// each control filling the window; the host command PALETTE acts on that window.
 using System;
 using System.Collections.Generic;
 using System.Drawing;
@@ -72,7 +72,7 @@ namespace Autodesk.AutoCAD.Windows
             return palette;
         }
 
-        /// <summary>Showing it opens the window with every palette's control in it.</summary>
+        /// <summary>Showing it opens the window with every palette's control in it, filling it.</summary>
         public bool Visible
         {
             get => visible;
@@ -89,13 +89,11 @@ namespace Autodesk.AutoCAD.Windows
                     window.Size = Shown;
                     window.StartPosition = FormStartPosition.Manual;
                     window.Location = Location;
-                    int top = 0;
                     foreach (Palette palette in palettes)
                     {
                         if (palette.Control.Parent != window)
                             window.Controls.Add(palette.Control);
-                        palette.Control.Top = top;
-                        top += palette.Control.Height;
+                        palette.Control.Dock = DockStyle.Fill;
                     }
                     window.Show();
                 }
