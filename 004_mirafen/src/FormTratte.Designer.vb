@@ -58,13 +58,13 @@ Partial Class FormTratte
         'Label2
         '
         Me.Label2.AutoSize = True
-        Me.Label2.Location = New System.Drawing.Point(230, 9)
+        Me.Label2.Location = New System.Drawing.Point(260, 9)
         Me.Label2.Name = "Label2"
         Me.Label2.Text = "Progressiva inizio"
         '
         'txtPrgStart
         '
-        Me.txtPrgStart.Location = New System.Drawing.Point(230, 25)
+        Me.txtPrgStart.Location = New System.Drawing.Point(260, 25)
         Me.txtPrgStart.Name = "txtPrgStart"
         Me.txtPrgStart.ReadOnly = True
         Me.txtPrgStart.Size = New System.Drawing.Size(200, 20)
@@ -87,13 +87,13 @@ Partial Class FormTratte
         'Label4
         '
         Me.Label4.AutoSize = True
-        Me.Label4.Location = New System.Drawing.Point(230, 51)
+        Me.Label4.Location = New System.Drawing.Point(260, 51)
         Me.Label4.Name = "Label4"
         Me.Label4.Text = "Progressiva fine"
         '
         'txtPrgEnd
         '
-        Me.txtPrgEnd.Location = New System.Drawing.Point(230, 67)
+        Me.txtPrgEnd.Location = New System.Drawing.Point(260, 67)
         Me.txtPrgEnd.Name = "txtPrgEnd"
         Me.txtPrgEnd.ReadOnly = True
         Me.txtPrgEnd.Size = New System.Drawing.Size(200, 20)
@@ -129,13 +129,13 @@ Partial Class FormTratte
         'Label7
         '
         Me.Label7.AutoSize = True
-        Me.Label7.Location = New System.Drawing.Point(230, 135)
+        Me.Label7.Location = New System.Drawing.Point(260, 135)
         Me.Label7.Name = "Label7"
         Me.Label7.Text = "Velocità massima [km/h]"
         '
         'txtVmax
         '
-        Me.txtVmax.Location = New System.Drawing.Point(230, 151)
+        Me.txtVmax.Location = New System.Drawing.Point(260, 151)
         Me.txtVmax.Name = "txtVmax"
         Me.txtVmax.Size = New System.Drawing.Size(200, 20)
         '
@@ -155,20 +155,20 @@ Partial Class FormTratte
         'Label9
         '
         Me.Label9.AutoSize = True
-        Me.Label9.Location = New System.Drawing.Point(230, 177)
+        Me.Label9.Location = New System.Drawing.Point(260, 177)
         Me.Label9.Name = "Label9"
         Me.Label9.Text = "Eccesso sopraelevazione max [mm]"
         '
         'txtEmax
         '
-        Me.txtEmax.Location = New System.Drawing.Point(230, 193)
+        Me.txtEmax.Location = New System.Drawing.Point(260, 193)
         Me.txtEmax.Name = "txtEmax"
         Me.txtEmax.Size = New System.Drawing.Size(200, 20)
         '
         'ButtonOK
         '
         Me.ButtonOK.DialogResult = System.Windows.Forms.DialogResult.OK
-        Me.ButtonOK.Location = New System.Drawing.Point(248, 227)
+        Me.ButtonOK.Location = New System.Drawing.Point(278, 227)
         Me.ButtonOK.Name = "ButtonOK"
         Me.ButtonOK.Size = New System.Drawing.Size(88, 28)
         Me.ButtonOK.Text = "Salva"
@@ -176,7 +176,7 @@ Partial Class FormTratte
         'ButtonAnnulla
         '
         Me.ButtonAnnulla.DialogResult = System.Windows.Forms.DialogResult.Cancel
-        Me.ButtonAnnulla.Location = New System.Drawing.Point(342, 227)
+        Me.ButtonAnnulla.Location = New System.Drawing.Point(372, 227)
         Me.ButtonAnnulla.Name = "ButtonAnnulla"
         Me.ButtonAnnulla.Size = New System.Drawing.Size(88, 28)
         Me.ButtonAnnulla.Text = "Annulla"
@@ -185,7 +185,7 @@ Partial Class FormTratte
         '
         Me.AcceptButton = Me.ButtonOK
         Me.CancelButton = Me.ButtonAnnulla
-        Me.ClientSize = New System.Drawing.Size(442, 267)
+        Me.ClientSize = New System.Drawing.Size(472, 267)
         Me.Controls.AddRange(New System.Windows.Forms.Control() {Me.Label1, Me.TextBoxNomeTracciato, Me.Label2, Me.txtPrgStart, Me.Label3, Me.cmbTipo, Me.Label4, Me.txtPrgEnd, Me.Label5, Me.cmbNE, Me.Label6, Me.txtVmin, Me.Label7, Me.txtVmax, Me.Label8, Me.txtImax, Me.Label9, Me.txtEmax, Me.ButtonOK, Me.ButtonAnnulla})
         Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedDialog
         Me.MaximizeBox = False
