@@ -164,11 +164,13 @@ OK")
 
     <Test>
     Public Sub FailedCantCheckLeavesTheCantAsItWas()
-        ' Section 1's curve gets 160 · 1500 / 1800 m; then section 2 has no "Dati2" and the check fails.
-        Dim printed As String = Run("VerificaSopraelevFerr", JObject.Parse(File.ReadAllText(Path.Combine(bin, "drawings", "senzaDati2.json"))))
+        ' Rmin and Dmax are there but no "Dati2": section 1's curve gets 160 · 1500 / 1200 m, then section 2 fails.
+        Dim drawing As JObject = Ferrovia()
+        drawing("objects")(0)("xdata")("C3DCKFERIT") = JArray.Parse("[[1000, ""Dati1=160,1500,160""], [1000, ""Rmin=1121.58""], [1000, ""Dmax=160""]]")
+        Dim printed As String = Run("VerificaSopraelevFerr", drawing)
 
         StringAssert.Contains("ERRORE: ", printed)
-        Assert.That(saved("objects")(0)("cantCurves")(0)("criticalStations").Select(Function(s) CDbl(s("appliedCANT"))), [Is].EqualTo({0, 0.12, 0.12, 0}))
+        Assert.That(saved("objects")(0)("cantCurves")(0)("criticalStations").Select(Function(s) CDbl(s("appliedCANT"))), [Is].EqualTo({0, 0.13, 0.13, 0}))
     End Sub
 
     <Test>
