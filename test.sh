@@ -14,7 +14,8 @@ export MONO_IOMAP=all
 dotnet build Civil3DToolkit.slnx -nologo -v q
 runner=${NUGET_PACKAGES:-$HOME/.nuget/packages}/nunit.consolerunner/3.22.0/tools/nunit3-console.exe
 mapfile -t suites < <(find . -path '*/bin/Debug/*' -name '*.Tests.dll' | sort)
-xvfb-run -a mono "$runner" --inprocess --noheader --result=TestResult.xml "${suites[@]}" || true
+# The X server does not reset when its last client leaves, so a window opened in that moment is not refused.
+xvfb-run -a -s "-screen 0 1280x1024x8 -noreset" mono "$runner" --inprocess --noheader --result=TestResult.xml "${suites[@]}" || true
 python3 - <<'PY'
 import sys, xml.etree.ElementTree as ET
 run = ET.parse("TestResult.xml").getroot()
