@@ -474,13 +474,13 @@ namespace Autodesk.AutoCAD.DynamoNodes
                         else if (civil is a.SectionalDataBandLabelGroup)
                         {
                             Consulting.Log.Instance.Info("SectionalDataBandLabelGroup");
-                            obj = styleRoot.BandStyles.SectionViewSectionDataBandStyles[styleName];
+                            obj = styleRoot.BandStyles.ProfileViewSectionalDataBandStyles[styleName];
                         }
                         else if (civil is a.SectionDataBandLabelGroup)
                         {
                             Consulting.Log.Instance.Info("SectionDataBandLabelGroup");
-                            // Sectional and section data band label groups both read the section
-                            // view section data band collection.
+                            // Section data band label groups read the section view section data
+                            // band collection.
                             obj = styleRoot.BandStyles.SectionViewSectionDataBandStyles[styleName];
                         }
                         else if (civil is a.SectionGradeBreakLabelGroup)
