@@ -40,9 +40,11 @@ namespace Autodesk.AutoCAD.DynamoNodes
             var ed = document.AcDocument.Editor;
             var ppo = new Autodesk.AutoCAD.EditorInput.PromptPointOptions("\nPick a Point...");
             ((Autodesk.AutoCAD.EditorInput.PromptCornerOptions)ppo).AllowNone = false;
-            // The prompt status is never checked; on cancel, Value still supplies a point, which
-            // is converted and returned.
-            var cadPoint = ed.GetPoint(ppo).Value;
+            // On cancel or any status other than OK, no point is converted and null is returned.
+            var ppr = ed.GetPoint(ppo);
+            if (ppr.Status != Autodesk.AutoCAD.EditorInput.PromptStatus.OK)
+                return _point;
+            var cadPoint = ppr.Value;
             _point = Dy.ToPoint(cadPoint);
             return _point;
         }
@@ -63,9 +65,8 @@ namespace Autodesk.AutoCAD.DynamoNodes
             // Commit, so the read-only open leaves the drawing unchanged.
             using (document.AcDocument.LockDocument())
             {
-                // Disposing this using block disposes the document's own Database, so every call
-                // ends by disposing it.
-                using (var dwgDb = document.AcDocument.Database)
+                // The document's own Database is borrowed here and left open for the drawing.
+                var dwgDb = document.AcDocument.Database;
                 {
                     using (var trans = dwgDb.TransactionManager.StartTransaction())
                     {
@@ -132,7 +133,7 @@ namespace Autodesk.AutoCAD.DynamoNodes
             Object _object = null;
             using (document.AcDocument.LockDocument())
             {
-                using (var dwgDb = document.AcDocument.Database)
+                var dwgDb = document.AcDocument.Database;
                 {
                     using (var trans = dwgDb.TransactionManager.StartTransaction())
                     {
