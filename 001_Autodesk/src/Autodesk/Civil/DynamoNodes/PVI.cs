@@ -118,9 +118,9 @@ namespace Autodesk.Civil.DynamoNodes
                     }
                     break;
                 }
-            // The same wrapper is always returned, even when nothing was set, and its cached
-            // fields keep their old values.
-            return this;
+            // A new wrapper is always returned, even when nothing was set, and its cached
+            // fields are read afresh from the wrapped PVI.
+            return new PVI(_internal);
         }
 
         public override string ToString()
