@@ -642,10 +642,10 @@ namespace Autodesk.Civil.DynamoNodes.PipeNetworks
             {
                 throw new Exception("dimenions must be an integer between 0 and 2");
             }
-            // This resolves and re-applies the current size before the search. The search then
-            // reads this.PartSize again, so it scans the family of the first size found under this
-            // name.
-            this.SetSize(this.PartSize);
+            // This resolves the current size in the structure's own family and re-applies it
+            // before the search, which then scans that same family.
+            PartSize currentSize = this.OwnPartSize();
+            this.SetSize(currentSize);
             PartSize partSize = null;
             try
             {
@@ -658,7 +658,7 @@ namespace Autodesk.Civil.DynamoNodes.PipeNetworks
                     // value is not reset for each size. A size whose field read fails after an
                     // earlier success reuses the previous value and is still weighed.
                     double value = -1;
-                    foreach (PartSize ps in Selection.PartSizes(this.PartSize.PartFamily))
+                    foreach (PartSize ps in Selection.PartSizes(currentSize.PartFamily))
                     {
                         Autodesk.Civil.DatabaseServices.PartDataField pdf = null;
                         if (dimension == 0)
@@ -761,6 +761,33 @@ namespace Autodesk.Civil.DynamoNodes.PipeNetworks
             // context.
             Structure structure = this.SetSize(partSize);
             return structure;
+        }
+
+        private PartSize OwnPartSize()
+        {
+            ObjectId familyId = Internal.PartFamilyId;
+            foreach (PartsList pl in Selection.PartsLists(Autodesk.AutoCAD.DynamoNodes.Document.Current))
+            {
+                try
+                {
+                    foreach (PartFamily pf in Selection.PartStructureFamilies(pl))
+                    {
+                        if (pf.Internal.ObjectId == familyId)
+                        {
+                            PartSize ps = Selection.PartSizeByName(pf, this._partSizeName);
+                            if (ps != null)
+                            {
+                                return ps;
+                            }
+                        }
+                    }
+                }
+                catch (Exception e)
+                {
+                    Autodesk.Consulting.Log.Instance.Exception(e);
+                }
+            }
+            return this.PartSize;
         }
         #endregion
 
