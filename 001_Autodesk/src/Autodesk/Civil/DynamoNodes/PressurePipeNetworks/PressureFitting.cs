@@ -60,7 +60,7 @@ namespace Autodesk.Civil.DynamoNodes.PressurePipeNetworks
 
                 var curves = new List<Autodesk.DesignScript.Geometry.Curve>();
                 Autodesk.Civil.DatabaseServices.PressureFitting fitting = Internal;
-                using (Database db = fitting.Database)
+                Database db = fitting.Database;
                 {
                     using (Transaction tr = db.TransactionManager.StartTransaction())
                     {
@@ -70,8 +70,8 @@ namespace Autodesk.Civil.DynamoNodes.PressurePipeNetworks
                         // detailed plan view before exploding, so the exploded block carries the
                         // detailed plan geometry rather than a simplified symbol.
                         foreach (ObjectId id in CivilApplication.ActiveDocument.Styles.GetPressureFittingStyles()) {
-                            PressureFittingStyle pfs = (tr.GetObject(id, OpenMode.ForRead)) as PressureFittingStyle;
-                            pfs.PlanOption.ViewOptions = PressureFittingPlanViewType.Detailed;
+                            PressureFittingStyle pfs = (tr.GetObject(id, OpenMode.ForWrite)) as PressureFittingStyle;
+                            if (pfs != null) pfs.PlanOption.ViewOptions = PressureFittingPlanViewType.Detailed;
                         }
 
                         DBObjectCollection objCol = new DBObjectCollection();
@@ -101,7 +101,7 @@ namespace Autodesk.Civil.DynamoNodes.PressurePipeNetworks
                                                     if (subobj == null) {
                                                         continue;
                                                     } else if (subobj is Autodesk.AutoCAD.DatabaseServices.Curve) {
-                                                        Autodesk.AutoCAD.DatabaseServices.Curve sc = subobj as Autodesk.AutoCAD.DatabaseServices.Curve;
+                                                        Autodesk.AutoCAD.DatabaseServices.Curve sc = (Autodesk.AutoCAD.DatabaseServices.Curve)subobj.Clone();
                                                         // Curves are stored in the nested block's own
                                                         // coordinates, so they are first placed by the
                                                         // nested block transform and then shifted by the
@@ -147,7 +147,7 @@ namespace Autodesk.Civil.DynamoNodes.PressurePipeNetworks
             get
             {
                 Autodesk.Civil.DatabaseServices.PressureFitting fitting = Internal;
-                using (Database db = fitting.Database)
+                Database db = fitting.Database;
                 {
                     using (Transaction tr = db.TransactionManager.StartTransaction())
                     {
