@@ -227,7 +227,7 @@ namespace Autodesk.Civil.DynamoNodes.PressurePipeNetworks
                 // The body is read again on every get, so the solid reflects the pipe's current
                 // shape rather than the one at construction.
                 var pipe = Internal;
-                using (var database = pipe.Database)
+                var database = pipe.Database;
                 using (var tr = database.TransactionManager.StartTransaction())
                 {
                     // The pipe is opened for write only while the body is read and is set back to
