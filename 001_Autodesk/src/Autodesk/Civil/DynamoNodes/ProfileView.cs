@@ -153,7 +153,9 @@ namespace Autodesk.Civil.DynamoNodes
                 }
 
                 //Check Name for Duplication
-                var OccurenceCount = dc.Transaction.GetAllObjects().Cast<DBObject>().Where(x => x is DatabaseServices.ProfileView && ((DatabaseServices.ProfileView)x).Name.StartsWith(profileViewName)).Count();
+                var bt = (BlockTable)dc.Transaction.GetObject(dc.Database.BlockTableId, OpenMode.ForRead);
+                var modelSpace = (BlockTableRecord)dc.Transaction.GetObject(bt[BlockTableRecord.ModelSpace], OpenMode.ForRead);
+                var OccurenceCount = modelSpace.Cast<ObjectId>().Select(id => dc.Transaction.GetObject(id, OpenMode.ForRead)).Where(x => x is DatabaseServices.ProfileView && ((DatabaseServices.ProfileView)x).Name.StartsWith(profileViewName)).Count();
                 // Any earlier " - (n)" suffix is stripped, then the count is appended. With "PV"
                 // and "PV - (1)" present, the new name is "PV - (2)".
                 if (OccurenceCount > 0) { Log.Instance.Warning($"Profile View Name '{profileViewName}' already in use"); profileViewName = profileViewName.Split(new string[] { " - (" }, System.StringSplitOptions.None)[0] + string.Format(" - ({0})", OccurenceCount); Log.Instance.Warning($"New Profile View Name: {profileViewName}"); }
@@ -161,7 +163,7 @@ namespace Autodesk.Civil.DynamoNodes
                 //Create Profile View
                 try
                 {
-                    // A failed creation is only logged, and pv stays null when wrapped below.
+                    // A failed creation is only logged, and null is returned below.
                     ObjectId pvObjectId = Autodesk.Civil.DatabaseServices.ProfileView.Create(alignment.InternalObjectId, insertPoint.ToPoint3d(), profileViewName, pvBandStyleId, pvStyleId);
                     // Opened for write so later setters on this wrapper can modify it.
                     pv = dc.Transaction.GetObject(pvObjectId, OpenMode.ForWrite) as DatabaseServices.ProfileView;
@@ -171,6 +173,7 @@ namespace Autodesk.Civil.DynamoNodes
                     Log.Instance.Exception(e);
                 }                
             }
+            if (pv == null) return null;
             ProfileView ProfileView = new ProfileView(pv, true);
             return ProfileView;
         }
