@@ -463,7 +463,7 @@ namespace Autodesk.Civil.DynamoNodes
                             {
                                 using (doc.LockDocument())
                                 {
-                                    using (Autodesk.AutoCAD.DatabaseServices.Database db = doc.Database)
+                                    Autodesk.AutoCAD.DatabaseServices.Database db = doc.Database;
                                     {
                                         using (Autodesk.AutoCAD.DatabaseServices.Transaction tr = db.TransactionManager.StartTransaction())
                                         {
