@@ -55,8 +55,8 @@ namespace Autodesk.Consulting
             // Find files that match the search pattern, user can change lemma to e.g., "*.pdf" or "*.xml".
             try
             {
-                // An unreadable folder is logged and skipped, but its subfolders are still listed
-                // next and may throw.
+                // An unreadable folder is logged and skipped; listing its subfolders is attempted
+                // next.
                 files.AddRange(root.GetFiles(lemma));
             }
             catch (UnauthorizedAccessException ex)
@@ -75,9 +75,21 @@ namespace Autodesk.Consulting
                     Console.WriteLine(fi.FullName);
                 }
 
-                // GetDirectories is outside the try, so access or missing-folder errors here
-                // propagate to the caller.
-                subDirs = root.GetDirectories();
+                // Access or missing-folder errors here are logged and the subfolders skipped.
+                try
+                {
+                    subDirs = root.GetDirectories();
+                }
+                catch (UnauthorizedAccessException ex)
+                {
+                    Log.Instance.Exception(ex);
+                    subDirs = new System.IO.DirectoryInfo[0];
+                }
+                catch (System.IO.DirectoryNotFoundException e)
+                {
+                    Console.WriteLine(e.Message);
+                    subDirs = new System.IO.DirectoryInfo[0];
+                }
 
                 foreach (System.IO.DirectoryInfo dirInfo in subDirs)
                 {
@@ -205,16 +217,16 @@ namespace Autodesk.Consulting
             }
             else if (input is string)
             {
-                // Strings and lists all map to color index 254, regardless of their content.
-                color = GetColorByInt(254);
+                // Strings are color names; string lists are book/color name pairs; int lists are RGB components.
+                color = GetColorByName((string)input);
             }
             else if (input is List<string>)
             {
-                color = GetColorByInt(254);
+                color = GetColorByListString((List<string>)input);
             }
             else if (input is List<int>)
             {
-                color = GetColorByInt(254);
+                color = GetColorByComponents((List<int>)input);
             }
             else
             {
