@@ -313,9 +313,10 @@ namespace Collaboration.BIM360
 				// A pin is built when any one coordinate is not "NaN", so a partly set location
 				// still reaches double.Parse; InvariantCulture keeps "1.5" from being read as 15
 				// on machines that use a comma decimal separator.
-				if ((string)jissue["attributes"]["pushpin_attributes"]["location"]["x"] != "NaN" ||
+				if (jissue["attributes"]["pushpin_attributes"] is JObject &&
+					((string)jissue["attributes"]["pushpin_attributes"]["location"]["x"] != "NaN" ||
 					(string)jissue["attributes"]["pushpin_attributes"]["location"]["y"] != "NaN" ||
-					(string)jissue["attributes"]["pushpin_attributes"]["location"]["z"] != "NaN")
+					(string)jissue["attributes"]["pushpin_attributes"]["location"]["z"] != "NaN"))
 				{
 					double x = double.Parse((string)jissue["attributes"]["pushpin_attributes"]["location"]["x"], CultureInfo.InvariantCulture);
 					double y = double.Parse((string)jissue["attributes"]["pushpin_attributes"]["location"]["y"], CultureInfo.InvariantCulture);
