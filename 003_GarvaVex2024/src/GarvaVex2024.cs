@@ -451,7 +451,7 @@ namespace GarvaVex2024
             {
                 // TopTransaction is the transaction the caller has already started. With none open
                 // it is null, the GetObject call throws, and the catch below reports the error.
-                using (Transaction trans = m_TransactionManager.TopTransaction)
+                Transaction trans = m_TransactionManager.TopTransaction;
                 {
                     // Find model space
                     BlockTable btable = trans.GetObject(m_Database.BlockTableId, OpenMode.ForRead) as BlockTable;
@@ -491,12 +491,12 @@ namespace GarvaVex2024
             Polyline polyline = null;
             try
             {
-                using (Transaction trans = m_TransactionManager.TopTransaction)
+                Transaction trans = m_TransactionManager.TopTransaction;
                 {
                     // Find model space
                     BlockTable btable = trans.GetObject(m_Database.BlockTableId, OpenMode.ForRead) as BlockTable;
                     BlockTableRecord msBTR = trans.GetObject(btable[BlockTableRecord.ModelSpace], OpenMode.ForWrite) as BlockTableRecord;
-                    using (polyline = new Polyline())
+                    polyline = new Polyline();
                     {
                         double a1 = puntoInizio.GetVectorTo(puntoMedio).Angle;
                         double a2 = puntoMedio.GetVectorTo(puntoFine).Angle;
@@ -529,12 +529,12 @@ namespace GarvaVex2024
             Polyline polyline = null;
             try
             {
-                using (Transaction trans = m_TransactionManager.TopTransaction)
+                Transaction trans = m_TransactionManager.TopTransaction;
                 {
                     // Find model space
                     BlockTable btable = trans.GetObject(m_Database.BlockTableId, OpenMode.ForRead) as BlockTable;
                     BlockTableRecord msBTR = trans.GetObject(btable[BlockTableRecord.ModelSpace], OpenMode.ForWrite) as BlockTableRecord;
-                    using (polyline = new Polyline())
+                    polyline = new Polyline();
                     {
                         for (int i = 0; i < punti.Count; i++)
                         {
@@ -561,7 +561,7 @@ namespace GarvaVex2024
             Polyline3d polyline = null;
             try
             {
-                using (Transaction trans = m_TransactionManager.TopTransaction)
+                Transaction trans = m_TransactionManager.TopTransaction;
                 {
                     // Find model space
                     BlockTable btable = trans.GetObject(m_Database.BlockTableId, OpenMode.ForRead) as BlockTable;
