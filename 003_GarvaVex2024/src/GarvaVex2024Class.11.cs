@@ -625,7 +625,7 @@ namespace GarvaVex2024
                 }
 
                 // restituzione veloicità di progetto            
-                if (Radius < RMax && Radius > RMin20)
+                if (Radius < RMax && Radius >= RMin20)
                 {
                     // Design speed from the curve equilibrium V = sqrt(127.098 * R * (q + f)),
                     // with q given in percent and divided by 100. For example, R 300, QMax 7 and f
@@ -865,7 +865,7 @@ namespace GarvaVex2024
                 }
 
                 // restituzione veloicità di progetto            
-                if (Radius < RMax && Radius > RMin20)
+                if (Radius < RMax && Radius >= RMin20)
                 {
                     // calcolo di f "provvisorio"
                     double dFt = leggeFT(VpMax, ftlist);
@@ -953,7 +953,7 @@ namespace GarvaVex2024
             try
             {
                 // inizzaializza la transazione
-                using (Transaction trans = m_TransactionManager.TopTransaction)
+                Transaction trans = m_TransactionManager.TopTransaction;
                 {
                     // -------------------------------------------
                     // carica la lista di profili connessi al tracciato
