@@ -34,7 +34,7 @@ namespace GarvaVex2024
         {
             try
             {
-                using (Transaction trans = m_TransactionManager.TopTransaction)
+                Transaction trans = m_TransactionManager.TopTransaction;
                 {
                     ////////////////////////////////////////////////////////////////////////////////
                     ////////////////// selezione dello stile di vista in base al tipo //////////////
@@ -291,9 +291,9 @@ namespace GarvaVex2024
         {
             try
             {
-                // TopTransaction is assumed to have been opened by the caller. The using block
-                // disposes it when this method exits.
-                using (Transaction trans = m_TransactionManager.TopTransaction)
+                // TopTransaction is assumed to have been opened by the caller, which also
+                // commits or disposes it.
+                Transaction trans = m_TransactionManager.TopTransaction;
                 {
                     ProfileViewStyleCollection collection = m_CivilDoc.Styles.ProfileViewStyles;
                     ObjectId entId = ObjectId.Null;
@@ -347,8 +347,8 @@ namespace GarvaVex2024
         {
             try
             {
-                // Same transaction as the caller; it is disposed on return.
-                using (Transaction trans = m_TransactionManager.TopTransaction)
+                // Same transaction as the caller; the caller commits or disposes it.
+                Transaction trans = m_TransactionManager.TopTransaction;
                 {
                     ////////////////////////////////////////////////////////////////////////////////
                     //////////////////////////// creo un band style set ////////////////////////////
