@@ -560,9 +560,9 @@ namespace GarvaVex2024
         {
             try
             {
-                // This uses the already open top transaction, which the using block disposes at
-                // its end. It is never committed here.
-                using (Transaction tr = m_TransactionManager.TopTransaction)
+                // This uses the already open top transaction, which stays open for the caller to
+                // commit. It is never committed here.
+                Transaction tr = m_TransactionManager.TopTransaction;
                 {
                     ProfileStyleCollection ProfileStyles = m_CivilDoc.Styles.ProfileStyles;
 
@@ -619,7 +619,7 @@ namespace GarvaVex2024
                     dStyle.Color = color;
                     // Convert.ToChar(10) is a line feed, which ends the command-line message.
                     m_Editor.WriteMessage("Stile profilo creato!" + Convert.ToChar(10).ToString());
-                } // Dispose of the transaction
+                } // The transaction stays with the caller
             }
             catch (System.SystemException ex)
             {
@@ -636,7 +636,7 @@ namespace GarvaVex2024
         /// </summary>
         public bool WriteObjectXDATA(string tipo)
         {
-            using (Transaction myT = m_TransactionManager.TopTransaction)
+            Transaction myT = m_TransactionManager.TopTransaction;
             {
                 //gestione xdata
                 RegAppTable rat = myT.GetObject(m_Database.RegAppTableId, OpenMode.ForWrite) as RegAppTable;
