@@ -740,7 +740,7 @@ public partial class GarvaVex2024Class : IExtensionApplication
             var tm
                 = m_TransactionManager;
             // Works in the transaction already open on the drawing. It does not start a new one.
-            using var trans
+            var trans
                 = tm.TopTransaction;
             // Apre il blocco ModelSpace
             var blockTable
