@@ -651,7 +651,7 @@ namespace GarvaVex2024
 				PromptPointResult resPoint = ed.GetPoint("\nSeleziona punto di inserimento della tabella: ");
 				if (resPoint.Status == PromptStatus.OK)
 				{
-					using (var tr = m_TransactionManager.TopTransaction)
+					var tr = m_TransactionManager.TopTransaction;
 					{
 						var dict = (DBDictionary)tr.GetObject(db.TableStyleDictionaryId, OpenMode.ForRead);
 						if (!dict.Contains(TABLE_TRACKLOSS_STYLE_NAME))
@@ -765,7 +765,7 @@ namespace GarvaVex2024
 			try
 			{
 				CivilDocument civilDoc = CivilApplication.ActiveDocument;
-				using (var tr = m_TransactionManager.TopTransaction)
+				var tr = m_TransactionManager.TopTransaction;
 				{
 					var groupIds = m_Alignment.GetSampleLineGroupIds();
 					for (int i = 0; i < groupIds.Count; i++)
