@@ -106,7 +106,7 @@ namespace GarvaVex2024
             {
                 CivilDocument m_Civil3DDoc = CivilApplication.ActiveDocument;
                 //Studio la geometria dei collegamenti in corrispondenza di ogni sezione
-                using (Transaction m_transaction = m_TransactionManager.TopTransaction)
+                using (Transaction m_transaction = m_TransactionManager.StartTransaction())
                 {
                     ObjectIdCollection m_SampleLineIdList = m_Alignment.GetSampleLineGroupIds();
                     for (int j = 0; j < m_SampleLineIdList.Count; j++)
