@@ -32,7 +32,7 @@ namespace GarvaVex2024
             {
                 // Uses the caller's top transaction, so the profiles created and erased here are
                 // committed or rolled back with the caller's work.
-                using (Autodesk.AutoCAD.DatabaseServices.Transaction ts = m_TransactionManager.TopTransaction)
+                Autodesk.AutoCAD.DatabaseServices.Transaction ts = m_TransactionManager.TopTransaction;
                 {
                     // PROFILE_NAME is a shared field. Both this method and later lookups rely on
                     // the full names built from it, so any change to this format must be matched
@@ -137,6 +137,9 @@ namespace GarvaVex2024
                             m_VisMinProfile = ts.GetObject(VisMinProfileId, OpenMode.ForWrite) as Autodesk.Civil.DatabaseServices.Profile;
                             m_VisMinProfile.Erase();
                         }
+                        m_VisProfile = null;
+                        m_VisEffProfile = null;
+                        m_VisMinProfile = null;
                     }
 
                     if (datiVisR != null)
@@ -215,6 +218,9 @@ namespace GarvaVex2024
                             m_VisMinProfileR = ts.GetObject(VisMinProfileIdR, OpenMode.ForWrite) as Autodesk.Civil.DatabaseServices.Profile;
                             m_VisMinProfileR.Erase();
                         }
+                        m_VisProfileR = null;
+                        m_VisEffProfileR = null;
+                        m_VisMinProfileR = null;
                     }
                 }
             }
@@ -233,7 +239,7 @@ namespace GarvaVex2024
         public ObjectId getProfiloID(string nome)
         {
             ObjectId rc = ObjectId.Null;
-            using (Autodesk.AutoCAD.DatabaseServices.Transaction ts = m_TransactionManager.TopTransaction)
+            Autodesk.AutoCAD.DatabaseServices.Transaction ts = m_TransactionManager.TopTransaction;
             {
                 ObjectIdCollection oProfileIdCol = m_Alignment.GetProfileIds();
                 foreach (ObjectId oProfileID in oProfileIdCol)
@@ -259,7 +265,7 @@ namespace GarvaVex2024
         {
             try
             {
-                using (Autodesk.AutoCAD.DatabaseServices.Transaction ts = m_TransactionManager.TopTransaction)
+                Autodesk.AutoCAD.DatabaseServices.Transaction ts = m_TransactionManager.TopTransaction;
                 {
                     // The vertical range starts at 0/0 and is widened from whichever profile
                     // fields are set. Fields left null from earlier runs are skipped.
@@ -360,12 +366,13 @@ namespace GarvaVex2024
                         foreach (ObjectId id in oProfileViewIdCol)
                         {
                             oProfileView = ts.GetObject(id, OpenMode.ForWrite) as Autodesk.Civil.DatabaseServices.ProfileView;
-                            // A view for this diagram type and lane, in either direction, is
-                            // treated as the main view. The last match found wins.
+                            // Views for this diagram type and lane, in either direction, are not
+                            // hidden here. Only the current direction's view becomes the main view.
                             if (oProfileView.Name == ("Diagramma visibilità - " + tipoDiagramma + " - Corsia DX" + corsia + " - " + m_Alignment.Name) ||
                                 oProfileView.Name == ("Diagramma visibilità - " + tipoDiagramma + " - Corsia SX" + corsia + " - " + m_Alignment.Name))
                             {
-                                oProfileViewMain = oProfileView;
+                                if (oProfileView.Name == (PROFILE_VIEW_NAME + " - " + m_Alignment.Name))
+                                    oProfileViewMain = oProfileView;
                             }
                             else
                             {
