@@ -7,6 +7,7 @@ using System.Data.OleDb;
 
 using System.IO;
 using System.Xml;
+using System.Globalization;
 
 
 using Autodesk.AutoCAD.Runtime;
@@ -78,15 +79,15 @@ namespace GarvaVex2024
                                     break;
                                 case ProfileEntityType.Circular:
                                     Autodesk.Civil.DatabaseServices.ProfileCircular datoAltCir2 = (Autodesk.Civil.DatabaseServices.ProfileCircular)datiAlt.Entities[v];
-                                    pend = datoAltCir2.GradeIn * 100;
+                                    pend = -(datoAltCir2.GradeIn * 100);
                                     break;
                                 case ProfileEntityType.ParabolaAsymmetric:
                                     Autodesk.Civil.DatabaseServices.ProfileParabolaAsymmetric datoAltPa12 = (Autodesk.Civil.DatabaseServices.ProfileParabolaAsymmetric)datiAlt.Entities[v];
-                                    pend = datoAltPa12.GradeIn * 100;
+                                    pend = -(datoAltPa12.GradeIn * 100);
                                     break;
                                 case ProfileEntityType.ParabolaSymmetric:
                                     Autodesk.Civil.DatabaseServices.ProfileParabolaSymmetric datoAltPs12 = (Autodesk.Civil.DatabaseServices.ProfileParabolaSymmetric)datiAlt.Entities[v];
-                                    pend = datoAltPs12.GradeIn * 100;
+                                    pend = -(datoAltPs12.GradeIn * 100);
                                     break;
                             }
                         }
@@ -388,7 +389,8 @@ namespace GarvaVex2024
                     // Linear interpolation between entry i-1 (the higher speed) and entry i. With
                     // (v=100, fl=0.40) and (v=80, fl=0.44), a speed of 90 gives 0.44 -
                     // 10*(0.04/20) = 0.42.
-                    res = fl[i].fl - (vel - fl[i].v) * ((fl[i].fl - fl[i - 1].fl) / (fl[i - 1].v - fl[i].v));
+                    if (i == 0) res = fl[0].fl;
+                    else res = fl[i].fl - (vel - fl[i].v) * ((fl[i].fl - fl[i - 1].fl) / (fl[i - 1].v - fl[i].v));
                     break;
                 }
             }
@@ -517,9 +519,9 @@ namespace GarvaVex2024
 
                             String[] parsedLine = line.Split(',');
                             // The "m" unit and the "+" separator are removed, so "1+250.00m"
-                            // becomes 1250.00. The parse follows the current culture's decimal
+                            // becomes 1250.00. The parse uses a dot as the decimal
                             // separator.
-                            temp.StartStation = Convert.ToDouble(parsedLine[0].Replace("m", "").Replace("+", ""));
+                            temp.StartStation = Convert.ToDouble(parsedLine[0].Replace("m", "").Replace("+", ""), CultureInfo.InvariantCulture);
 
                             // Rows whose last field is "No" all take the sight distance of the
                             // first such row in the file, which is latched once in tmpS.
@@ -527,13 +529,13 @@ namespace GarvaVex2024
                             {
                                 if (tmpS == -1)
                                 {
-                                    tmpS = Convert.ToDouble(parsedLine[1].Replace("m", ""));
+                                    tmpS = Convert.ToDouble(parsedLine[1].Replace("m", ""), CultureInfo.InvariantCulture);
                                 }
                                 temp.SightDistance = tmpS;
                             }
                             else
                             {
-                                temp.SightDistance = Convert.ToDouble(parsedLine[1].Replace("m", ""));
+                                temp.SightDistance = Convert.ToDouble(parsedLine[1].Replace("m", ""), CultureInfo.InvariantCulture);
                             }
                             // The minimum distance starts at zero and is filled in later by the
                             // calcolaVisibilita methods.
