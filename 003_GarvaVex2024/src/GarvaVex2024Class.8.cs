@@ -22,10 +22,8 @@ namespace GarvaVex2024
         {
             try
             {
-                // Disposing the top transaction at the end of this block ends it, so nothing after
-                // this method can keep using it.
+                // Uses the caller's top transaction, which stays open for the caller to commit.
                 Transaction tr = m_TransactionManager.TopTransaction;
-                using (tr)
                 {
                     ObjectIdCollection alignIds = m_CivilDoc.GetAlignmentIds();
 
@@ -602,8 +600,8 @@ namespace GarvaVex2024
                                     {
                                         myAlignmentSubEntity tmpClothoid = (myAlignmentSubEntity)tmpStruct;
                                         // The sign for spirals comes from their direction, with
-                                        // right-hand spirals plotted as negative values.
-                                        if (tmpClothoid.Direction == SpiralDirectionType.DirectionRight)
+                                        // left-hand spirals plotted as negative values.
+                                        if (tmpClothoid.Direction == SpiralDirectionType.DirectionLeft)
                                             numInterval = -1;
                                         // drawing clothoid
                                         if (!Double.IsInfinity(tmpClothoid.RadiusIn))
