@@ -51,7 +51,7 @@ namespace GarvaVex2024
 
             try
             {
-                using (Transaction trans = m_TransactionManager.TopTransaction)
+                Transaction trans = m_TransactionManager.TopTransaction;
                 {
                     // The profile name is taken from the alignment's name, so renaming the
                     // alignment creates a new speed profile on the next run.
@@ -1765,10 +1765,10 @@ namespace GarvaVex2024
                         {
                             DesignSpeed a = m_Alignment.DesignSpeeds[ii - 1];
                             DesignSpeed b = m_Alignment.DesignSpeeds[ii];
-                            // The tangent is passed the later knob first and the earlier one
+                            // The tangent is passed the earlier knob first and the later one
                             // second.
-                            Autodesk.AutoCAD.Geometry.Point2d c = new Autodesk.AutoCAD.Geometry.Point2d(b.Station, b.Value);
-                            Autodesk.AutoCAD.Geometry.Point2d d = new Autodesk.AutoCAD.Geometry.Point2d(a.Station, a.Value);
+                            Autodesk.AutoCAD.Geometry.Point2d c = new Autodesk.AutoCAD.Geometry.Point2d(a.Station, a.Value);
+                            Autodesk.AutoCAD.Geometry.Point2d d = new Autodesk.AutoCAD.Geometry.Point2d(b.Station, b.Value);
                             ProfileTangent e = m_SpeedProfile.Entities.AddFixedTangent(c, d);
                         }
                     }
