@@ -24,6 +24,7 @@ namespace GarvaVex2024
         public string alignmentName;
         public ObjectIdCollection ALM_IDS;
         public Alignment selTra = null;
+        private string selTraName = null;
         public Profile selVel = null, selAlt = null;
         public Editor editor = null;
         public Database db = null;
@@ -71,7 +72,7 @@ namespace GarvaVex2024
             // is not listed, which clears the selection.
             selTra = selNOModalTracciato("");
             if (selTra != null)
-                alignmentCombo.SelectedIndex = alignmentCombo.FindStringExact(selTra.Name.ToString());
+                alignmentCombo.SelectedIndex = alignmentCombo.FindStringExact(selTraName);
             else chiudiPanel();
         }
         public void verificaTracciato()
@@ -190,6 +191,8 @@ namespace GarvaVex2024
                     using (Transaction OTransaction = Application.DocumentManager.MdiActiveDocument.Database.TransactionManager.StartTransaction()) {
                         ObjectId OObjectId = OPrompt_entity_res.ObjectId;
                         OAcad_Dbobj = OTransaction.GetObject(OObjectId, OpenMode.ForRead) as Alignment;
+                        if (OAcad_Dbobj != null)
+                            selTraName = OAcad_Dbobj.Name;
                         OTransaction.Commit();
                     }
                 }
