@@ -70,6 +70,8 @@ namespace GarvaVex2024
 
                 if (ckAllarg.Checked)
                     calcAllarg = true;
+                else
+                    calcAllarg = false;
 
                 // The spin box limits this to 1–5, stored as text such as "3".
                 corsia = txtCorsia.Value.ToString();
