@@ -33,6 +33,7 @@ namespace GarvaVex
         public Database db;
         public string tipoCalcolo;
         public string nomefile_DM;
+        private string modelloClassiStradali;
         /// <summary>
         /// Blocks until OK or Annulla hides the form; Status stays CANCEL if the dialog is closed
         /// any other way.
@@ -90,9 +91,15 @@ namespace GarvaVex
             selTra = selNOModalTracciato("");
             if (selTra != null)
             {
+                string nomeTracciato;
+                using (Transaction tr = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument.Database.TransactionManager.StartTransaction())
+                {
+                    nomeTracciato = ((Alignment)tr.GetObject(selTra.ObjectId, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead)).Name;
+                    tr.Commit();
+                }
                 // FindStringExact returns -1 when the name is not listed, which clears the combo
                 // selection.
-                alignmentCombo.SelectedIndex = alignmentCombo.FindStringExact(selTra.Name.ToString());
+                alignmentCombo.SelectedIndex = alignmentCombo.FindStringExact(nomeTracciato.ToString());
             }
             else
                 chiudiPanel();
@@ -121,17 +128,18 @@ namespace GarvaVex
                 // shows the error.
                 if (tipoCalcolo == "R")
                 {
+                    if (nomefile_classi_stradali.Contains("#N#"))
+                        modelloClassiStradali = nomefile_classi_stradali;
                     if (criteriaFileName.Contains(nomefile_DM.Replace("#N#", "1"), StringComparison.InvariantCultureIgnoreCase))
                     {
-                        // This replaces the placeholder in the field itself, so after the first
-                        // match later calls find no "#N#" left and keep the first digit even if
-                        // another alignment matches the other variant.
-                        nomefile_classi_stradali = nomefile_classi_stradali.Replace("#N#", "1");
+                        // The field is rebuilt from the kept template with the placeholder, so
+                        // another alignment matching the other variant gets its own digit.
+                        nomefile_classi_stradali = modelloClassiStradali.Replace("#N#", "1");
                         ok = true;
                     }
                     else if (criteriaFileName.Contains(nomefile_DM.Replace("#N#", "2"), StringComparison.InvariantCultureIgnoreCase))
                     {
-                        nomefile_classi_stradali = nomefile_classi_stradali.Replace("#N#", "2");
+                        nomefile_classi_stradali = modelloClassiStradali.Replace("#N#", "2");
                         ok = true;
                     }
                 }
