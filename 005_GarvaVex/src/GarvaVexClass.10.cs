@@ -25,7 +25,7 @@ namespace GarvaVex
             try
             {
                 //Creazione Profilo Velocità
-                using (Transaction m_Transaction = m_TransactionManager.TopTransaction)
+                Transaction m_Transaction = m_TransactionManager.TopTransaction;
                 {
                     PROFILE_NAME = m_Alignment.Name;
                     ObjectIdCollection profileIds = m_Alignment.GetProfileIds();
@@ -46,7 +46,7 @@ namespace GarvaVex
                         string ProfileLayer = m_Alignment.Layer;
                         idvel = Autodesk.Civil.DatabaseServices.Profile.CreateByLayout(PROFILE_NAME + " - velocità", m_CivilDoc, m_Alignment.Name, ProfileLayer, PROFILE_STYLE_NAME, PROFILE_LABELSET_NAME);
                     }
-                    m_SpeedProfile = m_Transaction.GetObject(idvel, OpenMode.ForRead) as Profile;
+                    m_SpeedProfile = m_Transaction.GetObject(idvel, OpenMode.ForWrite) as Profile;
                     m_SpeedProfile.Entities.Clear();
 
                     //Attivazione DesignCheck
