@@ -782,15 +782,14 @@ namespace GarvaVex
                     }
                 }
 
-                // A radius exactly equal to RMin matches neither branch, so VP_RF stays 0 with no
-                // error message. A radius below RMin also stays 0, because the error branch above
+                // A radius below RMin stays 0, because the error branch above
                 // already set it.
-                if (Radius < RMax && Radius > RMin)
+                if (Radius < RMax && Radius >= RMin)
                 {//calcolo speed per Vp:V=127.Rmax = (Qmax/100+fni)*(raggio*127.098)
                     // Lateral-equilibrium formula V = sqrt(127 · R · (q + f)): QMax is a
                     // percentage, so it is divided by 100 before being added to fni. Example: QMax
                     // 7, fni 0.22, R 200 gives sqrt(0.29 · 200 · 127.098) ≈ 85.9. Only radii
-                    // strictly between RMin and RMax reach this branch.
+                    // from RMin up to, but not including, RMax reach this branch.
                     VP_RF = System.Math.Sqrt((QMax / 100 + fni) * (Radius * 127.098));
 
 
