@@ -242,10 +242,9 @@ namespace GarvaVex
                     }
                     // Speed comes from V = sqrt(127 × R × (q/100 + ft)), with V in km/h and R in
                     // m. Friction ft itself depends on V, so the formula is repeated until V
-                    // changes by no more than 0.1. A radius exactly equal to rMin matches neither
-                    // branch and keeps speed 0. The same happens when rMax is less than or equal
-                    // to rMin.
-                    if (Radius < rMax && Radius > rMin)
+                    // changes by no more than 0.1. A radius exactly equal to rMin also uses the
+                    // formula, unless rMax is less than or equal to rMin.
+                    if (Radius < rMax && Radius >= rMin)
                     {
                         // The first guess uses the friction at vpMax. It is then raised to at
                         // least vpMin before the iteration starts.
@@ -328,6 +327,29 @@ namespace GarvaVex
             return ftgr;
         }
 
+        private static void aggiungiSubEnt(ref myAlignmentSubEntity[] asub, AlignmentSubEntity ase, double start, double end)
+        {
+            if (end <= start) { return; }
+            myAlignmentSubEntity masub = new myAlignmentSubEntity();
+            masub.StartStation = start;
+            masub.EndStation = end;
+            if (ase.SubEntityType == AlignmentSubEntityType.Arc)
+            {
+                AlignmentSubEntityArc arc = (AlignmentSubEntityArc)ase;
+                masub.Radius = arc.Radius;
+                masub.Clockwise = arc.Clockwise;
+                masub.AlignementType = AlignmentSubEntityType.Arc;
+            }
+            else
+            {
+                masub.Radius = 0.0;
+                masub.Clockwise = true;
+                masub.AlignementType = AlignmentSubEntityType.Line;
+            }
+            Array.Resize(ref asub, asub.Length + 1);
+            asub[asub.Length - 1] = masub;
+        }
+
         /// <summary>
         /// Sets the elevation range of every profile view of m_Alignment to user-specified. The
         /// current minimum and maximum are read but not changed here.
@@ -337,10 +359,10 @@ namespace GarvaVex
 
             try
             {
-                // This uses the transaction already open on the manager, and the using block
-                // disposes of it when the loop ends. Any failure, including there being no open
+                // This uses the transaction already open on the manager and leaves it open for
+                // the caller. Any failure, including there being no open
                 // transaction, is reported as one message.
-                using (Transaction t = m_TransactionManager.TopTransaction)
+                Transaction t = m_TransactionManager.TopTransaction;
                 {
 
                     foreach (ObjectId id in m_Alignment.GetProfileViewIds())
@@ -522,10 +544,18 @@ namespace GarvaVex
                                             }
                                         }
                                     }
-                                    // The next stretch starts at this station even when the
-                                    // station lies outside the piece. This is only correct if the
+                                    // The next stretch starts at this station when the station
+                                    // lies inside the piece. This is only correct if the
                                     // DesignSpeeds stations are listed in increasing order.
-                                    mySubStartStation = m_Alignment.DesignSpeeds[k].Station;
+                                    if (ase.StartStation <= m_Alignment.DesignSpeeds[k].Station && ase.EndStation >= m_Alignment.DesignSpeeds[k].Station)
+                                        mySubStartStation = m_Alignment.DesignSpeeds[k].Station;
+                                }
+                                if (newSt)
+                                {
+                                    if (mySubStartStation >= finStation)
+                                        aggiungiSubEnt(ref asub, ase, mySubStartStation, ase.EndStation);
+                                    else if (ase.EndStation > finStation)
+                                        aggiungiSubEnt(ref asub, ase, finStation, ase.EndStation);
                                 }
                                 // A piece with no design-speed station inside it is copied whole,
                                 // but only if it starts at or after finStation.
@@ -809,7 +839,15 @@ namespace GarvaVex
                                             }
                                         }
                                     }
-                                    mySubStartStation = m_Alignment.DesignSpeeds[k].Station;
+                                    if (ase.StartStation <= m_Alignment.DesignSpeeds[k].Station && ase.EndStation >= m_Alignment.DesignSpeeds[k].Station)
+                                        mySubStartStation = m_Alignment.DesignSpeeds[k].Station;
+                                }
+                                if (newSt)
+                                {
+                                    if (ase.EndStation <= iniStation)
+                                        aggiungiSubEnt(ref asub, ase, mySubStartStation, ase.EndStation);
+                                    else if (mySubStartStation < iniStation)
+                                        aggiungiSubEnt(ref asub, ase, mySubStartStation, iniStation);
                                 }
                                 // A piece with no design-speed station inside it is copied whole,
                                 // but only if it ends at or before iniStation.
