@@ -425,7 +425,7 @@ namespace GarvaVex
                                     }
                                     else
                                     {
-                                        coeffRotaz2 = 45 / (curva2.Radius - ((LARG_CORSIA * NUM_CORSIE + DIST_CARR) / 2));
+                                        coeffRotaz2 = 45 / (curva2.Radius + ((LARG_CORSIA * NUM_CORSIE + DIST_CARR) / 2));
                                     }
                                 }
                                 if (RIDUZ_ALL > 0)
@@ -590,9 +590,9 @@ namespace GarvaVex
 
         public static void settaLayerCorr(string nomeLayer)
         {
-            // This relies on a top transaction already being open. Disposing it here through using
-            // ends that transaction, so callers must not use it afterwards.
-            using (Transaction myT = m_TransactionManager.TopTransaction)
+            // This relies on a top transaction already being open. It is not disposed here, so
+            // callers keep using it afterwards.
+            Transaction myT = m_TransactionManager.TopTransaction;
             {
                 Autodesk.AutoCAD.DatabaseServices.LayerTable lyrTbl;
                 lyrTbl = myT.GetObject(m_Database.LayerTableId, OpenMode.ForRead) as LayerTable;
