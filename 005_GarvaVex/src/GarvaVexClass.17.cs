@@ -38,8 +38,8 @@ namespace GarvaVex
 
                 // These methods work inside the transaction that is already on top of the
                 // transaction manager. A caller must have started one before calling.
-                using (Autodesk.AutoCAD.DatabaseServices.Transaction tr =
-                        myTM.TopTransaction)
+                Autodesk.AutoCAD.DatabaseServices.Transaction tr =
+                        myTM.TopTransaction;
                 {
                     //Open up the block table for read
                     BlockTable bt =
@@ -367,8 +367,8 @@ namespace GarvaVex
                 Autodesk.AutoCAD.DatabaseServices.TransactionManager myTM =
                 m_TransactionManager;
 
-                using (Autodesk.AutoCAD.DatabaseServices.Transaction tr =
-                        myTM.TopTransaction)
+                Autodesk.AutoCAD.DatabaseServices.Transaction tr =
+                        myTM.TopTransaction;
                 {
                     //Open up the block table for read
                     BlockTable bt =
@@ -433,8 +433,8 @@ namespace GarvaVex
                 Autodesk.AutoCAD.DatabaseServices.TransactionManager myTM =
                 m_TransactionManager;
 
-                using (Autodesk.AutoCAD.DatabaseServices.Transaction tr =
-                        myTM.TopTransaction)
+                Autodesk.AutoCAD.DatabaseServices.Transaction tr =
+                        myTM.TopTransaction;
                 {
                     //Open up the block table for read
                     BlockTable bt =
@@ -449,7 +449,7 @@ namespace GarvaVex
                             bt[BlockTableRecord.ModelSpace], OpenMode.ForWrite
                         ) as BlockTableRecord;
 
-                    using (poli = new Polyline())
+                    poli = new Polyline();
                     {
                         // calcolo angolo dalla direzione riferimento
                         double direzioneRif = puntoInizio.GetVectorTo(puntoMedio).Angle;
@@ -486,8 +486,8 @@ namespace GarvaVex
                 Autodesk.AutoCAD.DatabaseServices.TransactionManager myTM =
                 m_TransactionManager;
 
-                using (Autodesk.AutoCAD.DatabaseServices.Transaction tr =
-                        myTM.TopTransaction)
+                Autodesk.AutoCAD.DatabaseServices.Transaction tr =
+                        myTM.TopTransaction;
                 {
                     //Open up the block table for read
                     BlockTable bt =
@@ -502,7 +502,7 @@ namespace GarvaVex
                             bt[BlockTableRecord.ModelSpace], OpenMode.ForWrite
                         ) as BlockTableRecord;
 
-                    using (poli = new Polyline())
+                    poli = new Polyline();
                     {
                         //con i punti mi disegno la polilinea
                         for (int i = 0; i < punti.Count; i++)
@@ -536,8 +536,8 @@ namespace GarvaVex
                 Autodesk.AutoCAD.DatabaseServices.TransactionManager myTM =
                 m_TransactionManager;
 
-                using (Autodesk.AutoCAD.DatabaseServices.Transaction tr =
-                        myTM.TopTransaction)
+                Autodesk.AutoCAD.DatabaseServices.Transaction tr =
+                        myTM.TopTransaction;
                 {
                     //Open up the block table for read
                     BlockTable bt =
@@ -590,15 +590,15 @@ namespace GarvaVex
 
             char.Parse("0");
 
-            double d_km = p / magnitudo;
+            double d_km = Math.Round(p / magnitudo, 9);
 
             // The fraction of p / magnitudo is printed with the invariant culture, so the
             // separator is always "." whatever the user's locale. Stripping "0." leaves only the
             // decimal digits, and the five appended zeros guarantee that Substring(0, 3) and
-            // Substring(3, 2) have enough characters. For example, p / magnitudo = 2.35 gives "35"
-            // + "00000" = "3500000" and the result "2+350.00". A whole value such as 4.0 gives "0"
+            // Substring(3, 2) have enough characters. For example, p / magnitudo = 2.35 gives "350000000"
+            // + "00000" and the result "2+350.00". A whole value such as 4.0 gives "000000000"
             // + "00000" and the result "4+000.00".
-            sz_appo = Math.Abs(d_km - Math.Truncate(d_km)).ToString(CultureInfo.InvariantCulture).Replace("0.", "") + "00000";
+            sz_appo = Math.Abs(d_km - Math.Truncate(d_km)).ToString("0.000000000", CultureInfo.InvariantCulture).Replace("0.", "") + "00000";
 
             if (p >= 0)
             {
