@@ -280,8 +280,8 @@ namespace GarvaVex
 
                 if (pPtRes.Status == PromptStatus.OK)
                 {
-                    // Start a transaction
-                    using (Transaction acTrans = m_TransactionManager.TopTransaction)
+                    // Use the caller's transaction
+                    Transaction acTrans = m_TransactionManager.TopTransaction;
                     {
                         // Definizione del DB delle proprietà delle tabelle
                         DBDictionary acTableDic = (DBDictionary)acTrans.GetObject(acCurDb.TableStyleDictionaryId, OpenMode.ForRead);
