@@ -132,7 +132,7 @@ namespace GarvaVex
                         // The 2% limit applies only in the "C" mode. Each list holds four values:
                         // status, measured value, minimum, maximum. Here the third slot is left
                         // empty because the limit is an upper bound.
-                        if (pendenzaMedia <= 2)
+                        if (Math.Abs(pendenzaMedia) <= 2)
                         {
                             det.verifiche.Add("Pendenza media", new List<string> { "OK", Math.Round(pendenzaMedia, 2).ToString() + "%", "", Math.Round(2.00, 2).ToString() + "%" });
                         }
