@@ -371,7 +371,7 @@ namespace GarvaVex
                                     {
                                         case "Acc":
                                             {
-                                                acc = System.Convert.ToDouble(reader.ReadElementContentAsString());
+                                                acc = System.Convert.ToDouble(reader.ReadElementContentAsString(), System.Globalization.CultureInfo.InvariantCulture);
                                                 lclStop1 = true;
                                                 break;
                                             }
