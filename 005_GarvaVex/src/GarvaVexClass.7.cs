@@ -31,7 +31,7 @@ namespace GarvaVex
             {
                 // Uses the caller's top transaction, so an outer transaction must already be
                 // active when this is called.
-                using (Transaction myT = m_TransactionManager.TopTransaction)
+                Transaction myT = m_TransactionManager.TopTransaction;
                 {
                     // If m_VisProfile is null, both bounds start at 0, so the computed range
                     // always includes elevation 0.
@@ -199,12 +199,13 @@ namespace GarvaVex
                         {
                             ProfileView currentView = myT.GetObject(profileId, OpenMode.ForWrite) as ProfileView;
                             // A view named for either lane side (DX or SX) of this diagram type
-                            // and lane is taken for reuse. If several match, the last one in the
-                            // collection wins.
+                            // and lane keeps its profiles; the one of this pass's side is taken for
+                            // reuse. If several match, the last one in the collection wins.
                             if (currentView.Name == "Diagramma visibilit" + '\u00E0' + " - " + tipoDiagramma + " - Corsia DX" + corsia + " - " + m_Alignment.Name ||
                                 currentView.Name == "Diagramma visibilit" + '\u00E0' + " - " + tipoDiagramma + " - Corsia SX" + corsia + " - " + m_Alignment.Name)
                             {
-                                profView = currentView;
+                                if (currentView.Name == PROFILE_VIEW_NAME + " - " + m_Alignment.Name)
+                                    profView = currentView;
                             }
                             else
                             {
@@ -436,7 +437,7 @@ namespace GarvaVex
                             switch (datiAlt.Entities[j].EntityType)
                             {
                                 case ProfileEntityType.Circular://cerchio
-                                    pendenza = ((ProfileCircular)datiAlt.Entities[j]).GradeIn * 100;
+                                    pendenza = -((ProfileCircular)datiAlt.Entities[j]).GradeIn * 100;
                                     break;
                                 case ProfileEntityType.Tangent://rettilineo
                                     // Tangent grades are negated for the return direction and
@@ -444,10 +445,10 @@ namespace GarvaVex
                                     pendenza = -((ProfileTangent)datiAlt.Entities[j]).Grade * 100;
                                     break;
                                 case ProfileEntityType.ParabolaAsymmetric://parabolare
-                                    pendenza = ((ProfileParabolaAsymmetric)datiAlt.Entities[j]).GradeIn * 100;
+                                    pendenza = -((ProfileParabolaAsymmetric)datiAlt.Entities[j]).GradeIn * 100;
                                     break;
                                 case ProfileEntityType.ParabolaSymmetric://parabolare simmetrica
-                                    pendenza = ((ProfileParabolaSymmetric)datiAlt.Entities[j]).GradeIn * 100;
+                                    pendenza = -((ProfileParabolaSymmetric)datiAlt.Entities[j]).GradeIn * 100;
                                     break;
                                 default:
                                     break;
