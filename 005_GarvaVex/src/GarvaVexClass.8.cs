@@ -6,6 +6,7 @@ using Autodesk.AutoCAD.Runtime;
 using Autodesk.Civil.ApplicationServices;
 using Autodesk.Civil.DatabaseServices;
 using System.Collections.Generic;
+using System.Globalization;
 using System.IO;
 using System.Text;
 using System.Xml;
@@ -256,16 +257,16 @@ namespace GarvaVex
                         string[] splitted = line.Split(new char[] { ',' });
                         subDatiVis temp = new subDatiVis();
                         // Removing "m" and "+" turns a station like "1+250.00m" into 1250.00. The
-                        // parse uses the current culture.
-                        temp.StartStation = Convert.ToDouble(splitted[0].Replace("m", "").Replace("+", ""));
+                        // parse uses the invariant culture.
+                        temp.StartStation = Convert.ToDouble(splitted[0].Replace("m", "").Replace("+", ""), CultureInfo.InvariantCulture);
                         // Rows whose last field is "No" all reuse the sight distance of the first
                         // such row. prima is set once and is never reset.
                         if (splitted[splitted.Length - 1].Equals("No"))
                         {
-                            if (prima == -1) prima = Convert.ToDouble(splitted[1].Replace("m", ""));
+                            if (prima == -1) prima = Convert.ToDouble(splitted[1].Replace("m", ""), CultureInfo.InvariantCulture);
                             temp.SightDistance = prima;
                         }
-                        else temp.SightDistance = Convert.ToDouble(splitted[1].Replace("m", ""));
+                        else temp.SightDistance = Convert.ToDouble(splitted[1].Replace("m", ""), CultureInfo.InvariantCulture);
                         temp.MinimumSightDistance = 0;
 
                         datiVis.Add(temp);
