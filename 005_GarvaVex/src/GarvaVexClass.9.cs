@@ -27,9 +27,9 @@ namespace GarvaVex
             try
             {
                 // Uses the transaction that is already on top rather than starting a new one, so
-                // the caller must have one open. Disposing it at the end of this block closes that
-                // transaction.
-                using (Autodesk.AutoCAD.DatabaseServices.Transaction myT = m_TransactionManager.TopTransaction)
+                // the caller must have one open. The caller stays responsible for committing or
+                // disposing that transaction.
+                Autodesk.AutoCAD.DatabaseServices.Transaction myT = m_TransactionManager.TopTransaction;
                 {
                     ObjectIdCollection selAlignmentIds;
                     selAlignmentIds = m_CivilDoc.GetAlignmentIds();
