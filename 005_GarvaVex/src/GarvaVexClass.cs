@@ -298,11 +298,12 @@ namespace GarvaVex
                                 double FullSuperElevationReached = 0;
                                 double FullSuperElevationEnded = 0;
                                 double NormalCrownEndStation = 0;
-                                double LevelRoadwayStation = 0;
+                                double LevelRoadwayStation = double.NaN;
                                 // Stations are sorted into runin (Normal region) and runout (any
                                 // other region) by region type first and station type second. A
                                 // station type that is missing from the curve leaves its value at
-                                // 0, and the caps below still run against that 0.
+                                // 0, and the caps below still run against that 0. A missing level
+                                // roadway stays NaN, so its cap is skipped.
                                 foreach (SuperelevationCriticalStation superElevation in superelevationCurve.CriticalStations)
                                 {
                                     if (superElevation.TransitionRegionType == SuperelevationTransitionRegionType.Normal)
@@ -562,23 +563,24 @@ namespace GarvaVex
                 }
                 else
                 {
-                    // For near-vertical or near-horizontal segments only one coordinate is tested.
-                    // The point then lies on the infinite line, because the span between the
-                    // endpoints is not checked.
+                    // For near-vertical or near-horizontal segments one coordinate is tested against
+                    // the line, and the other against the span between the endpoints.
                     if (Math.Abs(p2.X - p1.X) < 0.001)
                     {
-                        pAppartiene = Math.Abs(pTest.X - p1.X) <= 0.001;
+                        pAppartiene = Math.Abs(pTest.X - p1.X) <= 0.001
+                            && pTest.Y >= Math.Min(p1.Y, p2.Y) - 0.001 && pTest.Y <= Math.Max(p1.Y, p2.Y) + 0.001;
                     }
                     else if (Math.Abs(p2.Y - p1.Y) < 0.001)
                     {
-                        pAppartiene = Math.Abs(pTest.Y - p1.Y) <= 0.001;
+                        pAppartiene = Math.Abs(pTest.Y - p1.Y) <= 0.001
+                            && pTest.X >= Math.Min(p1.X, p2.X) - 0.001 && pTest.X <= Math.Max(p1.X, p2.X) + 0.001;
                     }
                     else
                     {
                         // Otherwise the point is on the line when its parametric position along X
-                        // and along Y agree within 0.001. The test does not require that position
-                        // to lie between 0 and 1.
-                        pAppartiene = Math.Abs(Math.Abs((pTest.Y - p1.Y) / (p2.Y - p1.Y) - (pTest.X - p1.X) / (p2.X - p1.X))) < 0.001;
+                        // and along Y agree within 0.001, and its X must lie between the endpoints.
+                        pAppartiene = Math.Abs(Math.Abs((pTest.Y - p1.Y) / (p2.Y - p1.Y) - (pTest.X - p1.X) / (p2.X - p1.X))) < 0.001
+                            && pTest.X >= Math.Min(p1.X, p2.X) - 0.001 && pTest.X <= Math.Max(p1.X, p2.X) + 0.001;
                     }
                 }
 
@@ -725,11 +727,11 @@ namespace GarvaVex
                 //Controllo velocità progetto alignment
                 foreach (DesignSpeed item in m_Alignment.DesignSpeeds)
                 {
-                    if (item.Station >= stazione)
+                    if (item.Station > stazione)
                     {
-                        VpMax = item.Value;
                         break;
                     }
+                    VpMax = item.Value;
                 }
 
                 //Nel caso non ci siano distanze di ricomparsa ipotizzo massimo vista
