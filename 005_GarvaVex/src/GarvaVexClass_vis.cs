@@ -23,7 +23,7 @@ public partial class GarvaVexClass : IExtensionApplication
     {
         try
         {
-            using Transaction tr = m_TransactionManager.TopTransaction;
+            Transaction tr = m_TransactionManager.TopTransaction;
             // PROFILE_NAME is shared state rebuilt on every call. The suffixes appended below must
             // stay identical between the lookup, the creation and the erase paths, or existing
             // profiles will not be found and duplicates will be created.
@@ -368,7 +368,7 @@ public partial class GarvaVexClass : IExtensionApplication
     {
         try
         {
-            using Transaction tr = m_TransactionManager.TopTransaction;
+            Transaction tr = m_TransactionManager.TopTransaction;
             PROFILE_NAME = m_Alignment.Name + " - " + PROFILE_LABEL_VIS_NAME + " - " + tipoDiagramma;
 
             /// creazione profili esistenti
@@ -458,7 +458,7 @@ public partial class GarvaVexClass : IExtensionApplication
         // that value to decide whether to create the profile. The comparison is an exact,
         // case-sensitive string match.
         ObjectId id = ObjectId.Null;
-        using Transaction tr = m_TransactionManager.TopTransaction;
+        Transaction tr = m_TransactionManager.TopTransaction;
         // Only profiles attached to m_Alignment are searched, so equal names on other alignments
         // are never matched.
         foreach (ObjectId profIds in m_Alignment.GetProfileIds())
