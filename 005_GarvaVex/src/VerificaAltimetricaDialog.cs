@@ -89,9 +89,10 @@ namespace GarvaVex
 
         private void button3_Click(object sender, EventArgs e)
         {
-            selTra = this.selNOModalTracciato("");
-            if (selTra != null)
+            Alignment picked = this.selNOModalTracciato("");
+            if (picked != null)
             {
+                selTra = picked;
                 this.alignmentCombo.SelectedIndex = this.alignmentCombo.FindStringExact(selTra.Name.ToString());
                 return;
             }
