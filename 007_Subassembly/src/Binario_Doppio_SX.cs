@@ -51,10 +51,9 @@ namespace Subassembly
                 }
                 else
                 {
-                    // The DLL exists but its template is gone, so nothing is loaded and every
-                    // method field stays null; Draw and the other forwarders then throw
-                    // NullReferenceException.
-                    return;
+                    // The DLL exists but its template is gone, so the existing DLL is loaded
+                    // as it is.
+                    needCompile = false;
                 }
             }
 
