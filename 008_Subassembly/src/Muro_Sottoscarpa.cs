@@ -62,10 +62,8 @@ namespace Subassembly
                 }
                 else
                 {
-                    // Proxy exists but template is missing: returns without loading, so every
-                    // MethodInfo stays null and Draw and the other calls throw
-                    // NullReferenceException.
-                    return;
+                    // Proxy exists but template is missing: keeps and loads the existing DLL.
+                    shouldRecompile = false;
                 }
             }
 
