@@ -51,6 +51,7 @@ namespace Subassembly
             else
             {
                 // ERROR: isv template file can`t be found
+                InitializeMethods(dllFile);
                 return;
             }
 
