@@ -31,9 +31,8 @@ namespace Subassembly
 				needCompileFlag = true;
 			else
 			{
-				// With a proxy already present but no template, the existing proxy is not loaded
-				// and every method field stays null, so interface calls throw
-				// NullReferenceException.
+				// With a proxy already present but no template, the existing proxy is loaded
+				// as is.
 				if (File.Exists(TemplateCodeFilePath))
 				{
 					DateTime
@@ -45,7 +44,7 @@ namespace Subassembly
 						needCompileFlag = true;
 				}
 				else
-					return; //施工过程中，Drawing工程没有保存，或重启后没有加载上，目录下无tpl文件，此时不能新编译
+					needCompileFlag = false; //施工过程中，Drawing工程没有保存，或重启后没有加载上，目录下无tpl文件，此时不能新编译
 			}
 			if (needCompileFlag)
 			{
