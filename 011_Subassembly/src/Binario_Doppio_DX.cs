@@ -35,6 +35,7 @@ namespace Subassembly {
                 needsCompile = true;
             } else {
                 if (!File.Exists(templatePath)) {
+                    InitializeMethods(proxyDllPath);
                     return;
                 }
                 DateTime proxyTime = File.GetLastWriteTime(proxyDllPath);
