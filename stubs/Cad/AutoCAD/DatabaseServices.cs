@@ -1,7 +1,7 @@
 // Stand-in for Autodesk.AutoCAD.DatabaseServices: the drawing database as a plain list of objects
 // that know their owner, object ids that point at them, transactions (nested; an aborted one
 // erases the objects it made and puts back those it opened for write as they were, with what they
-// hold; the TopTransaction handed to helpers ends only with its owner), XData kept per registered
+// hold; the TopTransaction is the open transaction itself, so disposing it ends it), XData kept per registered
 // application, symbol tables, dictionaries and the view record.
 using System;
 using System.Collections;
@@ -418,8 +418,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
 
         public int NumberOfActiveTransactions => active.Count;
 
-        /// <summary>The innermost open transaction, handed out so that disposing it does not end it.</summary>
-        public Transaction TopTransaction => active.Count == 0 ? null : new Transaction(this) { target = active[active.Count - 1] };
+        public Transaction TopTransaction => active.Count == 0 ? null : active[active.Count - 1];
 
         internal void Made(DBObject obj)
         {
@@ -461,7 +460,6 @@ namespace Autodesk.AutoCAD.DatabaseServices
     public class Transaction : IDisposable
     {
         private readonly TransactionManager manager;
-        internal Transaction target;
         internal readonly List<DBObject> made = new List<DBObject>();
         // How to put back each object that was there before and that this transaction opened for write.
         internal readonly Dictionary<DBObject, Action> before = new Dictionary<DBObject, Action>();
@@ -480,7 +478,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
             if (!opened.Contains(id.Object))
                 opened.Add(id.Object);
             if (mode == OpenMode.ForWrite)
-                (target ?? this).Remember(id.Object, id.Object.State);
+                Remember(id.Object, id.Object.State);
             return id.Object;
         }
 
@@ -506,14 +504,10 @@ namespace Autodesk.AutoCAD.DatabaseServices
                 obj.IsErased = true;
         }
 
-        public void Commit() => manager.End(target ?? this, true);
-        public void Abort() => manager.End(target ?? this, false);
+        public void Commit() => manager.End(this, true);
+        public void Abort() => manager.End(this, false);
 
-        /// <summary>Ends a transaction that was neither committed nor aborted as aborted; a handed-out TopTransaction stays open.</summary>
-        public void Dispose()
-        {
-            if (target == null)
-                manager.End(this, false);
-        }
+        /// <summary>Ends a transaction that was neither committed nor aborted as aborted.</summary>
+        public void Dispose() => manager.End(this, false);
     }
 }
