@@ -106,6 +106,17 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public void DowngradeOpen() { }
         public RXClass GetRXClass() => RXClass.GetClass(GetType());
 
+        /// <summary>A copy outside any database: it holds what the object holds, lists copied too.</summary>
+        public object Clone()
+        {
+            var copy = (DBObject)MemberwiseClone();
+            for (Type t = GetType(); t != typeof(object); t = t.BaseType)
+                foreach (FieldInfo f in t.GetFields(BindingFlags.Instance | BindingFlags.Public | BindingFlags.NonPublic | BindingFlags.DeclaredOnly).Where(f => f.GetValue(copy) is IList))
+                    f.SetValue(copy, Activator.CreateInstance(f.FieldType, f.GetValue(copy)));
+            copy.Database = null;
+            return copy;
+        }
+
         /// <summary>Every group: 1001 application name, then its values; Nothing when there is none.</summary>
         public ResultBuffer XData
         {

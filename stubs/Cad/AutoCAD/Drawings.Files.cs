@@ -5,10 +5,8 @@
 // there. Also the solids made on a surface: plain, each kept as its six corners (three on top, then
 // three below), which TransformBy moves.
 using System;
-using System.Collections;
 using System.Collections.Generic;
 using System.Linq;
-using System.Reflection;
 using Autodesk.AutoCAD.DatabaseServices;
 using Autodesk.AutoCAD.Geometry;
 
@@ -63,11 +61,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
             DBObject owner = id.Object;
             foreach (ObjectId source in identifiers)
             {
-                var copy = (DBObject)typeof(object).GetMethod("MemberwiseClone", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(source.Object, null);
-                for (Type t = copy.GetType(); t != typeof(object); t = t.BaseType)
-                    foreach (FieldInfo f in t.GetFields(BindingFlags.Instance | BindingFlags.Public | BindingFlags.NonPublic | BindingFlags.DeclaredOnly).Where(f => f.GetValue(copy) is IList))
-                        f.SetValue(copy, Activator.CreateInstance(f.FieldType, f.GetValue(copy)));
-                copy.Database = null;
+                var copy = (DBObject)source.Object.Clone();
                 owner.Database.Add(copy, owner);
                 mapping.Copies[source] = copy.ObjectId;
             }
