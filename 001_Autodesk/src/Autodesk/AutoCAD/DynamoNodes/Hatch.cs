@@ -302,7 +302,7 @@ namespace Autodesk.AutoCAD.DynamoNodes
     private IList<string> GetPatterns()
     {
       var names = new List<string>();
-      using (var db = this.AcDatabase)
+      var db = this.AcDatabase;
       {
         using (var tr = db.TransactionManager.StartTransaction())
         {
