@@ -43,5 +43,13 @@ namespace Civil3DToolkit_UnitTests
             StringAssert.Contains("Pick a Point...", output);
             StringAssert.Contains("point = Point(X = 3.000, Y = 4.000, Z = 5.000)", output);
         }
+
+        [Test]
+        public void DocumentUtilities_CancelledPickGivesNoPoint()
+        {
+            string output = RunGraph("document.json", "document.graph", "CANCEL\n");
+
+            StringAssert.Contains("point = null", output);
+        }
     }
 }
