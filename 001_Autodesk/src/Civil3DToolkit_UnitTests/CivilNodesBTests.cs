@@ -123,6 +123,14 @@ namespace Civil3DToolkit_UnitTests
         }
 
         [Test]
+        public void Pvi_SetValueReturnsThePviAsItNowIs()
+        {
+            string output = GraphTests.RunGraph("pvis.json", "pvis.graph", "");
+
+            StringAssert.Contains("raised = PVI(Station=150.000, Elevation=104.000, Type=Curve, GradeIn=0.027, Gradeout=-0.022)", output);
+        }
+
+        [Test]
         public void SightDistance_BankHidesTargetsGroundBeyondTargetsDoesNot()
         {
             string output = GraphTests.RunGraph("sight.json", "sight.graph", "");
