@@ -84,6 +84,14 @@ namespace Civil3DToolkit_UnitTests
         }
 
         [Test]
+        public void ProfileView_NameInUseGetsACount()
+        {
+            string output = GraphTests.RunGraph("profileviews.json", "rulesB_profileviews.graph", "");
+
+            StringAssert.Contains("again = ProfileView(Name=Asse 1 - Profilo - (1), Alignment=Asse 1)", output);
+        }
+
+        [Test]
         public void Section_LinkBackToItsStartIsOneClosedPolyCurve()
         {
             string output = GraphTests.RunGraph("rulesB_sections.json", "rulesB_sections.graph", "");
