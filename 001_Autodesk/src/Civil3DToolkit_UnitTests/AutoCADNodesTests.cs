@@ -69,6 +69,14 @@ namespace Civil3DToolkit_UnitTests
         }
 
         [Test]
+        public void Multileaders_BackgroundColourByName()
+        {
+            string output = Run("mleader.graph", "MLeader");
+
+            StringAssert.Contains("BackgroundFillColor = Red", output);
+        }
+
+        [Test]
         public void Tables_FromDataWithCellsSizesColoursBordersRowsAndColumns()
         {
             string output = Run("table.graph", "Table");
