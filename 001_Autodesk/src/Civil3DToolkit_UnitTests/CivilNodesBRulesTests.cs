@@ -92,6 +92,15 @@ namespace Civil3DToolkit_UnitTests
         }
 
         [Test]
+        public void Structure_SizedInItsOwnFamily()
+        {
+            string output = GraphTests.RunGraph("rulesB_structures.json", "rulesB_structures.graph", "");
+
+            // Caditoie, listed first, also holds a "Pozzetto 1000"; its 0.8 would be nearest to 1.5.
+            StringAssert.Contains("widerSize = Pozzetto 1500", output);
+        }
+
+        [Test]
         public void Section_LinkBackToItsStartIsOneClosedPolyCurve()
         {
             string output = GraphTests.RunGraph("rulesB_sections.json", "rulesB_sections.graph", "");
