@@ -87,9 +87,6 @@ namespace GarvaVex2024
 			bool out_disegnato = false;
 			try
 			{
-				// Disposing the top transaction here ends it for every later caller as well; the
-				// drawing helpers are expected to run inside it before this block closes.
-				using (m_TransactionManager.TopTransaction)
 				{
 					List<AlignmentSubEntity> entita = new List<AlignmentSubEntity>();
 					AlignmentEntity cur = null;
@@ -545,8 +542,7 @@ namespace GarvaVex2024
 		/// </summary>
 		public static void settaLayerCorr(string nomeLayer)
 		{
-			// Disposing the top transaction here ends the caller's transaction too.
-			using (Transaction tr = m_TransactionManager.TopTransaction)
+			Transaction tr = m_TransactionManager.TopTransaction;
 			{
 				LayerTable lt = tr.GetObject(m_Database.LayerTableId, OpenMode.ForRead) as LayerTable;
 				if (!lt.Has(nomeLayer))
