@@ -90,6 +90,15 @@ namespace GarvaVex2024.Tests
         }
 
         [Test]
+        public void DiagrammaVelocitaRatesTheMinimumRadiusAndSignsSpirals()
+        {
+            // The left arc at the class minimum radius (118) gets its speed; the right-hand spiral-arc-spiral plots above the axis throughout.
+            string output = Run(Drawing("\"radius\": 150, \"length\": 150", "\"radius\": 118, \"length\": 150"), "DiagrammaVelocita", ClasseC[0], "VpCheckBox=true", "raggiCheckBox=true", "click button1", "100,100", "LIST Strada Esempio", "LIST Strada Esempio - raggi curvatura");
+            StringAssert.Contains("Station = 960\n      Value = 59.971993", output);
+            Assert.AreEqual(0, output.Split('\n').Count(l => l.Trim() == "Elevation = -6.666667"));
+        }
+
+        [Test]
         public void DiagrammaVelocitaAsksBeforeALongAlignment()
         {
             // Over 15 km: refused, no dialog; accepted, the dialog opens.
