@@ -13,11 +13,13 @@ namespace GarvaVex2024.Tests
     {
         private readonly string dir = TestContext.CurrentContext.TestDirectory;
         private string tmp;
+        private string lang;
 
         [SetUp]
         public void MakeTemp()
         {
             tmp = Path.Combine(Path.GetTempPath(), "gv-" + Guid.NewGuid().ToString("N")) + "/";
+            lang = null;
             Directory.CreateDirectory(tmp);
         }
 
@@ -41,6 +43,8 @@ namespace GarvaVex2024.Tests
                 UseShellExecute = false, RedirectStandardInput = true, RedirectStandardOutput = true
             };
             start.EnvironmentVariables["MONO_IOMAP"] = "all";
+            if (lang != null)
+                start.EnvironmentVariables["LANG"] = lang;
             using (Process host = Process.Start(start))
             {
                 host.StandardInput.Write(string.Join("\n", script) + "\n");
@@ -156,6 +160,19 @@ namespace GarvaVex2024.Tests
             string[] arresto = File.ReadAllLines(tmp + "arresto.txt");
             Assert.AreEqual(new[] { "ANDATA", "RITORNO" }, arresto.Where(l => !char.IsDigit(l[0])).ToArray());
             Assert.AreEqual(2 + 14 + 71, arresto.Length);
+        }
+
+        [Test]
+        public void DiagrammaVisibilitaInAnItalianCulture()
+        {
+            // Where a comma is the decimal mark, the report's 0+260.00m is still 260. The console there reads
+            // no UTF-8, so the example profile serves as the speed diagram too. The widening, ticked on
+            // a refused OK and unticked before the accepted one, is not drawn.
+            lang = "it_IT.UTF-8";
+            string output = Run(Drawing(), "DiagrammaVisibilita", "txtAndata=" + Path.Combine(dir, "drawings", "andata.txt"), "ckAllarg=true", "click button1", "OK",
+                "ckAllarg=false", "click btDiagramma", "Profilo Esempio", "click btProfAlt", "Profilo Esempio", "click button1", "100,300", "SAVE " + tmp + "saved.json");
+            StringAssert.Contains("\"station\": 260.0,", File.ReadAllText(tmp + "saved.json"));
+            StringAssert.DoesNotContain("Polilinea allargamento", output);
         }
 
         [Test]
