@@ -930,13 +930,13 @@ namespace GarvaVex2024
                 else
                 {
                     // The first entry with v below vel is used, and it is paired with the entry
-                    // before it. A vel above the first entry's v would need index -1, so vel is
-                    // expected to be no higher than the top of the table. If no entry has v at or
-                    // below vel, the result stays 0.
+                    // before it. A vel above the first entry's v takes the first entry's ft. If no
+                    // entry has v at or below vel, the result stays 0.
                     if (ftmax[y].v < vel)
                     {
                         // deve interpolare tra il valore y e il valore y-1
-                        risultato = ftmax[y].ft - ((vel - ftmax[y].v) * ((ftmax[y].ft - ftmax[y - 1].ft) / (ftmax[y - 1].v - ftmax[y].v)));
+                        if (y == 0) risultato = ftmax[0].ft;
+                        else risultato = ftmax[y].ft - ((vel - ftmax[y].v) * ((ftmax[y].ft - ftmax[y - 1].ft) / (ftmax[y - 1].v - ftmax[y].v)));
                         break;
                     }
                 }
