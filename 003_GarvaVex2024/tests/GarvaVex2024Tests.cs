@@ -103,6 +103,14 @@ namespace GarvaVex2024.Tests
         }
 
         [Test]
+        public void DiagrammaVelocitaRatesAnUrbanArcFasterThanItsFrictionTable()
+        {
+            // Cat. D's friction table stops at 80 km/h; radius 250 gives 81.7 km/h on the first pass.
+            string output = Run(Drawing("\"radius\": 150, \"length\": 150", "\"radius\": 250, \"length\": 150"), "DiagrammaVelocita", "roadclassCombo=Cat. D (Urbana Scorrimento)", "VpCheckBox=true", "click button1", "100,100", "LIST Strada Esempio");
+            StringAssert.Contains("Value = 81.654761", output);
+        }
+
+        [Test]
         public void DiagrammaVelocitaAsksBeforeALongAlignment()
         {
             // Over 15 km: refused, no dialog; accepted, the dialog opens.
