@@ -101,7 +101,7 @@ namespace GarvaVex
         /// </summary>
         public bool WriteObjectXDATA(string tipo)
         {
-            using (Transaction tr = m_TransactionManager.TopTransaction)
+            Transaction tr = m_TransactionManager.TopTransaction;
             {
                 // read/create RegAppTable
                 RegAppTable rApps = tr.GetObject(m_Database.RegAppTableId, OpenMode.ForWrite) as RegAppTable;
@@ -246,7 +246,7 @@ namespace GarvaVex
             bool retVal = false;
             try
             {
-                using (Transaction tr = m_TransactionManager.TopTransaction)
+                Transaction tr = m_TransactionManager.TopTransaction;
                 {
                     List<AlignmentSubEntity> lstEnt = new List<AlignmentSubEntity>();
                     AlignmentEntity ApiEntity = null;
