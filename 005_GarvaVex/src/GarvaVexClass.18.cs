@@ -29,7 +29,7 @@ namespace GarvaVex
         {
             try
             {
-                using (Transaction trans = m_TransactionManager.TopTransaction)
+                Transaction trans = m_TransactionManager.TopTransaction;
                 {
                     ////////////////////////////////////////////////////////////////////////////////
                     ////////////////// selezione dello stile di vista in base al tipo //////////////
@@ -285,9 +285,8 @@ namespace GarvaVex
         {
             try
             {
-                // TopTransaction is assumed to have been opened by the caller. The using block
-                // disposes it when this method exits.
-                using (Transaction trans = m_TransactionManager.TopTransaction)
+                // TopTransaction is assumed to have been opened by the caller, who keeps it.
+                Transaction trans = m_TransactionManager.TopTransaction;
                 {
                     ProfileViewStyleCollection collection = m_CivilDoc.Styles.ProfileViewStyles;
                     ObjectId entId = ObjectId.Null;
@@ -340,8 +339,8 @@ namespace GarvaVex
         {
             try
             {
-                // Same transaction as the caller; it is disposed on return.
-                using (Transaction trans = m_TransactionManager.TopTransaction)
+                // Same transaction as the caller, who keeps it.
+                Transaction trans = m_TransactionManager.TopTransaction;
                 {
                     ////////////////////////////////////////////////////////////////////////////////
                     //////////////////////////// creo un band style set ////////////////////////////
@@ -465,9 +464,8 @@ namespace GarvaVex
         {
             try
             {
-                // This uses the already open top transaction, which the using block disposes at
-                // its end. It is never committed here.
-                using (Transaction tr = m_TransactionManager.TopTransaction)
+                // This uses the already open top transaction, which the caller commits.
+                Transaction tr = m_TransactionManager.TopTransaction;
                 {
                     ProfileStyleCollection ProfileStyles = m_CivilDoc.Styles.ProfileStyles;
 
@@ -524,7 +522,7 @@ namespace GarvaVex
                     dStyle.Color = color;
                     // Convert.ToChar(10) is a line feed, which ends the command-line message.
                     m_Editor.WriteMessage("Stile profilo creato!" + Convert.ToChar(10).ToString());
-                } // Dispose of the transaction
+                }
             }
             catch (System.SystemException ex)
             {
@@ -585,7 +583,7 @@ namespace GarvaVex
             {
                 CivilDocument m_Civil3DDoc = CivilApplication.ActiveDocument;
                 //Studio la geometria dei collegamenti in corrispondenza di ogni sezione
-                using (Transaction m_transaction = m_TransactionManager.TopTransaction)
+                Transaction m_transaction = m_TransactionManager.TopTransaction;
                 {
                     ObjectIdCollection m_SampleLineIdList = m_Alignment.GetSampleLineGroupIds();
                     for (int j = 0; j < m_SampleLineIdList.Count; j++)
@@ -639,7 +637,7 @@ namespace GarvaVex
             try
             {
                 CivilDocument civilDoc = CivilApplication.ActiveDocument;
-                using (var tr = m_TransactionManager.TopTransaction)
+                var tr = m_TransactionManager.TopTransaction;
                 {
                     var groupIds = m_Alignment.GetSampleLineGroupIds();
                     for (int i = 0; i < groupIds.Count; i++)
