@@ -78,6 +78,15 @@ namespace GarvaVex.Tests
         }
 
         [Test]
+        public void DiagrammaVelocitaTakesACurveOfTheClassMinimumRadius()
+        {
+            Run(Drawing("400", "178"), Velocita + "SAVE " + tmp + "saved.json");
+
+            // Class B's minimum radius, 178: the curve is taken at 70.4 km/h, not at 0.
+            StringAssert.Contains("\"station\": 310.0, \"value\": 70.4", Regex.Replace(File.ReadAllText(tmp + "saved.json"), @"\s+", " "));
+        }
+
+        [Test]
         public void DiagrammaVelocitaAcceleratesOnALineBetweenCurvesAndNotOnSpirals()
         {
             // Arc R 200 (300 to 420), a 200 m line, the curve R 400 (680 to 830), two spirals, an arc R 250 from 950,
