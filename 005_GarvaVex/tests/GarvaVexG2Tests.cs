@@ -163,8 +163,8 @@ namespace GarvaVex.Tests
             string printed = Run(Drawing("IT_DM-Strade_05.11.2001", "IT_DM-INTERSEZIONI_2006_Tipo1"), "DiagrammaVelocitaRampe\nroadclassCombo=Rampa Tipo 1\nclick button1\n0,-300\n" +
                 "PerditaTracciatoRampe\nProfilo Altimetrico\n0,-500\n0,-800\nLIST Table");
 
-            // The design speeds the ramp's speed diagram rewrote: 66.3 km/h at 385 past the outbound eye, 40 at the end.
-            StringAssert.Contains("Row 2: Andata | 0+375.82 | 0+833.39 | 457.57 | 330.00 | OK", printed);
+            // The design speeds the ramp's speed diagram rewrote: 40 km/h in force at both eyes, 66.3 only from 385.
+            StringAssert.Contains("Row 2: Andata | 0+375.82 | 0+833.39 | 457.57 | 220.00 | OK", printed);
             StringAssert.Contains("Row 3: Ritorno | 0+524.17 | 0+066.60 | 457.57 | 220.00 | OK", printed);
         }
 
