@@ -121,6 +121,18 @@ namespace GarvaVex.Tests
         }
 
         [Test]
+        public void DiagrammaVisibilitaAgainRedrawsTheViewOfEachSide()
+        {
+            File.WriteAllText(tmp + "lunga.txt", Report + "0+000.00m,400.00m,Yes,Yes,1,Yes,100,Yes\n0+800.00m,400.00m,Yes,Yes,1,Yes,100,Yes\n");
+            string printed = Run(Drawing(), Velocita + Visibilita(tmp + "andata.txt") + Visibilita(tmp + "lunga.txt") + "LIST ProfileView");
+            string dx = Regex.Match(printed, "Name = Diagramma visibilità - Arresto - Corsia DX1.*?ProfileView handle", RegexOptions.Singleline).Value;
+
+            // The DX view takes the new range up to 400 m and keeps drawing its side's three profiles.
+            StringAssert.Contains("ElevationMax = 440\n", dx);
+            Assert.AreEqual(3, Regex.Matches(dx, "Draw = True").Count);
+        }
+
+        [Test]
         public void DiagrammaVisibilitaDrawsTheWideningWhereSightFallsShort()
         {
             // Short of the stopping distance from 200 to 300, and from 400 to the report's end at 500.
