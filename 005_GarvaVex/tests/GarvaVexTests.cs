@@ -107,6 +107,15 @@ click button1";
         }
 
         [Test]
+        public void VerificaAltimetricaCicloFailsASteepAverageDescent()
+        {
+            // From 30 down to 22 over 280 m: -2.86 %, past the 2 % limit.
+            string drawing = Path.Combine(Path.GetTempPath(), "garvavex-discesa.json");
+            File.WriteAllText(drawing, File.ReadAllText(Path.Combine(Bin, "data", Tracciati)).Replace("\"elevation\": 20\n", "\"elevation\": 30\n"));
+            StringAssert.Contains("Tracciato [KO]", Run(drawing, "VerificaAltimetricaCiclo\nalignmentCombo=Ciclabile\nroadclassCombo=Pista ciclabile\nclick btProfAlt\nProfilo ciclabile\nclick button1\nPALETTE tree"));
+        }
+
+        [Test]
         public void PaletteInsertsTableRunsAgainAppliesRadiusAndShowsNote()
         {
             string printed = Run(Strada, "VerificaAltimetrica\n" + Altimetrica + @"
