@@ -157,7 +157,6 @@ Partial Public Class VerificaNormativa
         Dim acDocument As Document = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument
         Dim ed As Editor = acDocument.Editor
 
-        Using trx = HostApplicationServices.WorkingDatabase.TransactionManager.TopTransaction
             Try
 
                 Dim msp As String
@@ -239,7 +238,6 @@ Partial Public Class VerificaNormativa
                     IconaNodo(NodoCorrente.Parent.Parent, "WARNING")
                 End Try
             End Try
-        End Using
     End Sub
 
 
@@ -248,7 +246,6 @@ Partial Public Class VerificaNormativa
         Dim acDocument As Document = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument
         Dim ed As Editor = acDocument.Editor
 
-        Using trx = HostApplicationServices.WorkingDatabase.TransactionManager.TopTransaction
             Try
 
                 Dim msp As String
@@ -311,7 +308,6 @@ Partial Public Class VerificaNormativa
                 End Try
 
             End Try
-        End Using
 
     End Sub
 
@@ -322,7 +318,6 @@ Partial Public Class VerificaNormativa
         Dim acDocument As Document = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument
         Dim ed As Editor = acDocument.Editor
 
-        Using trx = HostApplicationServices.WorkingDatabase.TransactionManager.TopTransaction
 
             Try
 
@@ -395,7 +390,6 @@ Partial Public Class VerificaNormativa
                 IconaNodo(NodoCorrente.Parent, "WARNING")
                 IconaNodo(NodoCorrente.Parent.Parent, "WARNING")
             End Try
-        End Using
 
     End Sub
 
@@ -533,7 +527,6 @@ Partial Public Class VerificaNormativa
             Dim acDocument As Document = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument
             Dim ed As Editor = acDocument.Editor
 
-            Using trx = HostApplicationServices.WorkingDatabase.TransactionManager.TopTransaction
 
                 If i > 0 And i < m_Alignment.Entities.Count - 1 Then
 
@@ -602,7 +595,6 @@ Partial Public Class VerificaNormativa
 
                 End If
 
-            End Using
 
             If Not flagflesso Then
                 writer.WriteLine("**NO** > Lunghezza MIN del rettifilo non raggiunta (" & l_min & "m MIN a " & speed & "Km/h)")
