@@ -117,20 +117,14 @@ namespace Subassembly.Tests
         }
 
         [Test]
-        public void WithoutTemplateOnlyScarpataLoadsExistingProxy()
+        public void WithoutTemplateEachWrapperLoadsExistingProxy()
         {
             foreach (string wrapper in Wrappers)
                 BuildCorridor(wrapper);
             File.Delete(Template);
 
             foreach (string wrapper in Wrappers)
-            {
-                string output = BuildCorridor(wrapper);
-                if (wrapper == "Scarpata_con_Vegetale")
-                    StringAssert.Contains("Draw: subassembly Scarpata_con_Vegetale", output);
-                else
-                    StringAssert.Contains("Draw failed: NullReferenceException", output, wrapper + " returns early and loads nothing");
-            }
+                StringAssert.Contains("Draw: subassembly " + wrapper, BuildCorridor(wrapper));
         }
     }
 }
