@@ -1315,7 +1315,7 @@ namespace GarvaVex
                             DesignSpeed item = m_Alignment.DesignSpeeds[counter];
                             Point2d point = new Point2d(item.Station, item.Value);
                             Point2d prevPoint = new Point2d(prevItem.Station, prevItem.Value);
-                            m_SpeedProfile.Entities.AddFixedTangent(point, prevPoint);
+                            m_SpeedProfile.Entities.AddFixedTangent(prevPoint, point);
                         }
                     }
                 }
