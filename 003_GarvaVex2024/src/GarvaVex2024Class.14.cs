@@ -417,7 +417,7 @@ namespace GarvaVex2024
 									if (i == 0)
 										angoloAllargamento2 = 45 / (curva2.Radius + (LARG_CORSIA * NUM_CORSIE + DIST_CARR) / 2);
 									else
-										angoloAllargamento2 = 45 / (curva2.Radius - (LARG_CORSIA * NUM_CORSIE + DIST_CARR) / 2);
+										angoloAllargamento2 = 45 / (curva2.Radius + (LARG_CORSIA * NUM_CORSIE + DIST_CARR) / 2);
 								if (RIDUZ_ALL > 0)
 									angoloAllargamento2 = angoloAllargamento2 / 100 * (100 - RIDUZ_ALL);
 								pEstes = new List<Point3d>();
