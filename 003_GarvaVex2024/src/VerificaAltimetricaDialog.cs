@@ -70,9 +70,12 @@ namespace GarvaVex2024
             // Setting SelectedIndex below fires alignmentCombo_SelectedIndexChanged, which reopens
             // the alignment and reruns verificaTracciato. FindStringExact gives -1 when the name
             // is not listed, which clears the selection.
-            selTra = selNOModalTracciato("");
-            if (selTra != null)
+            Alignment picked = selNOModalTracciato("");
+            if (picked != null)
+            {
+                selTra = picked;
                 alignmentCombo.SelectedIndex = alignmentCombo.FindStringExact(selTraName);
+            }
             else chiudiPanel();
         }
         public void verificaTracciato()
