@@ -88,9 +88,10 @@ namespace GarvaVex
         /// </summary>
         private void button3_Click(object sender, System.EventArgs e)
         {
-            selTra = selNOModalTracciato("");
-            if (selTra != null)
+            Alignment picked = selNOModalTracciato("");
+            if (picked != null)
             {
+                selTra = picked;
                 string nomeTracciato;
                 using (Transaction tr = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument.Database.TransactionManager.StartTransaction())
                 {
