@@ -36,9 +36,9 @@ namespace Autodesk.Consulting
         public static DSCore.Color A2DColor (Autodesk.AutoCAD.Colors.Color color)
         {
             return DSCore.Color.ByARGB(255,
-                (int)color.Red,
-                (int)color.Green,
-                (int)color.Blue);
+                color.Red,
+                color.Green,
+                color.Blue);
         }
 
         /// <summary>

@@ -239,10 +239,10 @@ namespace Collaboration.Navisworks
             // before the offsets are applied.
             var viewpointQuaternion = Utils.ViewpointToQuaternion(position, target);
 
-            view.Internalview.clipplaneset.boxrotation.rotation.quaternion.a = (float) viewpointQuaternion.X;
-            view.Internalview.clipplaneset.boxrotation.rotation.quaternion.b = (float) viewpointQuaternion.Y;
-            view.Internalview.clipplaneset.boxrotation.rotation.quaternion.c = (float) viewpointQuaternion.Z;
-            view.Internalview.clipplaneset.boxrotation.rotation.quaternion.d = (float) viewpointQuaternion.W;
+            view.Internalview.clipplaneset.boxrotation.rotation.quaternion.a = viewpointQuaternion.X;
+            view.Internalview.clipplaneset.boxrotation.rotation.quaternion.b = viewpointQuaternion.Y;
+            view.Internalview.clipplaneset.boxrotation.rotation.quaternion.c = viewpointQuaternion.Z;
+            view.Internalview.clipplaneset.boxrotation.rotation.quaternion.d = viewpointQuaternion.W;
 
             view.Internalview.clipplaneset.box.box3f.max.pos3f.x = (float) maxYawed.X;
             view.Internalview.clipplaneset.box.box3f.max.pos3f.y = (float) maxYawed.Y;

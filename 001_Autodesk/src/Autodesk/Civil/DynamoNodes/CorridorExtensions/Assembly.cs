@@ -285,7 +285,7 @@ namespace Autodesk.Civil.DynamoNodes.CorridorExtensions
                             {
                                 hookPoint = 0;
                             }
-                            sp = subassemblyHook.Points[(int)hookPoint];
+                            sp = subassemblyHook.Points[hookPoint];
                             AcAssembly.UpgradeOpen();
                             AcAssembly.AddSubassembly(sClearId, sp.AcPoint); // adding a subassembly attaches it to the group automatically
                             AcAssembly.RecordGraphicsModified(true);

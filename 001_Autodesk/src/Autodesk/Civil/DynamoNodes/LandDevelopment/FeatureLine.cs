@@ -560,7 +560,7 @@ namespace Autodesk.Civil.DynamoNodes.LandDevelopment
                 try
                 {
                     Autodesk.Civil.DatabaseServices.FeatureLine internalfl = Tx.Transaction.GetObject(this.InternalObjectId, OpenMode.ForWrite) as Autodesk.Civil.DatabaseServices.FeatureLine;
-                    internalfl.SetPointElevation((int)index, (double)elevation);
+                    internalfl.SetPointElevation(index, elevation);
                     internalfl.DowngradeOpen();
                     return new FeatureLine(internalfl, false);
                 }
@@ -598,7 +598,7 @@ namespace Autodesk.Civil.DynamoNodes.LandDevelopment
                     // -0.5 the new elevation is 99.5.
                     var elev = this.GetAllPoints()[index].Z + delta;
 
-                    internalfl.SetPointElevation((int)index, (double)elev);
+                    internalfl.SetPointElevation(index, elev);
                     internalfl.DowngradeOpen();
                     return new FeatureLine(internalfl, false);
                 }

@@ -621,17 +621,17 @@ namespace Autodesk.Civil.DynamoNodes.PressurePipeNetworks
                         // 3D arc through the three points instead.
                         if (twist > 0.00001)
                         {
-                            var helix = Helix.ByAxis(Point.Origin(), zVector, (DesignPoint)Point.ByCoordinates(radVector.Length, 0), twist, sweep);
+                            var helix = Helix.ByAxis(Point.Origin(), zVector, Point.ByCoordinates(radVector.Length, 0), twist, sweep);
                             helix = helix.Transform(csys) as Helix;
                             // If the helix mid point misses the section mid point, the helix winds
                             // the other way, so it is rebuilt about the reversed axis with the
                             // pitch negated.
                             if (helix.PointAtParameter(0.5).DistanceTo(MidPoint) > 0.00001)
                             {
-                                helix = Helix.ByAxis(Point.Origin(), zVector.Reverse(), (DesignPoint)Point.ByCoordinates(radVector.Length, 0), -twist, sweep);
+                                helix = Helix.ByAxis(Point.Origin(), zVector.Reverse(), Point.ByCoordinates(radVector.Length, 0), -twist, sweep);
                                 helix = helix.Transform(csys) as Helix;
                             }
-                            _curve = helix as Curve;
+                            _curve = helix;
                         }
                         else
                         {
