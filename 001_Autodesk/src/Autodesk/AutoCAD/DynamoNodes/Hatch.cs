@@ -384,7 +384,7 @@ namespace Autodesk.AutoCAD.DynamoNodes
                   Log.Instance.Add($"End: {endPt}");
                   // If the Y axes at start, middle and end are parallel within 1e-5, the segment
                   // is treated as straight and gets bulge 0.
-                  if (Math.Abs(startCS.YAxis.Dot(midCS.YAxis) - 1) < 0.00001 && Math.Abs(midCS.YAxis.Dot(endCS.YAxis) - 1) < 0.00001)
+                  if (Math.Abs(startCS.YAxis.Dot(midCS.YAxis) - 1) < Autodesk.Consulting.Utilities.TOLERANCE && Math.Abs(midCS.YAxis.Dot(endCS.YAxis) - 1) < Autodesk.Consulting.Utilities.TOLERANCE)
                   {
                     temppts.Add(startPt);
                     bulges.Add(0);

@@ -60,7 +60,7 @@ namespace Autodesk.AutoCAD.DynamoNodes
 
                 // The curve is treated as flat when the start, end and parameter-0.5 points share
                 // a Z within 1E-5. Only these three samples are compared.
-                if (Math.Abs(curve.EndPoint.Z - curve.StartPoint.Z) < 1E-5 && Math.Abs(curve.PointAtParameter(0.5).Z - curve.StartPoint.Z) < 1E-5)
+                if (Math.Abs(curve.EndPoint.Z - curve.StartPoint.Z) < Utilities.TOLERANCE && Math.Abs(curve.PointAtParameter(0.5).Z - curve.StartPoint.Z) < Utilities.TOLERANCE)
                 {
                     Log.Instance.Add($"Curve is Horizontal");
                     var reversed = false;
@@ -166,7 +166,7 @@ namespace Autodesk.AutoCAD.DynamoNodes
 
                 int colorIndex = 0;
 
-                if (Math.Abs(curve.EndPoint.Z - curve.StartPoint.Z) < 1E-5 && Math.Abs(curve.PointAtParameter(0.5).Z - curve.StartPoint.Z) < 1E-5)
+                if (Math.Abs(curve.EndPoint.Z - curve.StartPoint.Z) < Utilities.TOLERANCE && Math.Abs(curve.PointAtParameter(0.5).Z - curve.StartPoint.Z) < Utilities.TOLERANCE)
                 {
                     Log.Instance.Add($"Curve is Horizontal");
                     var reversed = false;
@@ -212,7 +212,7 @@ namespace Autodesk.AutoCAD.DynamoNodes
                         // A segment counts as curved when its start and end tangents differ in
                         // direction. Straight segments get only their two end points and no
                         // interior points.
-                        if (Math.Abs(c.TangentAtParameter(0).Normalized().Dot(c.TangentAtParameter(1).Normalized()) - 1) > 0.00001)
+                        if (Math.Abs(c.TangentAtParameter(0).Normalized().Dot(c.TangentAtParameter(1).Normalized()) - 1) > Utilities.TOLERANCE)
                         {
                             // Arc radius is estimated from the segment's chord c and its own
                             // sagitta s as r = c² / (8s) + s/2. For example, a chord of 10 with a

@@ -732,7 +732,7 @@ namespace Autodesk.Civil.DynamoNodes
                         var sampleLine = (SampleLine)docContext.Transaction.GetObject(sampleLineGroupId, OpenMode.ForRead);
                         // Stations within 0.00001 count as the same, so a second line at an
                         // already sampled station is refused.
-                        if (Math.Abs(sampleLine.Station - station) < 0.00001)
+                        if (Math.Abs(sampleLine.Station - station) < Utilities.TOLERANCE)
                         {
                             Log.Instance.Add($"SampleLineByStation ERROR: Station {station} was already sampled in this group");
                             return false;
@@ -1643,7 +1643,7 @@ namespace Autodesk.Civil.DynamoNodes
             }
 
             // Stations up to 0.00001 beyond either end are still accepted.
-            if (station < startStation && Math.Abs(station - startStation) > 0.00001 || station > endStation && Math.Abs(station - endStation) > 0.00001)
+            if (station < startStation && Math.Abs(station - startStation) > Utilities.TOLERANCE || station > endStation && Math.Abs(station - endStation) > Utilities.TOLERANCE)
             {
                 Log.Instance.Error($"Station {station} is not valid for the Alignment {alignment.Name}");
                 return null;
@@ -1680,7 +1680,7 @@ namespace Autodesk.Civil.DynamoNodes
 
             // If the add failed, First throws because no critical station matches the station.
             var critStation = alignment.GetSuperelevationData()
-                .First(x => Math.Abs(x.Station - station) < 0.00001);
+                .First(x => Math.Abs(x.Station - station) < Utilities.TOLERANCE);
 
             return critStation;
         }
@@ -1703,7 +1703,7 @@ namespace Autodesk.Civil.DynamoNodes
                 endStation = alignment.StartStation;
             }
 
-            if (station < startStation && Math.Abs(station - startStation) > 0.00001 || station > endStation && Math.Abs(station - endStation) > 0.00001)
+            if (station < startStation && Math.Abs(station - startStation) > Utilities.TOLERANCE || station > endStation && Math.Abs(station - endStation) > Utilities.TOLERANCE)
             {
                 Log.Instance.Error($"Station {station} is not valid for the Alignment {alignment.Name}");
                 return alignment;
@@ -1725,7 +1725,7 @@ namespace Autodesk.Civil.DynamoNodes
                     var critStations = cAlign.SuperelevationCriticalStations;
                     // First throws when no critical station lies within 0.00001; the exception is
                     // only logged.
-                    critStations.Remove(critStations.ToList().First(x => Math.Abs(x.Station - station) < 0.00001));
+                    critStations.Remove(critStations.ToList().First(x => Math.Abs(x.Station - station) < Utilities.TOLERANCE));
 
                     Log.Instance.Info($"Removed Superelevation Critical Station at {station}");
                     cAlign.DowngradeOpen();
@@ -1753,7 +1753,7 @@ namespace Autodesk.Civil.DynamoNodes
                 endStation = alignment.StartStation;
             }
 
-            if (station < startStation && Math.Abs(station - startStation) > 0.00001 || station > endStation && Math.Abs(station - endStation) > 0.00001)
+            if (station < startStation && Math.Abs(station - startStation) > Utilities.TOLERANCE || station > endStation && Math.Abs(station - endStation) > Utilities.TOLERANCE)
             {
                 Log.Instance.Error($"Station {station} is not valid for the Alignment {alignment.Name}");
                 return null;

@@ -710,7 +710,7 @@ namespace Autodesk.Civil.DynamoNodes.PipeNetworks
                         {
                             // Exact mode takes the first size within 0.00001 of the input, and
                             // otherwise finds nothing.
-                            if (Math.Abs(value - innerDimension) < 0.00001)
+                            if (Math.Abs(value - innerDimension) < Utilities.TOLERANCE)
                             {
                                 bestDelta = 0;
                                 partSize = ps;
@@ -727,7 +727,7 @@ namespace Autodesk.Civil.DynamoNodes.PipeNetworks
                             }
                             // Stops early once a size matches within tolerance, because no later
                             // size can be closer.
-                            if (bestDelta < 0.00001)
+                            if (bestDelta < Utilities.TOLERANCE)
                             {
                                 break;
                             }

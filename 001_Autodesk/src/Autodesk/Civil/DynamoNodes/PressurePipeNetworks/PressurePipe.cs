@@ -480,7 +480,7 @@ namespace Autodesk.Civil.DynamoNodes.PressurePipeNetworks
             // 0.00001; if no entity was read, the origin is compared instead, so an unreadable
             // section on a pipe whose chord midpoint is not at the origin sets the mid point to
             // the origin.
-            if (midPoint.DistanceTo(halfPoint) > 0.00001)
+            if (midPoint.DistanceTo(halfPoint) > Utilities.TOLERANCE)
             {
                 halfPoint = midPoint;
             }
@@ -567,7 +567,7 @@ namespace Autodesk.Civil.DynamoNodes.PressurePipeNetworks
             // start-to-end line; a pipe that only bends vertically is also non-linear.
             foreach (var point in points)
             {
-                if (pipeline.GetDistanceTo(point) > 0.00001)
+                if (pipeline.GetDistanceTo(point) > Utilities.TOLERANCE)
                 {
                     _isLinear = false;
                     break;
@@ -591,7 +591,7 @@ namespace Autodesk.Civil.DynamoNodes.PressurePipeNetworks
                 // point's unit vector dots to about 0.93, so the pipe is treated as an arc; if
                 // every point lies on the chord in plan, the bend is vertical only and a polycurve
                 // is used.
-                var isArc = up.Any(v => Math.Abs(v.Dot(direction) - 1) > 0.00001);
+                var isArc = up.Any(v => Math.Abs(v.Dot(direction) - 1) > Utilities.TOLERANCE);
                 if (isArc)
                 {
                     Log.Instance.Info($"{Name} is an Arc");
@@ -619,14 +619,14 @@ namespace Autodesk.Civil.DynamoNodes.PressurePipeNetworks
                         var twist = overall * 360 / sweep;
                         // Only a positive pitch builds a helix; a level or falling pipe takes the
                         // 3D arc through the three points instead.
-                        if (twist > 0.00001)
+                        if (twist > Utilities.TOLERANCE)
                         {
                             var helix = Helix.ByAxis(Point.Origin(), zVector, Point.ByCoordinates(radVector.Length, 0), twist, sweep);
                             helix = helix.Transform(csys) as Helix;
                             // If the helix mid point misses the section mid point, the helix winds
                             // the other way, so it is rebuilt about the reversed axis with the
                             // pitch negated.
-                            if (helix.PointAtParameter(0.5).DistanceTo(MidPoint) > 0.00001)
+                            if (helix.PointAtParameter(0.5).DistanceTo(MidPoint) > Utilities.TOLERANCE)
                             {
                                 helix = Helix.ByAxis(Point.Origin(), zVector.Reverse(), Point.ByCoordinates(radVector.Length, 0), -twist, sweep);
                                 helix = helix.Transform(csys) as Helix;

@@ -384,7 +384,7 @@ namespace Autodesk.Civil.DynamoNodes.VisibilityChecks
                             // the left set and positive to the right. Values within 1e-5 of the
                             // centre are dropped.
                             var v = ((Point)pt.Transform(localCSInverse)).X;
-                            if (v < -0.00001)
+                            if (v < -Utilities.TOLERANCE)
                             {
                                 // The minNegative comparison keeps the most negative X within
                                 // minDistance, and minPositive keeps the largest positive one,
@@ -395,7 +395,7 @@ namespace Autodesk.Civil.DynamoNodes.VisibilityChecks
                                     minNegativePt = pt;
                                 }
                             }
-                            else if (v > 0.00001)
+                            else if (v > Utilities.TOLERANCE)
                             {
                                 if (v > minPositive && Math.Abs(v) <= minDistance)
                                 {
