@@ -81,8 +81,7 @@ namespace Collaboration.Forge
             // Logs the first path segment of the final URI; this throws if the request got no
             // response URI.
             Log.Instance.Add(response.ResponseUri.Segments[1]);
-            string bbb = response.Content;
-            var jJObject = JObject.Parse(bbb);
+            var jJObject = JObject.Parse(response.Content);
 
 
             // Every JSON value must deserialize to a string, so a numeric field such as expires_in
