@@ -175,40 +175,40 @@ namespace Autodesk.AutoCAD.DynamoNodes
                     // with no rows. Example: 2 existing rows and 5 data rows insert 3 rows at
                     // index 2 with the height of row 1; 5 existing and 3 data rows delete rows 3
                     // and 4.
-                    int oldColumns = tb.Rows.Count;
+                    int oldRows = tb.Rows.Count;
                     if (newRows > tb.Rows.Count)
                     {
-                        if (oldColumns == 0)
+                        if (oldRows == 0)
                         {
                             tb.InsertRows(0, rowHeight, newRows);
                         }
                         else
                         {
-                            tb.InsertRows(oldColumns, tb.Rows[oldColumns - 1].Height, newRows - oldColumns);
+                            tb.InsertRows(oldRows, tb.Rows[oldRows - 1].Height, newRows - oldRows);
                         }
                     }
                     else if (newRows < tb.Rows.Count)
                     {
-                        tb.DeleteRows(newRows, oldColumns - newRows);
+                        tb.DeleteRows(newRows, oldRows - newRows);
                     }
                     // Holds the current column count and follows the same rule: appended columns
                     // copy the last column's width, and columnWidth is used only when there are no
                     // columns yet.
-                    int oldRows = tb.Columns.Count;
+                    int oldColumns = tb.Columns.Count;
                     if (newColumns > tb.Columns.Count)
                     {
-                        if (oldRows == 0)
+                        if (oldColumns == 0)
                         {
                             tb.InsertColumns(0, columnWidth, newColumns);
                         }
                         else
                         {
-                            tb.InsertColumns(oldRows, tb.Columns[oldRows - 1].Width, newColumns - oldRows);
+                            tb.InsertColumns(oldColumns, tb.Columns[oldColumns - 1].Width, newColumns - oldColumns);
                         }
                     }
                     else if (newColumns < tb.Columns.Count)
                     {
-                        tb.DeleteColumns(newColumns, oldRows - newColumns);
+                        tb.DeleteColumns(newColumns, oldColumns - newColumns);
                     }
                     tb.Position = DynamoToAutoCAD.ToPoint3d(point);
                     tb.Layer = layer;
