@@ -2,7 +2,7 @@ using NUnit.Framework;
 
 namespace Civil3DToolkit_UnitTests
 {
-    /// <summary>The rules, branches and error paths of the Civil nodes of part B, in graphs run by the host program.</summary>
+    /// <summary>The rules, branches and error paths of the Civil nodes of feature lines, parcels, pipe and pressure networks, profile views, sections, PVIs and sight distance, in graphs run by the host program.</summary>
     public class CivilNodesBRulesTests
     {
         [Test]
