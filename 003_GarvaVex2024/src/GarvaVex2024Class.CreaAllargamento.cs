@@ -542,7 +542,7 @@ public partial class GarvaVex2024Class : IExtensionApplication
 
                     // The arc passes through the offset point at mid-curve, with the same widening
                     // as its lane.
-                    var asss =
+                    var arco =
                         disegnaArco(pt1,
                             curveCenter,
                             pt2);
@@ -552,12 +552,12 @@ public partial class GarvaVex2024Class : IExtensionApplication
                     // means never added.
                     if (polFIN.Handle.ToString() != "0" && polMID.Handle.ToString() != "0")
                         uniscePolilinee(polMID,
-                            new Entity[] { asss, polFIN });
+                            new Entity[] { arco, polFIN });
 
                     else if (polMID.Handle.ToString() != "0")
-                        uniscePolilinee(polMID, new Entity[] { asss });
+                        uniscePolilinee(polMID, new Entity[] { arco });
                     else if (polFIN.Handle.ToString() != "0")
-                        uniscePolilinee2(asss, new Entity[] { polFIN });
+                        uniscePolilinee2(arco, new Entity[] { polFIN });
                     // The warning flag is set if either side is missing.
                     if (polFIN.Handle.ToString() == "0" | polMID.Handle.ToString() == "0")
                         probLungh = true;
@@ -672,17 +672,17 @@ public partial class GarvaVex2024Class : IExtensionApplication
                             var curveCenter2 = calcolaOffset(curva.StartStation + curva.Length / 2,
                                 -sensoR,
                                 -delta * (NUM_CORSIE - corsie), DIST_CARR / 2D + LARG_CORSIA * corsie);
-                            var asss =
+                            var arco =
                                 disegnaArco(pt1, curveCenter2,
                                     pt2);
 
                             if (polFIN.Handle.ToString() != "0" && polMID.Handle.ToString() != "0")
                                 uniscePolilinee(polMID,
-                                    new Entity[] { asss, polFIN });
+                                    new Entity[] { arco, polFIN });
                             else if (polMID.Handle.ToString() != "0")
-                                uniscePolilinee(polMID, new Entity[] { asss });
+                                uniscePolilinee(polMID, new Entity[] { arco });
                             else if (polFIN.Handle.ToString() != "0")
-                                uniscePolilinee2(asss, new Entity[] { polFIN });
+                                uniscePolilinee2(arco, new Entity[] { polFIN });
 
 
                             if (polFIN.Handle.ToString() == "0" | polMID.Handle.ToString() == "0")

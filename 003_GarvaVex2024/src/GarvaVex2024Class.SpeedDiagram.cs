@@ -518,17 +518,17 @@ namespace GarvaVex2024
                                                 {
                                                     if (reader.Name == "valore")
                                                     {
-                                                        raggio mio15;
-                                                        mio15.num = reader.GetAttribute("nome");
+                                                        raggio valore;
+                                                        valore.num = reader.GetAttribute("nome");
                                                         // leggo parametro
                                                         reader.ReadToFollowing("r");
                                                         // ReadElementContentAsDouble moves past the element.
                                                         // Each valore must list r before f, or
                                                         // ReadToFollowing will skip into the next entry.
-                                                        mio15.r = reader.ReadElementContentAsDouble();
+                                                        valore.r = reader.ReadElementContentAsDouble();
                                                         reader.ReadToFollowing("f");
-                                                        mio15.f = reader.ReadElementContentAsDouble();
-                                                        rflist.Add(mio15);
+                                                        valore.f = reader.ReadElementContentAsDouble();
+                                                        rflist.Add(valore);
                                                     }
                                                     else if (reader.Name == "classe")
                                                     {
@@ -584,14 +584,14 @@ namespace GarvaVex2024
                 else
                 {
                     int elementoc = 1;
-                    foreach (raggio mio15 in rflist)
+                    foreach (raggio valore in rflist)
                     {
                         // Takes f from the first rf entry whose r exceeds Radius, or from the last
                         // entry when Radius passes them all. This relies on the table being in
                         // rising r order. An empty list leaves f at 0.
-                        if (Radius < mio15.r || elementoc == rflist.Count)
+                        if (Radius < valore.r || elementoc == rflist.Count)
                         {
-                            f = mio15.f;
+                            f = valore.f;
                             break;
                         }
                         else
@@ -734,16 +734,16 @@ namespace GarvaVex2024
                                                 {
                                                     if (reader.Name == "valore")
                                                     {
-                                                        raggio mio18;
-                                                        mio18.num = reader.GetAttribute("nome");
+                                                        raggio valore;
+                                                        valore.num = reader.GetAttribute("nome");
                                                         // leggo parametro
                                                         reader.ReadToFollowing("r");
-                                                        mio18.r = reader.ReadElementContentAsDouble();
+                                                        valore.r = reader.ReadElementContentAsDouble();
                                                         reader.ReadToFollowing("v");
                                                         // The speed from the rv table is stored in the f
                                                         // field of raggio, so in rvlist, f means velocity.
-                                                        mio18.f = reader.ReadElementContentAsDouble();
-                                                        rvlist.Add(mio18);
+                                                        valore.f = reader.ReadElementContentAsDouble();
+                                                        rvlist.Add(valore);
                                                     }
 
                                                 }
@@ -764,14 +764,14 @@ namespace GarvaVex2024
                                                 {
                                                     if (reader.Name == "valore")
                                                     {
-                                                        ftv mio18;
-                                                        mio18.num = reader.GetAttribute("nome");
+                                                        ftv valore;
+                                                        valore.num = reader.GetAttribute("nome");
                                                         // leggo parametro
                                                         reader.ReadToFollowing("ft");
-                                                        mio18.ft = reader.ReadElementContentAsDouble();
+                                                        valore.ft = reader.ReadElementContentAsDouble();
                                                         reader.ReadToFollowing("v");
-                                                        mio18.v = reader.ReadElementContentAsDouble();
-                                                        ftlist.Add(mio18);
+                                                        valore.v = reader.ReadElementContentAsDouble();
+                                                        ftlist.Add(valore);
                                                     }
                                                     else if (reader.Name == "classe")
                                                     {
@@ -827,21 +827,21 @@ namespace GarvaVex2024
                 else
                 {
                     int elementoc = 1;
-                    foreach (raggio mio18 in rvlist)
+                    foreach (raggio valore in rvlist)
                     {
                         // The rv table is walked in rising r order. The first entry with r greater
                         // than Radius becomes the upper bound (Rs, Vs), and the entry before it
                         // stays in Ri, Vi. If Radius passes every r, the last entry is used.
-                        if (Radius < mio18.r || elementoc == rvlist.Count)
+                        if (Radius < valore.r || elementoc == rvlist.Count)
                         {
-                            Rs = mio18.r;
-                            Vs = mio18.f;
+                            Rs = valore.r;
+                            Vs = valore.f;
                             break;
                         }
                         else
                         {
-                            Ri = mio18.r;
-                            Vi = mio18.f;
+                            Ri = valore.r;
+                            Vi = valore.f;
                             elementoc++;
                         }
                     }
