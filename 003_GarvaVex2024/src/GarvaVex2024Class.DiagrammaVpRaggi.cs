@@ -475,7 +475,7 @@ namespace GarvaVex2024
                             {
                                 case AlignmentSubEntityType.Arc:
                                     {
-                                        myAlignmentSubEntity tmpArc = (myAlignmentSubEntity)tmpStruct;
+                                        myAlignmentSubEntity tmpArc = tmpStruct;
                                         // Counter-clockwise arcs plot below zero and clockwise
                                         // arcs above it, so left and right curves sit on opposite
                                         // sides of the axis.
@@ -549,7 +549,7 @@ namespace GarvaVex2024
                                     break;
                                 case AlignmentSubEntityType.Line:
                                     {
-                                        myAlignmentSubEntity tmpLine = (myAlignmentSubEntity)tmpStruct;
+                                        myAlignmentSubEntity tmpLine = tmpStruct;
                                         // A straight has zero curvature, so it is drawn on the
                                         // axis line of the curvature diagram.
                                         p1 = new Point2d(tmpStruct.StartStation, 0.0);
@@ -598,7 +598,7 @@ namespace GarvaVex2024
                                     break;
                                 case AlignmentSubEntityType.Spiral:
                                     {
-                                        myAlignmentSubEntity tmpClothoid = (myAlignmentSubEntity)tmpStruct;
+                                        myAlignmentSubEntity tmpClothoid = tmpStruct;
                                         // The sign for spirals comes from their direction, with
                                         // left-hand spirals plotted as negative values.
                                         if (tmpClothoid.Direction == SpiralDirectionType.DirectionLeft)

@@ -87,9 +87,8 @@ namespace GarvaVex2024
                                                         myAlignmentSubEntity mySub = new myAlignmentSubEntity();
                                                         mySub.StartStation = prossimaStazione;
                                                         mySub.EndStation = m_Alignment.DesignSpeeds[i].Station;
-                                                        AlignmentSubEntityArc arco = (AlignmentSubEntityArc)arc;
-                                                        mySub.Radius = arco.Radius;
-                                                        mySub.Clockwise = arco.Clockwise;
+                                                        mySub.Radius = arc.Radius;
+                                                        mySub.Clockwise = arc.Clockwise;
                                                         mySub.AlignementType = AlignmentSubEntityType.Arc;
                                                         // A zero-length slice leaves a null slot, because
                                                         // the array has already been resized by this point.
@@ -110,7 +109,6 @@ namespace GarvaVex2024
                                                     {
                                                         Array.Resize(ref resAlignmentSubEntities, resAlignmentSubEntities.Length + 1);
                                                         myAlignmentSubEntity mySub = new myAlignmentSubEntity();
-                                                        AlignmentSubEntityLine linea = (AlignmentSubEntityLine)lin;
                                                         mySub.StartStation = prossimaStazione;
                                                         mySub.EndStation = m_Alignment.DesignSpeeds[i].Station;
                                                         mySub.Clockwise = true;
@@ -141,9 +139,8 @@ namespace GarvaVex2024
                                                         myAlignmentSubEntity mySub = new myAlignmentSubEntity();
                                                         mySub.StartStation = finStation;
                                                         mySub.EndStation = m_Alignment.DesignSpeeds[i].Station;
-                                                        AlignmentSubEntityArc arco = (AlignmentSubEntityArc)arc;
-                                                        mySub.Radius = arco.Radius;
-                                                        mySub.Clockwise = arco.Clockwise;
+                                                        mySub.Radius = arc.Radius;
+                                                        mySub.Clockwise = arc.Clockwise;
                                                         mySub.AlignementType = AlignmentSubEntityType.Arc;
                                                         if (mySub.StartStation != mySub.EndStation)
                                                             resAlignmentSubEntities[resAlignmentSubEntities.Length - 1] = mySub;
@@ -162,7 +159,6 @@ namespace GarvaVex2024
                                                     {
                                                         Array.Resize(ref resAlignmentSubEntities, resAlignmentSubEntities.Length + 1);
                                                         myAlignmentSubEntity mySub = new myAlignmentSubEntity();
-                                                        AlignmentSubEntityLine linea = (AlignmentSubEntityLine)lin;
                                                         mySub.StartStation = finStation;
                                                         mySub.EndStation = m_Alignment.DesignSpeeds[i].Station;
                                                         mySub.Clockwise = true;
@@ -202,9 +198,8 @@ namespace GarvaVex2024
                                                 myAlignmentSubEntity mySub = new myAlignmentSubEntity();
                                                 mySub.StartStation = subEnt.StartStation;
                                                 mySub.EndStation = subEnt.EndStation;
-                                                AlignmentSubEntityArc arco = (AlignmentSubEntityArc)arc;
-                                                mySub.Radius = arco.Radius;
-                                                mySub.Clockwise = arco.Clockwise;
+                                                mySub.Radius = arc.Radius;
+                                                mySub.Clockwise = arc.Clockwise;
                                                 mySub.AlignementType = AlignmentSubEntityType.Arc;
                                                 if (mySub.StartStation != mySub.EndStation)
                                                     resAlignmentSubEntities[resAlignmentSubEntities.Length - 1] = mySub;
@@ -220,7 +215,6 @@ namespace GarvaVex2024
                                             {
                                                 Array.Resize(ref resAlignmentSubEntities, resAlignmentSubEntities.Length + 1);
                                                 myAlignmentSubEntity mySub = new myAlignmentSubEntity();
-                                                AlignmentSubEntityLine linea = (AlignmentSubEntityLine)lin;
                                                 mySub.StartStation = subEnt.StartStation;
                                                 mySub.EndStation = subEnt.EndStation;
                                                 mySub.Clockwise = true;
@@ -252,9 +246,8 @@ namespace GarvaVex2024
                                             myAlignmentSubEntity mySub = new myAlignmentSubEntity();
                                             mySub.StartStation = subEnt.StartStation;
                                             mySub.EndStation = subEnt.EndStation;
-                                            AlignmentSubEntityArc arco = (AlignmentSubEntityArc)arc;
-                                            mySub.Radius = arco.Radius;
-                                            mySub.Clockwise = arco.Clockwise;
+                                            mySub.Radius = arc.Radius;
+                                            mySub.Clockwise = arc.Clockwise;
                                             mySub.AlignementType = AlignmentSubEntityType.Arc;
                                             if (mySub.StartStation != mySub.EndStation)
                                                 resAlignmentSubEntities[resAlignmentSubEntities.Length - 1] = mySub;
@@ -270,7 +263,6 @@ namespace GarvaVex2024
                                         {
                                             Array.Resize(ref resAlignmentSubEntities, resAlignmentSubEntities.Length + 1);
                                             myAlignmentSubEntity mySub = new myAlignmentSubEntity();
-                                            AlignmentSubEntityLine linea = (AlignmentSubEntityLine)lin;
                                             mySub.StartStation = subEnt.StartStation;
                                             mySub.EndStation = subEnt.EndStation;
                                             mySub.Clockwise = true;
@@ -346,9 +338,8 @@ namespace GarvaVex2024
                                                         myAlignmentSubEntity mySub = new myAlignmentSubEntity();
                                                         mySub.StartStation = prossimaStazione;
                                                         mySub.EndStation = m_Alignment.DesignSpeeds[i].Station;
-                                                        AlignmentSubEntityArc arco = (AlignmentSubEntityArc)arc;
-                                                        mySub.Radius = arco.Radius;
-                                                        mySub.Clockwise = arco.Clockwise;
+                                                        mySub.Radius = arc.Radius;
+                                                        mySub.Clockwise = arc.Clockwise;
                                                         mySub.AlignementType = AlignmentSubEntityType.Arc;
                                                         if (mySub.StartStation != mySub.EndStation)
                                                             resAlignmentSubEntities[resAlignmentSubEntities.Length - 1] = mySub;
@@ -367,7 +358,6 @@ namespace GarvaVex2024
                                                     {
                                                         Array.Resize(ref resAlignmentSubEntities, resAlignmentSubEntities.Length + 1);
                                                         myAlignmentSubEntity mySub = new myAlignmentSubEntity();
-                                                        AlignmentSubEntityLine linea = (AlignmentSubEntityLine)lin;
                                                         mySub.StartStation = prossimaStazione;
                                                         mySub.EndStation = m_Alignment.DesignSpeeds[i].Station;
                                                         mySub.Clockwise = true;
@@ -398,9 +388,8 @@ namespace GarvaVex2024
                                                         myAlignmentSubEntity mySub = new myAlignmentSubEntity();
                                                         mySub.StartStation = prossimaStazione;
                                                         mySub.EndStation = iniStation;
-                                                        AlignmentSubEntityArc arco = (AlignmentSubEntityArc)arc;
-                                                        mySub.Radius = arco.Radius;
-                                                        mySub.Clockwise = arco.Clockwise;
+                                                        mySub.Radius = arc.Radius;
+                                                        mySub.Clockwise = arc.Clockwise;
                                                         mySub.AlignementType = AlignmentSubEntityType.Arc;
                                                         if (mySub.StartStation != mySub.EndStation)
                                                             resAlignmentSubEntities[resAlignmentSubEntities.Length - 1] = mySub;
@@ -419,7 +408,6 @@ namespace GarvaVex2024
                                                     {
                                                         Array.Resize(ref resAlignmentSubEntities, resAlignmentSubEntities.Length + 1);
                                                         myAlignmentSubEntity mySub = new myAlignmentSubEntity();
-                                                        AlignmentSubEntityLine linea = (AlignmentSubEntityLine)lin;
                                                         mySub.StartStation = prossimaStazione;
                                                         mySub.EndStation = iniStation;
                                                         mySub.Clockwise = true;
@@ -456,9 +444,8 @@ namespace GarvaVex2024
                                                 myAlignmentSubEntity mySub = new myAlignmentSubEntity();
                                                 mySub.StartStation = subEnt.StartStation;
                                                 mySub.EndStation = subEnt.EndStation;
-                                                AlignmentSubEntityArc arco = (AlignmentSubEntityArc)arc;
-                                                mySub.Radius = arco.Radius;
-                                                mySub.Clockwise = arco.Clockwise;
+                                                mySub.Radius = arc.Radius;
+                                                mySub.Clockwise = arc.Clockwise;
                                                 mySub.AlignementType = AlignmentSubEntityType.Arc;
                                                 if (mySub.StartStation != mySub.EndStation)
                                                     resAlignmentSubEntities[resAlignmentSubEntities.Length - 1] = mySub;
@@ -474,7 +461,6 @@ namespace GarvaVex2024
                                             {
                                                 Array.Resize(ref resAlignmentSubEntities, resAlignmentSubEntities.Length + 1);
                                                 myAlignmentSubEntity mySub = new myAlignmentSubEntity();
-                                                AlignmentSubEntityLine linea = (AlignmentSubEntityLine)lin;
                                                 mySub.StartStation = subEnt.StartStation;
                                                 mySub.EndStation = subEnt.EndStation;
                                                 mySub.Clockwise = true;
@@ -506,9 +492,8 @@ namespace GarvaVex2024
                                             myAlignmentSubEntity mySub = new myAlignmentSubEntity();
                                             mySub.StartStation = subEnt.StartStation;
                                             mySub.EndStation = subEnt.EndStation;
-                                            AlignmentSubEntityArc arco = (AlignmentSubEntityArc)arc;
-                                            mySub.Radius = arco.Radius;
-                                            mySub.Clockwise = arco.Clockwise;
+                                            mySub.Radius = arc.Radius;
+                                            mySub.Clockwise = arc.Clockwise;
                                             mySub.AlignementType = AlignmentSubEntityType.Arc;
                                             if (mySub.StartStation != mySub.EndStation)
                                                 resAlignmentSubEntities[resAlignmentSubEntities.Length - 1] = mySub;
@@ -524,7 +509,6 @@ namespace GarvaVex2024
                                         {
                                             Array.Resize(ref resAlignmentSubEntities, resAlignmentSubEntities.Length + 1);
                                             myAlignmentSubEntity mySub = new myAlignmentSubEntity();
-                                            AlignmentSubEntityLine linea = (AlignmentSubEntityLine)lin;
                                             mySub.StartStation = subEnt.StartStation;
                                             mySub.EndStation = subEnt.EndStation;
                                             mySub.Clockwise = true;
