@@ -456,10 +456,10 @@ namespace GarvaVex2024
                                     Polyline3d pline = disegnaPolilinea3d(p3);
                                     if (pline != null)
                                     {
-                                        // Colour index 140 is shared with the left-hand
-                                        // lane-change pass. The two other passes use
-                                        // colAndataCorsia and colRitorno.
-                                        Color c = Autodesk.AutoCAD.Colors.Color.FromColorIndex(ColorMethod.ByColor, (short)140);
+                                        // colAndata has the same index, 140, as colRitornoCorsia
+                                        // of the left-hand lane-change pass. The two other passes
+                                        // use colAndataCorsia and colRitorno.
+                                        Color c = Autodesk.AutoCAD.Colors.Color.FromColorIndex(ColorMethod.ByColor, (short)colAndata);
                                         pline.Color = c;
 
                                         // Only the last drawn colour is kept for the message. The
@@ -1219,9 +1219,10 @@ namespace GarvaVex2024
                                     Polyline3d pline = disegnaPolilinea3d(p3);
                                     if (pline != null)
                                     {
-                                        // Same fixed index 140 as the first right-hand pass, so
-                                        // the two outlines can't be told apart by colour.
-                                        Color c = Autodesk.AutoCAD.Colors.Color.FromColorIndex(ColorMethod.ByColor, (short)140);
+                                        // colRitornoCorsia has the same index, 140, as colAndata
+                                        // of the first right-hand pass, so the two outlines can't
+                                        // be told apart by colour.
+                                        Color c = Autodesk.AutoCAD.Colors.Color.FromColorIndex(ColorMethod.ByColor, (short)colRitornoCorsia);
                                         pline.Color = c;
 
                                         colori = c.ColorNameForDisplay;

@@ -419,7 +419,7 @@ namespace GarvaVex2024
 			return isDosso;
 		}
 		/// <summary>
-		/// Compares CurveType against the raw value 770 for the three curve entity kinds. Every
+		/// Checks CurveType for Crest on the three curve entity kinds. Every
 		/// other entity type returns false.
 		/// </summary>
 		bool checkDosso(ProfileEntity pEnt)
@@ -431,21 +431,21 @@ namespace GarvaVex2024
 				{
 					case ProfileEntityType.ParabolaAsymmetric:
 						var ent6 = (ProfileParabolaAsymmetric)pEnt;
-						if ((int)ent6.CurveType == 770)
+						if (ent6.CurveType == Autodesk.Civil.VerticalCurveType.Crest)
 						{
 							retornVal = true;
 						}
 						break;
 					case ProfileEntityType.ParabolaSymmetric:
 						var ent7 = (ProfileParabolaSymmetric)pEnt;
-						if ((int)ent7.CurveType == 770)
+						if (ent7.CurveType == Autodesk.Civil.VerticalCurveType.Crest)
 						{
 							retornVal = true;
 						}
 						break;
 					case ProfileEntityType.Circular:
 						var ent8 = (ProfileCircular)pEnt;
-						if ((int)ent8.CurveType == 770)
+						if (ent8.CurveType == Autodesk.Civil.VerticalCurveType.Crest)
 						{
 							retornVal = true;
 						}
