@@ -1,2 +1,2 @@
-// The namespace that GarvaVexClass.2.cs imports; nothing of the part lives in it.
+// The namespace that GarvaVexClass.QuoteSezioniAllargamentoCurva.cs imports; nothing of the part lives in it.
 namespace GarvaVex.Common { }
