@@ -745,7 +745,7 @@ namespace GarvaVex
 
                                         if (calcAllarg == true)
                                         {
-                                            this.calcolaAllargamento(lclDVAndata, lclDVRitorno, tipoDiagramma, corsia, (double)lclCorsia);
+                                            this.calcolaAllargamento(lclDVAndata, lclDVRitorno, tipoDiagramma, corsia, lclCorsia);
                                         }
 
                                         // Commit is reached only on the full success path. An
