@@ -351,8 +351,8 @@ namespace GarvaVex
         }
 
         /// <summary>
-        /// Sets the elevation range of every profile view of m_Alignment to user-specified. The
-        /// current minimum and maximum are read but not changed here.
+        /// Sets the elevation range of every profile view of m_Alignment to user-specified; the
+        /// current minimum and maximum stay as they are.
         /// </summary>
         public void settaAltezze()
         {
@@ -370,8 +370,6 @@ namespace GarvaVex
 
                         ProfileView pv = t.GetObject(id, OpenMode.ForWrite) as ProfileView;
 
-                        var vda = pv.ElevationMin;
-                        var aga = pv.ElevationMax;
                         pv.ElevationRangeMode = ElevationRangeType.UserSpecified;
                     }
 

@@ -209,7 +209,6 @@ namespace GarvaVex
                             ProfilePVILabelGroup.Create(pv.Id, m_SpeedProfile.Id, styleId);
 
                             //imposto la banda sotto
-                            RXClass bandClass = SystemObjects.ClassDictionary["AeccDbProfileDataBandLabeling"] as RXClass;
                             // The item collection is a copy: changes only take effect after
                             // SetBottomBandItems writes it back.
                             ProfileViewBandItemCollection bots = pv.Bands.GetBottomBandItems();
@@ -233,7 +232,6 @@ namespace GarvaVex
                                 labelGroup.Erase();
                             }
                             //imposto la banda sotto
-                            RXClass bandClass = SystemObjects.ClassDictionary["AeccDbProfileDataBandLabeling"] as RXClass;
                             ProfileViewBandItemCollection bots = pv.Bands.GetBottomBandItems();
                             foreach (ProfileViewBandItem bot in bots)
                             {
@@ -253,7 +251,6 @@ namespace GarvaVex
                                 labelGroup.Erase();
                             }
                             //imposto la banda sotto
-                            RXClass bandClass = SystemObjects.ClassDictionary["AeccDbProfileDataBandLabeling"] as RXClass;
                             ProfileViewBandItemCollection bots = pv.Bands.GetBottomBandItems();
                             foreach (ProfileViewBandItem bot in bots)
                             {

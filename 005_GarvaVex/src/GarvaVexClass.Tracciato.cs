@@ -139,7 +139,6 @@ namespace GarvaVex
             var xdata = m_Alignment.GetXDataForApplication("C3DCKIT");
             if (xdata != null)
             {
-                TypedValue[] xdataItems = xdata.AsArray();
                 var xdataEnumerator = xdata.GetEnumerator();
                 while (xdataEnumerator.MoveNext())
                 {
