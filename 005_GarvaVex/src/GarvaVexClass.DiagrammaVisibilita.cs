@@ -195,7 +195,7 @@ namespace GarvaVex
         }
 
         //legge Gradmax da classe stradale nel file di configurazione
-        private double readGradeMaxFormXML(string roadClass)
+        private double readGradeMaxFromXML(string roadClass)
         {
             double gradmax = 0;
 
@@ -250,7 +250,7 @@ namespace GarvaVex
         }
 
         //legge Sorpasso da classe stradale nel file di configurazione
-        private string readSorpassoFormXML(string roadClass)
+        private string readSorpassoFromXML(string roadClass)
         {
             string sorpasso = "";
 
@@ -299,7 +299,7 @@ namespace GarvaVex
         }
 
         //legge TipoClasseArresto da classe stradale nel file di configurazione
-        private string readTipoClasseArrestoFormXML(string roadClass)
+        private string readTipoClasseArrestoFromXML(string roadClass)
         {
             string tipoClasseArresto = "";
 

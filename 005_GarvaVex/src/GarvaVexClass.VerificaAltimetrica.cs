@@ -87,13 +87,13 @@ namespace GarvaVex
                 // The value read here is multiplied by 100 so it can be compared with grades in
                 // percent. For example, 0.06 becomes 6. With tipoCalcolo "R" it is replaced per
                 // tangent by trovaGmax.
-                gmax = readGradeMaxFormXML(roadClass);
+                gmax = readGradeMaxFromXML(roadClass);
                 gmax *= 100;
 
                 // The return value is not kept. It is the only step here that reads the
                 // stopping-class data for roadClass.
-                readTipoClasseArrestoFormXML(roadClass);
-                poterSorpasso = readSorpassoFormXML(roadClass);
+                readTipoClasseArrestoFromXML(roadClass);
+                poterSorpasso = readSorpassoFromXML(roadClass);
 
                 //dati principali tracciato
                 datiEnt det;
