@@ -318,7 +318,6 @@ Partial Public Class VerificaNormativa
         Dim acDocument As Document = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument
         Dim ed As Editor = acDocument.Editor
 
-
             Try
 
                 Dim msp As String
@@ -527,7 +526,6 @@ Partial Public Class VerificaNormativa
             Dim acDocument As Document = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument
             Dim ed As Editor = acDocument.Editor
 
-
                 If i > 0 And i < m_Alignment.Entities.Count - 1 Then
 
                     Dim AEntPrec = m_Alignment.Entities.GetEntityByOrder(i - 1)
@@ -594,7 +592,6 @@ Partial Public Class VerificaNormativa
                     End If
 
                 End If
-
 
             If Not flagflesso Then
                 writer.WriteLine("**NO** > Lunghezza MIN del rettifilo non raggiunta (" & l_min & "m MIN a " & speed & "Km/h)")
