@@ -330,12 +330,12 @@ Partial Public Class mirafen
 
                 m_Alignment = myTrans.GetObject(m_Alignment.ObjectId, OpenMode.ForRead)
 
-                Dim opogfs As StreamWriter
+                Dim writer As StreamWriter
                 fs = System.IO.Path.GetTempPath & "Verifica_Altimetrica.txt"
 
                 Try
 
-                    opogfs = New StreamWriter(fs)
+                    writer = New StreamWriter(fs)
 
                 Catch exx As System.Exception
                     MsgBox("ERRORE: non riesco a creare il file di output '" & fs & "'", vbCritical, "ERRORE")
@@ -352,12 +352,12 @@ Partial Public Class mirafen
 
                 Try
 
-                    opogfs.WriteLine
-                    opogfs.WriteLine("=============================================")
-                    opogfs.WriteLine("Analisi altimetrica del tracciato")
-                    opogfs.WriteLine("=============================================")
-                    opogfs.WriteLine("Nome del tracciato: " & m_Alignment.Name)
-                    opogfs.WriteLine("=============================================")
+                    writer.WriteLine
+                    writer.WriteLine("=============================================")
+                    writer.WriteLine("Analisi altimetrica del tracciato")
+                    writer.WriteLine("=============================================")
+                    writer.WriteLine("Nome del tracciato: " & m_Alignment.Name)
+                    writer.WriteLine("=============================================")
 
 
                     'le entità del profilo dovrebbero essere in ordine
@@ -407,15 +407,15 @@ Partial Public Class mirafen
                     Dim dummySection As TreeNode = myNodeTipoTraffico.Parent
 
 
-                    opogfs.WriteLine
+                    writer.WriteLine
 
-                    opogfs.WriteLine("Dati Tracciato: " & m_Alignment.Name & ", da progressiva " & CStr(m_Alignment.StartingStation) & " a " & CStr(m_Alignment.EndingStation) & " [Lunghezza=" & CStr(Math.Round(m_Alignment.EndingStation - m_Alignment.StartingStation, 3)) & "m]")
-                    opogfs.WriteLine("       > Circolazione = " & strCirc)
-                    opogfs.WriteLine("       > Traffico = " & strTic)
-                    opogfs.WriteLine("       > VMin = " & Math.Round(VMin, 2) & "Km/h")
-                    opogfs.WriteLine("       > VMax = " & Math.Round(VMax, 2) & "Km/h")
-                    opogfs.WriteLine("       > IMax = " & Math.Round(Imax, 2) & "mm")
-                    opogfs.WriteLine("       > Emax = " & Math.Round(Emax, 2) & "mm")
+                    writer.WriteLine("Dati Tracciato: " & m_Alignment.Name & ", da progressiva " & CStr(m_Alignment.StartingStation) & " a " & CStr(m_Alignment.EndingStation) & " [Lunghezza=" & CStr(Math.Round(m_Alignment.EndingStation - m_Alignment.StartingStation, 3)) & "m]")
+                    writer.WriteLine("       > Circolazione = " & strCirc)
+                    writer.WriteLine("       > Traffico = " & strTic)
+                    writer.WriteLine("       > VMin = " & Math.Round(VMin, 2) & "Km/h")
+                    writer.WriteLine("       > VMax = " & Math.Round(VMax, 2) & "Km/h")
+                    writer.WriteLine("       > IMax = " & Math.Round(Imax, 2) & "mm")
+                    writer.WriteLine("       > Emax = " & Math.Round(Emax, 2) & "mm")
 
                     Dim element As Integer
                     element = CInt(m_Profile.Entities.FirstEntity)
@@ -444,30 +444,30 @@ Partial Public Class mirafen
                                 Dim myRettilineo As ProfileTangent
                                 myRettilineo = CType(newEntity, Autodesk.Civil.DatabaseServices.ProfileTangent)
 
-                                verificaAltimetricaRettifilo(Seg, myRettilineo, myPalette.TreeView1.Nodes, opogfs, VMax, VMin)
+                                verificaAltimetricaRettifilo(Seg, myRettilineo, myPalette.TreeView1.Nodes, writer, VMax, VMin)
 
 
                             Case Is = ProfileEntityType.Circular
                                 Dim myCurva As ProfileCircular
                                 myCurva = CType(newEntity, Autodesk.Civil.DatabaseServices.ProfileCircular)
 
-                                verificaAltimetricaCurva(Seg, myCurva, myPalette.TreeView1.Nodes, opogfs, VMax, VMin)
+                                verificaAltimetricaCurva(Seg, myCurva, myPalette.TreeView1.Nodes, writer, VMax, VMin)
                             Case Is = ProfileEntityType.ParabolaAsymmetric
                                 Dim myParabola As ProfileParabolaAsymmetric
                                 myParabola = CType(newEntity, Autodesk.Civil.DatabaseServices.ProfileParabolaAsymmetric)
 
-                                verificaAltimetricaParabola(Seg, myParabola, myPalette.TreeView1.Nodes, opogfs, VMax, VMin)
+                                verificaAltimetricaParabola(Seg, myParabola, myPalette.TreeView1.Nodes, writer, VMax, VMin)
                             Case Is = ProfileEntityType.ParabolaSymmetric
                                 Dim myParabola As ProfileParabolaSymmetric
                                 myParabola = CType(newEntity, Autodesk.Civil.DatabaseServices.ProfileParabolaSymmetric)
-                                verificaAltimetricaParabola2(Seg, myParabola, myPalette.TreeView1.Nodes, opogfs, VMax, VMin)
+                                verificaAltimetricaParabola2(Seg, myParabola, myPalette.TreeView1.Nodes, writer, VMax, VMin)
 
                             Case Else
                                 Dim errMsg As String
 
                                 errMsg = " Elemento di tipo non supportato: [" & newEntity.GetType.ToString & " (" & CStr(newEntity.EntityType) & ")]"
-                                opogfs.WriteLine
-                                opogfs.WriteLine("ID=" & Seg + 1 & errMsg)
+                                writer.WriteLine
+                                writer.WriteLine("ID=" & Seg + 1 & errMsg)
 
 
                                 Dim nodeElement As TreeNode
@@ -495,7 +495,7 @@ Partial Public Class mirafen
                         Seg = Seg + 1
                     End While
 
-                    opogfs.Close()
+                    writer.Close()
                     FormRisultatiAnalisi_Mostra()
 
 
@@ -503,7 +503,7 @@ Partial Public Class mirafen
                     Dim msginternErr As String
                     msginternErr = "Errore di sistema - " + exx.Message
                     MsgBox("Segmento[" & i & "] - " & msginternErr, vbCritical, "Verifica altimetrica")
-                    opogfs.Close()
+                    writer.Close()
                     Exit Sub
                 End Try
 
