@@ -369,7 +369,7 @@ Partial Public Class VerificaNormativa
                         tw.WriteLine("=============================================")
 
 
-                        Dim MojPerClothFluveLL As Double
+                        Dim VelElemento As Double
                         Dim MyAlignEnt As Autodesk.Civil.DatabaseServices.AlignmentEntity 'oggetto tracciato
                         Dim VelMax As Double  'Velocità del tracciato
                         Dim Lunghezza As Double
@@ -424,17 +424,17 @@ Partial Public Class VerificaNormativa
                                         VelMax = calcolaVelMax(MyLine.StartStation, MyLine.EndStation)
                                     Catch
                                     End Try
-                                    MojPerClothFluveLL = VelMax
+                                    VelElemento = VelMax
                                     tw.WriteLine()
                                     tw.WriteLine("ID=" + CStr((i + 1)) + " Rettifilo, da progressiva " + ScriviProgressiva(MyLine.StartStation) + " a " + ScriviProgressiva(MyLine.EndStation) + " [Lunghezza=" + CStr(Math.Round(Lunghezza, 3)) + "m]")
-                                    tw.WriteLine("       > Velocità = " + CStr(Math.Round(MojPerClothFluveLL, 2)) + ", Velocità massima = " + CStr(MyLine.HighestDesignSpeed) + "Km/h")
+                                    tw.WriteLine("       > Velocità = " + CStr(Math.Round(VelElemento, 2)) + ", Velocità massima = " + CStr(MyLine.HighestDesignSpeed) + "Km/h")
 
                                     'Scrivi Treeview F:
                                     F_node = (myPalette.TreeView1.Nodes.Add(Convert.ToString(i + 1), Convert.ToString(i + 1) + " - " + "Rettifilo"))
                                     F_node = F_node.Nodes.Add("Progressive")
                                     F_node.Nodes.Add("Iniziale = " + ScriviProgressiva(MyLine.StartStation))
                                     F_node.Nodes.Add("Finale = " + ScriviProgressiva(MyLine.EndStation))
-                                    F_node.Nodes.Add("Velocità = " + CStr(Math.Round(MojPerClothFluveLL, 2)) + "Km/h")
+                                    F_node.Nodes.Add("Velocità = " + CStr(Math.Round(VelElemento, 2)) + "Km/h")
 
                                     F_node = F_node.Parent
                                     F_node = F_node.Nodes.Add("Parametri Geometrici")
@@ -454,19 +454,19 @@ Partial Public Class VerificaNormativa
                                     ' The minimum tangent length is computed only for speeds from
                                     ' 40 to 140 km/h inclusive. Any other speed, including 0 from
                                     ' a failed lookup, is flagged instead of checked.
-                                    If MojPerClothFluveLL >= 40 And MojPerClothFluveLL <= 140 Then
-                                        LungRaggMin = calcolaLunMin(MojPerClothFluveLL)
+                                    If VelElemento >= 40 And VelElemento <= 140 Then
+                                        LungRaggMin = calcolaLunMin(VelElemento)
                                         If Lunghezza >= LungRaggMin Then
-                                            tw.WriteLine("       > Lunghezza MIN del rettifilo OK (maggiore di " + CStr(LungRaggMin) + "m a " + CStr(MojPerClothFluveLL) + "Km/h)")
+                                            tw.WriteLine("       > Lunghezza MIN del rettifilo OK (maggiore di " + CStr(LungRaggMin) + "m a " + CStr(VelElemento) + "Km/h)")
                                             IconaNodo(F_node, "OK")
                                         Else
-                                            Verifica_Rettifilo_Output(i, Lunghezza, F_node, LungRaggMin, MojPerClothFluveLL, tw)
+                                            Verifica_Rettifilo_Output(i, Lunghezza, F_node, LungRaggMin, VelElemento, tw)
                                         End If
                                     Else
-                                        tw.WriteLine("**NO** > La velocità di progetto è " + CStr(MojPerClothFluveLL) + "Km/h e non compresa tra 40 e 140 Km/h")
+                                        tw.WriteLine("**NO** > La velocità di progetto è " + CStr(VelElemento) + "Km/h e non compresa tra 40 e 140 Km/h")
                                         F_node.ImageKey = "WARNING"
                                         F_node.SelectedImageKey = "WARNING"
-                                        Dim F_node2 = F_node.Nodes.Add("La velocità di progetto è " + CStr(MojPerClothFluveLL) + "Km/h e non compresa tra 40 e 140 Km/h")
+                                        Dim F_node2 = F_node.Nodes.Add("La velocità di progetto è " + CStr(VelElemento) + "Km/h e non compresa tra 40 e 140 Km/h")
                                         IconaNodo(F_node2, "STOP")
                                         ' A failed check marks the check node WARNING, adds a STOP
                                         ' child with the reason, and marks the two ancestors
@@ -481,16 +481,16 @@ Partial Public Class VerificaNormativa
                                     ' The maximum tangent length is 22 times the speed in km/h, in
                                     ' metres. Example: 100 km/h gives 2200 m. A speed of 0 gives 0
                                     ' m, so any tangent fails.
-                                    LungRetMax = 22 * MojPerClothFluveLL
+                                    LungRetMax = 22 * VelElemento
                                     If Lunghezza <= LungRetMax Then
-                                        tw.WriteLine("       > Lunghezza MAX del rettifilo OK (minore di 22*V=" + CStr(LungRetMax) + "m con V=" + CStr(MojPerClothFluveLL) + "Km/h)")
+                                        tw.WriteLine("       > Lunghezza MAX del rettifilo OK (minore di 22*V=" + CStr(LungRetMax) + "m con V=" + CStr(VelElemento) + "Km/h)")
                                         F_node.SelectedImageKey = "OK"
                                         F_node.ImageKey = "OK"
                                     Else
-                                        tw.WriteLine("**NO** > Lunghezza MAX del rettifilo superata (" + CStr(LungRetMax) + "m MAX a " + CStr(MojPerClothFluveLL) + "Km/h)")
+                                        tw.WriteLine("**NO** > Lunghezza MAX del rettifilo superata (" + CStr(LungRetMax) + "m MAX a " + CStr(VelElemento) + "Km/h)")
                                         F_node.ImageKey = "WARNING"
                                         F_node.SelectedImageKey = "WARNING"
-                                        Dim F_node2 = F_node.Nodes.Add("Lunghezza MAX del rettifilo superata (" + CStr(LungRetMax) + "m MAX a " + CStr(MojPerClothFluveLL) + "Km/h)")
+                                        Dim F_node2 = F_node.Nodes.Add("Lunghezza MAX del rettifilo superata (" + CStr(LungRetMax) + "m MAX a " + CStr(VelElemento) + "Km/h)")
                                         IconaNodo(F_node2, "STOP")
                                         IconaNodo(F_node.Parent, "WARNING")
                                         IconaNodo(F_node.Parent.Parent, "WARNING")
@@ -666,7 +666,7 @@ Partial Public Class VerificaNormativa
                                     Catch
                                     End Try
 
-                                    MojPerClothFluveLL = VelMax
+                                    VelElemento = VelMax
                                     ' The minimum radius depends only on the road type, not on the
                                     ' speed of this curve.
                                     RadiusMin = RaggioMinimo(Input_tipo_strada)
@@ -674,14 +674,14 @@ Partial Public Class VerificaNormativa
 
                                     tw.WriteLine()
                                     tw.WriteLine("ID=" + CStr((i + 1)) + " Curva circolare, da progressiva " + ScriviProgressiva(MyArc.StartStation) + " a " + ScriviProgressiva(MyArc.EndStation) + " [Lunghezza=" + CStr(Math.Round(Lunghezza, 3)) + "m, Raggio=" + CStr(Math.Round(Raggio, 3)) + "]")
-                                    tw.WriteLine("       > Velocità = " + CStr(Math.Round(MojPerClothFluveLL, 2)) + ", Velocità massima = " + CStr(MyArc.HighestDesignSpeed) + "Km/h)")
+                                    tw.WriteLine("       > Velocità = " + CStr(Math.Round(VelElemento, 2)) + ", Velocità massima = " + CStr(MyArc.HighestDesignSpeed) + "Km/h)")
 
                                     'Scrivi Treeview F:
                                     F_node = (myPalette.TreeView1.Nodes.Add(Convert.ToString(i + 1), Convert.ToString(i + 1) + " - " + "Curva circolare"))
                                     F_node = F_node.Nodes.Add("Progressive")
                                     F_node.Nodes.Add("Iniziale = " + ScriviProgressiva(MyArc.StartStation))
                                     F_node.Nodes.Add("Finale = " + ScriviProgressiva(MyArc.EndStation))
-                                    F_node.Nodes.Add("Velocità = " + CStr(Math.Round(MojPerClothFluveLL, 2)) + "Km/h")
+                                    F_node.Nodes.Add("Velocità = " + CStr(Math.Round(VelElemento, 2)) + "Km/h")
                                     F_node = F_node.Parent
                                     F_node = F_node.Nodes.Add("Parametri Geometrici")
                                     F_node.Nodes.Add("Lunghezza = " + CStr(Math.Round(Lunghezza, 3)) + "m")
@@ -706,15 +706,15 @@ Partial Public Class VerificaNormativa
                                     F_node.Tag = i + 1
                                     ' The minimum arc length is the distance covered in 2.5 s: V /
                                     ' 3.6 gives m/s, times 2.5 s. Example: 90 km/h gives 62.5 m.
-                                    If Lunghezza >= ((MojPerClothFluveLL * 2.5) / 3.6) Then
-                                        tw.WriteLine("       > Sviluppo della curva OK (maggiore di " + CStr(Math.Round((MojPerClothFluveLL * 2.5) / 3.6, 3)) + "m - spazio percorso in 2.5s a " + CStr(MojPerClothFluveLL) + "Km/h)")
+                                    If Lunghezza >= ((VelElemento * 2.5) / 3.6) Then
+                                        tw.WriteLine("       > Sviluppo della curva OK (maggiore di " + CStr(Math.Round((VelElemento * 2.5) / 3.6, 3)) + "m - spazio percorso in 2.5s a " + CStr(VelElemento) + "Km/h)")
                                         F_node.ImageKey = "OK"
                                         F_node.SelectedImageKey = "OK"
                                     Else
-                                        tw.WriteLine("**NO** > Sviluppo della curva minore di " + CStr(Math.Round((MojPerClothFluveLL * 2.5) / 3.6, 3)) + "m - spazio percorso in 2.5s a " + CStr(MojPerClothFluveLL) + "Km/h")
+                                        tw.WriteLine("**NO** > Sviluppo della curva minore di " + CStr(Math.Round((VelElemento * 2.5) / 3.6, 3)) + "m - spazio percorso in 2.5s a " + CStr(VelElemento) + "Km/h")
                                         F_node.ImageKey = "WARNING"
                                         F_node.SelectedImageKey = "WARNING"
-                                        Dim F_node2 = F_node.Nodes.Add("Sviluppo della curva minore di " + CStr(Math.Round((MojPerClothFluveLL * 2.5) / 3.6, 3)) + "m - spazio percorso in 2.5s a " + CStr(MojPerClothFluveLL) + "Km/h")
+                                        Dim F_node2 = F_node.Nodes.Add("Sviluppo della curva minore di " + CStr(Math.Round((VelElemento * 2.5) / 3.6, 3)) + "m - spazio percorso in 2.5s a " + CStr(VelElemento) + "Km/h")
                                         IconaNodo(F_node2, "STOP")
                                         IconaNodo(F_node.Parent, "WARNING")
                                         IconaNodo(F_node.Parent.Parent, "WARNING")
