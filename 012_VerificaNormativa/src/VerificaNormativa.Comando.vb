@@ -47,7 +47,7 @@ Partial Public Class VerificaNormativa
     ''' XDATA, check each entity in order, then show the tree and the text report.
     ''' </summary>
     <CommandMethod("VerificaNormativa")>
-    Sub f()
+    Sub Verifica()
 
         'Inizializzo le Variabili Globali
         m_LargCorsia = 0
