@@ -1,4 +1,4 @@
-// The drawing file's parts that the Civil nodes of part B read (see Drawing.cs for the rest):
+// The drawing file's parts that the Civil nodes of profile views, surfaces, parcels and networks read (see Drawing.cs for the rest):
 // profile views ("ProfileView": name, alignment by name, location [x, y], "elevations" [lowest,
 // highest] when set by the user); a surface's "triangles" (three [x, y, z] each); parcels
 // ("Parcel": name, number, site by name, "loops" of [x, y, bulge], "userDefined" values by property

@@ -4,14 +4,14 @@ using NUnit.Framework;
 namespace Civil3DToolkit_UnitTests
 {
     /// <summary>The rules and error paths of the Civil alignment, sample line, superelevation, assembly and GIS nodes, in graphs run by the host program.</summary>
-    public class CivilNodesARulesTests
+    public class AlignmentNodesRulesTests
     {
         private static string Run(string drawing, string graph, string input = "") => GraphTests.RunGraph(drawing, graph, input).Replace("\r", "");
 
         [Test]
         public void AlignmentQueries_OffTheAlignmentOnAStraightByLayerAndInStationFormats()
         {
-            string output = Run("alignments.json", "rulesA_alignments.graph");
+            string output = Run("alignments.json", "rules_alignments.graph");
 
             // Station 400 lies past the end (280): no point, no radius, no sub-entities.
             StringAssert.Contains("offBearing = Dictionary\n  Easting : NaN\n  Northing : NaN\n  Bearing : NaN\n", output);
@@ -29,7 +29,7 @@ namespace Civil3DToolkit_UnitTests
         [Test]
         public void AlignmentEditing_TakenNamesBadTypeAndReversalWithCurvesOrWithoutProfiles()
         {
-            string output = Run("rulesA_edit.json", "rulesA_edit.graph", "LIST Rossa_Reverse\nLIST Asse N\n");
+            string output = Run("rules_edit.json", "rules_edit.graph", "LIST Rossa_Reverse\nLIST Asse N\n");
 
             // A name already taken gives that alignment back as it is: no rail alignment is made.
             StringAssert.Contains("samePlaceholder = Alignment(Name = Asse N)\n", output);
@@ -55,7 +55,7 @@ namespace Civil3DToolkit_UnitTests
         [Test]
         public void SampleLines_NegativeWidthsOffTheAlignmentAndUnknownGroup()
         {
-            string output = Run("samplelines.json", "rulesA_samplelines.graph", "LIST SampleLine\n");
+            string output = Run("samplelines.json", "rules_samplelines.graph", "LIST SampleLine\n");
 
             // Negative widths become 20 a side: from x = 80 to x = 120 at station 60 heading north from (100, 100).
             StringAssert.Contains("negative = true\noffAlignment = false\n", output);
@@ -68,7 +68,7 @@ namespace Civil3DToolkit_UnitTests
         [Test]
         public void SuperelevationAndCant_StationsOutsideTypesThatDoNotParseAndCantByPivot()
         {
-            string output = Run("rulesA_cant.json", "rulesA_super.graph", "LIST Binario D\n");
+            string output = Run("rules_cant.json", "rules_super.graph", "LIST Binario D\n");
 
             // No cross slopes: every segment reads 0.
             StringAssert.IsMatch(@"noSlopes = Dictionary\n(  \w+CrossSlope : 0\n){8}", output);
@@ -91,7 +91,7 @@ namespace Civil3DToolkit_UnitTests
         [Test]
         public void Assemblies_RefusedSubassembliesFallbacksRenamesMissingCatalogueAndParametersConverted()
         {
-            string output = Run("rulesA_assemblies.json", "rulesA_assemblies.graph", "LIST Subassembly\n");
+            string output = Run("rules_assemblies.json", "rules_assemblies.graph", "LIST Subassembly\n");
 
             StringAssert.Contains("noAssembly = null (Warning: InvalidOperationException", output);
             // The assembly of that name is given back, not made again of type 2 (generic right).
@@ -126,7 +126,7 @@ namespace Civil3DToolkit_UnitTests
             try
             {
                 Environment.SetEnvironmentVariable("LC_ALL", "it_IT.UTF-8");
-                output = Run("gis.json", "rulesA_gis.graph");
+                output = Run("gis.json", "rules_gis.graph");
             }
             finally
             {
@@ -140,7 +140,7 @@ namespace Civil3DToolkit_UnitTests
             StringAssert.IsMatch(@"back = Dictionary\n  Latitude : 41\.(9|89999\d*|90000\d*)\n  Longitude : 15\.(3|29999\d*|30000\d*)\n", output);
 
             // A drawing that names no coordinate system goes through LL84: X is the longitude, Y the latitude.
-            output = Run("alignments.json", "rulesA_ll84.graph");
+            output = Run("alignments.json", "rules_ll84.graph");
             StringAssert.Contains("xy = Dictionary\n  X : 15\n  Y : 42\nlatLong = Dictionary\n  Latitude : 42\n  Longitude : 15\n", output);
         }
     }

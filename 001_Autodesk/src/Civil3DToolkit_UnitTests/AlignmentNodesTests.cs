@@ -3,7 +3,7 @@ using NUnit.Framework;
 namespace Civil3DToolkit_UnitTests
 {
     /// <summary>Civil alignment, profile and superelevation nodes in Dynamo graphs run by the host program on drawings of the test's own.</summary>
-    public class CivilNodesATests
+    public class AlignmentNodesTests
     {
         [Test]
         public void AlignmentQueries_ComputedFromTheChainItsEquationsAndOffsetAlignment()

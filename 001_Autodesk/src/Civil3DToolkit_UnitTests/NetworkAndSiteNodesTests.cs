@@ -3,7 +3,7 @@ using NUnit.Framework;
 namespace Civil3DToolkit_UnitTests
 {
     /// <summary>The Civil nodes of feature lines, parcels, pipe and pressure networks, profile views, sections, PVIs and sight distance in graphs run by the host program.</summary>
-    public class CivilNodesBTests
+    public class NetworkAndSiteNodesTests
     {
         [Test]
         public void FeatureLine_DrawnOnSiteGradedFromSurfaceEditedAndFoundByName()

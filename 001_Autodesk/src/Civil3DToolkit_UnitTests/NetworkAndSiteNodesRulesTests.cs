@@ -3,12 +3,12 @@ using NUnit.Framework;
 namespace Civil3DToolkit_UnitTests
 {
     /// <summary>The rules, branches and error paths of the Civil nodes of feature lines, parcels, pipe and pressure networks, profile views, sections, PVIs and sight distance, in graphs run by the host program.</summary>
-    public class CivilNodesBRulesTests
+    public class NetworkAndSiteNodesRulesTests
     {
         [Test]
         public void FeatureLine_NamesNotFoundPointsOffTheLineAndAFailedCreate()
         {
-            string output = GraphTests.RunGraph("featurelines.json", "rulesB_featurelines.graph", "LIST FeatureLine\nLIST Polyline3d\n");
+            string output = GraphTests.RunGraph("featurelines.json", "rules_featurelines.graph", "LIST FeatureLine\nLIST Polyline3d\n");
 
             StringAssert.Contains("missing = null\nnoSite = null\nmissingInSpace = null\n", output);
             // The plane z = 100 + x / 20 at x = 10 and 90; index 3 of three points changes nothing.
@@ -31,7 +31,7 @@ namespace Civil3DToolkit_UnitTests
         [Test]
         public void Parcel_LoopClosedByAnArcAndPropertiesNotDefined()
         {
-            string output = GraphTests.RunGraph("rulesB_parcels.json", "rulesB_parcels.graph", "LIST Parcel\n");
+            string output = GraphTests.RunGraph("rules_parcels.json", "rules_parcels.graph", "LIST Parcel\n");
 
             // 40 + 25 + 40 and a quarter circle on a chord of 25 (radius 17.678): 105 + 27.768.
             StringAssert.Contains("perimeter = 132.768018", output);
@@ -43,7 +43,7 @@ namespace Civil3DToolkit_UnitTests
         [Test]
         public void GravityNetwork_SizesDomainsOneInvertAndConnectionsAtEachEnd()
         {
-            string output = GraphTests.RunGraph("pipes.json", "rulesB_pipes.graph", "LIST Pipe\n");
+            string output = GraphTests.RunGraph("pipes.json", "rules_pipes.graph", "LIST Pipe\n");
 
             StringAssert.Contains("notInCatalogue = null\n", output);
             // Inner diameters 1.0 and 1.5: none is exactly 1.4, so the size stays.
@@ -66,7 +66,7 @@ namespace Civil3DToolkit_UnitTests
         [Test]
         public void PressurePipe_ElevationsAndInvertsFollowAMoveInThePipeReturned()
         {
-            string output = GraphTests.RunGraph("pressure.json", "rulesB_pressure.graph", "");
+            string output = GraphTests.RunGraph("pressure.json", "rules_pressure.graph", "");
 
             // Falling 0.5 over 50; the wall is 0.1 / cos(atan 0.01) = 0.100005 from the axis.
             StringAssert.Contains("startElevation = 101\nendElevation = 100.5\nslope = -0.01\nendObvert = 100.6\nactualEndObvert = 100.600004999", output);
@@ -78,7 +78,7 @@ namespace Civil3DToolkit_UnitTests
         [Test]
         public void ProfileView_MissingStyleMadeUnderTheNameAskedFor()
         {
-            string output = GraphTests.RunGraph("profileviews.json", "rulesB_profileviews.graph", "LIST ProfileView\n");
+            string output = GraphTests.RunGraph("profileviews.json", "rules_profileviews.graph", "LIST ProfileView\n");
 
             StringAssert.IsMatch(@"AlignmentId = 32\n  Location = \(1000,1500,0\)\n(  .*\n)*?  StyleName = Griglia 1:100\n", output);
         }
@@ -86,7 +86,7 @@ namespace Civil3DToolkit_UnitTests
         [Test]
         public void ProfileView_NameInUseGetsACount()
         {
-            string output = GraphTests.RunGraph("profileviews.json", "rulesB_profileviews.graph", "");
+            string output = GraphTests.RunGraph("profileviews.json", "rules_profileviews.graph", "");
 
             StringAssert.Contains("again = ProfileView(Name=Asse 1 - Profilo - (1), Alignment=Asse 1)", output);
         }
@@ -94,7 +94,7 @@ namespace Civil3DToolkit_UnitTests
         [Test]
         public void Structure_SizedInItsOwnFamily()
         {
-            string output = GraphTests.RunGraph("rulesB_structures.json", "rulesB_structures.graph", "");
+            string output = GraphTests.RunGraph("rules_structures.json", "rules_structures.graph", "");
 
             // Caditoie, listed first, also holds a "Pozzetto 1000"; its 0.8 would be nearest to 1.5.
             StringAssert.Contains("widerSize = Pozzetto 1500", output);
@@ -103,7 +103,7 @@ namespace Civil3DToolkit_UnitTests
         [Test]
         public void Section_LinkBackToItsStartIsOneClosedPolyCurve()
         {
-            string output = GraphTests.RunGraph("rulesB_sections.json", "rulesB_sections.graph", "");
+            string output = GraphTests.RunGraph("rules_sections.json", "rules_sections.graph", "");
 
             // Four sides of 2 and 0.5, the last back to the first point.
             StringAssert.Contains("curb = PolyCurve(NumberOfCurves = 4)\nclosed = true\nlength = 5\n", output);
@@ -112,7 +112,7 @@ namespace Civil3DToolkit_UnitTests
         [Test]
         public void Pvi_ValueUnderAWrongNameReadOnlyOrOfAWrongTypeChangesNothing()
         {
-            string output = GraphTests.RunGraph("pvis.json", "rulesB_pvis.graph", "");
+            string output = GraphTests.RunGraph("pvis.json", "rules_pvis.graph", "");
 
             StringAssert.Contains("noValue = null\nafter = List\n  [0] PVI(Station=0.000, Elevation=100.000, Type=Tangent, GradeIn=0.020, Gradeout=0.020)\n  [1] PVI(Station=150.000, Elevation=103.000, Type=Curve, GradeIn=0.020, Gradeout=-0.015)\n", output);
             // The crest curve's middle is (0.02 + 0.015) * 80 / 8 below 103.
@@ -122,7 +122,7 @@ namespace Civil3DToolkit_UnitTests
         [Test]
         public void SightDistance_RidgeHidesTheTargetBeyondItEitherWayAndAForeignProfileIsRefused()
         {
-            string output = GraphTests.RunGraph("rulesB_sight.json", "rulesB_sight.graph", "");
+            string output = GraphTests.RunGraph("rules_sight.json", "rules_sight.graph", "");
 
             // Forward, the eye at 100 looks over the ridge; back, the eye at 150 does. The ground is met
             // 50 / 0.85 = 58.8 from each eye, beyond its target; the eye path runs to the last station.
