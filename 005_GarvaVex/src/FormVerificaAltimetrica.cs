@@ -100,7 +100,7 @@ namespace GarvaVex
                 }
                 // FindStringExact returns -1 when the name is not listed, which clears the combo
                 // selection.
-                alignmentCombo.SelectedIndex = alignmentCombo.FindStringExact(nomeTracciato.ToString());
+                alignmentCombo.SelectedIndex = alignmentCombo.FindStringExact(nomeTracciato);
             }
             else
                 chiudiPanel();

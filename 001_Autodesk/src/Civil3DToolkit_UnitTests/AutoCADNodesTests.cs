@@ -64,16 +64,9 @@ namespace Civil3DToolkit_UnitTests
             StringAssert.Contains("Contents = Nota", output);
             StringAssert.Contains("Contents = AcDbLine 2C\n    Location = (15,10,0)\n    TextHeight = 2", output);
             StringAssert.Contains("UseBackgroundColor = False\n    BackgroundFillColor = 1", output);
+            StringAssert.Contains("BackgroundFillColor = Red", output);
             StringAssert.Contains("Attribute NOME = ? at (5,11,0)\n  Attribute CODICE = C7 at (5,9,0)", output);
             StringAssert.Contains("again = MLeader\nnotALeader = null", output);
-        }
-
-        [Test]
-        public void Multileaders_BackgroundColourByName()
-        {
-            string output = Run("mleader.graph", "MLeader");
-
-            StringAssert.Contains("BackgroundFillColor = Red", output);
         }
 
         [Test]

@@ -81,13 +81,6 @@ namespace Civil3DToolkit_UnitTests
             string output = GraphTests.RunGraph("profileviews.json", "rules_profileviews.graph", "LIST ProfileView\n");
 
             StringAssert.IsMatch(@"AlignmentId = 32\n  Location = \(1000,1500,0\)\n(  .*\n)*?  StyleName = Griglia 1:100\n", output);
-        }
-
-        [Test]
-        public void ProfileView_NameInUseGetsACount()
-        {
-            string output = GraphTests.RunGraph("profileviews.json", "rules_profileviews.graph", "");
-
             StringAssert.Contains("again = ProfileView(Name=Asse 1 - Profilo - (1), Alignment=Asse 1)", output);
         }
 

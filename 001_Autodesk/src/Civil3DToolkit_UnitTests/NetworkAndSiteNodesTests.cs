@@ -120,13 +120,6 @@ namespace Civil3DToolkit_UnitTests
             StringAssert.Contains("[1] PVI(Station=150.000, Elevation=104.000, Type=Curve, GradeIn=0.027, Gradeout=-0.022)", output);
             StringAssert.Contains("middle = 103.51666", output);
             StringAssert.Contains("Station = 150\n      Elevation = 104\n", output);
-        }
-
-        [Test]
-        public void Pvi_SetValueReturnsThePviAsItNowIs()
-        {
-            string output = GraphTests.RunGraph("pvis.json", "pvis.graph", "");
-
             StringAssert.Contains("raised = PVI(Station=150.000, Elevation=104.000, Type=Curve, GradeIn=0.027, Gradeout=-0.022)", output);
         }
 
