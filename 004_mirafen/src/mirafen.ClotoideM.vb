@@ -24,8 +24,8 @@ Partial Public Class mirafen
     ''' to the report and under a new node in nodi. Vmax is in km/h and selects every limit band.
     ''' </summary>
     Private Sub verificaClotoideM(pos As Integer, subentity As Integer, oC As Autodesk.Civil.DatabaseServices.AlignmentSubEntitySpiral, nodi As TreeNodeCollection, writer As StreamWriter, Vmax As Double, Vmin As Double)
-        ' Any exception ends the check for this spiral silently, keeping whatever report lines and
-        ' tree nodes were already written.
+        ' Any exception ends the check for this spiral, keeping whatever report lines and tree
+        ' nodes were already written and adding a line and a node that show it was interrupted.
         Try
             'Ferrovie italiane - principio RFI
             Dim lunghezzaClotoide As Double = oC.EndStation - oC.StartStation
@@ -129,7 +129,7 @@ Partial Public Class mirafen
             writer.WriteLine("       > Rollio ω = " & Math.Round(omega, 2) & "rad/s")
 
             'Velocità di sollevamento
-            Dim Vs As Double = (V1 * Vmax / (3600 * lunghezzaClotoide))
+            Dim Vs As Double = (V1 * Vmax / (3.6 * lunghezzaClotoide))
             nodo.Nodes.Add("Velocità sollevamento = " & Math.Round(Vs, 2) & "mm/s")
             writer.WriteLine("       > Velocità sollevamento = " & Math.Round(Vs, 2) & "mm/s")
 
@@ -358,6 +358,8 @@ Partial Public Class mirafen
 
 
         Catch ex As System.Exception
+            IconaNodoErrore(nodi.Add(System.Convert.ToString(pos + 1) & "." & subentity & " - Verifica interrotta: " & ex.Message), "STOP")
+            writer.WriteLine("       > Verifica interrotta: " & ex.Message)
         End Try
     End Sub
 
