@@ -9,8 +9,8 @@ Partial Public Class mirafen
 #Region "Verifiche Ferroviarie"
 
     Private Sub verificaClotoide(ByVal pos As Integer, ByVal posIF As String, ByVal oC As AlignmentSpiral, ByVal nodi As System.Windows.Forms.TreeNodeCollection, ByVal writer As StreamWriter, ByVal Vmax As Double, ByVal Vmin As Double)
-        ' The empty Catch ends the method silently on any error, such as m_Alignment being
-        ' Nothing, and leaves behind the report lines and tree nodes already added.
+        ' Any error, such as m_Alignment being Nothing, ends the method and is written to the
+        ' report and the tree; the report lines and tree nodes already added stay in place.
         Try
             Dim L As Double
             L = oC.EndStation - oC.StartStation
@@ -348,7 +348,8 @@ Partial Public Class mirafen
             End If
             nodo = nodo.Parent
         Catch ex As System.Exception
-
+            writer.WriteLine("       > Verifica interrotta: " & ex.Message)
+            IconaNodoErrore(nodi.Add(Convert.ToString(pos + 1) & " - Verifica interrotta: " & ex.Message), "STOP")
         End Try
 
     End Sub
