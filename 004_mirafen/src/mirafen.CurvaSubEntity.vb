@@ -18,7 +18,7 @@ Partial Public Class mirafen
             Dim tag As String = If(oTag.IndexOf(".") > 0, oTag.Split({"."}, StringSplitOptions.None).First, oTag)
             Dim newVal As String
             ' The tag is one-based. A non-numeric tag, or an entity that is not a tangent, throws
-            ' and is swallowed by the Catch.
+            ' and is reported by the Catch.
             Dim oSubEntity As ProfileTangent = m_Profile.Entities(CInt(tag) - 1)
             val = oSubEntity.Grade.ToString("0.0")
             newVal = InputBox("Nuova pendenza (" & val & ")", "Modifica pendenza livelletta", "")
@@ -36,13 +36,14 @@ Partial Public Class mirafen
                 End Using
             End If
         Catch ex As System.Exception
-
+            MessageBox.Show(ex.Message, "Modifica pendenza livelletta")
         End Try
 
     End Sub
     ''' <summary>
     ''' This writes one curve to the report and adds its branch to the tree. pos is zero-based and
-    ''' is shown as pos+1. Any exception stops the checks and leaves the branch partly built.
+    ''' is shown as pos+1. Any exception stops the checks, leaves the branch partly built and is
+    ''' written to the report and the tree.
     ''' </summary>
     Private Sub verificaCurva(pos As Integer, subentity As Integer, oC As AlignmentSubEntityArc, nodi As TreeNodeCollection, writer As StreamWriter, Vmax As Double, Vmin As Double)
         Try
@@ -119,7 +120,8 @@ Partial Public Class mirafen
 
             nodo = nodo.Parent
             nodo = nodo.Nodes.Add("Verifica Normativa")
-            ' This node is set to OK before the checks. Failing checks mark only their own nodes.
+            ' This node is set to OK before the checks. A failing check marks its own node and,
+            ' through IconaNodoErrore, this node and every ancestor.
             IconaNodo(nodo, "OK")
             writer.WriteLine("Verifica Normativa")
             nodo = nodo.Nodes.Add("Raggio minimo")
@@ -271,7 +273,8 @@ Partial Public Class mirafen
 
             nodo = nodo.Parent
         Catch ex As System.Exception
-
+            writer.WriteLine("       > Verifica interrotta: " & ex.Message)
+            IconaNodoErrore(nodi.Add(Convert.ToString(pos + 1) & "." & subentity & " - Verifica interrotta: " & ex.Message), "STOP")
         End Try
     End Sub
 
