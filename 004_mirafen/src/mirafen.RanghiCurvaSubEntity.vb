@@ -16,7 +16,7 @@ Partial Public Class mirafen
 
     Private Sub verificaRanghiCurva(ByVal pos As Integer, ByVal subentity As Integer, oC As AlignmentSubEntityArc, ByVal nodi As TreeNodeCollection, ByVal writer As StreamWriter, ByVal dati As String)
         ' A bad XDATA value, a short dati or a missing XML entry jumps to the Catch. The curve is
-        ' then left with a partial report and tree and no error shown.
+        ' then left with a partial report and tree, and the error is written to both.
         Try
 
             Dim Lunghezza As Double = oC.EndStation - oC.StartStation
@@ -280,6 +280,8 @@ Partial Public Class mirafen
                 idx += 1
             Next
         Catch ex As System.Exception
+            writer.WriteLine("       > Verifica della curva " & (pos + 1) & "." & subentity & " interrotta: " & ex.Message)
+            IconaNodoErrore(nodi.Add("Verifica della curva " & (pos + 1) & "." & subentity & " interrotta: " & ex.Message), "STOP")
         End Try
     End Sub
 
