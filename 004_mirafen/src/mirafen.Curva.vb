@@ -20,8 +20,8 @@ Partial Public Class mirafen
 
             Dim sufisso As String = ReadObjectXDATA("NE")
             ' CDbl parses with the current culture and throws on text that is not a number. Any
-            ' exception ends the check for this curve silently, leaving the report lines and tree
-            ' nodes already written.
+            ' exception ends the check for this curve; it is noted in the report and tree, and the
+            ' caller goes on to the next element.
             Dim Ins_SopMAX As Double = CDbl(ReadObjectXDATA("Imax"))
             Dim Sovr_Inte_MAX As Double = CDbl(ReadObjectXDATA("Emax"))
             Dim Def_sppEnt As Double = CDbl(ReadObjectXDATA("Dmax"))
@@ -279,7 +279,14 @@ Partial Public Class mirafen
             nodo = nodo.Parent
 
         Catch ex As Exception
-
+            writer.WriteLine("       > Verifica della curva NON eseguita: " & ex.Message)
+            Dim chiave As String = Convert.ToString(pos + 1)
+            Dim nodoCurva As TreeNode = If(nodi.ContainsKey(chiave), nodi(chiave), nodi.Add(chiave, chiave & " - Curva circolare"))
+            IconaNodoErrore(nodoCurva, "STOP")
+            For Each figlio As TreeNode In nodoCurva.Nodes
+                If figlio.Text = "Verifica Normativa" Then IconaNodoErrore(figlio, "STOP")
+            Next
+            IconaNodoErrore(nodoCurva.Nodes.Add("Verifica della curva NON eseguita: " & ex.Message), "STOP")
         End Try
 
     End Sub
