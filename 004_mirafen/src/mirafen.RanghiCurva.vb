@@ -20,8 +20,8 @@ Partial Public Class mirafen
 
     'PROCEDURE VERIFICA RANGHI PER LE CURVE DI TRACCIATO
     Private Sub verificaRanghiCurva(pos As Integer, oC As AlignmentArc, nodi As TreeNodeCollection, writer As System.IO.StreamWriter, dati As String)
-        ' Any exception in this procedure ends it without a message. The report and the tree then
-        ' stop partway through this curve, and the caller goes on to the next one.
+        ' Any exception in this procedure ends it and is written to the report and the tree,
+        ' which then stop partway through this curve, and the caller goes on to the next one.
         Try
 
             Dim lCurva As Double = oC.EndStation - oC.StartStation
@@ -275,7 +275,8 @@ Partial Public Class mirafen
             Next
 
         Catch ex As Exception 'gestione degli errori
-
+            writer.WriteLine("       > ERRORE durante la verifica della curva ID=" & pos + 1 & ": " & ex.Message)
+            IconaNodoErrore(nodi.Add("ERRORE verifica curva ID=" & pos + 1 & ": " & ex.Message), "STOP")
         End Try
 
     End Sub
@@ -396,6 +397,8 @@ Partial Public Class mirafen
             nodo = nodo.Parent
 
         Catch ex As Exception 'gestione degli errori
+            writer.WriteLine("       > ERRORE durante la verifica del raccordo altimetrico ID=" & pos + 1 & ": " & ex.Message)
+            IconaNodoErrore(nodi.Add("ERRORE verifica raccordo altimetrico ID=" & pos + 1 & ": " & ex.Message), "STOP")
 
 
         End Try
