@@ -17,8 +17,8 @@ Partial Public Class mirafen
                                             ByVal Vmax As Double, ByVal Vmin As Double)
 
         ' Any exception, including a missing alignment, a missing standard key or a value CDbl
-        ' cannot parse, ends this element's checks silently; report lines and tree nodes already
-        ' added stay, and later checks are not written.
+        ' cannot parse, ends this element's checks with an error line and node; report lines and
+        ' tree nodes already added stay, and later checks are not written.
         Try
             'verifiche per curva vericale con cui elaborare anche il C.E.M se presenti curve planimetriche
             Dim lunghezza As Double = oC.EndStation - oC.StartStation
@@ -142,7 +142,8 @@ Partial Public Class mirafen
 
             node = node.Parent
         Catch ex As Exception
-
+            writer.WriteLine("ID=" & pos + 1 & " ERRORE: verifica non completata (" & ex.Message & ")")
+            IconaNodoErrore(nodi.Add("ID=" & pos + 1 & " - ERRORE: verifica non completata (" & ex.Message & ")"), "STOP")
         End Try
     End Sub
 
@@ -253,7 +254,8 @@ Partial Public Class mirafen
 
             node = node.Parent
         Catch ex As Exception
-
+            writer.WriteLine("ID=" & pos + 1 & " ERRORE: verifica non completata (" & ex.Message & ")")
+            IconaNodoErrore(nodi.Add("ID=" & pos + 1 & " - ERRORE: verifica non completata (" & ex.Message & ")"), "STOP")
         End Try
     End Sub
 
@@ -340,7 +342,8 @@ Partial Public Class mirafen
 
             node = node.Parent
         Catch ex As Exception
-
+            writer.WriteLine("ID=" & pos + 1 & " ERRORE: verifica non completata (" & ex.Message & ")")
+            IconaNodoErrore(nodi.Add("ID=" & pos + 1 & " - ERRORE: verifica non completata (" & ex.Message & ")"), "STOP")
         End Try
     End Sub
 
