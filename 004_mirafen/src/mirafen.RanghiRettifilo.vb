@@ -78,8 +78,8 @@ Partial Public Class mirafen
             ' Speed bands: up to and including 70 km/h uses v70 with a 20 m floor, above 70 up to
             ' 200 uses v200, and above 200 uses v500. With a divisor of 2, 60 km/h gives 30 m;
             ' with a divisor of 4 it gives 15 m, which is raised to 20 m. leggeXML returns text
-            ' that is converted to Double here, so an empty result throws and the Catch leaves the
-            ' report and tree only partly written.
+            ' that is converted to Double here, so an empty result throws and the Catch records the
+            ' error in the report, the tree and the command line.
             If Vmax <= 70 Then
                 lunghezzaMinV = Vmax / leggeXML(codNE, "VERIFICAFERROVIARIA", "Lunghezza_minima_rettifili", "v70")
                 If lunghezzaMinV < 20 Then
@@ -102,7 +102,9 @@ Partial Public Class mirafen
                 newNodo = newNodo.Parent
             End If
         Catch ex As Exception
-
+            writer.WriteLine("Errore verifica ID=" & pos + 1 & "." & subentity & ": " & ex.Message)
+            IconaNodoErrore(nodi.Add("Errore verifica " & Convert.ToString(pos + 1) & "." & subentity & ": " & ex.Message), "STOP")
+            m_Editor.WriteMessage("Errore verifica rettifilo: " & ex.Message & Convert.ToChar(10))
         End Try
 
     End Sub
@@ -195,7 +197,9 @@ Partial Public Class mirafen
             Next
 
         Catch ex As Exception
-
+            writer.WriteLine("Errore verifica ID=" & pos + 1 & ": " & ex.Message)
+            IconaNodoErrore(nodi.Add("Errore verifica " & Convert.ToString(pos + 1) & ": " & ex.Message), "STOP")
+            m_Editor.WriteMessage("Errore verifica ranghi rettifilo: " & ex.Message & Convert.ToChar(10))
         End Try
 
     End Sub
@@ -281,7 +285,9 @@ Partial Public Class mirafen
             Next
 
         Catch ex As Exception
-
+            writer.WriteLine("Errore verifica ID=" & pos + 1 & "." & subentity & ": " & ex.Message)
+            IconaNodoErrore(nodi.Add("Errore verifica " & Convert.ToString(pos + 1) & "." & subentity & ": " & ex.Message), "STOP")
+            m_Editor.WriteMessage("Errore verifica ranghi rettifilo: " & ex.Message & Convert.ToChar(10))
         End Try
 
     End Sub
