@@ -132,7 +132,7 @@ Partial Public Class mirafen
                                             If j > 0 AndAlso m_Alignment.Entities(j - 1).EntityType = Autodesk.Civil.DatabaseServices.AlignmentEntityType.Arc Then
                                                 vmax = Me.calcolaVmax(alignSpiral, vp1, coef, DI, "f", datiHeader)
                                                 If vmax < vminRango Then vminRango = vmax
-                                            ElseIf j < (finalmin - 1) AndAlso m_Alignment.Entities(j + 1).EntityType = Autodesk.Civil.DatabaseServices.AlignmentEntityType.Arc Then
+                                            ElseIf j < finalmin AndAlso m_Alignment.Entities(j + 1).EntityType = Autodesk.Civil.DatabaseServices.AlignmentEntityType.Arc Then
                                                 vmax = Me.calcolaVmax(alignSpiral, vp1, coef, DI, "i", datiHeader)
                                                 If vmax < vminRango Then vminRango = vmax
                                             End If
@@ -366,23 +366,20 @@ Partial Public Class mirafen
                         ' A straight end has an infinite radius and contributes 0.
                         If Not Double.IsInfinity(raggioIN) Then
                             Dim H1 As Double = cantIni.AppliedCANT * 1000
-                            ' v1 is chosen so that 11.8 * v1^2 / R equals H1 + vmax_EN50126, so
-                            ' sobH1 reduces to vmax_EN50126 whatever the radius. For example, H1 =
-                            ' 100, vmax_EN50126 = 80 and R = 1000 give v1 ≈ 123.5 and sobH1 = 180
-                            ' - 100 = 80. If H1 + vmax_EN50126 is negative, the square root gives
-                            ' NaN.
-                            Dim v1 As Double = Math.Sqrt((H1 + vmax_EN50126) * (raggioIN / 11.8))
+                            ' v1 is the design speed, so sobH1 is the cant deficiency 11.8 * v1^2 /
+                            ' R - H1 at this end of the spiral.
+                            Dim v1 As Double = speedFiancata
                             sobH1 = 11.8 * (v1 ^ 2 / raggioIN) - H1
                         End If
                         Dim raggioOUT As Double = oC.RadiusOut
                         Dim sobH2 As Double = 0
                         If Not Double.IsInfinity(raggioOUT) Then
                             Dim H2 As Double = cantFin.AppliedCANT * 1000
-                            Dim v2 As Double = Math.Sqrt((H2 + vmax_EN50126) * (raggioOUT / 11.8))
+                            Dim v2 As Double = speedFiancata
                             sobH2 = 11.8 * (v2 ^ 2 / raggioOUT) - H2
                         End If
-                        ' With one straight end this equals vmax_EN50126. When both radii are
-                        ' finite the two terms cancel and the result is near 0.
+                        ' With one straight end this equals the cant deficiency at the other end.
+                        ' When both radii are finite it is the difference of the two deficiencies.
                         sobH = Math.Abs(sobH1 - sobH2)
                     End If
                     Exit For
@@ -398,14 +395,14 @@ Partial Public Class mirafen
                         Dim sobH1 As Double = 0
                         If Not Double.IsInfinity(raggioIN) Then
                             Dim H1 As Double = cantIni.AppliedCANT * 1000
-                            Dim v1 As Double = Math.Sqrt((H1 + vmax_EN50126) * (raggioIN / 11.8))
+                            Dim v1 As Double = speedFiancata
                             sobH1 = 11.8 * (v1 ^ 2 / raggioIN) - H1
                         End If
                         Dim raggioOUT As Double = oC.RadiusOut
                         Dim sobH2 As Double = 0
                         If Not Double.IsInfinity(raggioOUT) Then
                             Dim H2 As Double = cantFin.AppliedCANT * 1000
-                            Dim v2 As Double = Math.Sqrt((H2 + vmax_EN50126) * (raggioOUT / 11.8))
+                            Dim v2 As Double = speedFiancata
                             sobH2 = 11.8 * (v2 ^ 2 / raggioOUT) - H2
                         End If
                         sobH = Math.Abs(sobH1 - sobH2)
