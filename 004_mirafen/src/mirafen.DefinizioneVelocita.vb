@@ -4,6 +4,7 @@ Imports Autodesk.AutoCAD.ApplicationServices.Core
 Imports Autodesk.Civil.ApplicationServices
 Imports Autodesk.AutoCAD.EditorInput
 Imports Autodesk.AutoCAD.Geometry
+Imports System.Globalization
 
 Imports Autodesk.Civil.DatabaseServices
 
@@ -76,13 +77,14 @@ Partial Public Class mirafen
                     Exit Sub
                 ElseIf idCollection.Count > 1 Then
 
-                    Dim formTracciato As FormSelezioneTracciato = New FormSelezioneTracciato
+                    Using formTracciato As FormSelezioneTracciato = New FormSelezioneTracciato
                     For Each Id As ObjectId In idCollection
 
                         m_Alignment = Tr1.GetObject(Id, OpenMode.ForRead)
                         formTracciato.FormPopulateCombo(m_Alignment)
 
                     Next
+                    m_Alignment = Nothing
                     formTracciato.ComboTracciato.SelectedIndex = 0
                     Try
                         Autodesk.AutoCAD.ApplicationServices.Application.ShowModalDialog(formTracciato)
@@ -104,6 +106,7 @@ Partial Public Class mirafen
                             Exit For
                         End If
                     Next
+                    End Using
                 Else
                     m_Alignment = Tr1.GetObject(idCollection(0), OpenMode.ForRead)
                 End If
@@ -117,7 +120,7 @@ Partial Public Class mirafen
 
                 Dim strT As String = ReadObjectXDATA("T")
                 Dim strNE As String = ReadObjectXDATA("NE")
-                Dim FormTratte As New FormTratte
+                Using FormTratte As New FormTratte
 
 
                 ' Preselect only when a value is stored, otherwise the combo keeps its default.
@@ -151,6 +154,7 @@ Partial Public Class mirafen
                         verificaTratte()
                     End If
                 End If
+                End Using
 
 
             End If
@@ -264,10 +268,10 @@ Partial Public Class mirafen
 
                 ' Speeds and limits are written into the formula text as they are now, with {r}
                 ' left for the radius. Changing the speeds needs this command to run again.
-                scriveXML("Circolazione omotachica", "(11.8*" & Vmax & "*" & Vmax & "/{r})-" & ImaxX)
-                scriveXML("Circolazione eterotachica - normativa RFI", "IF(" & Vmax & "<=150,(7.5 * (" & Vmax & " * " & Vmax & ")/{r}),(" & Dmax & " * " & Rmin & " / {r}))")
-                scriveXML("Circolazione eterotachica - Velocità massima con insufficienza di sopraelevazione", "(11.8*" & Vmax & "*" & Vmax & "/{r})-" & ImaxX)
-                scriveXML("Circolazione eterotachica - Velocità minima con eccesso di sopraelevazione", "(11.8*" & Vmin & "*" & Vmin & "/{r})+" & EmaxX)
+                scriveXML("Circolazione omotachica", "(11.8*" & Vmax.ToString(CultureInfo.InvariantCulture) & "*" & Vmax.ToString(CultureInfo.InvariantCulture) & "/{r})-" & ImaxX.ToString(CultureInfo.InvariantCulture))
+                scriveXML("Circolazione eterotachica - normativa RFI", "IF(" & Vmax.ToString(CultureInfo.InvariantCulture) & "<=150,(7.5 * (" & Vmax.ToString(CultureInfo.InvariantCulture) & " * " & Vmax.ToString(CultureInfo.InvariantCulture) & ")/{r}),(" & Dmax.ToString(CultureInfo.InvariantCulture) & " * " & Rmin.ToString(CultureInfo.InvariantCulture) & " / {r}))")
+                scriveXML("Circolazione eterotachica - Velocità massima con insufficienza di sopraelevazione", "(11.8*" & Vmax.ToString(CultureInfo.InvariantCulture) & "*" & Vmax.ToString(CultureInfo.InvariantCulture) & "/{r})-" & ImaxX.ToString(CultureInfo.InvariantCulture))
+                scriveXML("Circolazione eterotachica - Velocità minima con eccesso di sopraelevazione", "(11.8*" & Vmin.ToString(CultureInfo.InvariantCulture) & "*" & Vmin.ToString(CultureInfo.InvariantCulture) & "/{r})+" & EmaxX.ToString(CultureInfo.InvariantCulture))
 
                 MsgBox("Dati salvati correttamente", vbInformation, "Definizione velocità")
 
