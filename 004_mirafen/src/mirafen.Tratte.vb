@@ -189,6 +189,10 @@ Partial Public Class mirafen
                             Next
                             If vp1 = 0 Then vp1 = desSpeedCol.Last.SpeedNumber
                             If vp2 = 0 Then vp2 = desSpeedCol.Last.SpeedNumber
+                            If vp1 <> vp2 Then
+                                If l_Tratte.Contains(vp1) = False Then l_Tratte.Add(vp1)
+                                If l_Tratte.Contains(vp2) = False Then l_Tratte.Add(vp2)
+                            End If
 
                         Case AlignmentEntityType.SpiralCurveSpiralCurveSpiral
                             ' converte l'entità in tracciato composto
@@ -328,6 +332,7 @@ Partial Public Class mirafen
         Try
             Using doctransaction As Transaction = db.TransactionManager.StartTransaction
 
+                m_Alignment = doctransaction.GetObject(m_Alignment.ObjectId, OpenMode.ForWrite)
                 Vprog = m_Alignment.DesignSpeeds
 
 
@@ -375,6 +380,7 @@ Partial Public Class mirafen
             Loop
 
         Catch ex As System.Exception
+            MsgBox("Errore di sistema - " + ex.Message, vbCritical, "Definizione velocità")
             Exit Sub
         End Try
 
