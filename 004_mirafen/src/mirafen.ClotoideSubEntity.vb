@@ -25,8 +25,8 @@ Partial Public Class mirafen
     ''' </summary>
     Private Sub verificaClotoide(pos As Integer, subentity As Integer, posIF As String, oC As Autodesk.Civil.DatabaseServices.AlignmentSubEntitySpiral, ByVal nodi As System.Windows.Forms.TreeNodeCollection, writer As IO.StreamWriter, Vmax As Double, Vmin As Double)
 
-        ' Any exception ends the method with no message. Report lines and tree nodes already
-        ' written stay, so an entry can appear cut short.
+        ' Any exception ends the method, and its message is written to the report and the tree.
+        ' Report lines and tree nodes already written stay, so an entry can appear cut short.
         Try
 
             Dim lunghezzaentita As Double = oC.EndStation - oC.StartStation
@@ -129,8 +129,8 @@ Partial Public Class mirafen
             Dim rollio As Double = (VariazioneSopraelevazioneMillimetri * Vmax) / (5400 * lunghezzaentita)
             st.Nodes.Add("Rollio ω = " & Math.Round(rollio, 2) & "rad/s")
             writer.WriteLine("       > Rollio ω = " & Math.Round(rollio, 2) & "rad/s")
-            ' With the same inputs this gives 12000/360000 ≈ 0.033, while dD/dt below gives 33.3.
-            Dim velocitasollevamento As Double = (VariazioneSopraelevazioneMillimetri * Vmax) / (3600 * lunghezzaentita)
+            ' With the same inputs this gives 12000/360 ≈ 33.3, as dD/dt below.
+            Dim velocitasollevamento As Double = (VariazioneSopraelevazioneMillimetri * Vmax) / (3.6 * lunghezzaentita)
             st.Nodes.Add("Velocità sollevamento = " & Math.Round(velocitasollevamento, 2) & "mm/s")
             writer.WriteLine("       > Velocità sollevamento = " & Math.Round(velocitasollevamento, 2) & "mm/s")
             ' Division is in Double, so L=0 gives Infinity, or NaN when ΔD is also 0, instead of
@@ -282,9 +282,8 @@ Partial Public Class mirafen
 
             st = st.Nodes.Add("Pendenza del raccordo di sopraelevazione - valore limite")
             st.Tag = pos + 1 & "." & subentity
-            ' This limit is the constant 2.25 mm/m whatever norm is selected, unlike the XML value
-            ' used at 144.
-            Dim RollioNorma2 As Double = 2.25
+            ' This limit is the XML value of the selected norm, the same one used at 144.
+            Dim RollioNorma2 As Double = PendenzaMaxRaccordoSopraelevazione
             If pendenzaraccordo <= RollioNorma2 Then
                 writer.WriteLine("       > Pendenza del raccordo di sopraelevazione - valore limite OK (minore di " & Math.Round(RollioNorma2, 3) & "mm/m)")
                 IconaNodo(st, "OK")
@@ -349,7 +348,8 @@ Partial Public Class mirafen
             st = st.Parent
 
         Catch ex As Exception
-
+            writer.WriteLine("       > Verifica interrotta: " & ex.Message)
+            IconaNodoErrore(nodi.Add(Convert.ToString(pos + 1) & "." & subentity & " - Verifica interrotta: " & ex.Message), "STOP")
         End Try
 
 
