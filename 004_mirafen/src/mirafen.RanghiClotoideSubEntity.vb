@@ -21,6 +21,12 @@ Partial Public Class mirafen
             Dim VariazioneSopraelevazione As Double = 0
             Dim VariazioneInsufficienzasopraelevazione As Double = 0
             Dim R As Double = 0
+            Dim critStaIniziale As CANTCriticalStation = m_Alignment.CANTCriticalStaitons.GetCriticalStationAt(oC.StartStation, 0.1)
+            Dim critStaFinale As CANTCriticalStation = m_Alignment.CANTCriticalStaitons.GetCriticalStationAt(oC.EndStation, 0.1)
+            If critStaIniziale IsNot Nothing And critStaFinale IsNot Nothing Then
+                VariazioneSopraelevazione = Abs(critStaIniziale.AppliedCANT - critStaFinale.AppliedCANT) * 1000
+                R = If(posIF = "i", oC.RadiusOut, oC.RadiusIn)
+            End If
             writer.WriteLine()
             writer.WriteLine("ID=" & pos + 1 & "." & subentity & " Curva a raggio variabile, da progressiva " & ScriviProgressiva(oC.StartStation) & " a " & ScriviProgressiva(oC.EndStation) & " [Lunghezza=" & Round(Lunghezza, 3) & "m, Raggio=" & Round(R, 3) & "m, Variazione sopraelevazione=" & Round(VariazioneSopraelevazione, 0) & "mm]")
             writer.WriteLine("       > A = " & Round(CDbl(Datis(0)), 2) & "Km/h")
