@@ -57,7 +57,7 @@ Partial Public Class mirafen
                         Dim insuffIn As Double = 0
                         If Not Double.IsInfinity(rIn) Then
                             Dim hIn As Double = cantIn.AppliedCANT * 1000
-                            Dim vIn As Double = Math.Sqrt((hIn + Imax) * (rIn / 11.8))
+                            Dim vIn As Double = speedFiancata
                             insuffIn = 11.8 * (vIn ^ 2 / rIn) - hIn
                         End If
 
@@ -65,7 +65,7 @@ Partial Public Class mirafen
                         Dim insuffOut As Double = 0
                         If Not Double.IsInfinity(rOut) Then
                             Dim hOut As Double = cantOut.AppliedCANT * 1000
-                            Dim vOut As Double = Math.Sqrt((hOut + Imax) * (rOut / 11.8))
+                            Dim vOut As Double = speedFiancata
                             insuffOut = 11.8 * (vOut ^ 2 / rOut) - hOut
                         End If
 
@@ -89,7 +89,7 @@ Partial Public Class mirafen
                         Dim insuffIn As Double = 0
                         If Not Double.IsInfinity(rIn) Then
                             Dim hIn As Double = cantIn.AppliedCANT * 1000
-                            Dim vIn As Double = Math.Sqrt((hIn + Imax) * (rIn / 11.8))
+                            Dim vIn As Double = speedFiancata
                             insuffIn = 11.8 * (vIn ^ 2 / rIn) - hIn
                         End If
 
@@ -97,7 +97,7 @@ Partial Public Class mirafen
                         Dim insuffOut As Double = 0
                         If Not Double.IsInfinity(rOut) Then
                             Dim hOut As Double = cantOut.AppliedCANT * 1000
-                            Dim vOut As Double = Math.Sqrt((hOut + Imax) * (rOut / 11.8))
+                            Dim vOut As Double = speedFiancata
                             insuffOut = 11.8 * (vOut ^ 2 / rOut) - hOut
                         End If
 
@@ -255,10 +255,6 @@ Partial Public Class mirafen
 
                 End If
 
-                myTrans.Abort()
-
-
-            End Using
             '----------------------------------------------------------------------------------------------
 
             If m_Alignment IsNot Nothing Then
@@ -310,6 +306,11 @@ Partial Public Class mirafen
                 End If
 
             End If
+
+                ' Committed, as the XData written above in transactions nested in this one would
+                ' otherwise be undone.
+                myTrans.Commit()
+            End Using
         Catch exx As System.Exception
             MsgBox("ERRORE nella procedura di verifica - " & exx.Message, vbCritical, "Verifica Altimetrica")
 
