@@ -82,6 +82,8 @@ Partial Public Class mirafen
 
         Catch
             MsgBox("Error getting Civil 3D objects")
+            m_doc = Nothing
+            m_Database = Nothing
         End Try
 
     End Sub
@@ -94,10 +96,17 @@ Partial Public Class mirafen
         ScriviMsgRigaComando("Verifica Normativa Studio Esempio v." & System.Reflection.Assembly.GetExecutingAssembly().GetName().Version.ToString)
 
         GetCivilObject()
+        If m_doc Is Nothing OrElse m_Database Is Nothing Then
+            Exit Sub
+        End If
         ' Cleared so an alignment from a previous run is never reused.
         m_Alignment = Nothing
         Try
 
+            Dim nomeTracciato As String = ""
+            Dim prgStart As Double = 0
+            Dim prgEnd As Double = 0
+            Dim lunghezza As Double = 0
             Using trans As Transaction = m_Database.TransactionManager.StartTransaction()
 
                 Dim alignmentIds = m_doc.GetAlignmentIds()
@@ -147,6 +156,10 @@ Partial Public Class mirafen
 
                 ' Nothing was changed while reading, so the transaction is aborted rather than
                 ' committed.
+                nomeTracciato = m_Alignment.Name
+                prgStart = m_Alignment.StartingStation
+                prgEnd = m_Alignment.EndingStation
+                lunghezza = m_Alignment.Length
                 trans.Abort()
 
             End Using
@@ -174,17 +187,17 @@ Partial Public Class mirafen
                 If (Predef_N_E <> "") Then
                     frmRanghi.cmbNE.SelectedItem = Predef_N_E
                 End If
-                frmRanghi.TextBoxNomeTracciato.Text = m_Alignment.Name
+                frmRanghi.TextBoxNomeTracciato.Text = nomeTracciato
                 ' Math.Round rounds halves to even, e.g. 12.345 gives 12.34. ToString uses the
                 ' current culture, so the decimal separator may be a comma.
-                frmRanghi.txtPrgStart.Text = Math.Round(m_Alignment.StartingStation, 2).ToString
-                frmRanghi.txtPrgEnd.Text = Math.Round(m_Alignment.EndingStation, 2).ToString
+                frmRanghi.txtPrgStart.Text = Math.Round(prgStart, 2).ToString
+                frmRanghi.txtPrgEnd.Text = Math.Round(prgEnd, 2).ToString
 
                 frmRanghi.txtVmin.Text = Vmin
                 frmRanghi.txtVmax.Text = Vmax
 
                 ' verifica se il tracciato è suddiviso in tratte
-                If m_Alignment.Length < 2000.0 Then
+                If lunghezza < 2000.0 Then
                     frmRanghi.trattaUnica = True
                 End If
                 leggeTratte(frmRanghi.lstTratte)
