@@ -334,23 +334,28 @@ Partial Public Class VerificaNormativa
                     End Try
 
                     'Creo delle variabili globali con i valori inseriti nella Dialog (per poterli leggere da altre funzioni)
-                    Input_tipo_strada = fr.ComboTipoStrada.Text
-                    ' The speed text must parse as a number in the current culture. Otherwise the
-                    ' exception reaches the outermost handler, ERRORE [998]. The value is rounded
-                    ' to 3 decimals.
-                    Input_max_speed = Math.Round(Convert.ToDouble(fr.TB_speed.Text), 3)
-                    m_ProfiloVel = fr.selVel 'Variabile globale
+                    Try
+                        Input_tipo_strada = fr.ComboTipoStrada.Text
+                        ' The speed text must parse as a number in the current culture. Otherwise the
+                        ' exception reaches the outermost handler, ERRORE [998]. The value is rounded
+                        ' to 3 decimals.
+                        Input_max_speed = Math.Round(Convert.ToDouble(fr.TB_speed.Text), 3)
+                        m_ProfiloVel = fr.selVel 'Variabile globale
 
-                    ' The value is taken as typed in the dialog and stored for the other checks.
-                    m_DistAsseCiglio = fr.txtDistAsseCiglio.Text 'Variabile globale
+                        ' The value is taken as typed in the dialog and stored for the other checks.
+                        m_DistAsseCiglio = fr.txtDistAsseCiglio.Text 'Variabile globale
 
-                    'Leggo i dati contenuti nel Criteria tramite XML
-                    m_RMax = leggeXMLRMax(Input_tipo_strada)
+                        'Leggo i dati contenuti nel Criteria tramite XML
+                        m_RMax = leggeXMLRMax(Input_tipo_strada)
 
-                    'Scrivi Alignment XDATA
-                    If Not WriteObjectXDATA(m_Alignment.Id, Input_tipo_strada, Input_max_speed) Then
-                        MsgBox("Impossibile salvare le informazioni relative al tipo e velocità del tracciato", vbInformation + vbOKOnly, "PROPRIETA' TRACCIATO [XD001]")
-                    End If
+                        'Scrivi Alignment XDATA
+                        If Not WriteObjectXDATA(m_Alignment.Id, Input_tipo_strada, Input_max_speed) Then
+                            MsgBox("Impossibile salvare le informazioni relative al tipo e velocità del tracciato", vbInformation + vbOKOnly, "PROPRIETA' TRACCIATO [XD001]")
+                        End If
+                    Catch ex As System.Exception
+                        tw.Close()
+                        Throw
+                    End Try
 
                     tw.WriteLine("=============================================")
                     tw.WriteLine("Selezionato il tipo di strada '{0}'", Input_tipo_strada)
@@ -973,7 +978,7 @@ Partial Public Class VerificaNormativa
                                         End If
                                     End If
                                     '-------------------------------------------------------------------------------------------------------------------------------------
-                                Case Autodesk.Civil.DatabaseServices.AlignmentEntityType.SpiralSpiral
+                                Case Autodesk.Civil.DatabaseServices.AlignmentEntityType.SpiralCurveSpiralSpiralCurveSpiral
 
                                     'Inizio clottoide
                                     Dim MyAlignEntarcSpiralSpiralArcSpiral As Autodesk.Civil.DatabaseServices.AlignmentSCSSCS
