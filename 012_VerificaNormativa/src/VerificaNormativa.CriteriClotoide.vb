@@ -47,7 +47,8 @@ Partial Public Class VerificaNormativa
         Dim velMax As Double = 0
 
         ' Without a speed profile, only design-speed entries whose station lies within the
-        ' inclusive range count. A range that falls between two entries returns 0.
+        ' inclusive range count. A range that falls between two entries takes the entry in force
+        ' at its start.
         If m_ProfiloVel Is Nothing Then 'post 14.08
             For i = 0 To m_Alignment.DesignSpeeds.Count - 1
                 If m_Alignment.DesignSpeeds(i).Station >= startStation And
@@ -55,12 +56,15 @@ Partial Public Class VerificaNormativa
                     If velMax < m_Alignment.DesignSpeeds(i).Value Then
                         velMax = m_Alignment.DesignSpeeds(i).Value
                     End If
+                ElseIf m_Alignment.DesignSpeeds(i).Station < startStation And
+                    (i = m_Alignment.DesignSpeeds.Count - 1 OrElse m_Alignment.DesignSpeeds(i + 1).Station > endStation) Then
+                    velMax = m_Alignment.DesignSpeeds(i).Value
                 End If
             Next
         Else 'post 14.08
             ' The profile's elevation is read as the speed and sampled at whole stations. CInt
-            ' rounds both ends, so 10.6 to 20.4 samples stations 11 through 20.
-            For i As Integer = CInt(startStation) To CInt(endStation)
+            ' rounds the start and Floor the end, so 10.6 to 20.4 samples stations 11 through 20.
+            For i As Integer = CInt(startStation) To CInt(Math.Floor(endStation))
                 If velMax < m_ProfiloVel.ElevationAt(i) Then velMax = m_ProfiloVel.ElevationAt(i)
             Next
         End If
@@ -349,9 +353,9 @@ Partial Public Class VerificaNormativa
                     Dim tp As Double = (18 * Larg) / (speed)
 
                     If Double.IsInfinity(Rin) = False And Double.IsInfinity(Rout) = False Then
-                        ' Between two arcs, the curvature change 1/Rin − 1/Rout takes the place of
+                        ' Between two arcs, the curvature change |1/Rin − 1/Rout| takes the place of
                         ' 1/R.
-                        A = Math.Sqrt(Larg * (cl_i + cl_o) / ((1 / Rin - 1 / Rout) * tp / 100))
+                        A = Math.Sqrt(Larg * (cl_i + cl_o) / (Math.Abs(1 / Rin - 1 / Rout) * tp / 100))
                     Else
                         Dim R1 As Double
                         If Double.IsInfinity(Rin) = False Then
@@ -531,11 +535,11 @@ Partial Public Class VerificaNormativa
                     Dim AEntPrec = m_Alignment.Entities.GetEntityByOrder(i - 1)
                     ' EntityType 259 is read as a standalone AlignmentSpiral. Otherwise the last
                     ' sub-entity must be SubEntityType 2 and is read as AlignmentSubEntitySpiral.
-                    ' The same rule applies to both neighbours.
+                    ' For the following entity the first sub-entity is used instead of the last.
                     Dim AEntSucc = m_Alignment.Entities.GetEntityByOrder(i + 1)
 
                     ' rettilineo tra due clotoidi ingresso-uscita con stessi valori di A
-                    If ((CType(AEntPrec, AlignmentEntity)).EntityType = 259 Or ((CType(AEntPrec, AlignmentEntity)).SubEntityCount > 1 And CType(AEntPrec, AlignmentEntity)(CType(AEntPrec, AlignmentEntity).SubEntityCount - 1).SubEntityType = 2)) And ((CType(AEntSucc, AlignmentEntity)).EntityType = 259 Or ((CType(AEntSucc, AlignmentEntity)).SubEntityCount > 1 And CType(AEntSucc, AlignmentEntity)(CType(AEntSucc, AlignmentEntity).SubEntityCount - 1).SubEntityType = 2)) Then
+                    If ((CType(AEntPrec, AlignmentEntity)).EntityType = 259 Or ((CType(AEntPrec, AlignmentEntity)).SubEntityCount > 1 And CType(AEntPrec, AlignmentEntity)(CType(AEntPrec, AlignmentEntity).SubEntityCount - 1).SubEntityType = 2)) And ((CType(AEntSucc, AlignmentEntity)).EntityType = 259 Or ((CType(AEntSucc, AlignmentEntity)).SubEntityCount > 1 And CType(AEntSucc, AlignmentEntity)(0).SubEntityType = 2)) Then
 
                         Dim A1 As Double
                         Dim A2 As Double
@@ -559,7 +563,7 @@ Partial Public Class VerificaNormativa
                             A2 = OSubSpiirSucc.A
                             Dir2 = OSubSpiirSucc.Direction
                         Else
-                            Dim OSubEntSpiirSucc = CType(AEntSucc, AlignmentEntity)(CType(AEntSucc, AlignmentEntity).SubEntityCount - 1)
+                            Dim OSubEntSpiirSucc = CType(AEntSucc, AlignmentEntity)(0)
                             A2 = CType(OSubEntSpiirSucc, AlignmentSubEntitySpiral).A
                             Dir2 = CType(OSubEntSpiirSucc, AlignmentSubEntitySpiral).Direction
                         End If
