@@ -299,7 +299,7 @@ Partial Public Class VerificaNormativa
         ' SE SONO PRESENTI PARECCHIE E TUTTE LE SUBENTITY dell'elemento
         If osCs.SubEntityCount >= 2 Then
             Try
-                ' If both spirals are clothoids but at least one inner radius is 1000000 or less,
+                ' If both spirals are clothoids but the element has no circular arc between them,
                 ' the ElseIf branch reports a transition without circle as a warning. Non-clothoid
                 ' pairs get neither message.
                 If (osCs.SpiralIn.RadiusOut > 1000000 And osCs.SpiralOut.RadiusIn > 1000000 And _
@@ -309,7 +309,7 @@ Partial Public Class VerificaNormativa
                     NodoPadre = tree.Add(Convert.ToString(i + 1), Convert.ToString(i + 1) & "* - Verificare presenza di un flesso o di un falso ovale")
                     Call IconaNodo(NodoPadre, "BLUE_WARNING")
                     Call ScriviPuntoInizialeFinale(osCs.SpiralIn.StartPoint, osCs.SpiralOut.EndPoint, NodoPadre, writer)
-                ElseIf ((osCs.SpiralIn.RadiusOut <= 1000000 Or osCs.SpiralOut.RadiusIn <= 1000000) And _
+                ElseIf (osCs.SubEntityCount < 3 And _
                     (osCs.SpiralIn.SpiralDefinition = SpiralType.Clothoid) And _
                     (osCs.SpiralOut.SpiralDefinition = SpiralType.Clothoid)) Then
                     writer.WriteLine("**NO** > Transizione senza cerchio")
