@@ -74,6 +74,7 @@ Partial Public Class VerificaNormativa
                         MsgBox("ATTENZIONE: solo i primi due valori di velocità/raggio verranno considerati dal file XML per il tipo di strada '" + tipostrada_name(integerTipoStradaCounter) + "'", vbExclamation, "Verifica raggi minimi")
                     ElseIf XML_TableRadiusSearch(integerTipoStradaCounter).ChildNodes.Count < 2 Then
                         MsgBox("ERRORE: sono necessari due valori di velocità (MAX/MIN) nel file XML per il tipo di strada '" + tipostrada_name(integerTipoStradaCounter) + "'", vbCritical, "Verifica raggi minimi")
+                        sw.Close()
                         Exit Sub
                     End If
                     For iajustvariable = 0 To 1
@@ -590,16 +591,15 @@ Partial Public Class VerificaNormativa
                                     h.Nodes.Add("Rilevate 2 clotoidi consecutive")
                                     h = h.Nodes.Add("Campo di utilizzazione clotoidi")
                                     Select Case AlignEntSucc.EntityType
-                                        ' VB Case blocks do not fall through. SpiralLineSpiral,
-                                        ' SpiralLine, LineSpiral and SpiralCurve run nothing here,
-                                        ' so only Spiral and SpiralCurveSpiral reach
-                                        ' Check_Uso_Clotoidi. For the other types the "Campo di
-                                        ' utilizzazione clotoidi" node added above stays empty.
-                                        Case Autodesk.Civil.DatabaseServices.AlignmentEntityType.SpiralLineSpiral
-                                        Case Autodesk.Civil.DatabaseServices.AlignmentEntityType.SpiralLine
+                                        ' VB Case blocks do not fall through. LineSpiral runs
+                                        ' nothing here, as its first part is a line; every type
+                                        ' that starts with a spiral reaches Check_Uso_Clotoidi
+                                        ' with that entry spiral.
                                         Case Autodesk.Civil.DatabaseServices.AlignmentEntityType.LineSpiral
-                                        Case Autodesk.Civil.DatabaseServices.AlignmentEntityType.SpiralCurve
-                                        Case Autodesk.Civil.DatabaseServices.AlignmentEntityType.Spiral
+                                        Case Autodesk.Civil.DatabaseServices.AlignmentEntityType.SpiralLineSpiral,
+                                                Autodesk.Civil.DatabaseServices.AlignmentEntityType.SpiralLine,
+                                                Autodesk.Civil.DatabaseServices.AlignmentEntityType.SpiralCurve,
+                                                Autodesk.Civil.DatabaseServices.AlignmentEntityType.Spiral
                                             Dim spiraleSucc As AlignmentSubEntitySpiral
                                             spiraleSucc = AlignEntSucc(0)
                                             Check_Uso_Clotoidi(idx + 1, h, mA, spiraleSucc.A, sw)
