@@ -133,8 +133,8 @@ Partial Public Class mirafen
             nodo.Nodes.Add("Rollio ω = " & Math.Round(Rollio, 2) & "rad/s")
             writer.WriteLine("       > Rollio ω = " & Math.Round(Rollio, 2) & "rad/s")
             Dim velocita As Double
-            ' The same numbers give 8000/360000 ≈ 0.022.
-            velocita = (DeltaD * Vmax) / (18 * 200 * L)
+            ' The same numbers give 8000/360 ≈ 22.2, as dD/dt below.
+            velocita = (DeltaD * Vmax) / (3.6 * L)
             nodo.Nodes.Add("Velocità sollevamento = " & Math.Round(velocita, 2) & "mm/s")
             writer.WriteLine("       > Velocità sollevamento = " & Math.Round(velocita, 2) & "mm/s")
             Dim Pend As Double

@@ -277,9 +277,8 @@ Partial Public Class mirafen
 
                 'velocita di sollevamemto
                 Dim velocitaDiSollevamento As Double
-                ' This is the dD/dt value below divided by 1000. Example: ΔD = 80, v = 100 and L =
-                ' 100 give 0.022.
-                velocitaDiSollevamento = deltaD * velocita / (3600 * lunghezzaClotoide)
+                ' This is the dD/dt value below. Example: ΔD = 80, v = 100 and L = 100 give 22.2.
+                velocitaDiSollevamento = deltaD * velocita / (3.6 * lunghezzaClotoide)
                 nodoClotoide.Nodes.Add("Velocità sollevamento = " & Math.Round(velocitaDiSollevamento, 2) & "mm/s")
                 writer.WriteLine("       > Velocità sollevamento = " & Math.Round(velocitaDiSollevamento, 2) & "mm/s")
 

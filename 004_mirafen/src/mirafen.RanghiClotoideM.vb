@@ -133,8 +133,8 @@ Partial Public Class mirafen
                 writer.WriteLine("       > Rollio ω = " & Math.Round(rollio, 2) & "rad/s")
 
                 'velocità sollevamento binario
-                Dim vsb = (deltaD * valmax) / (3600 * l)
-                ' This is the same value as dD/dt below divided by 1000.
+                Dim vsb = (deltaD * valmax) / (3.6 * l)
+                ' This is the same value as dD/dt below.
                 nodo.Nodes.Add("Velocità sollevamento = " & Math.Round(vsb, 2) & "mm/s")
                 writer.WriteLine("       > Velocità sollevamento = " & Math.Round(vsb, 2) & "mm/s")
 

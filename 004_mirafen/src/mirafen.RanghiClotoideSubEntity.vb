@@ -130,8 +130,8 @@ Partial Public Class mirafen
                 Dim Rollio As Double = VariazioneSopraelevazione * vp / (5400 * Lunghezza)
                 Nodo.Nodes.Add("Rollio ω = " & Round(Rollio, 2) & "rad/s")
                 writer.WriteLine("       > Rollio ω = " & Round(Rollio, 2) & "rad/s")
-                ' With the same inputs this gives 10000/360000 = 0.0278.
-                Dim Sollevamento As Double = VariazioneSopraelevazione * vp / (3600 * Lunghezza)
+                ' With the same inputs this gives 10000/360 = 27.8.
+                Dim Sollevamento As Double = VariazioneSopraelevazione * vp / (3.6 * Lunghezza)
                 Nodo.Nodes.Add("Velocità sollevamento = " & Round(Sollevamento, 2) & "mm/s")
                 writer.WriteLine("       > Velocità sollevamento = " & Round(Sollevamento, 2) & "mm/s")
                 ' This is mm of cant per m of length, for example 100 mm over 50 m = 2 mm/m.
