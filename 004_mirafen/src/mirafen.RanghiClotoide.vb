@@ -85,6 +85,12 @@ Partial Public Class mirafen
             deltaI = 0
 
             raggio = 0
+            Dim cpIniziale As CANTCriticalStation = m_Alignment.CANTCriticalStaitons.GetCriticalStationAt(oC.StartStation, 0.1)
+            Dim cpFinale As CANTCriticalStation = m_Alignment.CANTCriticalStaitons.GetCriticalStationAt(oC.EndStation, 0.1)
+            If Not cpIniziale Is Nothing And Not cpFinale Is Nothing Then
+                deltaD = Math.Abs(cpIniziale.AppliedCANT - cpFinale.AppliedCANT) * 1000
+                raggio = If(posIF = "i", oC.RadiusOut, oC.RadiusIn)
+            End If
 
             writer.WriteLine()
 

@@ -35,6 +35,12 @@ Partial Public Class mirafen
             Dim deltaD = 0.0
             Dim deltaI = 0.0
             Dim R As Double = 0
+            Dim cIniziale As CANTCriticalStation = m_Alignment.CANTCriticalStaitons.GetCriticalStationAt(oC.StartStation, 0.1)
+            Dim cFinale As CANTCriticalStation = m_Alignment.CANTCriticalStaitons.GetCriticalStationAt(oC.EndStation, 0.1)
+            If Not cIniziale Is Nothing And Not cFinale Is Nothing Then
+                deltaD = Math.Abs(cIniziale.AppliedCANT - cFinale.AppliedCANT) * 1000
+                R = oC.RadiusOut
+            End If
 
             writer.WriteLine()
             writer.WriteLine("ID=" & (pos + 1) & "." & subentity & " Curva a raggio variabile, da progressiva " & ScriviProgressiva(oC.StartStation) & " a " & ScriviProgressiva(oC.EndStation) & " [Lunghezza=" & Math.Round(l, 3) & "m, Raggio=" & Math.Round(R, 3) & "m, Variazione sopraelevazione=" & Math.Round(deltaD, 0) & "mm]")
