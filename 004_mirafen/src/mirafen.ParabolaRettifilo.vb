@@ -406,7 +406,8 @@ Partial Public Class mirafen
                 node = node.Parent
             End If
         Catch ex As Exception
-
+            writer.WriteLine("ID=" & pos + 1 & " ERRORE: verifica non completata (" & ex.Message & ")")
+            IconaNodoErrore(nodi.Add("ID=" & pos + 1 & " - ERRORE: verifica non completata (" & ex.Message & ")"), "STOP")
         End Try
 
     End Sub

@@ -37,8 +37,8 @@ Partial Public Class mirafen
     ''' Checks one transition spiral for every rank in nomiRanghi and writes the results to both the
     ''' report and the tree. pos is zero-based; the displayed ID and the node keys use pos + 1. dati
     ''' holds the rank speeds in km/h, comma-separated, in the same order as nomiRanghi. Any
-    ''' exception ends the check for this spiral without a message, and whatever was already written
-    ''' stays.
+    ''' exception ends the check for this spiral and is written to the report and the tree, and
+    ''' whatever was already written stays.
     ''' </summary>
     Private Sub verificaRanghiClotoide(pos As Integer, posIF As String, oC As AlignmentSpiral, nodi As TreeNodeCollection, writer As StreamWriter, dati As String)
 
@@ -546,14 +546,16 @@ Partial Public Class mirafen
             Next
 
         Catch ex As Exception
+            writer.WriteLine("       > Verifica interrotta: " & ex.Message)
+            IconaNodoErrore(nodi.Add(Convert.ToString(pos + 1) & " - Verifica interrotta: " & ex.Message), "STOP")
         End Try
 
     End Sub
     ''' <summary>
     ''' Prompts for a new radius of the arc named by oTag and writes it. oTag is "n" for a single
     ''' arc or "n.m" for sub-entity m of entity n, both 1-based. An empty answer leaves the arc
-    ''' unchanged, a non-numeric answer throws and is discarded, and a radius of 0 or less is
-    ''' ignored.
+    ''' unchanged, a non-numeric answer throws and its message is shown, and a radius of 0 or less
+    ''' is ignored.
     ''' </summary>
     Public Sub modificaRaggio(oTag As String)
         Try
@@ -621,12 +623,14 @@ Partial Public Class mirafen
             End If
 
         Catch ex As Exception
+            MessageBox.Show(ex.Message, "Modifica raggio curva")
         End Try
 
     End Sub
     ''' <summary>
     ''' Same prompt for a circular vertical curve of m_Profile. oTag must parse as an integer. A
-    ''' non-numeric tag, or an entity that is not a ProfileCircular, throws and is discarded.
+    ''' non-numeric tag, or an entity that is not a ProfileCircular, throws and its message is
+    ''' shown.
     ''' </summary>
     Public Sub modificaRaggioAltimetria(oTag As String)
 
@@ -665,6 +669,7 @@ Partial Public Class mirafen
 
 
         Catch ex As Exception
+            MessageBox.Show(ex.Message, "Modifica raggio raccordo altimetrico circolare")
         End Try
 
     End Sub
@@ -734,6 +739,7 @@ Partial Public Class mirafen
             End If
 
         Catch ex As Exception
+            MessageBox.Show(ex.Message, "Modifica lunghezza raccordo")
         End Try
 
 

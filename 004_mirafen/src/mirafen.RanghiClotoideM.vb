@@ -18,7 +18,8 @@ Partial Public Class mirafen
     Private Sub verificaRanghiClotoideM(pos As Integer, subentity As Integer, oC As AlignmentSubEntitySpiral, nodi As TreeNodeCollection, writer As StreamWriter, dati As String)
 
         ' Any exception, such as a missing XML key, an unparsable speed or too few speeds in dati,
-        ' ends the check for this spiral silently and leaves the report and tree partly written.
+        ' ends the check for this spiral, is written to the report and the tree and leaves them
+        ' partly written.
         Try
             Dim l As Double = oC.EndStation - oC.StartStation
             Dim raggioIniziale As Double = oC.RadiusIn
@@ -339,6 +340,8 @@ Partial Public Class mirafen
                 n = n + 1
             Next
         Catch ex As Exception
+            writer.WriteLine("       > Verifica interrotta: " & ex.Message)
+            IconaNodoErrore(nodi.Add(Convert.ToString(pos + 1) & "." & subentity & " - Verifica interrotta: " & ex.Message), "STOP")
         End Try
 
     End Sub

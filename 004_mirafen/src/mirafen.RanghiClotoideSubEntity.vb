@@ -311,7 +311,8 @@ Partial Public Class mirafen
                 i += 1
             Next
         Catch ex As Exception
-
+            writer.WriteLine("       > Verifica interrotta: " & ex.Message)
+            IconaNodoErrore(nodi.Add(Convert.ToString(pos + 1) & "." & subentity & " - Verifica interrotta: " & ex.Message), "STOP")
         End Try
 
     End Sub
