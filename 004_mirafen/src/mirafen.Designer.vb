@@ -222,6 +222,7 @@ Partial Public Class mirafen
                         m_Alignment = myTrans.GetObject(oid, OpenMode.ForRead)
                         myform.FormPopulateCombo(m_Alignment)
                     Next
+                    m_Alignment = Nothing
 
                     myform.ComboTracciato.SelectedIndex = 0
 

@@ -57,6 +57,7 @@ Partial Public Class mirafen
                             m_Alignment = myT.GetObject(alId, OpenMode.ForRead)
                             mySelezioneTracciato.FormPopulateCombo(m_Alignment)
                         Next
+                        m_Alignment = Nothing
                         '
                         ' richiama la finestra di selezione
                         '

@@ -434,6 +434,7 @@ Partial Public Class mirafen
                         m_Alignment = trans.GetObject(Id, OpenMode.ForRead)
                         selAlign.FormPopulateCombo(m_Alignment)
                     Next
+                    m_Alignment = Nothing
 
                     'mette il default al primo
                     selAlign.ComboTracciato.SelectedIndex = 0

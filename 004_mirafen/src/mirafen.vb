@@ -121,12 +121,13 @@ Partial Public Class mirafen
                 ' se c'è più di un tracciato richiede di selezionarlo
                 If alignmentIds.Count > 1 Then
                     Dim FormScelta As New FormSelezioneTracciato
-                    ' Each pass overwrites m_Alignment, so after this loop it holds the last
-                    ' alignment, not the chosen one. The loop below picks the chosen one.
+                    ' Each pass overwrites m_Alignment, so it is cleared after this loop; the loop
+                    ' below picks the chosen one.
                     For Each Al In alignmentIds
                         m_Alignment = CType(trans.GetObject(Al, OpenMode.ForRead), Alignment)
                         FormScelta.FormPopulateCombo(m_Alignment)
                     Next Al
+                    m_Alignment = Nothing
                     ' Count is above 1 here, so a first entry is preselected.
                     FormScelta.ComboTracciato.SelectedIndex = 0
                     ' classe ShowModalDialog
