@@ -216,7 +216,7 @@ Partial Public Class mirafen
                 ElseIf myTracciati.Count > 1 Then
 
 
-                    Dim myform As New FormSelezioneTracciato
+                    Using myform As New FormSelezioneTracciato
 
                     For Each oid In myTracciati
                         m_Alignment = myTrans.GetObject(oid, OpenMode.ForRead)
@@ -249,6 +249,7 @@ Partial Public Class mirafen
 
 
                     Next
+                    End Using
 
                 Else
                     m_Alignment = myTrans.GetObject(myTracciati(0), OpenMode.ForRead)
@@ -266,6 +267,7 @@ Partial Public Class mirafen
                 myTraffico = ReadObjectXDATA("NE")
 
                 myformTrac = New FormAltimetria
+                Using myformTrac
 
                 Dim myStr As String
 
@@ -305,6 +307,7 @@ Partial Public Class mirafen
                     End If
 
                 End If
+                End Using
 
             End If
 

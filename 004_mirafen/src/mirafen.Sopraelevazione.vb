@@ -49,7 +49,7 @@ Partial Public Class mirafen
                     '
                     If als.Count > 1 Then
                         Dim okToContinue As Boolean = False
-                        Dim mySelezioneTracciato As New FormSelezioneTracciato
+                        Using mySelezioneTracciato As New FormSelezioneTracciato
                         '
                         ' popola la combo con i tracciati
                         '
@@ -78,6 +78,7 @@ Partial Public Class mirafen
                             m_Alignment = myT.GetObject(alId, OpenMode.ForRead)
                             If m_Alignment.Name = mySelezioneTracciato.ComboTracciato.Text Then Exit For
                         Next
+                        End Using
                     Else
                         ' prende solo l'unico tracciato presente
                         m_Alignment = myT.GetObject(als.Item(0), OpenMode.ForRead)

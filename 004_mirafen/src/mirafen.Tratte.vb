@@ -426,7 +426,7 @@ Partial Public Class mirafen
                     ' se è presente più di un tracciato visualizza la lista dei tracciati
                     ' e l'utente sceglie quello da analizzare
 
-                    Dim selAlign As New FormSelezioneTracciato
+                    Using selAlign As New FormSelezioneTracciato
 
                     For Each Id As ObjectId In ids
                         ' Every alignment is opened only to fill the list. m_Alignment is set
@@ -462,6 +462,7 @@ Partial Public Class mirafen
                         ' with no match m_Alignment is left on the last alignment read.
                         If m_Alignment.Name = selAlign.ComboTracciato.Text Then Exit For
                     Next
+                    End Using
 
                 Else
                     m_Alignment = trans.GetObject(ids(0), OpenMode.ForRead)

@@ -120,7 +120,7 @@ Partial Public Class mirafen
 
                 ' se c'è più di un tracciato richiede di selezionarlo
                 If alignmentIds.Count > 1 Then
-                    Dim FormScelta As New FormSelezioneTracciato
+                    Using FormScelta As New FormSelezioneTracciato
                     ' Each pass overwrites m_Alignment, so it is cleared after this loop; the loop
                     ' below picks the chosen one.
                     For Each Al In alignmentIds
@@ -151,6 +151,7 @@ Partial Public Class mirafen
                             Exit For
                         End If
                     Next Al
+                    End Using
                 Else
                     m_Alignment = CType(trans.GetObject(alignmentIds(0), OpenMode.ForRead), Alignment)
                 End If
@@ -178,7 +179,7 @@ Partial Public Class mirafen
                     Exit Sub
                 End If
 
-                Dim frmRanghi As New FormRanghi
+                Using frmRanghi As New FormRanghi
 
                 ' In Visual Basic, Nothing compares equal to "", so missing XDATA also leaves the
                 ' form default.
@@ -220,6 +221,7 @@ Partial Public Class mirafen
                 compilaComboTratte()
 
                 verificaRanghi("Tutte")
+                End Using
 
             End If
 
