@@ -68,6 +68,10 @@ Partial Public Class mirafen
 
         Try
 
+            Dim nomeTracciato As String = ""
+            Dim prgStart As Double = 0
+            Dim prgEnd As Double = 0
+            Dim lunghezza As Double = 0
             Using Tr1 As Transaction = m_Database.TransactionManager.StartTransaction()
 
                 Dim idCollection As ObjectIdCollection = m_doc.GetAlignmentIds
@@ -111,6 +115,10 @@ Partial Public Class mirafen
                     m_Alignment = Tr1.GetObject(idCollection(0), OpenMode.ForRead)
                 End If
                 ' Nothing was changed, so the transaction is aborted rather than committed.
+                nomeTracciato = m_Alignment.Name
+                prgStart = m_Alignment.StartingStation
+                prgEnd = m_Alignment.EndingStation
+                lunghezza = m_Alignment.Length
                 Tr1.Abort()
 
 
@@ -127,12 +135,12 @@ Partial Public Class mirafen
                 If strT <> "" Then FormTratte.cmbTipo.SelectedItem = strT
                 If strNE <> "" Then FormTratte.cmbNE.SelectedItem = strNE
 
-                FormTratte.TextBoxNomeTracciato.Text = m_Alignment.Name
-                FormTratte.txtPrgStart.Text = Math.Round(m_Alignment.StartingStation, 2).ToString
-                FormTratte.txtPrgEnd.Text = Math.Round(m_Alignment.EndingStation, 2).ToString
+                FormTratte.TextBoxNomeTracciato.Text = nomeTracciato
+                FormTratte.txtPrgStart.Text = Math.Round(prgStart, 2).ToString
+                FormTratte.txtPrgEnd.Text = Math.Round(prgEnd, 2).ToString
                 ' Below 2000 length units the flag is set; otherwise the form keeps its own
                 ' default.
-                If m_Alignment.Length < 2000 Then FormTratte.trattaUnica = True
+                If lunghezza < 2000 Then FormTratte.trattaUnica = True
 
 
                 FormTratte.txtVmin.Text = ReadObjectXDATA("Vmin")
