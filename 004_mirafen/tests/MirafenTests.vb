@@ -33,11 +33,14 @@ lstTratte[1,5]=90"
     Private bin As String
     ''' <summary>The drawing as the last run saved it.</summary>
     Private saved As JObject
+    ''' <summary>The host's language, when not the machine's.</summary>
+    Private lang As String
 
     <SetUp>
     Public Sub NewFolder()
         bin = TestContext.CurrentContext.TestDirectory
         work = Path.Combine(Path.GetTempPath(), "mirafen-" & Guid.NewGuid().ToString("N"))
+        lang = Nothing
         Directory.CreateDirectory(work)
         File.Copy(Path.Combine(bin, "TabelleSopraelevazione.xml"), Path.Combine(work, "TabelleSopraelevazione.xml"))
     End Sub
@@ -61,6 +64,7 @@ lstTratte[1,5]=90"
             .RedirectStandardError = True, .WorkingDirectory = work}
         start.EnvironmentVariables("TMPDIR") = work
         start.EnvironmentVariables("MONO_IOMAP") = "all"
+        If lang IsNot Nothing Then start.EnvironmentVariables("LANG") = lang
         start.EnvironmentVariables("PATH") = Path.GetFullPath(Path.Combine(bin, "../../../../stubs/Notepad")) & ":" & start.EnvironmentVariables("PATH")
         Using host As Process = Process.Start(start)
             host.StandardError.ReadToEndAsync()
@@ -96,6 +100,14 @@ lstTratte[1,5]=90"
     End Sub
 
     <Test>
+    Public Sub DefinizioneVelocitaWritesTheFormulasWithAPointInAnItalianCulture()
+        ' Where a comma is the decimal mark, Rmin still goes into the cant formula as 1121.58.
+        lang = "it_IT.UTF-8"
+        Run(Definizione)
+        StringAssert.Contains("(160 * 1121.58 / {r})", Report("TabelleSopraelevazione.xml"))
+    End Sub
+
+    <Test>
     Public Sub VerificaRanghiRewritesSpeedsAndChecksEveryRank()
         Dim printed As String = Run(Definizione & vbLf & Ranghi & "
 lstTratte[1,1]=100
@@ -112,6 +124,9 @@ PALETTE tree")
         StringAssert.Contains("Tratta 2, da progressiva 1+240.00 a 1+940.00 [Lunghezza=700m]" & vbLf & "       > Velocità = 100", ranghiReport.Replace(vbCr, ""))
         ' Arc of radius 900 with 110 mm of cant at rank A, 120 km/h: 11.8·120²/900 - 110.
         StringAssert.Contains("Insufficienza di sopraelevazione = 79mm", ranghiReport)
+        ' A spiral's header gives the radius and cant change of its arc, for parts and whole spirals.
+        StringAssert.Contains("ID=2.1 Curva a raggio variabile, da progressiva 0+400.00 a 0+520.00 [Lunghezza=120m, Raggio=1200m, Variazione sopraelevazione=130mm]", ranghiReport)
+        StringAssert.Contains("ID=4 Curva a raggio variabile, da progressiva 1+240.00 a 1+340.00 [Lunghezza=100m, Raggio=900m, Variazione sopraelevazione=110mm]", ranghiReport)
         Dim speeds = saved("objects")(0)("designSpeeds")
         Assert.That({CDbl(speeds(0)("value")), CDbl(speeds(1)("station")), CDbl(speeds(1)("value"))}, [Is].EqualTo({160, 1240, 100}))
         StringAssert.Contains("""Tratta2=120,110,100,90""", XData())
@@ -130,6 +145,8 @@ PALETTE tree")
         Dim planReport As String = Report("Verifica_Ferroviaria.txt")
         StringAssert.Contains("Raggio della curva OK (compreso tra 1198.73m e 1510.4m)", planReport)
         StringAssert.Contains("Raggio della curva NON verificato (non compreso tra 1198.73m e 1510.4m)", planReport)
+        ' 130 mm of cant raised at 160 km/h along the 120 m spiral: 130 · 160 / (3.6 · 120) mm/s.
+        StringAssert.Contains("Velocità sollevamento = 48.15mm/s", planReport)
     End Sub
 
     <Test>
@@ -148,6 +165,7 @@ PALETTE tree")
             StringAssert.Contains(node, printed)
         Next
         StringAssert.Contains("[Lunghezza=250m, Raggio=23706.897m]", Report("Verifica_Altimetrica.txt"))
+        StringAssert.Contains("""Traffico=Traffico Misto""", XData())
     End Sub
 
     <Test>
