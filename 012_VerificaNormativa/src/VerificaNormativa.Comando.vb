@@ -824,9 +824,8 @@ Partial Public Class VerificaNormativa
 
                                                     Case Autodesk.Civil.DatabaseServices.AlignmentEntityType.SpiralLineSpiral,
                                                          Autodesk.Civil.DatabaseServices.AlignmentEntityType.SpiralLine,
-                                                         Autodesk.Civil.DatabaseServices.AlignmentEntityType.LineSpiral,
-                                                         Autodesk.Civil.DatabaseServices.AlignmentEntityType.SpiralCurve
-                                                    Case Autodesk.Civil.DatabaseServices.AlignmentEntityType.Spiral
+                                                         Autodesk.Civil.DatabaseServices.AlignmentEntityType.SpiralCurve,
+                                                         Autodesk.Civil.DatabaseServices.AlignmentEntityType.Spiral
                                                         Dim mySSPIRALe As Autodesk.Civil.DatabaseServices.AlignmentSubEntitySpiral
                                                         ' The first sub-entity of the next entity is cast as
                                                         ' a spiral; its A is compared with this spiral's A.
