@@ -107,6 +107,45 @@ Public Class VerificaNormativaTests
     End Sub
 
     <Test>
+    Public Sub AnElementWithoutADesignSpeedOfItsOwnTakesTheOneInForce()
+        Run(Drawing(", { ""station"": 1060.05, ""value"": 75 }", ""), TipoC)
+
+        ' Arc 8 lies past the last design speed, 90 km/h from 1+000.05.
+        StringAssert.Contains("Sviluppo della curva OK (maggiore di 62.5m - spazio percorso in 2.5s a 90Km/h)", Report.Substring(Report.IndexOf("ID=8")))
+    End Sub
+
+    <Test>
+    Public Sub SpiralBetweenArcsOfFallingRadiusPassesTheRollCheck()
+        Run(Drawing("""radiusIn"": 300 }", """radiusIn"": 300, ""radiusOut"": 200 }"), TipoC)
+
+        StringAssert.Contains("Limitazione rollio verificata: A = 219.089 >= 122.474", Report)
+    End Sub
+
+    <Test>
+    Public Sub SpiralFollowedByASpiralCurveIsComparedWithItsEntrySpiral()
+        Run(Drawing("{ ""type"": ""Line"", ""length"": 60 }", "{ ""type"": ""SpiralCurve"", ""clockwise"": true, ""subEntities"": [ { ""type"": ""Spiral"", ""length"": 60, ""radiusOut"": 200 }, { ""type"": ""Arc"", ""radius"": 200, ""length"": 100 } ] }"), TipoC)
+
+        StringAssert.Contains("Campo di utilizzo clotoidi verificato: A1/A2 = 154.919/109.545", Report)
+    End Sub
+
+    <Test>
+    Public Sub ReverseCurveOfTwoSpiralArcSpiralsIsChecked()
+        ' Arc 8 becomes spiral, arc, spiral turning left, then the same turning right.
+        Dim spirali As String = "{ ""type"": ""Spiral"", ""length"": 60, ""radiusOut"": 250 }, { ""type"": ""Arc"", ""radius"": 250, ""length"": 100 }, { ""type"": ""Spiral"", ""length"": 60, ""radiusIn"": 250 }"
+        Run(Drawing("{ ""type"": ""Arc"", ""radius"": 200, ""length"": 100, ""clockwise"": true }", "{ ""type"": ""SpiralCurveSpiralSpiralCurveSpiral"", ""subEntities"": [ " & spirali & ", " & spirali.Replace("}", ", ""clockwise"": true }") & " ] }"), TipoC)
+
+        StringAssert.Contains("Rapporto parametro A flesso OK", Report)
+    End Sub
+
+    <Test>
+    Public Sub SpeedThatIsNotANumberLeavesTheReportFreeForTheNextRun()
+        Run(Drawing(), {"VerificaNormativa", "ComboTipoStrada=Cat. C (Extraurbana Secondaria)", "TB_speed=ottanta", "OK", "OK"}.Concat(TipoC).ToArray())
+
+        ' The first run stops at the speed; the second one writes the report again.
+        StringAssert.Contains("ID=8 Curva circolare", Report)
+    End Sub
+
+    <Test>
     Public Sub RoadTypeAndSpeedProfileSetTheLimits()
         Run(Drawing(), "VerificaNormativa", "ComboTipoStrada=Cat. A (Autostrada Extraurbana)", "TB_speed=90", "click btSelVel", "Diagramma Velocita", "OK")
 
