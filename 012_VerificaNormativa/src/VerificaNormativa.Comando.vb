@@ -74,6 +74,9 @@ Partial Public Class VerificaNormativa
         'Verifica che ci sia un civil Documento attivo
         '----------------------------------------------------------------------------------------------------------------------------------------
         GetCivilObject()
+        If m_doc Is Nothing OrElse m_Database Is Nothing Then
+            Exit Sub
+        End If
 
         'Verifica che ci sia un tracciato e lo acquisisce se è uno solo
         '----------------------------------------------------------------------------------------------------------------------------------------

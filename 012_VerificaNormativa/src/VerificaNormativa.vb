@@ -116,8 +116,8 @@ Partial Public Class VerificaNormativa
 
     Public Sub GetCivilObject()
         Try
-            ' If any step throws, the message is shown and the fields set before it keep their new
-            ' values.
+            ' If any step throws, the message is shown and the document and database are cleared,
+            ' so that the command stops rather than use an earlier drawing's.
             docCol = Core.Application.DocumentManager
             m_Editor = docCol.MdiActiveDocument.Editor
             m_doc = CivilApplication.ActiveDocument
@@ -125,6 +125,8 @@ Partial Public Class VerificaNormativa
 
         Catch
             MsgBox("Error getting Civil 3D objects")
+            m_doc = Nothing
+            m_Database = Nothing
             Exit Sub
         End Try
 
