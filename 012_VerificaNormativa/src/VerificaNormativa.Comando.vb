@@ -99,7 +99,7 @@ Partial Public Class VerificaNormativa
                 'Verifica se c'è più di un tracciato
                 If collIds.Count > 1 Then
 
-                    Dim newfr As New FormSelezioneTracciato
+                    Using newfr As New FormSelezioneTracciato
 
                     ' Each alignment is opened only to add its name to the combo. After this loop
                     ' m_Alignment holds the last one, and the next loop replaces it.
@@ -132,6 +132,7 @@ Partial Public Class VerificaNormativa
                             Exit For
                         End If
                     Next
+                    End Using
 
                 Else
                     ' With exactly one alignment no dialog is shown and that alignment is used.
@@ -181,6 +182,7 @@ Partial Public Class VerificaNormativa
                     ' The road-type form is reset before the combo and speed/radius pairs are
                     ' filled from the XML.
                     fr = New FormTipodiStrada()
+                    Using fr
                     fr.FormReset()
 
                     Try
@@ -359,6 +361,7 @@ Partial Public Class VerificaNormativa
                         tw.Close()
                         Throw
                     End Try
+                    End Using
 
                     tw.WriteLine("=============================================")
                     tw.WriteLine("Selezionato il tipo di strada '{0}'", Input_tipo_strada)
