@@ -162,27 +162,27 @@ Partial Public Class mirafen
 
                 Node = Node.Nodes.Add("Lunghezza minima curva")
 
-                Dim Leager As Double = 0
+                Dim lmin As Double = 0
                 ' The 20 m floor applies only in the band up to 70 km/h. Each band divides speed
                 ' by its own XML factor.
                 If Velocita <= 70 Then
-                    Leager = CDbl(Velocita / leggeXML(ne, "VERIFICAFERROVIARIA", "Lunghezza_minima_curve", "v70"))
-                    If Leager < 20 Then
-                        Leager = 20
+                    lmin = CDbl(Velocita / leggeXML(ne, "VERIFICAFERROVIARIA", "Lunghezza_minima_curve", "v70"))
+                    If lmin < 20 Then
+                        lmin = 20
                     End If
                 ElseIf Velocita > 70 And Velocita <= 200 Then
-                    Leager = CDbl(Velocita / leggeXML(ne, "VERIFICAFERROVIARIA", "Lunghezza_minima_curve", "v200"))
+                    lmin = CDbl(Velocita / leggeXML(ne, "VERIFICAFERROVIARIA", "Lunghezza_minima_curve", "v200"))
                 ElseIf Velocita > 200 Then
-                    Leager = CDbl(Velocita / leggeXML(ne, "VERIFICAFERROVIARIA", "Lunghezza_minima_curve", "v500"))
+                    lmin = CDbl(Velocita / leggeXML(ne, "VERIFICAFERROVIARIA", "Lunghezza_minima_curve", "v500"))
                 End If
 
-                If Lunghezza >= Leager Then
-                    writer.WriteLine("       > Lunghezza MIN della curva OK (maggiore di " & Leager & "m a " & Velocita & "Km/h)")
+                If Lunghezza >= lmin Then
+                    writer.WriteLine("       > Lunghezza MIN della curva OK (maggiore di " & lmin & "m a " & Velocita & "Km/h)")
                     IconaNodo(Node, "OK")
                 Else
-                    writer.WriteLine("       > Lunghezza MIN della curva NON verificata (minore di " & Leager & "m a " & Velocita & "Km/h)")
+                    writer.WriteLine("       > Lunghezza MIN della curva NON verificata (minore di " & lmin & "m a " & Velocita & "Km/h)")
                     IconaNodoErrore(Node, "STOP")
-                    Node = Node.Nodes.Add("Lunghezza MIN della curva NON verificata (minore di " & Leager & "m a " & Velocita & "Km/h)")
+                    Node = Node.Nodes.Add("Lunghezza MIN della curva NON verificata (minore di " & lmin & "m a " & Velocita & "Km/h)")
                     IconaNodoErrore(Node, "STOP")
                     Node = Node.Parent
                 End If
