@@ -282,7 +282,6 @@ Partial Public Class mirafen
             writer.WriteLine("       > Verifica della curva NON eseguita: " & ex.Message)
             Dim chiave As String = Convert.ToString(pos + 1)
             Dim nodoCurva As TreeNode = If(nodi.ContainsKey(chiave), nodi(chiave), nodi.Add(chiave, chiave & " - Curva circolare"))
-            IconaNodoErrore(nodoCurva, "STOP")
             For Each figlio As TreeNode In nodoCurva.Nodes
                 If figlio.Text = "Verifica Normativa" Then IconaNodoErrore(figlio, "STOP")
             Next

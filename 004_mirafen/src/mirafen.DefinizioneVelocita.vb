@@ -276,10 +276,10 @@ Partial Public Class mirafen
 
                 ' Speeds and limits are written into the formula text as they are now, with {r}
                 ' left for the radius. Changing the speeds needs this command to run again.
-                scriveXML("Circolazione omotachica", "(11.8*" & Vmax.ToString(CultureInfo.InvariantCulture) & "*" & Vmax.ToString(CultureInfo.InvariantCulture) & "/{r})-" & ImaxX.ToString(CultureInfo.InvariantCulture))
-                scriveXML("Circolazione eterotachica - normativa RFI", "IF(" & Vmax.ToString(CultureInfo.InvariantCulture) & "<=150,(7.5 * (" & Vmax.ToString(CultureInfo.InvariantCulture) & " * " & Vmax.ToString(CultureInfo.InvariantCulture) & ")/{r}),(" & Dmax.ToString(CultureInfo.InvariantCulture) & " * " & Rmin.ToString(CultureInfo.InvariantCulture) & " / {r}))")
-                scriveXML("Circolazione eterotachica - Velocità massima con insufficienza di sopraelevazione", "(11.8*" & Vmax.ToString(CultureInfo.InvariantCulture) & "*" & Vmax.ToString(CultureInfo.InvariantCulture) & "/{r})-" & ImaxX.ToString(CultureInfo.InvariantCulture))
-                scriveXML("Circolazione eterotachica - Velocità minima con eccesso di sopraelevazione", "(11.8*" & Vmin.ToString(CultureInfo.InvariantCulture) & "*" & Vmin.ToString(CultureInfo.InvariantCulture) & "/{r})+" & EmaxX.ToString(CultureInfo.InvariantCulture))
+                scriveXML("Circolazione omotachica", String.Format(CultureInfo.InvariantCulture, "(11.8*{0}*{0}/{{r}})-{1}", Vmax, ImaxX))
+                scriveXML("Circolazione eterotachica - normativa RFI", String.Format(CultureInfo.InvariantCulture, "IF({0}<=150,(7.5 * ({0} * {0})/{{r}}),({1} * {2} / {{r}}))", Vmax, Dmax, Rmin))
+                scriveXML("Circolazione eterotachica - Velocità massima con insufficienza di sopraelevazione", String.Format(CultureInfo.InvariantCulture, "(11.8*{0}*{0}/{{r}})-{1}", Vmax, ImaxX))
+                scriveXML("Circolazione eterotachica - Velocità minima con eccesso di sopraelevazione", String.Format(CultureInfo.InvariantCulture, "(11.8*{0}*{0}/{{r}})+{1}", Vmin, EmaxX))
 
                 MsgBox("Dati salvati correttamente", vbInformation, "Definizione velocità")
 
