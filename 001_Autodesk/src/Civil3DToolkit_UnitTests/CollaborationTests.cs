@@ -162,6 +162,8 @@ namespace Civil3DToolkit_UnitTests
             StringAssert.Contains("oddSegments = List\n", output);
             StringAssert.Contains("steepBody = Autodesk.DesignScript.Geometry.Solid\nsteepSegments = null\n", output);
             StringAssert.Contains("blankLatitude = 0\nblankLatitudeRef = null\nblankAngle = 0", output);
+            // An alignment without a profile: the camera at the middle of the section view's elevations (30 to 50).
+            StringAssert.Contains("rampCamera = Point(X = 110.000, Y = 300.000, Z = 40.000)\nrampBox = Collaboration.Navisworks.View\nrampBoxCamera = Point(X = 110.000, Y = 300.000, Z = 40.000)", output);
         }
     }
 }

@@ -78,9 +78,9 @@ namespace Collaboration.Navisworks
                     var height = (sectionView.AcSectionView.ElevationMax + sectionView.AcSectionView.ElevationMin) / 2;
                     if (cameraFromAlignment)
                     {
-                        // This throws a null reference if no profile on the alignment covers the
-                        // station.
-                        height = GetProfileByStation(sectionView, station).ElevationByStation(station);
+                        // Where no profile on the alignment covers the station, the middle height
+                        // stays.
+                        height = GetProfileByStation(sectionView, station)?.ElevationByStation(station) ?? height;
                     }
 
                     var position = Point.ByCoordinates(origin.X, origin.Y, height);
@@ -206,7 +206,7 @@ namespace Collaboration.Navisworks
                     var height = (sectionView.AcSectionView.ElevationMax + sectionView.AcSectionView.ElevationMin) / 2;
                     if (cameraFromAlignment)
                     {
-                        height = GetProfileByStation(sectionView, station).ElevationByStation(station);
+                        height = GetProfileByStation(sectionView, station)?.ElevationByStation(station) ?? height;
                     }
 
                     position = Point.ByCoordinates(origin.X, origin.Y, height);
