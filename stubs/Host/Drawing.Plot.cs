@@ -3,7 +3,8 @@
 // A viewport: "number", "center" [x, y] on the sheet, "width", "height", the model's "viewCenter"
 // [x, y] and "viewHeight" shown in it (its scale is height / viewHeight), "target" [x, y, z],
 // "direction" [x, y, z] (from the target towards the viewer, [0, 0, 1] when not given), "twist" in
-// degrees, and "clip" [[x, y], ...], the closed polyline on the sheet that clips it. Each layout
+// degrees, and "clip" [[x, y], ...], the closed polyline on the sheet that clips it, or {"center": [x, y], "radius": r},
+// the circle that clips it. Each layout
 // gets its own paper-space block, named as the host names them (*Paper_Space, *Paper_Space0, ...).
 using System;
 using System.Linq;
@@ -42,6 +43,13 @@ namespace Host
                             polyline.AddVertexAt(polyline.NumberOfVertices, new Point2d((double)c[0], (double)c[1]), 0, 0, 0);
                         db.Add(polyline, block);
                         viewport.NonRectClipEntityId = polyline.ObjectId;
+                        viewport.NonRectClipOn = true;
+                    }
+                    else if (v["clip"] is JObject circle)
+                    {
+                        var clipCircle = new Circle(Drawing.P(circle["center"]), Vector3d.ZAxis, (double)circle["radius"]);
+                        db.Add(clipCircle, block);
+                        viewport.NonRectClipEntityId = clipCircle.ObjectId;
                         viewport.NonRectClipOn = true;
                     }
                     db.Add(viewport, block);

@@ -43,6 +43,9 @@ namespace Civil3DToolkit_UnitTests
             StringAssert.Contains("detailInModel = Point(X = 940.000, Y = 1980.000, Z = 0.000)\ninsideThroughCS = Point(X = 940.000, Y = 1980.000, Z = 0.000)\nbackOnPaper = Point(X = 330.000, Y = 120.000, Z = 0.000)\nbyPoint = Viewport\nbyPointNumber = 2\n", output);
             // Inside the clipped viewport's extents but off its pentagon.
             StringAssert.Contains("nowhere = null\n", output);
+            // A viewport clipped by a circle: its boundary, and a point in its square but off the circle left to the viewport under it.
+            StringAssert.Contains("roundClip = PolyCurve(NumberOfCurves = 1)\nroundClipLength = 125.6637061", output);
+            StringAssert.Contains("byCircleNumber = 3\noffCircle = Point(X = 45.000, Y = 45.000, Z = 0.000)\nbyBox = Viewport\nbyBoxNumber = 2", output);
             StringAssert.Contains("direction = Vector(X = 1.000, Y = -1.000, Z = 1.000, Length = 1.732)\nrenamed = Layout(Name=Sezioni)\nbyNewName = Layout(Name=Sezioni)\n", output);
             StringAssert.Contains("again = Layout(Name=Sezioni)", output);
         }

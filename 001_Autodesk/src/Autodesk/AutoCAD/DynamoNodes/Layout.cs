@@ -171,16 +171,17 @@ namespace Autodesk.AutoCAD.DynamoNodes
                         if (viewport.NonRectClipOn)
                         {
                             var pointBBX = new List<Point>();
-                            var polyline = (Autodesk.AutoCAD.DatabaseServices.Polyline)documentContext.Transaction.GetObject(viewport.NonRectClipEntityId, OpenMode.ForRead);
+                            var polyline = documentContext.Transaction.GetObject(viewport.NonRectClipEntityId, OpenMode.ForRead) as Autodesk.AutoCAD.DatabaseServices.Polyline;
                             // Each vertex becomes a point, and the boundary is built closed from
-                            // them with PolyCurve.ByPoints.
-                            for (int i = 0; i < polyline.NumberOfVertices; i++)
+                            // them with PolyCurve.ByPoints; any other clip entity gives the
+                            // viewport's Boundary.
+                            for (int i = 0; polyline != null && i < polyline.NumberOfVertices; i++)
                             {
                                 var vertices = polyline.GetPoint2dAt(i);
                                 pointBBX.Add(Point.ByCoordinates(vertices.X, vertices.Y));
                             }
 
-                            var boundary = PolyCurve.ByPoints(pointBBX, true);
+                            var boundary = polyline == null ? new Viewport(viewport, false).Boundary : PolyCurve.ByPoints(pointBBX, true);
                             // The ray runs from the point to the boundary's start and is extended
                             // by one unit past it, so it ends outside the crossing it aims at.
                             var line = Autodesk.DesignScript.Geometry.Line.ByStartPointEndPoint(point, boundary.StartPoint);

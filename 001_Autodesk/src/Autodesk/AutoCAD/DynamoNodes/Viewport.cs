@@ -170,10 +170,21 @@ namespace Autodesk.AutoCAD.DynamoNodes
 
                     if (isNonRectClip == true)
                     {
-                        // The clip entity must be a Polyline; any other entity type makes this
-                        // cast throw.
-                        var clipPl = (Autodesk.AutoCAD.DatabaseServices.Polyline)dsDoc.Transaction.GetObject(this.AcViewport.NonRectClipEntityId, OpenMode.ForRead);
-                        bounds = clipPl.ToPolyCurve();
+                        // A polyline clip is converted whole; a circle, ellipse or spline gives its
+                        // one curve, and a region the curves that bound it.
+                        var clipEnt = dsDoc.Transaction.GetObject(this.AcViewport.NonRectClipEntityId, OpenMode.ForRead);
+                        if (clipEnt is Autodesk.AutoCAD.DatabaseServices.Polyline clipPl)
+                        {
+                            bounds = clipPl.ToPolyCurve();
+                        }
+                        else
+                        {
+                            var clipParts = new DBObjectCollection();
+                            if (clipEnt is Autodesk.AutoCAD.DatabaseServices.Curve) clipParts.Add(clipEnt); else ((Entity)clipEnt).Explode(clipParts);
+                            var clipCurves = new List<Autodesk.DesignScript.Geometry.Curve>();
+                            foreach (Autodesk.AutoCAD.DatabaseServices.Curve part in clipParts) clipCurves.Add(part.ToCurve());
+                            bounds = PolyCurve.ByJoinedCurves(clipCurves);
+                        }
 
                         // The clip polyline is taken to sit at its paper-space position already,
                         // so it gets a frame at the origin with no offset. The rectangle below, by
