@@ -117,9 +117,8 @@ namespace Autodesk.AutoCAD.DynamoNodes
                 {
                   polyCurves.Add(PolyCurve.ByJoinedCurves(new Curve[] { curve }));
                 }
-                // Replaces the whole list, so PolyCurves added from earlier loops are lost and
-                // only this loop's separate pieces remain.
-                _geometry = polyCurves;
+                // This loop's separate pieces follow the PolyCurves of the earlier loops.
+                Geometry.AddRange(polyCurves);
                 Log.Instance.Warning($"Could not create a continuous PolyCurve");
               }
             }
