@@ -134,7 +134,7 @@ namespace Autodesk.Civil.DynamoNodes
         /// </summary>
         public Alignment Alignment()
         {
-            Autodesk.Civil.DatabaseServices.Alignment alignment = null;
+            string alignmentName = null;
             using (DocumentContext dc = new DocumentContext(AcDynDocument.Current.AcDocument))
             {
                 CivilDocument civilDoc = CivilDocument.GetCivilDocument(dc.Database);
@@ -148,14 +148,14 @@ namespace Autodesk.Civil.DynamoNodes
                     {
                         if (sampleLine.GroupId == groupId)
                         {
-                            alignment = align;
+                            alignmentName = align.Name;
                         }
                     }
                 }
             }
-            // With no match, alignment stays null and this line throws. Otherwise the result is
-            // re-resolved by name into a node object.
-            return Selection.AlignmentByName(alignment.Name, AcDynDocument.Current);
+            // The name is read while the alignment is open; the result is re-resolved by it into a
+            // node object, and with no match the name stays null.
+            return Selection.AlignmentByName(alignmentName, AcDynDocument.Current);
         }
 
         [MultiReturn("Offset", "Elevation")]
