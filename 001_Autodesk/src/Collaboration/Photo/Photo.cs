@@ -287,6 +287,7 @@ namespace Collaboration.Photo
                 photo.GpsImgDirRef = Encoding.ASCII.GetString(new byte[1] { PropItem_directionref.Value[0] });
             }
 
+            propImage.Dispose();
             return photo;
         }
 
