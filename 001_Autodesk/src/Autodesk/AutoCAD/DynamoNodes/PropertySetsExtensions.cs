@@ -51,6 +51,12 @@ namespace Autodesk.AutoCAD.DynamoNodes
                         ctx.Transaction.AddNewlyCreatedDBObject(psetDef, true);
                     }
 
+                    // Applied before Description and AppliesTo are changed, so existing and new
+                    // definitions both start from the database's standard and default settings and
+                    // keep the values given here.
+                    psetDef.SetToStandard(acDB);
+                    psetDef.SubSetDatabaseDefaults(acDB);
+
                     psetDef.Description = description;
                     // When appliesToAll is true the applyTo list is ignored.
                     if (!appliesToAll)
@@ -61,11 +67,6 @@ namespace Autodesk.AutoCAD.DynamoNodes
                     {
                         psetDef.AppliesToAll = true;
                     }
-
-                    // Applied again after Description and AppliesTo are changed, so existing and
-                    // new definitions both end with the database's standard and default settings.
-                    psetDef.SetToStandard(acDB);
-                    psetDef.SubSetDatabaseDefaults(acDB);
 
                     // The wrapper is fetched by name after the edits inside this context; if
                     // anything above throws, null is returned instead.
