@@ -330,7 +330,7 @@ namespace Host
         /// <summary>Prints every object of the drawing with its properties, what they hold and its XData.</summary>
         public static void List(Database db, string filter)
         {
-            foreach (DBObject entity in db.Objects.Where(o => o is Entity || o is LayerTableRecord))
+            foreach (DBObject entity in db.Objects.Where(o => o is Entity || o is LayerTableRecord || o is Layout))
             {
                 string name = entity.GetType().GetProperty("Name")?.GetValue(entity) as string;
                 if (filter.Length > 0 && !string.Equals(filter, name, StringComparison.OrdinalIgnoreCase) && !string.Equals(filter, entity.GetType().Name, StringComparison.OrdinalIgnoreCase))

@@ -12,7 +12,7 @@ namespace Civil3DToolkit_UnitTests
         [Test]
         public void PlotSettings_DevicesPaperSizesStyleTablesAndNamedStyles()
         {
-            string output = GraphTests.RunGraph("plotsettings.json", "plotsettings.graph", "").Replace("\r", "");
+            string output = GraphTests.RunGraph("plotsettings.json", "plotsettings.graph", "LIST Layout\n").Replace("\r", "");
 
             StringAssert.Contains("devices = List\n  [0] None\n  [1] DWG To PDF.pc3\n  [2] Plotter Ufficio A0.pc3\n", output);
             StringAssert.Contains("media = List\n  [0] ISO_A1\n  [1] ISO_A0\n  [2] ISO_expand_A0\n", output);
@@ -21,6 +21,8 @@ namespace Civil3DToolkit_UnitTests
             StringAssert.Contains("tables = List\n  [0] monochrome.ctb\n  [1] Grayscale.ctb\n  [2] monochrome.stb\n  [3] Strade.stb\n", output);
             StringAssert.Contains("names = List\n  [0] Normal\n  [1] Strade\n  [2] Tratteggio\n  [3] Schermo 50%\n", output);
             StringAssert.Contains("colorDependent = false\nset = false\n", output);
+            // The settings reach the current layout, the model's.
+            StringAssert.Contains("PlotConfigurationName = DWG To PDF.pc3\n  CanonicalMediaName = ISO_A1\n  CurrentStyleSheet = Strade.stb\n", output);
             StringAssert.Contains("unknown = null (Warning: Exception: eInvalidInput: Plotter A9.pc3)", output);
         }
 

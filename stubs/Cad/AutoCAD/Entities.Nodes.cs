@@ -159,8 +159,10 @@ namespace Autodesk.AutoCAD.DatabaseServices
         internal IEnumerable<AttributeReference> Attributes => attributes.Values;
     }
 
-    public class Layout : DBObject
+    /// <summary>A layout: its plot settings, set through the validator or copied from other settings.</summary>
+    public class Layout : PlotSettings
     {
+        public Layout() : base(false) { }
         private string layoutName;
 
         /// <summary>The layout's name: "Model" keeps its own, and no two layouts of a drawing share one (whatever the case).</summary>
@@ -247,6 +249,25 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public PlotType PlotType { get; internal set; }
         public string PlotViewName { get; internal set; }
         public Extents2d PlotWindowArea { get; internal set; }
+
+        public void CopyFrom(PlotSettings other)
+        {
+            PlotConfigurationName = other.PlotConfigurationName; CanonicalMediaName = other.CanonicalMediaName; CurrentStyleSheet = other.CurrentStyleSheet;
+            CustomPrintScale = other.CustomPrintScale; PlotCentered = other.PlotCentered; PlotOrigin = other.PlotOrigin; PlotPaperUnits = other.PlotPaperUnits;
+            PlotRotation = other.PlotRotation; PlotType = other.PlotType; PlotViewName = other.PlotViewName; PlotWindowArea = other.PlotWindowArea;
+        }
+    }
+
+    /// <summary>The layouts of the working drawing: the current one is the model's until another is named.</summary>
+    public class LayoutManager
+    {
+        public static LayoutManager Current { get; } = new LayoutManager();
+        public string CurrentLayout { get; set; } = "Model";
+        public ObjectId GetLayoutId(string name)
+        {
+            Database db = HostApplicationServices.WorkingDatabase;
+            return db.OwnedBy(db.LayoutDictionaryId.Object).OfType<Layout>().FirstOrDefault(l => string.Equals(l.LayoutName, name, StringComparison.OrdinalIgnoreCase))?.ObjectId ?? ObjectId.Null;
+        }
     }
 
     /// <summary>A named plot style of the drawing: an entry of its plot style name dictionary.</summary>

@@ -202,6 +202,14 @@ namespace Autodesk.AutoCAD.DynamoNodes
                     {
                         Log.Instance.Exception(e);
                     }
+
+                    // The settings are copied to the current layout.
+                    using (var dc = new DynamoApp.Services.DocumentContext(Document.Current.AcDocument))
+                    {
+                        var layoutManager = DatabaseServices.LayoutManager.Current;
+                        var layout = (DatabaseServices.Layout)dc.Transaction.GetObject(layoutManager.GetLayoutId(layoutManager.CurrentLayout), DatabaseServices.OpenMode.ForWrite);
+                        layout.CopyFrom(ps);
+                    }
                 }
             }
             // The result is false on every path, whichever settings succeeded.
