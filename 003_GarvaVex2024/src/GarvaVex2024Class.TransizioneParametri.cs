@@ -81,7 +81,7 @@ namespace GarvaVex2024
                             catch (System.SystemException) { }
                         }
                         pt1 = new Point2d(D3, N1);
-                        pt2 = new Point2d(DR, nextVp);
+                        pt2 = new Point2d(DR, previousVp);
                         if (Math.Abs(D3 - DR) >= 0.001)
                         {
                             try

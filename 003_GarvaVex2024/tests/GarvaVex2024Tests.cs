@@ -111,6 +111,16 @@ namespace GarvaVex2024.Tests
         }
 
         [Test]
+        public void DiagrammaVelocitaBrakesBetweenArcsWithoutAStep()
+        {
+            // Arcs R150 and R118 700 m apart: the ramp down from VpMax ends where the braking to the second arc starts, at 65.9 km/h.
+            string output = Run(Drawing("\"length\": 80, \"radiusIn\": 150 } ] },\n        { \"type\": \"Line\", \"length\": 300 },\n        { \"type\": \"Arc\", \"radius\": 150, \"length\": 150 },",
+                "\"length\": 350, \"radiusIn\": 150 } ] },\n        { \"type\": \"SpiralCurveSpiral\", \"subEntities\": [ { \"type\": \"Spiral\", \"length\": 350, \"radiusOut\": 118 }, { \"type\": \"Arc\", \"radius\": 118, \"length\": 150 }, { \"type\": \"Spiral\", \"length\": 80, \"radiusIn\": 118 } ] },"),
+                "DiagrammaVelocita", ClasseC[0], "recalculateCheckBox=true", "velocitaCheckBox=true", "click button1", "100,100", "LIST Strada Esempio - velocità");
+            StringAssert.Contains("StartStation = 971.195988\n      EndStation = 1243.775933\n      Length = 272.579946\n      StartElevation = 100\n      EndElevation = 65.937715", output);
+        }
+
+        [Test]
         public void DiagrammaVelocitaAsksBeforeALongAlignment()
         {
             // Over 15 km: refused, no dialog; accepted, the dialog opens.
