@@ -167,7 +167,7 @@ namespace GarvaVex
 
 
                         start = new Point2d(l_vmax, v);
-                        end = new Point2d(x, nextVp);
+                        end = new Point2d(x, previousVp);
                         if (Math.Abs(l_vmax - x) >= 0.001)
                         {
                             try

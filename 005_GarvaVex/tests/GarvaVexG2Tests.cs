@@ -107,6 +107,16 @@ namespace GarvaVex.Tests
         }
 
         [Test]
+        public void DiagrammaVelocitaRampeBrakesFromItsTopSpeedToTheArcSpeed()
+        {
+            // A ramp arc R 150 (65.9 km/h), a 400 m spiral, the last line at 40: down from 80 to 65.9 where the braking to 40 starts.
+            string drawing = Drawing("IT_DM-Strade_05.11.2001", "IT_DM-INTERSEZIONI_2006_Tipo1");
+            File.WriteAllText(drawing, File.ReadAllText(drawing).Replace("400", "150").Replace("\"length\": 60, \"radiusIn\"", "\"length\": 400, \"radiusIn\""));
+            string printed = Run(drawing, "DiagrammaVelocitaRampe\nroadclassCombo=Rampa Tipo 1\nclick button1\n0,-300\nLIST Strada G2 - velocità");
+            StringAssert.Contains("StartStation = 628.518519\n      EndStation = 727.509089\n      Length = 98.99057\n      StartElevation = 80\n      EndElevation = 65.934297", printed);
+        }
+
+        [Test]
         public void DiagrammaVisibilitaWritesStopDataAndOneViewPerSide()
         {
             string printed = Run(Drawing(), Velocita + Visibilita(tmp + "andata.txt") + "LIST ProfileView");
