@@ -366,10 +366,10 @@ namespace GarvaVex2024
                                 }
                             }
 
-                            // Emits the last segments the main loop never reached. When the main
-                            // loop exits through i = j, the index can already be past the end and
-                            // nothing is added.
-                            for (int k = i + 1; k < linePulite.Count; k++)
+                            // Emits the last segments the main loop never reached, from the index it
+                            // stopped at. When it exits through i = j, that index can already be past
+                            // the end and nothing is added.
+                            for (int k = i; k < linePulite.Count; k++)
                             {
                                 raw.Add(linePulite[k].StartPoint);
                                 raw.Add(linePulite[k].EndPoint);
@@ -686,7 +686,7 @@ namespace GarvaVex2024
                                 }
                             }
 
-                            for (int k = i + 1; k < linePulite.Count; k++)
+                            for (int k = i; k < linePulite.Count; k++)
                             {
                                 raw.Add(linePulite[k].StartPoint);
                                 raw.Add(linePulite[k].EndPoint);
@@ -948,7 +948,7 @@ namespace GarvaVex2024
                                 }
                             }
 
-                            for (int k = i + 1; k < linePulite.Count; k++)
+                            for (int k = i; k < linePulite.Count; k++)
                             {
                                 raw.Add(linePulite[k].StartPoint);
                                 raw.Add(linePulite[k].EndPoint);
@@ -1193,7 +1193,7 @@ namespace GarvaVex2024
                                 }
                             }
 
-                            for (int k = i + 1; k < linePulite.Count; k++)
+                            for (int k = i; k < linePulite.Count; k++)
                             {
                                 raw.Add(linePulite[k].StartPoint);
                                 raw.Add(linePulite[k].EndPoint);

@@ -171,13 +171,25 @@ namespace GarvaVex2024.Tests
             // One view per direction; the available and required distances as profiles; a stopping distance per report station.
             StringAssert.Contains("Corsia DX1 (punto basso/sinistra)100,300\nVista profilo creata!", output);
             StringAssert.Contains("Corsia SX1 (punto basso/sinistra)100,500\nVista profilo creata!", output);
-            // The widening outline where the outbound sight falls short (100 to the report's end at 260).
+            // The widening outline where the outbound sight falls short (100 to the report's end at 260), and the return's of one sight line each.
             StringAssert.Contains("Polilinea allargamento Visibilità DX creata", output);
+            StringAssert.Contains("Polilinea allargamento Visibilità SX creata", output);
             foreach (string name in new[] { "DX1 - Visibilità effettiva", "DX1 - Visibilità richiesta", "SX1 - Visibilità effettiva", "SX1 - Visibilità richiesta" })
                 StringAssert.Contains("\"name\": \"Strada Esempio - Visibilità - Arresto - " + name + "\"", File.ReadAllText(tmp + "saved.json"));
             string[] arresto = File.ReadAllLines(tmp + "arresto.txt");
             Assert.AreEqual(new[] { "ANDATA", "RITORNO" }, arresto.Where(l => !char.IsDigit(l[0])).ToArray());
             Assert.AreEqual(2 + 14 + 71, arresto.Length);
+        }
+
+        [Test]
+        public void DiagrammaVisibilitaWidensBothRightPassesOfALaneChange()
+        {
+            // The outbound report cut at 0+260: each right-hand pass of a lane change leaves a short run, drawn whole.
+            File.WriteAllLines(tmp + "andata.txt", File.ReadAllLines(Path.Combine(dir, "drawings", "andata.txt")).Take(16));
+            string output = Run(Drawing(), Velocita.Concat(new[] { "DiagrammaVisibilita", "click btDiagramma", "Strada Esempio - velocità", "click btProfAlt", "Profilo Esempio",
+                "txtAndata=" + tmp + "andata.txt", "rdCorsia=true", "ckAllarg=true", "click button1", "100,300" }).ToArray());
+            StringAssert.Contains("Polilinea allargamento Visibilità DX creata", output);
+            StringAssert.Contains("Polilinea allargamento Visibilità DX cambio corsia creata", output);
         }
 
         [Test]
