@@ -257,9 +257,9 @@ namespace GarvaVex
                                     vertPolAL.Add(lings[i].EndPoint);
                                 }
                             }
-                            // The tail copies whatever segments follow the index the loop stopped
-                            // at, again as start/end pairs.
-                            for (int idx = i + 1; idx < lings.Count; idx++)
+                            // The tail copies the segments from the index the loop stopped at on,
+                            // again as start/end pairs.
+                            for (int idx = i; idx < lings.Count; idx++)
                             {
                                 vertPolAL.Add(lings[idx].StartPoint);
                                 vertPolAL.Add(lings[idx].EndPoint);
@@ -545,7 +545,7 @@ namespace GarvaVex
                                     vertPolAL.Add(lings[i].EndPoint);
                                 }
                             }
-                            for (int idx = i + 1; idx < lings.Count; idx++)
+                            for (int idx = i; idx < lings.Count; idx++)
                             {
                                 vertPolAL.Add(lings[idx].StartPoint);
                                 vertPolAL.Add(lings[idx].EndPoint);
@@ -767,7 +767,7 @@ namespace GarvaVex
                                     vertPolAL.Add(lings[i].EndPoint);
                                 }
                             }
-                            for (int idx = i + 1; idx < lings.Count; idx++)
+                            for (int idx = i; idx < lings.Count; idx++)
                             {
                                 vertPolAL.Add(lings[idx].StartPoint);
                                 vertPolAL.Add(lings[idx].EndPoint);
@@ -974,7 +974,7 @@ namespace GarvaVex
                                     vertPolAL.Add(lings[i].EndPoint);
                                 }
                             }
-                            for (int idx = i + 1; idx < lings.Count; idx++)
+                            for (int idx = i; idx < lings.Count; idx++)
                             {
                                 vertPolAL.Add(lings[idx].StartPoint);
                                 vertPolAL.Add(lings[idx].EndPoint);
