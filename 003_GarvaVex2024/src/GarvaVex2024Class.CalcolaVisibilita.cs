@@ -576,6 +576,7 @@ namespace GarvaVex2024
                     {
                         ObjectId entObj = per2.ObjectId;
                         diagramma = myT.GetObject(entObj, OpenMode.ForWrite) as Profile;
+                        myT.Commit();
                     }
                 }
             }
