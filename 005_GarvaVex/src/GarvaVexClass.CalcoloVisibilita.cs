@@ -299,6 +299,7 @@ namespace GarvaVex
                     {
                         ObjectId entId = per.ObjectId;
                         temp = trans.GetObject(entId, OpenMode.ForRead) as Profile;
+                        trans.Commit();
                     }
                 }
             }
