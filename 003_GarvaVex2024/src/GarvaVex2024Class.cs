@@ -314,11 +314,12 @@ namespace GarvaVex2024
             catch (System.SystemException Ex)
             {
                 m_Editor.WriteMessage("ERRORE: " + Ex.Message + Convert.ToChar(10));
+                errore = "ERRORE: " + Ex.Message;
             }
             // Regen and the closing report run even when an exception was caught above.
             m_Editor.Regen();
-            // The text in errore is shown if it is not empty. Otherwise the success message
-            // appears, even after a caught exception.
+            // The text in errore, which a caught exception above sets, is shown if it is not
+            // empty. Otherwise the success message appears.
             if (errore != "")
             { System.Windows.Forms.MessageBox.Show(errore, "Verifica Sopraelevazione", System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Information); }
             else

@@ -425,12 +425,12 @@ namespace GarvaVex
             catch (SystemException ex)
             {
                 m_Editor.WriteMessage("ERRORE: " + ex.Message + System.Convert.ToChar(10));
+                errore = "ERRORE: " + ex.Message;
             }
 
 
             m_Editor.Regen();
-            // The message chosen depends only on errore. An exception that is caught above, after
-            // errore was cleared, still ends in the success message.
+            // The message chosen depends only on errore, which a caught exception above sets.
             if (errore != "")
             {
                 MessageBox.Show(errore, "Verifica Sopraelevazione", MessageBoxButtons.OK, MessageBoxIcon.Information);
