@@ -238,7 +238,7 @@ namespace GarvaVex
                         // With a single alignment it is used directly, with no dialog.
                         if (idCol.Count == 1)
                         {
-                            m_Alignment = CTrans.GetObject(idCol[0], OpenMode.ForRead) as Alignment;
+                            m_Alignment = CTrans.GetObject(idCol[0], OpenMode.ForWrite) as Alignment;
                             trovato = true;
                         }
                         else
@@ -266,7 +266,7 @@ namespace GarvaVex
                                     // strings in that form.
                                     if (alId.ToString() == name)
                                     {
-                                        m_Alignment = CTrans.GetObject(alId, OpenMode.ForRead) as Alignment;
+                                        m_Alignment = CTrans.GetObject(alId, OpenMode.ForWrite) as Alignment;
                                         trovato = true;
                                         break;
                                     }
@@ -284,7 +284,7 @@ namespace GarvaVex
                                 if (acSSPrompt.ObjectId.IsNull == false)
                                 {
                                     ObjectId acSSObj = acSSPrompt.ObjectId;
-                                    m_Alignment = CTrans.GetObject(acSSObj, OpenMode.ForRead) as Alignment;
+                                    m_Alignment = CTrans.GetObject(acSSObj, OpenMode.ForWrite) as Alignment;
                                     trovato = true;
                                 }
                             }
@@ -415,7 +415,7 @@ namespace GarvaVex
                     }
 
                     // The transaction is committed only when at least one station moved. Otherwise
-                    // it is disposed without a commit, and the read-only opens are discarded.
+                    // it is disposed without a commit, and the opens of the alignment are discarded.
                     if (modificato)
                     {
                         CTrans.Commit();
