@@ -263,11 +263,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
     {
         public static LayoutManager Current { get; } = new LayoutManager();
         public string CurrentLayout { get; set; } = "Model";
-        public ObjectId GetLayoutId(string name)
-        {
-            Database db = HostApplicationServices.WorkingDatabase;
-            return db.OwnedBy(db.LayoutDictionaryId.Object).OfType<Layout>().FirstOrDefault(l => string.Equals(l.LayoutName, name, StringComparison.OrdinalIgnoreCase))?.ObjectId ?? ObjectId.Null;
-        }
+        public ObjectId GetLayoutId(string name) => ((DBDictionary)HostApplicationServices.WorkingDatabase.LayoutDictionaryId.Object).GetAt(name);
     }
 
     /// <summary>A named plot style of the drawing: an entry of its plot style name dictionary.</summary>
