@@ -72,18 +72,19 @@ namespace Civil3DToolkit_UnitTests
             StringAssert.Contains("Station = 101\n      StationType = EndNormalCrown (9)", output);
             StringAssert.DoesNotContain("Station = 20\n      StationType = BeginNormalCrown", output);
             // Cant halfway up the run-out: half the full cant, turned about the track centre.
-            StringAssert.IsMatch(@"LeftRailElevationDifference : 0\.025\n  RightRailElevationDifference : -0\.025\n  AppliedCANT : 0\.05\n  Rotation : -3\.822", output);
+            StringAssert.IsMatch(@"LeftRailElevationDifference : 0\.025\n  RightRailElevationDifference : -0\.025\n  AppliedCANT : 0\.05\n  Rotation : -1\.91", output);
         }
 
         [Test]
         public void Assemblies_SubassembliesAttachedImportedFromTheCatalogueAndTheirParametersSet()
         {
-            string output = GraphTests.RunGraph("assemblies.json", "assemblies.graph", "LIST Cunetta destra\n").Replace("\r", "");
+            string output = GraphTests.RunGraph("assemblies.json", "assemblies.graph", "LIST Cunetta destra\n", "it_IT.UTF-8").Replace("\r", "");
 
             StringAssert.Contains("made = Assembly(Name=Rampa)\n", output);
             StringAssert.Contains("Group : AssemblyGroup(Name=Destra)\n  Subassembly : Subassembly(Name=Corsia)\n", output);
             StringAssert.Contains("laneSide = Right\n", output);
-            // The catalogue names its parameters (Width) apart from their display names (Larghezza).
+            // The catalogue names its parameters (Width) apart from their display names (Larghezza); its decimal
+            // points are read as such under a locale that writes a decimal comma.
             StringAssert.Contains("width = 0.5\nside = 1\n", output);
             StringAssert.Contains("newWidth = 0.8\n", output);
             StringAssert.Contains("widthType = Distance\n", output);

@@ -9,8 +9,9 @@ namespace Civil3DToolkit_UnitTests
     {
         private static string Here(string name) => Path.Combine(TestContext.CurrentContext.TestDirectory, name);
 
-        /// <summary>Runs the host program with the node library loaded and the drawing open; the input is typed after the GRAPH line.</summary>
-        internal static string RunGraph(string drawing, string graph, string input)
+        /// <summary>Runs the host program with the node library loaded and the drawing open; the input is typed after the GRAPH line.
+        /// A locale (LC_ALL) given sets the host's culture.</summary>
+        internal static string RunGraph(string drawing, string graph, string input, string locale = null)
         {
             var start = new ProcessStartInfo("mono", $"\"{Here("Host.exe")}\" \"{Here("Graphs/" + drawing)}\" \"{Here("Civil3DToolkit.dll")}\"")
             {
@@ -18,6 +19,8 @@ namespace Civil3DToolkit_UnitTests
                 RedirectStandardInput = true,
                 RedirectStandardOutput = true,
             };
+            if (locale != null)
+                start.EnvironmentVariables["LC_ALL"] = locale;
             using (Process host = Process.Start(start))
             {
                 host.StandardInput.WriteLine("GRAPH " + Here("Graphs/" + graph));

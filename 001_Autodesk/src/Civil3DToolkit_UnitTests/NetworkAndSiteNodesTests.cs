@@ -15,6 +15,8 @@ namespace Civil3DToolkit_UnitTests
             StringAssert.Contains("[2] Point(X = 90.000, Y = 60.000, Z = 105.500)", output);
             StringAssert.Contains("gradeIn = 0.05", output);
             StringAssert.Contains("along = 130", output);
+            // The frame 40 along the first side follows its grade of 0.05.
+            StringAssert.Contains("frame = CoordinateSystem(Origin = Point(X = 50.000, Y = 10.000, Z = 103.500), XAxis = Vector(X = 0.000, Y = -1.000, Z = 0.000, Length = 1.000), YAxis = Vector(X = 0.999, Y = 0.000, Z = 0.050,", output);
             StringAssert.Contains("found = FeatureLine(Name=Ciglio)", output);
             // A second line of the same name takes a suffix; both stay on the site and layer.
             StringAssert.Contains("again = FeatureLine(Name=Ciglio (1))", output);

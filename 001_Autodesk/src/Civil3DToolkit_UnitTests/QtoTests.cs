@@ -8,19 +8,20 @@ namespace Civil3DToolkit_UnitTests
     public class QtoTests
     {
         /// <summary>Runs the graph on the drawing, its earlier report and export removed first; the JSON report written.</summary>
-        private static JArray Report(string drawing, string graph, string input, out string output)
+        private static JArray Report(string drawing, string graph, string input, out string output, string locale = null)
         {
             string name = Path.GetFileNameWithoutExtension(drawing);
             foreach (string file in new[] { name + ".XML", name + "_QTO.JSON", "Detailed_QTOReport.xml" })
                 File.Delete(Path.Combine(Path.GetTempPath(), file));
-            output = GraphTests.RunGraph(drawing, graph, input);
+            output = GraphTests.RunGraph(drawing, graph, input, locale);
             return (JArray)JObject.Parse(File.ReadAllText(Path.Combine(Path.GetTempPath(), name + "_QTO.JSON")))["Rec"];
         }
 
         [Test]
         public void Report_CorridorPayItemsAndVolumeSurfacesWrittenAsJson()
         {
-            JArray records = Report("qto.json", "qto.graph", "LIST Strada\n", out string output);
+            // The report's quantities have decimal points, read as such under a locale that writes a decimal comma.
+            JArray records = Report("qto.json", "qto.graph", "LIST Strada\n", out string output, "it_IT.UTF-8");
 
             StringAssert.Contains("report = Dictionary\n  Rec : List\n    [0] Dictionary\n      ID : P-100", output);
             Assert.AreEqual(4, records.Count);
@@ -60,9 +61,10 @@ namespace Civil3DToolkit_UnitTests
         {
             JArray records = Report("qto_surfaces.json", "qto.graph", "", out _);
 
-            // No XML records; the two cuts of 1 and 2 over 10 x 10, both "Cut A" in W1, make one partial.
+            // No XML records; the two cuts of 1 and 2 over 10 x 10, both "Cut A" in W1, make one partial. The pay item's
+            // quoted description holds a comma.
             Assert.AreEqual(1, records.Count);
-            Assert.AreEqual("E-CUT Excavation m3 W1 300", Line(records[0]));
+            Assert.AreEqual("E-CUT Excavation, common m3 W1 300", Line(records[0]));
             Assert.AreEqual(300, (double)records[0]["Partials"][0]["Cut A"]);
             Assert.IsFalse(File.Exists(Path.Combine(Path.GetTempPath(), "qto_surfaces.XML")));
         }

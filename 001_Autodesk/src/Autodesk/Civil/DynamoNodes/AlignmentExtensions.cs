@@ -942,16 +942,16 @@ namespace Autodesk.Civil.DynamoNodes
                 }
                 else if(cantInfo.Pivot == RailAlignmentPivotType.CenterOfTrack)
                 {
-                    // Track-centre pivot doubles the cant before dividing: cant 0.05 on width 1.5
-                    // gives asin(0.0667), about 3.8 degrees. A ratio over 1 gives NaN.
-                    rotation = Math.Asin((cant * 2.0)/ trackWidth);
+                    // The rails differ by the full cant, each half of it off the centre: cant 0.05
+                    // on width 1.5 gives asin(0.0333), about 1.9 degrees. A ratio over 1 gives NaN.
+                    rotation = Math.Asin(cant / trackWidth);
                     // The sign follows which rail is raised: a positive left rail difference gives
                     // a negative rotation.
                     rotation *= lrd > 0.0 ? -1 : 1;
                 }else if(cantInfo.Pivot == RailAlignmentPivotType.LeftRail)
                 {
-                    // A rail pivot uses the full cant over the track width, so the angle is about
-                    // half the centre-pivot one for the same cant.
+                    // A rail pivot uses the full cant over the track width too, so the angle is the
+                    // centre-pivot one for the same cant.
                     rotation = Math.Asin(cant / trackWidth);
                     rotation *= rrd > 0.0 ? 1 : -1;
                 }else if (cantInfo.Pivot == RailAlignmentPivotType.RightRail)

@@ -168,7 +168,7 @@ namespace Autodesk.Civil.DynamoNodes
                     {
                         // The quantity is rounded to 3 decimals before grouping, for example
                         // 12.34567 becomes 12.346.
-                        double cutFill = Math.Round(Convert.ToDouble(baseline.SelectSingleNode("c:quantity", nsmgr).InnerText), 3);
+                        double cutFill = Math.Round(Convert.ToDouble(baseline.SelectSingleNode("c:quantity", nsmgr).InnerText, System.Globalization.CultureInfo.InvariantCulture), 3);
                         string remarksId = baseline.SelectSingleNode("c:remarks", nsmgr).InnerText;
                         string handle = baseline.SelectSingleNode("c:AutoCADObjectHandle", nsmgr).InnerText;
 
@@ -468,9 +468,9 @@ namespace Autodesk.Civil.DynamoNodes
             var ret = new List<object>();
 
             var csv = CivilDB.QTOUtility.PayItemFilePath;
-            // Each CSV row is split on commas. Column 0 is the pay item ID, column 1 the
-            // description and column 2 the unit.
-            var payItems = File.ReadAllLines(csv, System.Text.Encoding.UTF8).Select(r => r.Split(',')).ToList();
+            // Each CSV row is split on the commas outside quotes. Column 0 is the pay item ID,
+            // column 1 the description and column 2 the unit.
+            var payItems = File.ReadAllLines(csv, System.Text.Encoding.UTF8).Select(r => System.Text.RegularExpressions.Regex.Split(r, ",(?=(?:[^\"]*\"[^\"]*\")*[^\"]*$)")).ToList();
 
             var wbsCutFillData = new Dictionary<string, List<Tuple<string,double>>>();
             var wbsReported = new List<string>();

@@ -612,11 +612,11 @@ namespace Autodesk.Civil.DynamoNodes.CorridorExtensions
                                     var namep = p[0];
                                     if (!dbsubass.ParamsDouble.ToDictionary(x => x.Key).ContainsKey(namep))
                                     {
-                                        dbsubass.ParamsDouble.Add(namep, Convert.ToDouble(p[4]));
+                                        dbsubass.ParamsDouble.Add(namep, Convert.ToDouble(p[4], System.Globalization.CultureInfo.InvariantCulture));
                                     }
                                     else
                                     {
-                                        dbsubass.ParamsDouble[namep].Value = Convert.ToDouble(p[4]);
+                                        dbsubass.ParamsDouble[namep].Value = Convert.ToDouble(p[4], System.Globalization.CultureInfo.InvariantCulture);
                                     }
 
                                     dbsubass.ParamsDouble[namep].DisplayName = p[2];

@@ -434,7 +434,8 @@ namespace Autodesk.Civil.DynamoNodes.GIS
             else if (boundary is Circle)
             {
                 // The circle is sampled at parameters 0, tol, 2·tol and so on below 1, with Z
-                // dropped. With 0.1 that is ten points. The ring is not repeated at the end.
+                // dropped. With 0.1 ten steps add up to just under 1, so an eleventh point falls
+                // on the start and closes the ring.
                 for (double s = 0; s < 1; s += tolerance)
                 {
                     Point p = boundary.PointAtParameter(s);

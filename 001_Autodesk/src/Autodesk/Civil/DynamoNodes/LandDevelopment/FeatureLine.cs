@@ -279,7 +279,7 @@ namespace Autodesk.Civil.DynamoNodes.LandDevelopment
                         {
                             foreach (ObjectId oId in s.GetFeatureLineIds())
                             {
-                                Autodesk.Civil.DatabaseServices.FeatureLine f = DocLock.Transaction.GetObject(oId, OpenMode.ForWrite) as Autodesk.Civil.DatabaseServices.FeatureLine;
+                                Autodesk.Civil.DatabaseServices.FeatureLine f = DocLock.Transaction.GetObject(oId, OpenMode.ForRead) as Autodesk.Civil.DatabaseServices.FeatureLine;
                                 if (f == null) { continue; }
                                 
                                 // Names are compared exactly, with case counting. The first match
@@ -304,7 +304,7 @@ namespace Autodesk.Civil.DynamoNodes.LandDevelopment
 
                     foreach (ObjectId oId in btr)
                     {
-                        Autodesk.Civil.DatabaseServices.FeatureLine f = DocLock.Transaction.GetObject(oId, OpenMode.ForWrite) as Autodesk.Civil.DatabaseServices.FeatureLine;
+                        Autodesk.Civil.DatabaseServices.FeatureLine f = DocLock.Transaction.GetObject(oId, OpenMode.ForRead) as Autodesk.Civil.DatabaseServices.FeatureLine;
                         if (f == null) { continue; }
                         if (f.Name == featurelineName)
                         {
@@ -860,13 +860,14 @@ namespace Autodesk.Civil.DynamoNodes.LandDevelopment
                 try
                 {
                     var pnt = internalfl.GetPointAtDist(distance);
-                    // The X axis is the tangent at the point. When vertical is false, its Z part
-                    // is replaced with the incoming grade, which tilts the axis along the slope.
+                    // The X axis is the tangent at the point. When vertical is false, its plan
+                    // direction is made one long and its Z part is the incoming grade, which tilts
+                    // the axis along the slope.
                     var xaxis = internalfl.GetFirstDerivative(pnt);
                     if (!vertical)
                     {
                         var grade = internalfl.GetGradeInAtPoint(pnt);
-                        xaxis = new Vector3d(xaxis.X, xaxis.Y, grade);
+                        xaxis = new Vector3d(xaxis.X, xaxis.Y, 0).GetNormal() + new Vector3d(0, 0, grade);
                     }
                     // The Y axis is the tangent crossed with world Z, which gives a horizontal
                     // side direction. It is passed as the system's X vector, so local X measures
