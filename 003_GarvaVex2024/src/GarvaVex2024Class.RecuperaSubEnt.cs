@@ -50,14 +50,13 @@ namespace GarvaVex2024
                             bool passato = false;
                             // prossimaStazione holds the left end of the current design-speed
                             // slice. It starts at the sub-entity start and moves to each
-                            // design-speed station in turn, whether or not that station lies on
-                            // this sub-entity.
+                            // design-speed station that lies on this sub-entity, in turn.
                             double prossimaStazione = subEnt.StartStation;
                             double Stazione = subEnt.EndStation;
 
                             // Slicing depends on DesignSpeeds being in ascending station order.
-                            // With stations 100, 150 and 250, an arc from 120 to 200 is checked
-                            // only against 150, with the slice start carried over from 100.
+                            // With stations 100, 150 and 250, an arc from 120 to 200 is cut at
+                            // 150 into 120-150 and 150-200.
                             for (int i=0;i<m_Alignment.DesignSpeeds.Count; i++)
                             {
                                 // Both ends are inclusive. A design-speed station that falls
@@ -176,10 +175,19 @@ namespace GarvaVex2024
                                         }
                                     }
                                 }
-                                // The slice start moves forward even when this design-speed
-                                // station did not hit the sub-entity. This keeps the next slice
-                                // starting from the last speed point passed.
-                                prossimaStazione = m_Alignment.DesignSpeeds[i].Station;
+                                // The slice start moves forward only to a design-speed station
+                                // on this sub-entity, so no slice starts before it.
+                                if (subEnt.StartStation <= m_Alignment.DesignSpeeds[i].Station && subEnt.EndStation >= m_Alignment.DesignSpeeds[i].Station)
+                                    prossimaStazione = m_Alignment.DesignSpeeds[i].Station;
+                            }
+                            // The piece after the last design-speed station runs to the end of
+                            // the sub-entity, clipped at finStation.
+                            if (passato)
+                            {
+                                if (prossimaStazione >= finStation)
+                                    aggiungiSubEnt(ref resAlignmentSubEntities, subEnt, prossimaStazione, subEnt.EndStation);
+                                else if (subEnt.EndStation > finStation)
+                                    aggiungiSubEnt(ref resAlignmentSubEntities, subEnt, finStation, subEnt.EndStation);
                             }
                             // No design-speed station lies on this sub-entity, so it is taken
                             // whole, but only if it lies entirely after finStation. A piece that
@@ -425,7 +433,17 @@ namespace GarvaVex2024
                                         }
                                     }
                                 }
-                                prossimaStazione = m_Alignment.DesignSpeeds[i].Station;
+                                if (subEnt.StartStation <= m_Alignment.DesignSpeeds[i].Station && subEnt.EndStation >= m_Alignment.DesignSpeeds[i].Station)
+                                    prossimaStazione = m_Alignment.DesignSpeeds[i].Station;
+                            }
+                            // The piece after the last design-speed station runs to the end of
+                            // the sub-entity, clipped at iniStation.
+                            if (passato)
+                            {
+                                if (subEnt.EndStation <= iniStation)
+                                    aggiungiSubEnt(ref resAlignmentSubEntities, subEnt, prossimaStazione, subEnt.EndStation);
+                                else if (prossimaStazione < iniStation)
+                                    aggiungiSubEnt(ref resAlignmentSubEntities, subEnt, prossimaStazione, iniStation);
                             }
                             // A sub-entity with no design-speed station on it is taken whole only
                             // if it ends at or before iniStation. A piece that straddles
@@ -537,6 +555,29 @@ namespace GarvaVex2024
                 }
             }
             return resAlignmentSubEntities;
+        }
+
+        private static void aggiungiSubEnt(ref myAlignmentSubEntity[] resAlignmentSubEntities, AlignmentSubEntity subEnt, double start, double end)
+        {
+            if (end <= start) { return; }
+            myAlignmentSubEntity mySub = new myAlignmentSubEntity();
+            mySub.StartStation = start;
+            mySub.EndStation = end;
+            if (subEnt.SubEntityType == AlignmentSubEntityType.Arc)
+            {
+                AlignmentSubEntityArc arc = (AlignmentSubEntityArc)subEnt;
+                mySub.Radius = arc.Radius;
+                mySub.Clockwise = arc.Clockwise;
+                mySub.AlignementType = AlignmentSubEntityType.Arc;
+            }
+            else
+            {
+                mySub.Radius = 0;
+                mySub.Clockwise = true;
+                mySub.AlignementType = AlignmentSubEntityType.Line;
+            }
+            Array.Resize(ref resAlignmentSubEntities, resAlignmentSubEntities.Length + 1);
+            resAlignmentSubEntities[resAlignmentSubEntities.Length - 1] = mySub;
         }
 
         //crea stile profilo
