@@ -236,10 +236,8 @@ namespace GarvaVex2024
 
                                         // Walks the chords in order and keeps the crossing of each
                                         // one with the last chord that produced a crossing. This
-                                        // traces the envelope of the chords. The bound Count − 2
-                                        // never tests the last chord, so with two chords there is
-                                        // no intermediate point.
-                                        for (int j = 0; j < lineeParziali.Count - 2; j++)
+                                        // traces the envelope of the chords, up to the last chord.
+                                        for (int j = 0; j < lineeParziali.Count - 1; j++)
                                         {
                                             punti = new Point3dCollection();
                                             lineaTest.IntersectWith(lineeParziali[j + 1], Intersect.OnBothOperands, punti, (IntPtr)0, (IntPtr)0);
@@ -271,7 +269,7 @@ namespace GarvaVex2024
 
                                     Line lineaTest = lineeParziali[0];
 
-                                    for (int j = 0; j < lineeParziali.Count - 2; j++)
+                                    for (int j = 0; j < lineeParziali.Count - 1; j++)
                                     {
                                         punti = new Point3dCollection();
                                         lineaTest.IntersectWith(lineeParziali[j + 1], Intersect.OnBothOperands, punti, (IntPtr)0, (IntPtr)0);
@@ -579,7 +577,7 @@ namespace GarvaVex2024
 
                                         Line lineaTest = lineeParziali[0];
 
-                                        for (int j = 0; j < lineeParziali.Count - 2; j++)
+                                        for (int j = 0; j < lineeParziali.Count - 1; j++)
                                         {
                                             punti = new Point3dCollection();
                                             lineaTest.IntersectWith(lineeParziali[j + 1], Intersect.OnBothOperands, punti, (IntPtr)0, (IntPtr)0);
@@ -607,7 +605,7 @@ namespace GarvaVex2024
 
                                     Line lineaTest = lineeParziali[0];
 
-                                    for (int j = 0; j < lineeParziali.Count - 2; j++)
+                                    for (int j = 0; j < lineeParziali.Count - 1; j++)
                                     {
                                         punti = new Point3dCollection();
                                         lineaTest.IntersectWith(lineeParziali[j + 1], Intersect.OnBothOperands, punti, (IntPtr)0, (IntPtr)0);
@@ -842,7 +840,7 @@ namespace GarvaVex2024
 
                                         Line lineaTest = lineeParziali[0];
 
-                                        for (int j = 0; j < lineeParziali.Count - 2; j++)
+                                        for (int j = 0; j < lineeParziali.Count - 1; j++)
                                         {
                                             punti = new Point3dCollection();
                                             lineaTest.IntersectWith(lineeParziali[j + 1], Intersect.OnBothOperands, punti, (IntPtr)0, (IntPtr)0);
@@ -870,7 +868,7 @@ namespace GarvaVex2024
 
                                     Line lineaTest = lineeParziali[0];
 
-                                    for (int j = 0; j < lineeParziali.Count - 2; j++)
+                                    for (int j = 0; j < lineeParziali.Count - 1; j++)
                                     {
                                         punti = new Point3dCollection();
                                         lineaTest.IntersectWith(lineeParziali[j + 1], Intersect.OnBothOperands, punti, (IntPtr)0, (IntPtr)0);
@@ -1088,7 +1086,7 @@ namespace GarvaVex2024
 
                                         Line lineaTest = lineeParziali[0];
 
-                                        for (int j = 0; j < lineeParziali.Count - 2; j++)
+                                        for (int j = 0; j < lineeParziali.Count - 1; j++)
                                         {
                                             punti = new Point3dCollection();
                                             lineaTest.IntersectWith(lineeParziali[j + 1], Intersect.OnBothOperands, punti, (IntPtr)0, (IntPtr)0);
@@ -1116,7 +1114,7 @@ namespace GarvaVex2024
 
                                     Line lineaTest = lineeParziali[0];
 
-                                    for (int j = 0; j < lineeParziali.Count - 2; j++)
+                                    for (int j = 0; j < lineeParziali.Count - 1; j++)
                                     {
                                         punti = new Point3dCollection();
                                         lineaTest.IntersectWith(lineeParziali[j + 1], Intersect.OnBothOperands, punti, (IntPtr)0, (IntPtr)0);

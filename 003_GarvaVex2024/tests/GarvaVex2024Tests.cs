@@ -166,7 +166,7 @@ namespace GarvaVex2024.Tests
             File.WriteAllLines(tmp + "andata.txt", File.ReadAllLines(Path.Combine(dir, "drawings", "andata.txt")).Take(16));
             string output = Run(Drawing(), Velocita.Concat(new[] { "DiagrammaVisibilita", "click btDiagramma", "Strada Esempio - velocità", "click btProfAlt", "Profilo Esempio",
                 "txtAndata=" + tmp + "andata.txt", "txtRitorno=" + Path.Combine(dir, "drawings", "ritorno.txt"), "txtArresto=" + tmp + "arresto.txt",
-                "ckAllarg=true", "click button1", "100,300", "100,500", "SAVE " + tmp + "saved.json" }).ToArray());
+                "ckAllarg=true", "click button1", "100,300", "100,500", "SAVE " + tmp + "saved.json", "LIST Polyline3d" }).ToArray());
 
             // One view per direction; the available and required distances as profiles; a stopping distance per report station.
             StringAssert.Contains("Corsia DX1 (punto basso/sinistra)100,300\nVista profilo creata!", output);
@@ -174,6 +174,8 @@ namespace GarvaVex2024.Tests
             // The widening outline where the outbound sight falls short (100 to the report's end at 260), and the return's of one sight line each.
             StringAssert.Contains("Polilinea allargamento Visibilità DX creata", output);
             StringAssert.Contains("Polilinea allargamento Visibilità SX creata", output);
+            // The outbound outline bends at the crossing with its last sight line too.
+            StringAssert.Contains(" (1277.32304068248,1997.42180091037,0) (1368.21915013789,1993.73202943253,0)", output);
             foreach (string name in new[] { "DX1 - Visibilità effettiva", "DX1 - Visibilità richiesta", "SX1 - Visibilità effettiva", "SX1 - Visibilità richiesta" })
                 StringAssert.Contains("\"name\": \"Strada Esempio - Visibilità - Arresto - " + name + "\"", File.ReadAllText(tmp + "saved.json"));
             string[] arresto = File.ReadAllLines(tmp + "arresto.txt");

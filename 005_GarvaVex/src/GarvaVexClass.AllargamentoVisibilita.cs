@@ -145,9 +145,9 @@ namespace GarvaVex
                                     Line lTmp = lineeVis[0];
                                     // lTmp advances only when two lines cross. A line that does
                                     // not cross lTmp is passed over, and the next one is tested
-                                    // against the same lTmp. With one or two lines the loop does
-                                    // not run and only the two ends are kept.
-                                    for (int i = 0; i < lineeVis.Count - 2; i++)
+                                    // against the same lTmp. With one line the loop does not run
+                                    // and only the two ends are kept.
+                                    for (int i = 0; i < lineeVis.Count - 1; i++)
                                     {
                                         collectionPoint = new Point3dCollection();
                                         // The crossing must lie within both segments, not on their
@@ -175,7 +175,7 @@ namespace GarvaVex
                                     linePoint = new List<Point3d>();
                                     linePoint.Add(lineeVis[0].StartPoint);
                                     Line lTmp = lineeVis[0];
-                                    for (int i = 0; i < lineeVis.Count - 2; i++)
+                                    for (int i = 0; i < lineeVis.Count - 1; i++)
                                     {
                                         collectionPoint = new Point3dCollection();
                                         lTmp.IntersectWith(lineeVis[i + 1], Intersect.OnBothOperands, collectionPoint, IntPtr.Zero, IntPtr.Zero);
@@ -458,7 +458,7 @@ namespace GarvaVex
                                     linePoint = new List<Point3d>();
                                     linePoint.Add(lineeVis[0].StartPoint);
                                     Line lTmp = lineeVis[0];
-                                    for (int i = 0; i < lineeVis.Count - 2; i++)
+                                    for (int i = 0; i < lineeVis.Count - 1; i++)
                                     {
                                         collectionPoint = new Point3dCollection();
                                         lTmp.IntersectWith(lineeVis[i + 1], Intersect.OnBothOperands, collectionPoint, IntPtr.Zero, IntPtr.Zero);
@@ -480,7 +480,7 @@ namespace GarvaVex
                                     linePoint = new List<Point3d>();
                                     linePoint.Add(lineeVis[0].StartPoint);
                                     Line lTmp = lineeVis[0];
-                                    for (int i = 0; i < lineeVis.Count - 2; i++)
+                                    for (int i = 0; i < lineeVis.Count - 1; i++)
                                     {
                                         collectionPoint = new Point3dCollection();
                                         lTmp.IntersectWith(lineeVis[i + 1], Intersect.OnBothOperands, collectionPoint, IntPtr.Zero, IntPtr.Zero);
@@ -680,7 +680,7 @@ namespace GarvaVex
                                     linePoint = new List<Point3d>();
                                     linePoint.Add(lineeVis[0].StartPoint);
                                     Line lTmp = lineeVis[0];
-                                    for (int i = 0; i < lineeVis.Count - 2; i++)
+                                    for (int i = 0; i < lineeVis.Count - 1; i++)
                                     {
                                         collectionPoint = new Point3dCollection();
                                         lTmp.IntersectWith(lineeVis[i + 1], Intersect.OnBothOperands, collectionPoint, IntPtr.Zero, IntPtr.Zero);
@@ -702,7 +702,7 @@ namespace GarvaVex
                                     linePoint = new List<Point3d>();
                                     linePoint.Add(lineeVis[0].StartPoint);
                                     Line lTmp = lineeVis[0];
-                                    for (int i = 0; i < lineeVis.Count - 2; i++)
+                                    for (int i = 0; i < lineeVis.Count - 1; i++)
                                     {
                                         collectionPoint = new Point3dCollection();
                                         lTmp.IntersectWith(lineeVis[i + 1], Intersect.OnBothOperands, collectionPoint, IntPtr.Zero, IntPtr.Zero);
@@ -887,7 +887,7 @@ namespace GarvaVex
                                     linePoint = new List<Point3d>();
                                     linePoint.Add(lineeVis[0].StartPoint);
                                     Line lTmp = lineeVis[0];
-                                    for (int i = 0; i < lineeVis.Count - 2; i++)
+                                    for (int i = 0; i < lineeVis.Count - 1; i++)
                                     {
                                         collectionPoint = new Point3dCollection();
                                         lTmp.IntersectWith(lineeVis[i + 1], Intersect.OnBothOperands, collectionPoint, IntPtr.Zero, IntPtr.Zero);
@@ -909,7 +909,7 @@ namespace GarvaVex
                                     linePoint = new List<Point3d>();
                                     linePoint.Add(lineeVis[0].StartPoint);
                                     Line lTmp = lineeVis[0];
-                                    for (int i = 0; i < lineeVis.Count - 2; i++)
+                                    for (int i = 0; i < lineeVis.Count - 1; i++)
                                     {
                                         collectionPoint = new Point3dCollection();
                                         lTmp.IntersectWith(lineeVis[i + 1], Intersect.OnBothOperands, collectionPoint, IntPtr.Zero, IntPtr.Zero);

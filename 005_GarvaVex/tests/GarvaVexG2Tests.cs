@@ -145,12 +145,14 @@ namespace GarvaVex.Tests
         [Test]
         public void DiagrammaVisibilitaDrawsTheWideningWhereSightFallsShort()
         {
-            // Short of the stopping distance from 200 to 300, at 360 alone (one sight line), and from 400 to the report's end at 500.
-            File.WriteAllText(tmp + "allarg.txt", Report + string.Concat(Enumerable.Range(0, 26).Select(i => $"0+{i * 20:000}.00m,{(i >= 10 && i <= 15 || i == 18 || i >= 20 ? 120 : 400)}.00m,Yes,Yes,1,Yes,100,Yes\n")));
+            // Short of the stopping distance at 200 and 220 (two sight lines), at 360 alone (one), and from 400 to the report's end at 500.
+            File.WriteAllText(tmp + "allarg.txt", Report + string.Concat(Enumerable.Range(0, 26).Select(i => $"0+{i * 20:000}.00m,{(i >= 10 && i <= 11 || i == 18 || i >= 20 ? 120 : 400)}.00m,Yes,Yes,1,Yes,100,Yes\n")));
             string printed = Run(Drawing(), Velocita + Visibilita(tmp + "allarg.txt").Replace("click button1", "ckAllarg=true\nclick button1") + "LIST Polyline3d");
 
             StringAssert.Contains("Polilinea allargamento Visibilità DX creata: colore 140", printed);
             Assert.AreEqual(3, Regex.Matches(printed, "Polyline3d handle").Count);
+            // The two sight lines' outline bends where they cross.
+            StringAssert.Contains("Vertices: (1200,1998.125,0) (1288.4833928728,2005.62982686826,0) (1403.9171672641,2018.27976220611,0)", printed);
         }
 
         [Test]
