@@ -29,9 +29,10 @@ namespace GarvaVex2024
 				PromptEntityResult per = Ed.GetEntity(peo);
 
 
-				// If the prompt is cancelled, ObjectId is null and GetObject below throws; nothing
-				// checks per.Status.
+				// A cancelled prompt leaves the id null: nothing to list.
 				ObjectId alignID = per.ObjectId;
+				if (alignID.IsNull)
+					return;
 
 
 				Alignment a = transaction.GetObject(alignID, OpenMode.ForRead) as Alignment;

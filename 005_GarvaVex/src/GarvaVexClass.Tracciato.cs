@@ -174,6 +174,9 @@ namespace GarvaVex
                 alignmentOptions.AddAllowedClass(typeof(Alignment), false);
                 Autodesk.AutoCAD.DatabaseServices.ObjectId AlignmentId
                             = ed.GetEntity(alignmentOptions).ObjectId;
+                // A cancelled prompt leaves the id null: nothing to list.
+                if (AlignmentId.IsNull)
+                    return;
 
                 // "Open" the Alignment
                 Alignment myAlignment =
