@@ -114,8 +114,9 @@ Partial Public Class mirafen
                         ' se la velocita è maggiore di 150kmh controllo che la sopraelevazione sia minore di Dmax altrimenti imposto
                         ' gli applicated cant come da NORMA
                         ' controllo ANCHE il raggio minimo
+                        ' A curve whose stations match no arc has no radius (0) and keeps its cant.
                         '
-                        If velocita >= 150 Then
+                        If velocita >= 150 And raggio > 0 Then
                             ' A gap over 0.1 in either pair triggers the correction; pairs equal
                             ' within 0.1 leave the curve as it is.
                             If Math.Abs(Smax - Dmax) > 0.1 Or Math.Abs(largpiatt - Rmin) > 0.1 Then

@@ -192,6 +192,19 @@ OK")
     End Sub
 
     <Test>
+    Public Sub CantCurveMatchingNoArcKeepsItsCant()
+        ' Section 1's curve starts 10 m before its arc: no radius is found, so its cant is not recomputed.
+        Dim drawing As JObject = Ferrovia()
+        drawing("objects")(0)("cantCurves")(0)("startStation") = 510
+        drawing("objects")(0)("xdata")("C3DCKFERIT") = JArray.Parse("[[1000, ""Dati1=160,1500,160""], [1000, ""Dati2=120,1500,160""], [1000, ""Rmin=1121.58""], [1000, ""Dmax=160""]]")
+        Dim printed As String = Run("VerificaSopraelevFerr
+OK", drawing)
+
+        StringAssert.Contains("[Verifica Sopraelevazione] Sopraelevazione verificata correttamente" & vbLf, printed)
+        Assert.That(saved("objects")(0)("cantCurves")(0)("criticalStations").Select(Function(s) CDbl(s("appliedCANT"))), [Is].EqualTo({0, 0.13, 0.13, 0}))
+    End Sub
+
+    <Test>
     Public Sub PaletteOpensZoomsEditsRefreshesAndTabulatesTheReport()
         Dim printed As String = Run(Definizione & "
 VerificaFerroviaria
