@@ -1,4 +1,3 @@
-using System;
 using NUnit.Framework;
 
 namespace Civil3DToolkit_UnitTests
@@ -121,17 +120,7 @@ namespace Civil3DToolkit_UnitTests
         public void Gis_UnknownLayerDecimalBoxUnderCommaCultureRoundTripAndLatLongFallback()
         {
             // The filter's coordinates must not follow the culture: run under one that writes a decimal comma.
-            string culture = Environment.GetEnvironmentVariable("LC_ALL");
-            string output;
-            try
-            {
-                Environment.SetEnvironmentVariable("LC_ALL", "it_IT.UTF-8");
-                output = Run("gis.json", "rules_gis.graph");
-            }
-            finally
-            {
-                Environment.SetEnvironmentVariable("LC_ALL", culture);
-            }
+            string output = GraphTests.RunGraph("gis.json", "rules_gis.graph", "", "it_IT.UTF-8").Replace("\r", "");
 
             StringAssert.Contains("noLayer = null (Warning: InvalidOperationException", output);
             // An id past the last is Inside: the two manholes of the box, its corners at .5.
