@@ -140,9 +140,8 @@ namespace GarvaVex2024
                         // crea tracciato per punto minima distanza
                         ObjectId newpunti = Alignment.CreateOffsetAlignment("Tracciato temporaneo target", m_Alignment.Id, offsetPuntiVis, m_Alignment.StyleId);
                         Alignment tempPlinePunti = tr.GetObject(newpunti, OpenMode.ForRead) as Alignment;
-                        // Intersections and GetDistAtPoint below are measured along this offset
-                        // polyline. Its distance is compared with s.StartStation as if the two
-                        // were the same station, and they can differ on curves.
+                        // Intersections below are taken on this offset polyline, and each hit's
+                        // station on m_Alignment is compared with s.StartStation.
                         Polyline plTarget = tr.GetObject(tempPlinePunti.GetPolyline(), OpenMode.ForRead) as Polyline;
 
                         List<Point3d> rigaDaAggiungere = new List<Point3d>();
@@ -186,10 +185,10 @@ namespace GarvaVex2024
                                 {
                                     try
                                     {
-                                        // GetDistAtPoint can throw for points the library
-                                        // considers off the curve. Such a hit is skipped, and the
-                                        // search goes on with the next one.
-                                        double stazionePunto = plTarget.GetDistAtPoint(p);
+                                        // A hit that throws is skipped, and the search goes on
+                                        // with the next one.
+                                        double stazionePunto = 0, offsetPunto = 0;
+                                        m_Alignment.StationOffset(p.X, p.Y, ref stazionePunto, ref offsetPunto);
 
                                         // The right-hand pass looks ahead: only a hit past the
                                         // observer's station is accepted.
@@ -540,7 +539,8 @@ namespace GarvaVex2024
                                 {
                                     try
                                     {
-                                        double stazionePunto = plTarget.GetDistAtPoint(p);
+                                        double stazionePunto = 0, offsetPunto = 0;
+                                        m_Alignment.StationOffset(p.X, p.Y, ref stazionePunto, ref offsetPunto);
 
                                         // This pass accepts a hit before the observer's station
                                         // instead of after it.
@@ -802,7 +802,8 @@ namespace GarvaVex2024
                                 {
                                     try
                                     {
-                                        double stazionePunto = plTarget.GetDistAtPoint(p);
+                                        double stazionePunto = 0, offsetPunto = 0;
+                                        m_Alignment.StationOffset(p.X, p.Y, ref stazionePunto, ref offsetPunto);
 
                                         // The left-hand pass searches backward along the target
                                         // polyline, the reverse of the first right-hand pass,
@@ -1049,7 +1050,8 @@ namespace GarvaVex2024
                                 {
                                     try
                                     {
-                                        double stazionePunto = plTarget.GetDistAtPoint(p);
+                                        double stazionePunto = 0, offsetPunto = 0;
+                                        m_Alignment.StationOffset(p.X, p.Y, ref stazionePunto, ref offsetPunto);
 
                                         // The forward search mirrors the backward one in the first
                                         // left-hand pass.

@@ -110,11 +110,12 @@ namespace GarvaVex
                                 {
                                     try
                                     {
-                                        // This compares a length measured along the target
-                                        // polyline with a station of m_Alignment, so the test is
-                                        // only as exact as the two agree. The first point in
+                                        // The crossing's own station on m_Alignment is compared
+                                        // with the record's start station. The first point in
                                         // collection order that passes wins, not the nearest one.
-                                        if (polAlt.GetDistAtPoint(p) > data.StartStation) //se il punto è dopo
+                                        double stAtP = 0, offAtP = 0;
+                                        m_Alignment.StationOffset(p.X, p.Y, ref stAtP, ref offAtP);
+                                        if (stAtP > data.StartStation) //se il punto è dopo
                                         {
                                             point = p;
                                             uscita = false; //è valido
@@ -432,7 +433,9 @@ namespace GarvaVex
                                     {
                                         // Opposite of the first pass: the crossing must lie before
                                         // the start station along the target.
-                                        if (polAlt.GetDistAtPoint(p) < data.StartStation) //se il punto è prima
+                                        double stAtP = 0, offAtP = 0;
+                                        m_Alignment.StationOffset(p.X, p.Y, ref stAtP, ref offAtP);
+                                        if (stAtP < data.StartStation) //se il punto è prima
                                         {
                                             point = p;
                                             uscita = false; //è valido
@@ -656,7 +659,9 @@ namespace GarvaVex
                                     {
                                         // On this side the crossing before the start station is
                                         // taken for the ordinary pass, mirroring the first pass.
-                                        if (polAlt.GetDistAtPoint(p) < data.StartStation) //se il punto è prima
+                                        double stAtP = 0, offAtP = 0;
+                                        m_Alignment.StationOffset(p.X, p.Y, ref stAtP, ref offAtP);
+                                        if (stAtP < data.StartStation) //se il punto è prima
                                         {
                                             point = p; //se distanza minore (cioè prima) salva il punto...
                                             uscita = false; //trovato un punto che è sulla condizione
@@ -863,7 +868,9 @@ namespace GarvaVex
                                     {
                                         // Mirror of the second-side ordinary pass: only a crossing
                                         // after the start station counts.
-                                        if (polAlt.GetDistAtPoint(p) > data.StartStation)
+                                        double stAtP = 0, offAtP = 0;
+                                        m_Alignment.StationOffset(p.X, p.Y, ref stAtP, ref offAtP);
+                                        if (stAtP > data.StartStation)
                                         {
                                             point = p; //se distanza maggiore (cioè dopo) salva il punto...
                                             uscita = false; //trovato un punto che è sulla condizione

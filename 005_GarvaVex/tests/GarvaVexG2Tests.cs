@@ -153,6 +153,11 @@ namespace GarvaVex.Tests
             Assert.AreEqual(3, Regex.Matches(printed, "Polyline3d handle").Count);
             // The two sight lines' outline bends where they cross.
             StringAssert.Contains("Vertices: (1200,1998.125,0) (1288.4833928728,2005.62982686826,0) (1403.9171672641,2018.27976220611,0)", printed);
+
+            // The same road stationed from 1+000: the crossings are told ahead or behind by their stations, not by the length along the offset.
+            File.WriteAllText(tmp + "allarg.txt", File.ReadAllText(tmp + "allarg.txt").Replace("\n0+", "\n1+"));
+            printed = Run(Drawing("\"direction\": 0,", "\"startStation\": 1000, \"direction\": 0,"), Velocita + Visibilita(tmp + "allarg.txt").Replace("click button1", "ckAllarg=true\nclick button1") + "LIST Polyline3d");
+            StringAssert.Contains("Vertices: (1200,1998.125,0) (1285.19016618966,2004.96206245221,0)", printed);
         }
 
         [Test]
