@@ -523,8 +523,8 @@ Partial Public Class VerificaNormativa
     Private Sub Verifica_Rettifilo_Output(i As Integer, l As Double, NodoCorrente As TreeNode, l_min As Integer, speed As Double, writer As StreamWriter)
         Dim flagflesso As Boolean = False
 
-        ' Any exception, such as a neighbour that fails its spiral cast, ends the method silently
-        ' and skips the messages below.
+        ' Any exception, such as a neighbour that fails its spiral cast, ends the neighbour check
+        ' silently, and the plain message below is still written.
         Try
 
             Dim acDocument As Document = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument
@@ -597,6 +597,10 @@ Partial Public Class VerificaNormativa
 
                 End If
 
+        Catch ex As System.Exception
+
+        End Try
+
             If Not flagflesso Then
                 writer.WriteLine("**NO** > Lunghezza MIN del rettifilo non raggiunta (" & l_min & "m MIN a " & speed & "Km/h)")
                 NodoCorrente.ImageKey = "WARNING"
@@ -606,10 +610,6 @@ Partial Public Class VerificaNormativa
                 IconaNodo(NodoCorrente.Parent, "WARNING")
                 IconaNodo(NodoCorrente.Parent.Parent, "WARNING")
             End If
-
-        Catch ex As System.Exception
-
-        End Try
 
     End Sub
 
