@@ -188,15 +188,15 @@ namespace GarvaVex2024.Tests
         {
             // The outbound report cut at 0+260: each right-hand pass of a lane change leaves a short run, drawn whole.
             File.WriteAllLines(tmp + "andata.txt", File.ReadAllLines(Path.Combine(dir, "drawings", "andata.txt")).Take(16));
-            string output = Run(Drawing(), Velocita.Concat(new[] { "DiagrammaVisibilita", "click btDiagramma", "Strada Esempio - velocità", "click btProfAlt", "Profilo Esempio",
-                "txtAndata=" + tmp + "andata.txt", "rdCorsia=true", "ckAllarg=true", "click button1", "100,300" }).ToArray());
+            string[] script = Velocita.Concat(new[] { "DiagrammaVisibilita", "click btDiagramma", "Strada Esempio - velocità", "click btProfAlt", "Profilo Esempio",
+                "txtAndata=" + tmp + "andata.txt", "rdCorsia=true", "ckAllarg=true", "click button1", "100,300", "LIST Polyline3d" }).ToArray();
+            string output = Run(Drawing(), script);
             StringAssert.Contains("Polilinea allargamento Visibilità DX creata", output);
             StringAssert.Contains("Polilinea allargamento Visibilità DX cambio corsia creata", output);
 
             // The same road stationed from 1+000: a crossing is told ahead of the observer by its station, not by the length along the offset.
             File.WriteAllText(tmp + "andata.txt", File.ReadAllText(tmp + "andata.txt").Replace("\n0+", "\n1+"));
-            output = Run(Drawing("\"startStation\": 0,", "\"startStation\": 1000,"), Velocita.Concat(new[] { "DiagrammaVisibilita", "click btDiagramma", "Strada Esempio - velocità", "click btProfAlt", "Profilo Esempio",
-                "txtAndata=" + tmp + "andata.txt", "rdCorsia=true", "ckAllarg=true", "click button1", "100,300", "LIST Polyline3d" }).ToArray());
+            output = Run(Drawing("\"startStation\": 0,", "\"startStation\": 1000,"), script);
             StringAssert.Contains("Vertices: (1000,1998.125,0) (1461.38553629321,1937.10758642764,0)", output);
             StringAssert.Contains("Vertices: (1023.14851545225,2003.75,0) (1260,1998.125,0)", output);
         }
